@@ -1,0 +1,391 @@
+Imports Act.Framework
+Imports Act.Framework.Database
+Imports System.Data.SqlClient
+
+Namespace ActivityScheduling
+Partial Module AccessorSynchronizer
+
+#Region "FormatAddress"
+
+    ''' <summary>
+    ''' Registers the text as an address template for the record type of o and returns it unchanged.
+    ''' The database is locked only around the Templates.Add call.
+    ''' </summary>
+    Public Function ProcessAddress(ByVal e As Object, ByVal o As RecordSource) As String
+
+        Dim TargetType As RecordType = GetRecordType(o)
+
+        Dim AddressFormat As New AddressTemplate(CStr(e), TargetType)
+        CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
+        CurrentFramework.Templates.Add(AddressFormat)
+        CurrentFramework.Database.UnlockDatabase()
+        Return CStr(e)
+
+    End Function
+
+    ''' <summary>
+    ''' Registers a phone template after a suffix check and trim. Returns "" without registering
+    ''' when the second suffix matches; otherwise returns the possibly trimmed text.
+    ''' </summary>
+    Public Function ProcessPhone(ByVal e As Object, ByVal o As RecordSource) As String
+
+        Dim TargetType As RecordType = GetRecordType(o)
+
+        ' Compares the last six characters and, on a match, keeps the first Len-5 characters and
+        ' trims them. A string shorter than six makes Mid start below 1 and throw; the empty Catch
+        ' swallows that, so the string passes through unchanged.
+        Try
+            If Mid(e, Len(e) - 5, 6) = hT5sRsb2NGpcR8oO9HV(13760) Then
+                e = Trim(Mid(e, 1, Len(e) - 5))
+            End If
+        Catch ex As Exception
+        End Try
+        ' This check runs on the already trimmed value. A string shorter than ten throws here and
+        ' is treated as no match.
+        Try
+            If Mid(e, Len(e) - 9, 10) = hT5sRsb2NGpcR8oO9HV(13776) Then
+                Return ""
+            End If
+        Catch ex As Exception
+        End Try
+
+        Dim PhoneFormat As New PhoneTemplate(CStr(e), TargetType)
+        CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
+        ' A failed Add is swallowed, so UnlockDatabase still runs and the number is still
+        ' returned.
+        Try
+            CurrentFramework.Templates.Add(PhoneFormat)
+        Catch ex As Exception
+        End Try
+        CurrentFramework.Database.UnlockDatabase()
+
+        Return CStr(e)
+    End Function
+
+#End Region
+
+#Region "DatabaseStatements"
+
+
+    ''' <summary>
+    ''' Creates a numbered table for one record source, logs it, fills it and runs further
+    ''' statements. They run one by one without a transaction, so a failure leaves earlier stages
+    ''' applied. The caller sees the stage number in the message.
+    ''' </summary>
+    Private Sub ImportRecords(ByVal e As RecordSource)
+
+        Dim Connection As SqlConnection = DataAccess.ConnectionFactory.OpenConnection(CurrentFramework.ConnectionString, 30)
+
+        Connection.ChangeDatabase(CurrentFramework.DatabaseName)
+
+        Dim r As SqlClient.SqlCommand = Nothing
+        Dim TableName As String = ""
+        Dim SourceTableName As String = ""
+        Dim TableCheckQuery As String = ""
+        ' Fetched once, so the scan below does not see tables created after this call.
+        Dim ExistingTables() As String = Reporting.DiagnosticReport.FetchColumnValuesStrict(Connection, False)
+        Dim TableIndex As Integer = 0
+        Dim TableExists As Boolean = True
+        Dim TableRecordID As Guid = Guid.NewGuid()
+        Dim TableType As String = ""
+        Dim TableRecordIDName As String = ""
+        Dim TableRelationFieldName As String = ""
+        ' Set before each step so the outer Catch can report how far the run got.
+        Dim Stage As Integer = 0
+
+        Try
+            Stage = 1
+            Dim FieldDeclaration As String
+
+            Select Case e
+
+                Case RecordSource.Contacts
+                    Stage = 1
+                    ' Takes the lowest number from 1 to 999 whose checked name is not in
+                    ' ExistingTables, compared case-sensitively. Exit Select leaves the For and
+                    ' the Do loop at once.
+                    Do While TableExists
+                        For TableNumber As Integer = 1 To 999
+                            TableExists = False
+                            For TableIndex = 0 To ExistingTables.Length - 1
+                                If String.Equals(ExistingTables(TableIndex), hT5sRsb2NGpcR8oO9HV(13800) & CStr(TableNumber)) Then
+                                    TableExists = True
+                                    Exit For
+                                End If
+                            Next
+                            If Not TableExists Then
+                                ' The created name adds a separator and the current time to the
+                                ' prefix and number. The existence check above compares a name
+                                ' without the time part.
+                                TableName = hT5sRsb2NGpcR8oO9HV(13830) & CStr(TableNumber) & hT5sRsb2NGpcR8oO9HV(13870) & DateTime.Now.ToString(hT5sRsb2NGpcR8oO9HV(13876))
+                                SourceTableName = hT5sRsb2NGpcR8oO9HV(11806)
+                                ' This per-source type code is logged at stage 3: 0 contacts, 1
+                                ' companies, 2 groups, 4 opportunities.
+                                TableType = CStr(0)
+                                TableRecordIDName = hT5sRsb2NGpcR8oO9HV(13892) & CStr(TableNumber)
+                                TableRelationFieldName = hT5sRsb2NGpcR8oO9HV(154)
+                                Exit Select
+                            End If
+                        Next
+                    Loop
+
+                Case RecordSource.Companies
+                    Stage = 1
+                    Do While TableExists
+                        For TableNumber As Integer = 1 To 999
+                            TableExists = False
+                            For TableIndex = 0 To ExistingTables.Length - 1
+                                If String.Equals(ExistingTables(TableIndex), hT5sRsb2NGpcR8oO9HV(13926) & CStr(TableNumber)) Then
+                                    TableExists = True
+                                    Exit For
+                                End If
+                            Next
+                            If Not TableExists Then
+                                TableName = hT5sRsb2NGpcR8oO9HV(13958) & CStr(TableNumber) & hT5sRsb2NGpcR8oO9HV(13870) & DateTime.Now.ToString(hT5sRsb2NGpcR8oO9HV(13876))
+                                SourceTableName = hT5sRsb2NGpcR8oO9HV(14000)
+                                TableType = CStr(1)
+                                TableRecordIDName = hT5sRsb2NGpcR8oO9HV(14022) & CStr(TableNumber)
+                                TableRelationFieldName = hT5sRsb2NGpcR8oO9HV(172)
+                                Exit Select
+                            End If
+                        Next
+                    Loop
+
+                Case RecordSource.Groups
+                    Stage = 1
+                    Do While TableExists
+                        For TableNumber As Integer = 1 To 999
+                            TableExists = False
+                            For TableIndex = 0 To ExistingTables.Length - 1
+                                If String.Equals(ExistingTables(TableIndex), hT5sRsb2NGpcR8oO9HV(14058) & CStr(TableNumber)) Then
+                                    TableExists = True
+                                    Exit For
+                                End If
+                            Next
+                            If Not TableExists Then
+                                TableName = hT5sRsb2NGpcR8oO9HV(14084) & CStr(TableNumber) & hT5sRsb2NGpcR8oO9HV(13870) & DateTime.Now.ToString(hT5sRsb2NGpcR8oO9HV(13876))
+                                SourceTableName = hT5sRsb2NGpcR8oO9HV(14120)
+                                TableType = CStr(2)
+                                TableRecordIDName = hT5sRsb2NGpcR8oO9HV(14138) & CStr(TableNumber)
+                                TableRelationFieldName = hT5sRsb2NGpcR8oO9HV(190)
+                                Exit Select
+                            End If
+                        Next
+                    Loop
+
+                Case RecordSource.Opportunities
+                    Stage = 1
+                    Do While TableExists
+                        For TableNumber As Integer = 1 To 999
+                            TableExists = False
+                            For TableIndex = 0 To ExistingTables.Length - 1
+                                If String.Equals(ExistingTables(TableIndex), hT5sRsb2NGpcR8oO9HV(14168) & CStr(TableNumber)) Then
+                                    TableExists = True
+                                    Exit For
+                                End If
+                            Next
+                            If Not TableExists Then
+                                TableName = hT5sRsb2NGpcR8oO9HV(14208) & CStr(TableNumber) & hT5sRsb2NGpcR8oO9HV(13870) & DateTime.Now.ToString(hT5sRsb2NGpcR8oO9HV(13876))
+                                SourceTableName = hT5sRsb2NGpcR8oO9HV(14258)
+                                TableType = CStr(4)
+                                TableRecordIDName = hT5sRsb2NGpcR8oO9HV(14288) & CStr(TableNumber)
+                                TableRelationFieldName = hT5sRsb2NGpcR8oO9HV(12670)
+                                Exit Select
+                            End If
+                        Next
+                    Loop
+
+            End Select
+
+            Stage = 2
+            ' Table and source names are concatenated into the SQL because identifiers cannot be
+            ' passed as SqlParameter values.
+            TableCheckQuery = hT5sRsb2NGpcR8oO9HV(14332) & TableName & hT5sRsb2NGpcR8oO9HV(13230) & TableName & hT5sRsb2NGpcR8oO9HV(14362) & SourceTableName & hT5sRsb2NGpcR8oO9HV(14458)
+            r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
+            r.ExecuteNonQuery()
+            r.Dispose()
+            ' Clearing matters because later scripts are built by appending to this variable.
+            TableCheckQuery = ""
+
+            Stage = 3
+            TableCheckQuery = hT5sRsb2NGpcR8oO9HV(14516)
+            r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
+            ' The same TableRecordID ties this log row to the stage 4 and stage 8 statements and
+            ' to the id inlined into the script built below.
+            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15120), TableRecordID))
+            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15140), TableType))
+            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15172), TableName))
+            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15196), TableRecordIDName))
+            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15224), CurrentFramework.CurrentUser.UserLogin))
+            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15254), DateTime.Now))
+            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15280), CObj(1)))
+            r.ExecuteNonQuery()
+            r.Dispose()
+            TableCheckQuery = ""
+
+            Stage = 4
+            TableCheckQuery = hT5sRsb2NGpcR8oO9HV(15300)
+            r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
+            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15120), TableRecordID))
+            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15610), TableRelationFieldName))
+            r.ExecuteNonQuery()
+            r.Dispose()
+            TableCheckQuery = ""
+
+            Stage = 5
+            TableCheckQuery = hT5sRsb2NGpcR8oO9HV(15636) & TableName & hT5sRsb2NGpcR8oO9HV(15678) & TableName & hT5sRsb2NGpcR8oO9HV(13870) & SourceTableName & hT5sRsb2NGpcR8oO9HV(15718) & SourceTableName & hT5sRsb2NGpcR8oO9HV(13242)
+            r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
+            r.ExecuteNonQuery()
+            r.Dispose()
+            TableCheckQuery = ""
+
+            Stage = 6
+            TableCheckQuery = hT5sRsb2NGpcR8oO9HV(15780) & TableName & hT5sRsb2NGpcR8oO9HV(15862)
+            r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
+            r.ExecuteNonQuery()
+            r.Dispose()
+            TableCheckQuery = ""
+
+            ' Stages 7 and 8 are optional. Any failure here, including a DBNull result that CInt
+            ' cannot convert, is swallowed and the run continues at stage 9.
+            Try
+                Stage = 7
+                TableCheckQuery = hT5sRsb2NGpcR8oO9HV(15874)
+                r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
+                Dim TableNeedsUpdate As Integer = CInt(r.ExecuteScalar())
+                r.Dispose()
+                TableCheckQuery = ""
+
+                Stage = 8
+                If TableNeedsUpdate > 0 Then
+                    Stage = 8
+                    TableCheckQuery = hT5sRsb2NGpcR8oO9HV(15960)
+                    r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
+                    r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15120), TableRecordID))
+                    r.ExecuteNonQuery()
+                    r.Dispose()
+                    TableCheckQuery = ""
+                End If
+
+            Catch ex As Exception
+            End Try
+
+            Stage = 9
+            TableCheckQuery = hT5sRsb2NGpcR8oO9HV(16068)
+            r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
+            r.ExecuteNonQuery()
+            r.Dispose()
+            TableCheckQuery = ""
+
+            ' This runs only while the script below is assembled. Its scalar result is pasted into
+            ' the text, so a null result throws at ToString.
+            r = New SqlClient.SqlCommand(hT5sRsb2NGpcR8oO9HV(16118) & SourceTableName & hT5sRsb2NGpcR8oO9HV(16232) & TableRecordID.ToString() & hT5sRsb2NGpcR8oO9HV(5546), Connection)
+
+            ' Stage stays 9 while this script is built and run, so a failure anywhere in it
+            ' reports stage 9.
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16270) & TableName.Replace(hT5sRsb2NGpcR8oO9HV(16320), hT5sRsb2NGpcR8oO9HV(16334)) & hT5sRsb2NGpcR8oO9HV(16346)
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16360) & TableName.Replace(hT5sRsb2NGpcR8oO9HV(16320), "") & hT5sRsb2NGpcR8oO9HV(16382)
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16402)
+
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16412) & TableRecordIDName & hT5sRsb2NGpcR8oO9HV(3904) & SourceTableName & hT5sRsb2NGpcR8oO9HV(16420)
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16466)
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16504)
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16516)
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16534)
+
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16602) & r.ExecuteScalar().ToString() & hT5sRsb2NGpcR8oO9HV(16724) & TableName.Replace(hT5sRsb2NGpcR8oO9HV(16320), "") & hT5sRsb2NGpcR8oO9HV(16760)
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16770)
+
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16792) & TableName & hT5sRsb2NGpcR8oO9HV(148) & SourceTableName & hT5sRsb2NGpcR8oO9HV(16864) & TableRecordIDName & hT5sRsb2NGpcR8oO9HV(3904) & SourceTableName & hT5sRsb2NGpcR8oO9HV(16906) & TableName & hT5sRsb2NGpcR8oO9HV(16760)
+
+            ' Picks the relation clause by the field name set in the Select Case. A name that
+            ' matches none of these adds nothing.
+            If TableRelationFieldName = hT5sRsb2NGpcR8oO9HV(154) Then
+                TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16926) & TableName & hT5sRsb2NGpcR8oO9HV(148) & SourceTableName & hT5sRsb2NGpcR8oO9HV(17138)
+            ElseIf TableRelationFieldName = hT5sRsb2NGpcR8oO9HV(190) Then
+
+                TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(17180) & TableName & hT5sRsb2NGpcR8oO9HV(148) & SourceTableName & hT5sRsb2NGpcR8oO9HV(17324)
+
+            ElseIf TableRelationFieldName = hT5sRsb2NGpcR8oO9HV(172) Then
+
+                TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(17494) & TableName & hT5sRsb2NGpcR8oO9HV(148) & SourceTableName & hT5sRsb2NGpcR8oO9HV(5788)
+
+            ElseIf TableRelationFieldName = hT5sRsb2NGpcR8oO9HV(12670) Then
+
+                TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(17650) & TableName & hT5sRsb2NGpcR8oO9HV(148) & SourceTableName & hT5sRsb2NGpcR8oO9HV(17830)
+
+            End If
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18000)
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18022)
+
+            Try
+                r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
+                r.ExecuteNonQuery()
+                r.Dispose()
+
+            Catch ex As Exception
+                ' Appends the full script text to the message to show what failed. The outer Catch
+                ' then adds the stage.
+                Throw New Exception(ex.Message & hT5sRsb2NGpcR8oO9HV(4936) & TableCheckQuery, ex)
+            End Try
+
+            TableCheckQuery = ""
+
+            Stage = 10
+            ' Derived from TableRecordIDName, so it carries the same table number.
+            FieldDeclaration = hT5sRsb2NGpcR8oO9HV(18040) & TableRecordIDName.Replace(hT5sRsb2NGpcR8oO9HV(3904), hT5sRsb2NGpcR8oO9HV(13870))
+
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18052) & FieldDeclaration & hT5sRsb2NGpcR8oO9HV(18094)
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16504)
+
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18104) & TableName.Replace(hT5sRsb2NGpcR8oO9HV(16320), "") & hT5sRsb2NGpcR8oO9HV(18152)
+
+            ' Each of the following statements is a separate command. If one fails, the rest do
+            ' not run and the earlier ones stay in place.
+            r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
+            r.ExecuteNonQuery()
+            r.Dispose()
+            TableCheckQuery = ""
+
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18164) & FieldDeclaration & hT5sRsb2NGpcR8oO9HV(18230)
+            r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
+            r.ExecuteNonQuery()
+            r.Dispose()
+            TableCheckQuery = ""
+
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18276) & FieldDeclaration & hT5sRsb2NGpcR8oO9HV(18340)
+            r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
+            r.ExecuteNonQuery()
+            r.Dispose()
+            TableCheckQuery = ""
+
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18380) & FieldDeclaration & hT5sRsb2NGpcR8oO9HV(18340)
+            r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
+            r.ExecuteNonQuery()
+            r.Dispose()
+            TableCheckQuery = ""
+
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18444) & FieldDeclaration & hT5sRsb2NGpcR8oO9HV(18340)
+            r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
+            r.ExecuteNonQuery()
+            r.Dispose()
+            TableCheckQuery = ""
+
+            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18508) & FieldDeclaration & hT5sRsb2NGpcR8oO9HV(18340)
+            r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
+            r.ExecuteNonQuery()
+            r.Dispose()
+            TableCheckQuery = ""
+
+        Catch ex As Exception
+            ' Keeps the original exception as InnerException, and the message carries the stage
+            ' reached.
+            Throw New Exception(hT5sRsb2NGpcR8oO9HV(18572) & CStr(Stage) & hT5sRsb2NGpcR8oO9HV(18604) & ex.Message, ex)
+        End Try
+
+    End Sub
+
+#End Region
+
+End Module
+End Namespace

@@ -1,0 +1,324 @@
+Imports Act.Framework
+
+Namespace ActivityScheduling
+Partial Friend Module AccessorSynchronizer
+
+#Region " Text Functions "
+
+#Region " GetDatabasePickListValue "
+
+    ''' <summary>
+    ''' Returns the named pick list's value as a string, or "" when the field has no pick-list
+    ''' attribute or the lookup throws. If several pick-list attributes exist, the last one wins
+    ''' because the loop never exits early.
+    ''' </summary>
+    Public Function GetPickListLabel(ByVal e As Object, ByVal o As RecordSource) As String
+        Dim callType As RecordType
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim stringval As String
+        Dim i As Integer = 0
+
+        callType = CType(o, RecordType)
+        Dim fields As Object = CurrentFramework.Fields.GetFields(callType)
+        fd = Nothing
+        fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
+        stringval = ""
+
+        Try
+            For i = 0 To (fd.Attributes.Count - 1)
+                ' Comparing full type names matches only the exact PickListAttribute type, not
+                ' subclasses.
+                If fd.Attributes(i).GetType.ToString = GetType(Act.Framework.Database.PickListAttribute).ToString() Then
+                    Try
+                        Dim pla As Act.Framework.Database.PickListAttribute = CType(fd.Attributes(i), Act.Framework.Database.PickListAttribute)
+
+                        stringval = CType(CurrentFramework.PickLists(pla.Name), String)
+                    Catch ex As Exception
+                        stringval = ""
+                    End Try
+                End If
+            Next
+        Catch ex As Exception
+            stringval = ""
+        End Try
+
+        Return stringval
+    End Function
+
+#End Region
+
+#Region " GetDatabasePickListItems "
+
+    ''' <summary>
+    ''' Returns Nothing when no pick list is found. An empty pick list gives a zero-length array,
+    ''' since ReDim to -1 allocates no elements.
+    ''' </summary>
+    Public Function GetPickListLabels(ByVal e As Object, ByVal o As RecordSource) As String()
+        Dim i As Integer
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim pil As Act.Framework.PickLists.PickListItemCollection = Nothing
+
+        i = 0
+        Dim ct As RecordType = CType(o, RecordType)
+        Dim fields As Object = CurrentFramework.Fields.GetFields(ct)
+        fd = Nothing
+        fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
+        ' Stays Nothing unless a pick-list item collection is found below.
+        GetPickListLabels = Nothing
+        pil = Nothing
+
+        Try
+            For i = 0 To (fd.Attributes.Count - 1)
+                If fd.Attributes(i).GetType.ToString = GetType(Act.Framework.Database.PickListAttribute).ToString() Then
+                    Try
+                        Dim pla As Act.Framework.Database.PickListAttribute = CType(fd.Attributes(i), Act.Framework.Database.PickListAttribute)
+                        pil = CType(CurrentFramework.PickLists(pla.Name).Items, Act.Framework.PickLists.PickListItemCollection)
+                    Catch ex As Exception
+                        pil = Nothing
+                    End Try
+                End If
+            Next
+        Catch ex As Exception
+            pil = Nothing
+        End Try
+
+        ' For a list of 3 items this allocates indices 0 to 2 and copies each item's Value as a
+        ' string.
+        If pil Is Nothing = False Then
+            ReDim GetPickListLabels(pil.Count - 1)
+            Dim ub As Integer = (pil.Count - 1)
+
+            For i = 0 To ub
+                GetPickListLabels(i) = CType(pil.Item(i).Value, String)
+            Next
+        End If
+    End Function
+
+#End Region
+
+#End Region
+
+#Region " Number Functions "
+
+#Region " SetNumberLength "
+
+    ''' <summary>
+    ''' Returns the length of the attribute built from usersize, whether or not the field already
+    ''' had a length attribute.
+    ''' </summary>
+    Public Function GetFieldLength(ByVal e As Object, ByVal o As RecordSource, ByVal usersize As Integer) As Integer
+        Dim callType As RecordType
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim la As Act.Framework.Database.LengthAttribute
+        Dim i As Integer
+        Dim ub As Integer
+
+        i = 0
+        callType = CType(o, RecordType)
+        Dim fields As Object = CurrentFramework.Fields.GetFields(callType)
+        fd = Nothing
+        fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
+
+        la = New Act.Framework.Database.LengthAttribute(usersize)
+
+        ub = fd.Attributes.Count - 1
+        i = 0
+        Do Until i > ub
+            ' TypeOf also matches subclasses of LengthAttribute, unlike the exact type-name checks
+            ' in the other methods.
+            If TypeOf fd.Attributes(i) Is Act.Framework.Database.LengthAttribute Then
+                fd.Attributes.Insert(i, la)
+            End If
+            i = i + 1
+        Loop
+        ' The database is locked only around the save of the changed field definition.
+        CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
+        CurrentFramework.Fields.Update(fd)
+        CurrentFramework.Database.UnlockDatabase()
+        Return la.Length
+    End Function
+
+#End Region
+
+#Region " SetNumberMask "
+
+    ''' <summary>
+    ''' DirectCast needs s to be a String or Nothing; any other type throws InvalidCastException
+    ''' before anything is saved.
+    ''' </summary>
+    Public Function ApplyFieldMask(ByVal e As Object, ByVal o As RecordSource, ByVal s As Object) As String
+        Dim callType As RecordType
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim mask As Act.Framework.Database.MaskAttribute
+        Dim i As Integer
+        Dim ub As Integer
+
+        i = 0
+        callType = CType(o, RecordType)
+        Dim fields As Object = CurrentFramework.Fields.GetFields(callType)
+        fd = Nothing
+        fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
+        ub = fd.Attributes.Count - 1
+        i = 0
+        Do Until i > ub
+            If fd.Attributes(i).GetType.ToString = GetType(Act.Framework.Database.MaskAttribute).ToString() Then
+                mask = New Act.Framework.Database.MaskAttribute(DirectCast(s, String))
+                fd.Attributes.Insert(i, mask)
+            End If
+            i = i + 1
+        Loop
+        CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
+        CurrentFramework.Fields.Update(fd)
+        CurrentFramework.Database.UnlockDatabase()
+        Return DirectCast(s, String)
+    End Function
+
+#End Region
+
+#End Region
+
+#Region " Mask Functions "
+
+    ''' <summary>
+    ''' Returns "" when the field has no mask attribute; with several, the last one wins.
+    ''' </summary>
+    Public Function GetFieldMask(ByVal e As Object, ByVal o As RecordSource) As String
+        Dim j As Integer
+        Dim callType As RecordType
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim past As String
+        Dim ub As Integer
+
+        j = 0
+        callType = CType(o, RecordType)
+        Dim fields As Object = CurrentFramework.Fields.GetFields(callType)
+        fd = Nothing
+        fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
+        past = ""
+
+        ub = fd.Attributes.Count - 1
+        For j = 0 To ub
+            If fd.Attributes(j).GetType.ToString = GetType(Act.Framework.Database.MaskAttribute).ToString() Then
+                past = CType(CType(fd.Attributes(j), Act.Framework.Database.MaskAttribute).Mask, String)
+            End If
+        Next
+
+        Return past
+    End Function
+
+#End Region
+
+#Region " Decimal Functions "
+
+#Region " SetDecimal "
+
+    ''' <summary>
+    ''' Returns the requested size, not a value read back from the saved field.
+    ''' </summary>
+    Public Function SetDecimalPrecision(ByVal e As Object, ByVal o As RecordSource, ByVal size As Integer, ByVal rightDigits As Integer) As Integer
+        Dim locked As Boolean
+        Dim callType As RecordType
+        Dim i As Integer
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim da As Act.Framework.Database.DecimalPrecisionAttribute
+        Dim ub As Integer
+
+        i = 0
+        callType = CType(o, RecordType)
+        Dim fields As Object = CurrentFramework.Fields.GetFields(callType)
+        fd = Nothing
+        fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
+        ub = fd.Attributes.Count - 1
+        i = 0
+        Do Until i > ub
+            If fd.Attributes(i).GetType.ToString() = GetType(Act.Framework.Database.DecimalPrecisionAttribute).ToString Then
+                da = New Act.Framework.Database.DecimalPrecisionAttribute(size, rightDigits)
+                fd.Attributes.Insert(i, da)
+            End If
+            i = i + 1
+        Loop
+
+        ' A failed lock is ignored and the update still runs. The flag makes sure unlock is only
+        ' attempted after a lock that succeeded.
+        locked = False
+        Try
+            CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
+            locked = True
+        Catch ex As Exception
+        End Try
+
+        CurrentFramework.Fields.Update(fd)
+        ' Unlock errors are swallowed so that they cannot hide a completed update.
+        Try
+            If locked = True Then CurrentFramework.Database.UnlockDatabase()
+        Catch ex As Exception
+        End Try
+        Return size
+    End Function
+
+#End Region
+
+#Region " GetDecimalLength "
+
+    ''' <summary>
+    ''' Returns the attribute's Length (total digits), or 0 when the field has no decimal-precision
+    ''' attribute.
+    ''' </summary>
+    Public Function GetDecimalPrecision(ByVal e As Object, ByVal o As RecordSource) As Integer
+        Dim i As Integer
+        Dim callType As RecordType
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim ub As Integer
+        Dim x As Integer
+
+        i = 0
+        callType = CType(o, RecordType)
+        Dim fields As Object = CurrentFramework.Fields.GetFields(callType)
+        fd = Nothing
+        fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
+        x = 0
+        ub = fd.Attributes.Count - 1
+        For i = 0 To ub
+            If fd.Attributes(i).GetType.ToString() = GetType(Act.Framework.Database.DecimalPrecisionAttribute).ToString Then
+                x = CType(fd.Attributes(i), Act.Framework.Database.DecimalPrecisionAttribute).Length
+            End If
+        Next
+        Return x
+    End Function
+
+#End Region
+
+#Region " GetDecimalPrecision "
+
+    ''' <summary>
+    ''' Returns the attribute's Precision (digits after the point), or 0 when it is absent.
+    ''' SetDecimalPrecision passes this as rightDigits.
+    ''' </summary>
+    Public Function GetDecimalScale(ByVal e As Object, ByVal o As RecordSource) As Integer
+        Dim callType As RecordType
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim i As Integer
+        Dim ub As Integer
+        Dim precision As Integer
+
+        i = 0
+        callType = CType(o, RecordType)
+        Dim fields As Object = CurrentFramework.Fields.GetFields(callType)
+        fd = Nothing
+        fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
+        precision = 0
+        ub = fd.Attributes.Count - 1
+        For i = 0 To ub
+            If fd.Attributes(i).GetType.ToString() = GetType(Act.Framework.Database.DecimalPrecisionAttribute).ToString Then
+                precision = CType(fd.Attributes(i), Act.Framework.Database.DecimalPrecisionAttribute).Precision
+            End If
+        Next
+        Return precision
+    End Function
+
+#End Region
+
+#End Region
+
+End Module
+End Namespace

@@ -1,0 +1,67 @@
+Namespace BatchUpdater4ActAddin
+Partial Public Class frmMain
+    Inherits System.Windows.Forms.Form
+
+#Region " Private Variables "
+
+    Private _currentTag As Object
+    Private _currentMode As String
+    Private Updater As PRIRALIN.BatchUpdateEngine
+    Private _formWidth As Integer = 296
+    Private SelectedIndex As Integer = 360
+    Private EntityName As String = ""
+    Private BatchName As String = ""
+    Private CompareValue As String = ""
+    Private ConnectionName As String = ""
+    Private FilterText As String = ""
+    Private ActionName As String = ""
+    ''' <summary>
+    ''' Shared, so one flag serves every frmMain instance rather than each window, and Friend lets
+    ''' other types in the assembly read and set it.
+    ''' </summary>
+    Friend Shared IsRunning As Boolean = False
+    Private _maxCount As Integer = 99
+    Private _selectedItems As New System.Collections.ArrayList()
+
+#End Region
+
+#Region "Windows Form Designer generated code"
+
+    ''' <summary>
+    ''' InitializeComponent must run before any control field is used, since it assigns the
+    ''' WithEvents controls and their Handles clauses attach only then.
+    ''' </summary>
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        ' Components are released only on an explicit Dispose, not from the finalizer; the base
+        ' call runs in both cases.
+        If disposing Then
+            If Not (_components Is Nothing) Then
+                _components.Dispose()
+            End If
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    Private _components As System.ComponentModel.IContainer
+
+    Friend WithEvents grpbxRFF As System.Windows.Forms.GroupBox
+    Friend WithEvents cboEntity As System.Windows.Forms.ComboBox
+    Friend WithEvents cboSearchType As System.Windows.Forms.ComboBox
+    Friend WithEvents cboReplaceType As System.Windows.Forms.ComboBox
+    Friend WithEvents txtSearch As System.Windows.Forms.TextBox
+    Friend WithEvents txtReplace As System.Windows.Forms.TextBox
+    Friend WithEvents lblField As System.Windows.Forms.Label
+    Friend WithEvents lblSearch As System.Windows.Forms.Label
+    Friend WithEvents radAll As System.Windows.Forms.RadioButton
+    Friend WithEvents cmdCancel As System.Windows.Forms.Button
+    Friend WithEvents cmdOk As System.Windows.Forms.Button
+    Friend WithEvents cboField As System.Windows.Forms.ComboBox
+
+#End Region
+
+End Class
+End Namespace

@@ -1,0 +1,264 @@
+Imports Act.Framework
+
+Namespace ActivityScheduling
+Partial Friend Module ActivityHelpers
+
+    Public Function GetPickListValue(ByVal o As Object, ByVal s As ProcessContext) As String
+        Dim i As Integer = 0
+        Dim RecType As RecordType
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim result As String
+
+        RecType = GetRecordType(s)
+        ' o is used as the key into the fields of the record type picked from the process context.
+        fd = ActApp.Fields.GetFields(RecType)(o)
+        result = ""
+
+        Try
+            Dim pla As Act.Framework.Database.PickListAttribute
+            For i = 0 To fd.Attributes.Count - 1
+                ' The test compares the exact runtime type name, so a subclass of
+                ' PickListAttribute would not match. If several match, the last one wins.
+                If fd.Attributes(i).GetType.ToString = "Act.Framework.Database.PickListAttribute" Then
+                    Try
+                        pla = CType(fd.Attributes(i), Act.Framework.Database.PickListAttribute)
+                        result = ActApp.PickLists.GetPickList(pla.PickList).Name
+                    Catch ex As Exception
+                        result = ""
+                    End Try
+                End If
+            Next
+
+        Catch ex As Exception
+            result = ""
+        End Try
+
+        Return result
+    End Function
+
+    Public Function GetPickListValues(ByVal o As Object, ByVal s As ProcessContext) As String()
+        Dim i As Integer = 0
+        Dim RecType As RecordType
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim result As String()
+        Dim plic As Act.Framework.PickLists.PickListItemCollection
+
+        RecType = GetRecordType(s)
+        fd = ActApp.Fields.GetFields(RecType)(o)
+        result = Nothing
+        plic = Nothing
+
+        Try
+            Dim pla As Act.Framework.Database.PickListAttribute
+            For i = 0 To fd.Attributes.Count - 1
+                If fd.Attributes(i).GetType.ToString = "Act.Framework.Database.PickListAttribute" Then
+                    Try
+                        pla = CType(fd.Attributes(i), Act.Framework.Database.PickListAttribute)
+                        plic = ActApp.PickLists.GetPickList(pla.PickList).Items
+                    Catch ex As Exception
+                        plic = Nothing
+                    End Try
+                End If
+            Next
+
+        Catch ex As Exception
+            plic = Nothing
+        End Try
+
+        ' Returns Nothing, not an empty array, when the field has no pick list or the lookup
+        ' failed. A pick list with no items gives a zero-length array.
+        If plic Is Nothing Then
+            Return result
+        End If
+
+        ReDim result(plic.Count - 1)
+
+        For i = 0 To plic.Count - 1
+            result(i) = CStr(plic(i).Value)
+        Next
+
+        Return result
+    End Function
+
+    Public Function GetFieldLength(ByVal o As Object, ByVal s As ProcessContext, ByVal v As Integer) As Integer
+        Dim i As Integer = 0
+        Dim RecType As RecordType
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim la As Act.Framework.Database.LengthAttribute
+
+        RecType = GetRecordType(s)
+        fd = ActApp.Fields.GetFields(RecType)(o)
+        la = New Act.Framework.Database.LengthAttribute(v)
+
+        ' Only an existing LengthAttribute is replaced. If the field has none, nothing is added,
+        ' but UpdateField still runs. TypeOf also matches subclasses, unlike the name checks
+        ' elsewhere.
+        For i = 0 To fd.Attributes.Count - 1
+            If TypeOf fd.Attributes(i) Is Act.Framework.Database.LengthAttribute Then
+                fd.Attributes(i) = la
+            End If
+        Next
+
+        ' The changed attributes reach the database only through UpdateField, which runs between
+        ' the lock and the unlock.
+        ActApp.Database.LockDatabase(CType(6, Act.Framework.DatabaseLockReason))
+        ActApp.Fields.UpdateField(fd)
+        ActApp.Database.UnlockDatabase()
+
+        ' Returns the requested length v, not a value read back from the database.
+        Return la.Length
+    End Function
+
+    Public Function ApplyMask(ByVal o As Object, ByVal s As ProcessContext, ByVal v As Object) As String
+        Dim i As Integer = 0
+        Dim RecType As RecordType
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim ma As Act.Framework.Database.MaskAttribute
+
+        RecType = GetRecordType(s)
+        fd = ActApp.Fields.GetFields(RecType)(o)
+
+        For i = 0 To fd.Attributes.Count - 1
+            If fd.Attributes(i).GetType.ToString = "Act.Framework.Database.MaskAttribute" Then
+                ' DirectCast needs v to be a String or Nothing. Any other type throws
+                ' InvalidCastException.
+                ma = New Act.Framework.Database.MaskAttribute(DirectCast(v, String))
+                fd.Attributes(i) = ma
+            End If
+        Next
+
+        ActApp.Database.LockDatabase(CType(6, Act.Framework.DatabaseLockReason))
+        ActApp.Fields.UpdateField(fd)
+        ActApp.Database.UnlockDatabase()
+
+        Return DirectCast(v, String)
+    End Function
+
+    Public Function GetMaskValue(ByVal o As Object, ByVal s As ProcessContext) As String
+        Dim i As Integer = 0
+        Dim RecType As RecordType
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim result As String
+
+        RecType = GetRecordType(s)
+        fd = ActApp.Fields.GetFields(RecType)(o)
+        result = ""
+
+        For i = 0 To fd.Attributes.Count - 1
+            If fd.Attributes(i).GetType.ToString = "Act.Framework.Database.MaskAttribute" Then
+                result = CType(fd.Attributes(i), Act.Framework.Database.MaskAttribute).Mask
+            End If
+        Next
+
+        Return result
+    End Function
+
+    Public Function ApplyDecimalPrecision(ByVal o As Object, ByVal s As ProcessContext, ByVal v As Integer, ByVal n As Integer) As Integer
+        Dim i As Integer = 0
+        Dim RecType As RecordType
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim da As Act.Framework.Database.DecimalPrecisionAttribute
+        Dim WasLocked As Boolean
+
+        RecType = GetRecordType(s)
+        fd = ActApp.Fields.GetFields(RecType)(o)
+
+        For i = 0 To fd.Attributes.Count - 1
+            If fd.Attributes(i).GetType.ToString = "Act.Framework.Database.DecimalPrecisionAttribute" Then
+                ' v and n are passed to the constructor in that order. A field without this
+                ' attribute gets no new one.
+                da = New Act.Framework.Database.DecimalPrecisionAttribute(v, n)
+                fd.Attributes(i) = da
+            End If
+        Next
+
+        ' A failed lock is ignored and the update is still attempted. WasLocked makes sure the
+        ' unlock below runs only when this call took the lock.
+        WasLocked = False
+
+        Try
+            ActApp.Database.LockDatabase(CType(6, Act.Framework.DatabaseLockReason))
+            WasLocked = True
+        Catch ex As Exception
+        End Try
+
+        ActApp.Fields.UpdateField(fd)
+
+        Try
+            If WasLocked Then
+                ActApp.Database.UnlockDatabase()
+            End If
+        Catch ex As Exception
+        End Try
+
+        ' Only v is returned. The scale n is not echoed back.
+        Return v
+    End Function
+
+    Public Function GetDecimalPrecision(ByVal o As Object, ByVal s As ProcessContext) As Integer
+        Dim i As Integer = 0
+        Dim RecType As RecordType
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim Count As Integer
+
+        RecType = GetRecordType(s)
+        fd = ActApp.Fields.GetFields(RecType)(o)
+        Count = 0
+
+        For i = 0 To fd.Attributes.Count - 1
+            If fd.Attributes(i).GetType.ToString = "Act.Framework.Database.DecimalPrecisionAttribute" Then
+                ' Gives 0 when the field has no DecimalPrecisionAttribute. If there are several,
+                ' the last one wins.
+                Count = CType(fd.Attributes(i), Act.Framework.Database.DecimalPrecisionAttribute).MaxDecimalPlaces
+            End If
+        Next
+
+        Return Count
+    End Function
+
+    Public Function GetDecimalScale(ByVal o As Object, ByVal s As ProcessContext) As Integer
+        Dim i As Integer = 0
+        Dim RecType As RecordType
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim Count As Integer
+
+        RecType = GetRecordType(s)
+        fd = ActApp.Fields.GetFields(RecType)(o)
+        Count = 0
+
+        For i = 0 To fd.Attributes.Count - 1
+            If fd.Attributes(i).GetType.ToString = "Act.Framework.Database.DecimalPrecisionAttribute" Then
+                ' Also reads DecimalPrecisionAttribute, taking Scale instead of MaxDecimalPlaces.
+                ' Gives 0 when the attribute is absent.
+                Count = CType(fd.Attributes(i), Act.Framework.Database.DecimalPrecisionAttribute).Scale
+            End If
+        Next
+
+        Return Count
+    End Function
+
+    Public Function ApplyDefaultValue(ByVal o As Object, ByVal s As ProcessContext, ByVal v As Object) As String
+        Dim i As Integer = 0
+        Dim RecType As RecordType
+        Dim fd As Act.Framework.Database.FieldDescriptor
+        Dim da As Act.Framework.Database.DefaultValueAttribute
+
+        RecType = GetRecordType(s)
+        fd = ActApp.Fields.GetFields(RecType)(o)
+
+        For i = 0 To fd.Attributes.Count - 1
+            If TypeOf fd.Attributes(i) Is Act.Framework.Database.DefaultValueAttribute Then
+                da = New Act.Framework.Database.DefaultValueAttribute(DirectCast(v, String))
+                fd.Attributes(i) = da
+            End If
+        Next
+
+        ActApp.Database.LockDatabase(CType(6, Act.Framework.DatabaseLockReason))
+        ActApp.Fields.UpdateField(fd)
+        ActApp.Database.UnlockDatabase()
+
+        Return DirectCast(v, String)
+    End Function
+
+End Module
+End Namespace
