@@ -7,182 +7,182 @@ Namespace BatchUpdater4ActAddin
 
         <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
             Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(frmMain))
-            Me.grpProfileSelect = New System.Windows.Forms.GroupBox
-            Me.rdoFilesFromFilters = New System.Windows.Forms.RadioButton
-            Me.rdoFilesFromList = New System.Windows.Forms.RadioButton
-            Me.cmbAttributeValueFilterAndSub = New System.Windows.Forms.ComboBox
-            Me.cmbSourceProfileFolder = New System.Windows.Forms.ComboBox
-            Me.cmbAttributeValueFilterOn = New System.Windows.Forms.ComboBox
-            Me.cmbActiveProfile = New System.Windows.Forms.ComboBox
-            Me.txtBaseProfilePath = New System.Windows.Forms.TextBox
-            Me.txtSourceProfileFolder = New System.Windows.Forms.TextBox
-            Me.btnCancel = New System.Windows.Forms.Button
-            Me.btnFilterDetails = New System.Windows.Forms.Button
-            Me.lblSourceProfileFolder = New System.Windows.Forms.Label
-            Me.lblAttrValueFilterOn = New System.Windows.Forms.Label
-            Me.pbrProgress = New System.Windows.Forms.ProgressBar
-            Me.lblProgress = New System.Windows.Forms.Label
-            Me.lblBaseProfilePath = New System.Windows.Forms.Label
-            Me.grpProfileSelect.SuspendLayout()
+            Me.grpbxRFF = New System.Windows.Forms.GroupBox
+            Me.radAll = New System.Windows.Forms.RadioButton
+            Me.radLookup = New System.Windows.Forms.RadioButton
+            Me.cboEntity = New System.Windows.Forms.ComboBox
+            Me.cboField = New System.Windows.Forms.ComboBox
+            Me.cboSearchType = New System.Windows.Forms.ComboBox
+            Me.cboReplaceType = New System.Windows.Forms.ComboBox
+            Me.txtSearch = New System.Windows.Forms.TextBox
+            Me.txtReplace = New System.Windows.Forms.TextBox
+            Me.cmdCancel = New System.Windows.Forms.Button
+            Me.cmdOk = New System.Windows.Forms.Button
+            Me.lblField = New System.Windows.Forms.Label
+            Me.lblSearch = New System.Windows.Forms.Label
+            Me.ProgressBar1 = New System.Windows.Forms.ProgressBar
+            Me.lblProgressText = New System.Windows.Forms.Label
+            Me.lblCount = New System.Windows.Forms.Label
+            Me.grpbxRFF.SuspendLayout()
             Me.SuspendLayout()
             '
-            'grpProfileSelect
+            'grpbxRFF
             '
-            Me.grpProfileSelect.Controls.Add(Me.rdoFilesFromFilters)
-            Me.grpProfileSelect.Controls.Add(Me.rdoFilesFromList)
-            Me.grpProfileSelect.FlatStyle = System.Windows.Forms.FlatStyle.System
-            Me.grpProfileSelect.Location = New System.Drawing.Point(8, 8)
-            Me.grpProfileSelect.Name = "grpProfileSelect"
-            Me.grpProfileSelect.Size = New System.Drawing.Size(226, 80)
-            Me.grpProfileSelect.TabIndex = 10
-            Me.grpProfileSelect.TabStop = False
-            Me.grpProfileSelect.Text = ""
+            Me.grpbxRFF.Controls.Add(Me.radAll)
+            Me.grpbxRFF.Controls.Add(Me.radLookup)
+            Me.grpbxRFF.FlatStyle = System.Windows.Forms.FlatStyle.System
+            Me.grpbxRFF.Location = New System.Drawing.Point(8, 8)
+            Me.grpbxRFF.Name = "grpbxRFF"
+            Me.grpbxRFF.Size = New System.Drawing.Size(226, 80)
+            Me.grpbxRFF.TabIndex = 10
+            Me.grpbxRFF.TabStop = False
+            Me.grpbxRFF.Text = ""
             '
-            'rdoFilesFromFilters
+            'radAll
             '
-            Me.rdoFilesFromFilters.FlatStyle = System.Windows.Forms.FlatStyle.System
-            Me.rdoFilesFromFilters.Location = New System.Drawing.Point(16, 48)
-            Me.rdoFilesFromFilters.Name = "rdoFilesFromFilters"
-            Me.rdoFilesFromFilters.Size = New System.Drawing.Size(207, 21)
-            Me.rdoFilesFromFilters.TabIndex = 2
-            Me.rdoFilesFromFilters.Text = "Files from filter"
+            Me.radAll.FlatStyle = System.Windows.Forms.FlatStyle.System
+            Me.radAll.Location = New System.Drawing.Point(16, 48)
+            Me.radAll.Name = "radAll"
+            Me.radAll.Size = New System.Drawing.Size(207, 21)
+            Me.radAll.TabIndex = 2
+            Me.radAll.Text = "Files from filter"
             '
-            'rdoFilesFromList
+            'radLookup
             '
-            Me.rdoFilesFromList.FlatStyle = System.Windows.Forms.FlatStyle.System
-            Me.rdoFilesFromList.Location = New System.Drawing.Point(16, 24)
-            Me.rdoFilesFromList.Name = "rdoFilesFromList"
-            Me.rdoFilesFromList.Size = New System.Drawing.Size(207, 21)
-            Me.rdoFilesFromList.TabIndex = 1
-            Me.rdoFilesFromList.Text = "Files from list"
+            Me.radLookup.FlatStyle = System.Windows.Forms.FlatStyle.System
+            Me.radLookup.Location = New System.Drawing.Point(16, 24)
+            Me.radLookup.Name = "radLookup"
+            Me.radLookup.Size = New System.Drawing.Size(207, 21)
+            Me.radLookup.TabIndex = 1
+            Me.radLookup.Text = "Files from list"
             '
-            'cmbAttributeValueFilterAndSub
+            'cboEntity
             '
-            Me.cmbAttributeValueFilterAndSub.Items.AddRange(New Object() {"", "", ""})
-            Me.cmbAttributeValueFilterAndSub.Location = New System.Drawing.Point(108, 5)
-            Me.cmbAttributeValueFilterAndSub.Name = "cmbAttributeValueFilterAndSub"
-            Me.cmbAttributeValueFilterAndSub.Size = New System.Drawing.Size(100, 21)
-            Me.cmbAttributeValueFilterAndSub.Sorted = True
-            Me.cmbAttributeValueFilterAndSub.TabIndex = 0
-            Me.cmbAttributeValueFilterAndSub.Text = ""
+            Me.cboEntity.Items.AddRange(New Object() {"", "", ""})
+            Me.cboEntity.Location = New System.Drawing.Point(108, 5)
+            Me.cboEntity.Name = "cboEntity"
+            Me.cboEntity.Size = New System.Drawing.Size(100, 21)
+            Me.cboEntity.Sorted = True
+            Me.cboEntity.TabIndex = 0
+            Me.cboEntity.Text = ""
             '
-            'cmbSourceProfileFolder
+            'cboField
             '
-            Me.cmbSourceProfileFolder.Location = New System.Drawing.Point(8, 112)
-            Me.cmbSourceProfileFolder.Name = "cmbSourceProfileFolder"
-            Me.cmbSourceProfileFolder.Size = New System.Drawing.Size(224, 21)
-            Me.cmbSourceProfileFolder.Sorted = True
-            Me.cmbSourceProfileFolder.TabIndex = 3
+            Me.cboField.Location = New System.Drawing.Point(8, 112)
+            Me.cboField.Name = "cboField"
+            Me.cboField.Size = New System.Drawing.Size(224, 21)
+            Me.cboField.Sorted = True
+            Me.cboField.TabIndex = 3
             '
-            'cmbAttributeValueFilterOn
+            'cboSearchType
             '
-            Me.cmbAttributeValueFilterOn.Items.AddRange(New Object() {"", "", "", "", "", "", "", "", "", "", "", ""})
-            Me.cmbAttributeValueFilterOn.Location = New System.Drawing.Point(88, 136)
-            Me.cmbAttributeValueFilterOn.Name = "cmbAttributeValueFilterOn"
-            Me.cmbAttributeValueFilterOn.Size = New System.Drawing.Size(144, 21)
-            Me.cmbAttributeValueFilterOn.Sorted = True
-            Me.cmbAttributeValueFilterOn.TabIndex = 4
+            Me.cboSearchType.Items.AddRange(New Object() {"", "", "", "", "", "", "", "", "", "", "", ""})
+            Me.cboSearchType.Location = New System.Drawing.Point(88, 136)
+            Me.cboSearchType.Name = "cboSearchType"
+            Me.cboSearchType.Size = New System.Drawing.Size(144, 21)
+            Me.cboSearchType.Sorted = True
+            Me.cboSearchType.TabIndex = 4
             '
-            'cmbActiveProfile
+            'cboReplaceType
             '
-            Me.cmbActiveProfile.Items.AddRange(New Object() {"", "", "", "", "", ""})
-            Me.cmbActiveProfile.Location = New System.Drawing.Point(8, 184)
-            Me.cmbActiveProfile.Name = "cmbActiveProfile"
-            Me.cmbActiveProfile.Size = New System.Drawing.Size(224, 21)
-            Me.cmbActiveProfile.Sorted = True
-            Me.cmbActiveProfile.TabIndex = 6
+            Me.cboReplaceType.Items.AddRange(New Object() {"", "", "", "", "", ""})
+            Me.cboReplaceType.Location = New System.Drawing.Point(8, 184)
+            Me.cboReplaceType.Name = "cboReplaceType"
+            Me.cboReplaceType.Size = New System.Drawing.Size(224, 21)
+            Me.cboReplaceType.Sorted = True
+            Me.cboReplaceType.TabIndex = 6
             '
-            'txtBaseProfilePath
+            'txtSearch
             '
-            Me.txtBaseProfilePath.Location = New System.Drawing.Point(8, 160)
-            Me.txtBaseProfilePath.Name = "txtBaseProfilePath"
-            Me.txtBaseProfilePath.Size = New System.Drawing.Size(224, 20)
-            Me.txtBaseProfilePath.TabIndex = 5
+            Me.txtSearch.Location = New System.Drawing.Point(8, 160)
+            Me.txtSearch.Name = "txtSearch"
+            Me.txtSearch.Size = New System.Drawing.Size(224, 20)
+            Me.txtSearch.TabIndex = 5
             '
-            'txtSourceProfileFolder
+            'txtReplace
             '
-            Me.txtSourceProfileFolder.Location = New System.Drawing.Point(8, 208)
-            Me.txtSourceProfileFolder.Name = "txtSourceProfileFolder"
-            Me.txtSourceProfileFolder.Size = New System.Drawing.Size(224, 20)
-            Me.txtSourceProfileFolder.TabIndex = 7
+            Me.txtReplace.Location = New System.Drawing.Point(8, 208)
+            Me.txtReplace.Name = "txtReplace"
+            Me.txtReplace.Size = New System.Drawing.Size(224, 20)
+            Me.txtReplace.TabIndex = 7
             '
-            'btnCancel
+            'cmdCancel
             '
-            Me.btnCancel.FlatStyle = System.Windows.Forms.FlatStyle.System
-            Me.btnCancel.Location = New System.Drawing.Point(168, 232)
-            Me.btnCancel.Name = "btnCancel"
-            Me.btnCancel.Size = New System.Drawing.Size(64, 24)
-            Me.btnCancel.TabIndex = 9
-            Me.btnCancel.Text = "Cancel"
+            Me.cmdCancel.FlatStyle = System.Windows.Forms.FlatStyle.System
+            Me.cmdCancel.Location = New System.Drawing.Point(168, 232)
+            Me.cmdCancel.Name = "cmdCancel"
+            Me.cmdCancel.Size = New System.Drawing.Size(64, 24)
+            Me.cmdCancel.TabIndex = 9
+            Me.cmdCancel.Text = "Cancel"
             '
-            'btnFilterDetails
+            'cmdOk
             '
-            Me.btnFilterDetails.FlatStyle = System.Windows.Forms.FlatStyle.System
-            Me.btnFilterDetails.Location = New System.Drawing.Point(96, 232)
-            Me.btnFilterDetails.Name = "btnFilterDetails"
-            Me.btnFilterDetails.Size = New System.Drawing.Size(64, 24)
-            Me.btnFilterDetails.TabIndex = 8
-            Me.btnFilterDetails.Text = "Filter"
+            Me.cmdOk.FlatStyle = System.Windows.Forms.FlatStyle.System
+            Me.cmdOk.Location = New System.Drawing.Point(96, 232)
+            Me.cmdOk.Name = "cmdOk"
+            Me.cmdOk.Size = New System.Drawing.Size(64, 24)
+            Me.cmdOk.TabIndex = 8
+            Me.cmdOk.Text = "Filter"
             '
-            'lblSourceProfileFolder
+            'lblField
             '
-            Me.lblSourceProfileFolder.FlatStyle = System.Windows.Forms.FlatStyle.System
-            Me.lblSourceProfileFolder.Location = New System.Drawing.Point(8, 96)
-            Me.lblSourceProfileFolder.Name = "lblSourceProfileFolder"
-            Me.lblSourceProfileFolder.Size = New System.Drawing.Size(87, 16)
-            Me.lblSourceProfileFolder.TabIndex = 8
-            Me.lblSourceProfileFolder.Text = "Source profile folder [:]"
+            Me.lblField.FlatStyle = System.Windows.Forms.FlatStyle.System
+            Me.lblField.Location = New System.Drawing.Point(8, 96)
+            Me.lblField.Name = "lblField"
+            Me.lblField.Size = New System.Drawing.Size(87, 16)
+            Me.lblField.TabIndex = 8
+            Me.lblField.Text = "Source profile folder [:]"
             '
-            'lblAttrValueFilterOn
+            'lblSearch
             '
-            Me.lblAttrValueFilterOn.Location = New System.Drawing.Point(8, 136)
-            Me.lblAttrValueFilterOn.Name = "lblAttrValueFilterOn"
-            Me.lblAttrValueFilterOn.Size = New System.Drawing.Size(136, 22)
-            Me.lblAttrValueFilterOn.TabIndex = 9
-            Me.lblAttrValueFilterOn.Text = "Attribute value filter on"
-            Me.lblAttrValueFilterOn.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
+            Me.lblSearch.Location = New System.Drawing.Point(8, 136)
+            Me.lblSearch.Name = "lblSearch"
+            Me.lblSearch.Size = New System.Drawing.Size(136, 22)
+            Me.lblSearch.TabIndex = 9
+            Me.lblSearch.Text = "Attribute value filter on"
+            Me.lblSearch.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
             '
-            'pbrProgress
+            'ProgressBar1
             '
-            Me.pbrProgress.Location = New System.Drawing.Point(8, 280)
-            Me.pbrProgress.Name = "pbrProgress"
-            Me.pbrProgress.Size = New System.Drawing.Size(226, 21)
-            Me.pbrProgress.TabIndex = 10
+            Me.ProgressBar1.Location = New System.Drawing.Point(8, 280)
+            Me.ProgressBar1.Name = "ProgressBar1"
+            Me.ProgressBar1.Size = New System.Drawing.Size(226, 21)
+            Me.ProgressBar1.TabIndex = 10
             '
-            'lblProgress
+            'lblProgressText
             '
-            Me.lblProgress.Location = New System.Drawing.Point(8, 264)
-            Me.lblProgress.Name = "lblProgress"
-            Me.lblProgress.Size = New System.Drawing.Size(226, 16)
-            Me.lblProgress.TabIndex = 11
-            Me.lblProgress.Text = "Progress"
+            Me.lblProgressText.Location = New System.Drawing.Point(8, 264)
+            Me.lblProgressText.Name = "lblProgressText"
+            Me.lblProgressText.Size = New System.Drawing.Size(226, 16)
+            Me.lblProgressText.TabIndex = 11
+            Me.lblProgressText.Text = "Progress"
             '
-            'lblBaseProfilePath
+            'lblCount
             '
-            Me.lblBaseProfilePath.Location = New System.Drawing.Point(8, 304)
-            Me.lblBaseProfilePath.Name = "lblBaseProfilePath"
-            Me.lblBaseProfilePath.Size = New System.Drawing.Size(226, 16)
-            Me.lblBaseProfilePath.TabIndex = 12
-            Me.lblBaseProfilePath.Text = "Base profile path [:]"
+            Me.lblCount.Location = New System.Drawing.Point(8, 304)
+            Me.lblCount.Name = "lblCount"
+            Me.lblCount.Size = New System.Drawing.Size(226, 16)
+            Me.lblCount.TabIndex = 12
+            Me.lblCount.Text = "Base profile path [:]"
             '
             'frmMain
             '
             Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
             Me.ClientSize = New System.Drawing.Size(241, 264)
-            Me.Controls.Add(Me.cmbAttributeValueFilterAndSub)
-            Me.Controls.Add(Me.lblBaseProfilePath)
-            Me.Controls.Add(Me.lblProgress)
-            Me.Controls.Add(Me.pbrProgress)
-            Me.Controls.Add(Me.lblSourceProfileFolder)
-            Me.Controls.Add(Me.btnFilterDetails)
-            Me.Controls.Add(Me.btnCancel)
-            Me.Controls.Add(Me.txtSourceProfileFolder)
-            Me.Controls.Add(Me.txtBaseProfilePath)
-            Me.Controls.Add(Me.cmbActiveProfile)
-            Me.Controls.Add(Me.cmbAttributeValueFilterOn)
-            Me.Controls.Add(Me.cmbSourceProfileFolder)
-            Me.Controls.Add(Me.grpProfileSelect)
-            Me.Controls.Add(Me.lblAttrValueFilterOn)
+            Me.Controls.Add(Me.cboEntity)
+            Me.Controls.Add(Me.lblCount)
+            Me.Controls.Add(Me.lblProgressText)
+            Me.Controls.Add(Me.ProgressBar1)
+            Me.Controls.Add(Me.lblField)
+            Me.Controls.Add(Me.cmdOk)
+            Me.Controls.Add(Me.cmdCancel)
+            Me.Controls.Add(Me.txtReplace)
+            Me.Controls.Add(Me.txtSearch)
+            Me.Controls.Add(Me.cboReplaceType)
+            Me.Controls.Add(Me.cboSearchType)
+            Me.Controls.Add(Me.cboField)
+            Me.Controls.Add(Me.grpbxRFF)
+            Me.Controls.Add(Me.lblSearch)
             Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
             Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
             Me.MaximizeBox = False
@@ -191,7 +191,7 @@ Namespace BatchUpdater4ActAddin
             Me.ShowInTaskbar = False
             Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
             Me.Text = ""
-            Me.grpProfileSelect.ResumeLayout(False)
+            Me.grpbxRFF.ResumeLayout(False)
             Me.ResumeLayout(False)
             Me.PerformLayout()
 

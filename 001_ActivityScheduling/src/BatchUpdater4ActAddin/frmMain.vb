@@ -63,5 +63,17 @@ Partial Public Class frmMain
 
 #End Region
 
+    'Fills the field list with the host's contact fields and the operator list with its operators
+    Private Sub frmMain_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        For Each field As Act.Framework.Database.FieldDescriptor In CurrentFramework.Fields.GetFields(Act.Framework.RecordType.Contact)
+            Me.cboField.Items.Add(field.DisplayName)
+        Next
+        For Each domain As Act.Framework.MetaData.DomainEnum In [Enum].GetValues(GetType(Act.Framework.MetaData.DomainEnum))
+            For Each oOperator As Act.Framework.Lookups.Operator In CurrentFramework.Lookups.GetOperators(domain)
+                If Not Me.cboSearchType.Items.Contains(oOperator.Name) Then Me.cboSearchType.Items.Add(oOperator.Name)
+            Next
+        Next
+    End Sub
+
 End Class
 End Namespace

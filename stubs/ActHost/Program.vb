@@ -1,0 +1,13 @@
+' Stand-in for the CRM host program (not the host): ActHost.exe <data file> <user> <password>
+' logs on to the data file, hands the application object to the add-in, and logs off (which
+' saves the records) when the add-in's window closes.
+Namespace ActHost
+    Module Program
+        Sub Main(ByVal args() As String)
+            Dim framework As New Act.Framework.ActFramework()
+            framework.LogOn(args(0), args(1), args(2))
+            Application.Run(BatchUpdater4ActAddin.AddIn.Start(New Act.UI.ActApplication(framework)))
+            framework.LogOff()
+        End Sub
+    End Module
+End Namespace
