@@ -25,7 +25,7 @@ Namespace Act.Framework
         Note
     End Enum
 
-    Public Class ActFramework
+    Partial Public Class ActFramework
         Private _file As String
         Private _users As New List(Of User)
         Friend ReadOnly Records As New Dictionary(Of RecordType, List(Of MutableEntity))
