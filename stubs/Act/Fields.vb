@@ -29,7 +29,7 @@ Namespace Act.Framework.Database
         Visible
     End Enum
 
-    Public Class FieldDescriptor
+    Partial Public Class FieldDescriptor
         Friend Sub New(ByVal recordType As RecordType, ByVal name As String, ByVal dataType As FieldDataType, ByVal length As Integer)
             Me.RecordType = recordType
             Me.Name = name
@@ -62,12 +62,12 @@ Namespace Act.Framework.Database
 
         Public Function GetValue(ByVal entity As MutableEntity) As Object
             Dim value As Object = Nothing
-            entity.Values.TryGetValue(Name, value)
+            If Not entity.Pending.TryGetValue(Name, value) Then entity.Values.TryGetValue(Name, value)
             Return value
         End Function
 
         Public Sub SetValue(ByVal entity As MutableEntity, ByVal value As Object)
-            entity.Values(Name) = value
+            entity.Pending(Name) = value
         End Sub
 
         Public Overrides Function ToString() As String
@@ -84,7 +84,7 @@ Namespace Act.Framework.Database
 End Namespace
 
 Namespace Act.Framework
-    Public Class FieldManager
+    Partial Public Class FieldManager
         Private ReadOnly _framework As ActFramework
 
         Friend Sub New(ByVal framework As ActFramework)

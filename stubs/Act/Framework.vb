@@ -26,7 +26,7 @@ Namespace Act.Framework
     End Enum
 
     Partial Public Class ActFramework
-        Private _file As String
+        Public ReadOnly Property DatabaseFile As String
         Private _users As New List(Of User)
         Friend ReadOnly Records As New Dictionary(Of RecordType, List(Of MutableEntity))
         Friend ReadOnly FieldList As New List(Of FieldDescriptor)
@@ -70,14 +70,14 @@ Namespace Act.Framework
                 Throw New UnauthorizedAccessException("Invalid user name or password.")
             End If
             _users = users
-            _file = file
+            _DatabaseFile = file
             CurrentUser = found
         End Sub
 
         ''' <summary>Writes every record back to the data file and ends the session.</summary>
         Public Sub LogOff()
             If Not IsLoggedOn Then Return
-            Using writer As New StreamWriter(_file)
+            Using writer As New StreamWriter(DatabaseFile)
                 For Each u As User In _users
                     writer.WriteLine(String.Join(ControlChars.Tab, "User", u.UserName, u.Password))
                 Next

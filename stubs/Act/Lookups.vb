@@ -30,7 +30,7 @@ Namespace Act.Framework.Lookups
         End Function
     End Class
 
-    Public Class LookupManager
+    Partial Public Class LookupManager
         Private ReadOnly _framework As ActFramework
         Private Shared ReadOnly Names() As String = {"Equal to", "Not equal to", "Contains", "Does not contain", "Starts with", "Ends with", "Less than", "Less than or equal to", "Greater than", "Greater than or equal to", "Is empty", "Is not empty"}
 

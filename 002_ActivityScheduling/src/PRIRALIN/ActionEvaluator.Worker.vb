@@ -1,0 +1,7 @@
+Namespace PRIRALIN
+Partial Public Class ActionEvaluator
+
+    Public Delegate Sub DoneExecutingEventHandler()
+
+End Class
+End Namespace
