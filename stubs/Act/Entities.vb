@@ -31,8 +31,16 @@ Namespace Act.Framework.MutableEntities
                     Return New Companies.Company(framework)
                 Case RecordType.Group
                     Return New Groups.Group(framework)
-                Case Else
+                Case RecordType.Opportunity
                     Return New Opportunities.Opportunity(framework)
+                Case RecordType.History
+                    Return New Histories.History(framework)
+                Case RecordType.Note
+                    Return New Notes.Note(framework)
+                Case RecordType.Activity
+                    Return New Activities.Activity(framework)
+                Case Else
+                    Return New Products.Product(framework)
             End Select
         End Function
     End Class

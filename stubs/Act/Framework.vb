@@ -7,6 +7,7 @@
 '   User    <user name>  <password>
 '   Field   <record type>  <field name>  <FieldDataType>  <length>
 '   <record type>  <ID or empty>  <field name>=<value>  ...
+'   Link    <ID>  <ID>          (two records that belong together, e.g. a contact and its group)
 Imports System.IO
 Imports Act.Framework.Database
 Imports Act.Framework.Lookups
@@ -23,11 +24,12 @@ Namespace Act.Framework
         Activity
         History
         Note
+        Product
     End Enum
 
     Partial Public Class ActFramework
         Public ReadOnly Property DatabaseFile As String
-        Private _users As New List(Of User)
+        Friend UserList As New List(Of User)
         Friend ReadOnly Records As New Dictionary(Of RecordType, List(Of MutableEntity))
         Friend ReadOnly FieldList As New List(Of FieldDescriptor)
 
@@ -42,6 +44,7 @@ Namespace Act.Framework
 
         Public Sub LogOn(ByVal file As String, ByVal user As String, ByVal password As String)
             Dim users As New List(Of User)
+            Dim links As New List(Of String())
             Records.Clear()
             FieldList.Clear()
             For Each kind As RecordType In [Enum].GetValues(GetType(RecordType))
@@ -53,6 +56,8 @@ Namespace Act.Framework
                 Select Case parts(0)
                     Case "User"
                         users.Add(New User(parts(1), parts(2)))
+                    Case "Link"
+                        links.Add(parts)
                     Case "Field"
                         FieldList.Add(New FieldDescriptor(CType([Enum].Parse(GetType(RecordType), parts(1)), RecordType), parts(2), CType([Enum].Parse(GetType(FieldDataType), parts(3)), FieldDataType), CInt(parts(4))))
                     Case Else
@@ -65,11 +70,17 @@ Namespace Act.Framework
                         Records(entity.RecordType).Add(entity)
                 End Select
             Next
+            For Each link As String() In links
+                Dim first As MutableEntity = Find(New Guid(link(1)))
+                Dim second As MutableEntity = Find(New Guid(link(2)))
+                first.Links.Add(second)
+                second.Links.Add(first)
+            Next
             Dim found As User = users.Find(Function(u) String.Equals(u.UserName, user, StringComparison.OrdinalIgnoreCase))
             If found Is Nothing OrElse found.Password <> password Then
                 Throw New UnauthorizedAccessException("Invalid user name or password.")
             End If
-            _users = users
+            UserList = users
             _DatabaseFile = file
             CurrentUser = found
         End Sub
@@ -78,7 +89,7 @@ Namespace Act.Framework
         Public Sub LogOff()
             If Not IsLoggedOn Then Return
             Using writer As New StreamWriter(DatabaseFile)
-                For Each u As User In _users
+                For Each u As User In UserList
                     writer.WriteLine(String.Join(ControlChars.Tab, "User", u.UserName, u.Password))
                 Next
                 For Each f As FieldDescriptor In FieldList
@@ -91,11 +102,22 @@ Namespace Act.Framework
                             parts.Add(pair.Key & "=" & CStr(pair.Value))
                         Next
                         writer.WriteLine(String.Join(ControlChars.Tab, parts))
+                        For Each other As MutableEntity In entity.Links
+                            If entity.ID.CompareTo(other.ID) < 0 Then writer.WriteLine(String.Join(ControlChars.Tab, "Link", entity.ID.ToString(), other.ID.ToString()))
+                        Next
                     Next
                 Next
             End Using
             CurrentUser = Nothing
         End Sub
+
+        Friend Function Find(ByVal id As Guid) As MutableEntity
+            Return Records.Values.SelectMany(Function(l) l).First(Function(e) e.ID = id)
+        End Function
+
+        Friend Function FindUser(ByVal name As String) As User
+            Return UserList.Find(Function(u) String.Equals(u.UserName, name, StringComparison.OrdinalIgnoreCase))
+        End Function
     End Class
 
 End Namespace

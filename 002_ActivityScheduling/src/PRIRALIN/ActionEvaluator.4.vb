@@ -65,11 +65,11 @@ Namespace PRIRALIN
                 While InStr(LCase(sText), DecryptString(51072), CompareMethod.Text) > 0
                     ' A new evaluator is used for each token, so no state carries over between
                     ' expressions.
-                    ExprEvaluator = New Evaluator()
+                    MyEval = New Evaluator()
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51072), CompareMethod.Text), Len(sText)))
                     ' The result replaces the whole text, not only the token, so anything around
                     ' the token is dropped.
-                    sText = CStr(ExprEvaluator.Evaluate(SplitAndSelect(sMacro, 1, False)))
+                    sText = CStr(MyEval.Evaluate(SplitAndSelect(sMacro, 1, False)))
                 End While
 
                 'date shifts
@@ -344,7 +344,7 @@ Namespace PRIRALIN
                 End While
 
                 'stored running numbers
-                If Not _counterLoaded And InStr(LCase(sText), DecryptString(51576), CompareMethod.Text) > 0 Then
+                If Not LQuery And InStr(LCase(sText), DecryptString(51576), CompareMethod.Text) > 0 Then
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51576), CompareMethod.Text), Len(sText)))
                     If LCase(sMacro) <> DecryptString(51606) Then
                         _retryCount = CInt(Val(SplitAndSelect(sMacro, 1, False)))
@@ -377,7 +377,7 @@ Namespace PRIRALIN
                                 _retryCount = CInt(Val(Encoding.Default.GetString(bytes)))
                             End If
                         End If
-                        _counterLoaded = True
+                        LQuery = True
                     End If
                 End If
                 While InStr(LCase(sText), DecryptString(51576), CompareMethod.Text) > 0

@@ -159,7 +159,7 @@ Namespace PRIRALIN
 
         End Function
 
-        Private Sub ResolveRequestedValue(ByVal o As String, ByRef value As Object)
+        Private Sub ResolveRequestedValue(ByVal o As String, ByRef value As Object) Handles MyEval.ResolveValue
             Try
                 ' Keys match regardless of case. An unmatched key leaves the ByRef value as it
                 ' was.
@@ -180,7 +180,7 @@ Namespace PRIRALIN
         End Sub
 
         Private Function ReplaceWithEvaluator(ByVal o As String, ByVal source As Object) As String
-            ExpressionEvaluator = New Evaluator()
+            MyEval = New Evaluator()
 
             ' Merge tokens are expanded and restored before the template is expanded, and the
             ' result is protected again before evaluation.
@@ -190,7 +190,7 @@ Namespace PRIRALIN
             If o.Contains("") Then
                 Try
                     ' If evaluation fails, the text is returned unevaluated.
-                    o = CStr(ExpressionEvaluator.Eval(o))
+                    o = CStr(MyEval.Evaluate(o))
                 Catch ex As Exception
                 End Try
             End If

@@ -19,7 +19,7 @@ Partial Public Class ActionEvaluator
         Units = T2H(Units)
         Number = T2H(Number)
         Try
-            TempDate = StrToDate(TheDate)
+            TempDate = General.ConvertToDateTime(TheDate)
         Catch ex As Exception
             MsgBox("日期格式錯誤:" & TheDate)
         End Try
@@ -68,7 +68,7 @@ Partial Public Class ActionEvaluator
         '2002/1/1 12:00 AM
         TheDate = T2H(TheDate)
         ' Only the year is taken from the transaction date. Month, day and time stay as given.
-        Return StrToDate(Format(GetTransDate(), "yyyy") & Format(StrToDate(TheDate), "/MM/dd HH:mm:ss")).ToString()
+        Return General.ConvertToDateTime(Format(GetTransDate(), "yyyy") & Format(General.ConvertToDateTime(TheDate), "/MM/dd HH:mm:ss")).ToString()
     End Function
 End Class
 End Namespace

@@ -61,7 +61,7 @@ Partial Public Class ActionEvaluator
             DB = GetDB(GetActFramework())
             Username = GetUsername(GetCurrentUser(GetActFramework()))
             IsLoggedOn = AreWeLoggedOn(GetActFramework())
-            BUForm = Window
+            _ownerForm = Window
             ' Set last, so Initialized is True only when every step above succeeded; any exception
             ' leaves it False.
             Initialized = True
@@ -90,7 +90,7 @@ Partial Public Class ActionEvaluator
             Me.Username = Username
             Me.Password = Password
             IsLoggedOn = AreWeLoggedOn(GetActFramework())
-            BUForm = Window
+            _ownerForm = Window
             Initialized = True
 
         Catch ex As Exception
@@ -117,6 +117,7 @@ Partial Public Class ActionEvaluator
         Try
             ' Cleared on every call and set again below only when a lookup is passed.
             _lookupValue = Nothing
+            _hasLookup = False
             ' Kept in a field, so this choice also governs error boxes from later Logoff or Logon
             ' calls.
             _hideErrors = HideErrors
