@@ -213,7 +213,7 @@ Namespace Scheduling
             If occurrence = 4 Then
                 occurrence = 6
             End If
-            For day = Now.Day To DateTime.DaysInMonth(Now.Year, Now.Month)
+            For day = Now.Day + 1 To DateTime.DaysInMonth(Now.Year, Now.Month)
                 current = CDate(Now.Year & GetResourceString(6766) & Now.Month & GetResourceString(6766) & day)
                 If current.DayOfWeek = today Then
                     hasLaterOccurrence = True
@@ -280,6 +280,8 @@ Namespace Scheduling
                 Return WeekDay.FourthAndLast
             ElseIf weekAsString = WeekDay.FifthAndLast.ToString().ToUpper() Then
                 Return WeekDay.FifthAndLast
+            ElseIf weekAsString = WeekDay.Last.ToString().ToUpper() Then
+                Return WeekDay.Last
             Else
                 Return WeekDay.First
             End If

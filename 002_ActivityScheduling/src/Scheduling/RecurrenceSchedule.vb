@@ -259,7 +259,7 @@ Namespace Scheduling
             If position = 4 Then
                 position = 6
             End If
-            For i = Now.Day To Date.DaysInMonth(Now.Year, Now.Month)
+            For i = Now.Day + 1 To Date.DaysInMonth(Now.Year, Now.Month)
                 current = CDate(Now.Year & CryptoHelper.DecryptString(4264) & Now.Month & CryptoHelper.DecryptString(4264) & i)
                 If current.DayOfWeek = today Then
                     hasLaterDay = True

@@ -179,7 +179,7 @@ Partial Friend Module TxuUtea9BLpdpTeUSA
 
                ' Skips empty tokens and the same separator string that is later used to join
                ' keyword parts.
-               If token IsNot "" AndAlso token IsNot CryptoHelper.DecryptString(1316) Then
+               If token <> "" AndAlso token <> CryptoHelper.DecryptString(1316) Then
 
                   ' Openers count toward nesting only outside a toggled region. While depth is
                   ' above zero, toggles and terminators are ignored.
@@ -218,10 +218,10 @@ Partial Friend Module TxuUtea9BLpdpTeUSA
                      End If
 
                      If Not isDone Then
-                        If txFdAdgp5Ohxegi2Opk(token) Is CryptoHelper.DecryptString(94724) Or _
-                           txFdAdgp5Ohxegi2Opk(token) Is CryptoHelper.DecryptString(94736) Then
+                        If txFdAdgp5Ohxegi2Opk(token) = CryptoHelper.DecryptString(94724) Or _
+                           txFdAdgp5Ohxegi2Opk(token) = CryptoHelper.DecryptString(94736) Then
 
-                           If keyword IsNot "" Then
+                           If keyword <> "" Then
                               keyword &= CryptoHelper.DecryptString(1316)
                            End If
                            ' Consecutive qualifying tokens build up one joined keyword. The end

@@ -1,0 +1,7 @@
+Namespace Strings
+    Friend NotInheritable Class StringTable
+        Friend Shared Function ifoLbLX2Ka(ByVal id As Integer) As String
+            Return "#" & id
+        End Function
+    End Class
+End Namespace
