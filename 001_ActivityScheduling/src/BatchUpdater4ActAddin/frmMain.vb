@@ -6,7 +6,7 @@ Partial Public Class frmMain
 
     Private _currentTag As Object
     Private _currentMode As String
-    Private Updater As PRIRALIN.BatchUpdateEngine
+    Private WithEvents Updater As PRIRALIN.ActionEvaluator
     Private _formWidth As Integer = 296
     Private SelectedIndex As Integer = 360
     Private EntityName As String = ""
