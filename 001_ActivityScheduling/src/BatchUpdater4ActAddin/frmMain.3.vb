@@ -15,7 +15,7 @@ Partial Public Class frmMain
 
         Try
             ' A failure here is reported, but the method still goes on.
-            Me.Updater = New PRIRALIN.BatchUpdateEngine(CurrentFramework, Me)
+            Me.Updater = New PRIRALIN.ActionEvaluator(CurrentFramework, Me)
         Catch ex As Exception
             MsgBox("" & ex.Message, MsgBoxStyle.OkOnly)
         End Try
@@ -29,28 +29,28 @@ Partial Public Class frmMain
                     cmsType = PRIRALIN.EntityType.Contact
                     ' When the current lookup is chosen, only the records now looked up for this
                     ' type are passed on; otherwise Nothing is passed.
-                    If Me.chkCurrentLookup.Checked Then
+                    If Me.radLookup.Checked Then
                         objEntityEditing = CurrentApplication.ApplicationState.CurrentContactLookup
                     Else
                         objEntityEditing = Nothing
                     End If
                 Case ""
                     cmsType = PRIRALIN.EntityType.Company
-                    If Me.chkCurrentLookup.Checked Then
+                    If Me.radLookup.Checked Then
                         objEntityEditing = CurrentApplication.ApplicationState.CurrentCompanyLookup
                     Else
                         objEntityEditing = Nothing
                     End If
                 Case ""
                     cmsType = PRIRALIN.EntityType.Group
-                    If Me.chkCurrentLookup.Checked Then
+                    If Me.radLookup.Checked Then
                         objEntityEditing = CurrentApplication.ApplicationState.CurrentGroupLookup
                     Else
                         objEntityEditing = Nothing
                     End If
                 Case ""
                     cmsType = PRIRALIN.EntityType.Opportunity
-                    If Me.chkCurrentLookup.Checked Then
+                    If Me.radLookup.Checked Then
                         objEntityEditing = CurrentApplication.ApplicationState.CurrentOpportunityLookup
                     Else
                         objEntityEditing = Nothing
@@ -71,10 +71,9 @@ Partial Public Class frmMain
             ' Any error while finding the column or its operators is swallowed, leaving oOperator
             ' Nothing for the fallback search.
             For Each oOperator In CurrentFramework.Lookups.GetOperators(Enums.GetDomainEnumFromOperatorKindEnum(oCriteriaColumn.Column.OperatorKind))
-                ' If no name matches, the loop ends with oOperator holding the last operator of
-                ' the list, so the later tables are searched only when this lookup threw or
-                ' returned no operators.
-                If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For
+                ' If no name matches, the loop ends with oOperator Nothing, so the later tables
+                ' are searched.
+                If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For Else oOperator = Nothing
             Next
         Catch ex As Exception
         End Try
@@ -85,7 +84,7 @@ Partial Public Class frmMain
                 ' Fallback tables are searched in the fixed order 3, 4, 2, 1, 6, 7, and the first
                 ' match stops the search.
                 For Each oOperator In CurrentFramework.Lookups.GetOperators(CType(3, DomainEnum))
-                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For
+                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For Else oOperator = Nothing
                 Next
             Catch ex As Exception
             End Try
@@ -94,7 +93,7 @@ Partial Public Class frmMain
         If oOperator Is Nothing Then
             Try
                 For Each oOperator In CurrentFramework.Lookups.GetOperators(CType(4, DomainEnum))
-                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For
+                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For Else oOperator = Nothing
                 Next
             Catch ex As Exception
             End Try
@@ -103,7 +102,7 @@ Partial Public Class frmMain
         If oOperator Is Nothing Then
             Try
                 For Each oOperator In CurrentFramework.Lookups.GetOperators(CType(2, DomainEnum))
-                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For
+                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For Else oOperator = Nothing
                 Next
             Catch ex As Exception
             End Try
@@ -112,7 +111,7 @@ Partial Public Class frmMain
         If oOperator Is Nothing Then
             Try
                 For Each oOperator In CurrentFramework.Lookups.GetOperators(CType(1, DomainEnum))
-                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For
+                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For Else oOperator = Nothing
                 Next
             Catch ex As Exception
             End Try
@@ -121,7 +120,7 @@ Partial Public Class frmMain
         If oOperator Is Nothing Then
             Try
                 For Each oOperator In CurrentFramework.Lookups.GetOperators(CType(6, DomainEnum))
-                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For
+                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For Else oOperator = Nothing
                 Next
             Catch ex As Exception
             End Try
@@ -130,7 +129,7 @@ Partial Public Class frmMain
         If oOperator Is Nothing Then
             Try
                 For Each oOperator In CurrentFramework.Lookups.GetOperators(CType(7, DomainEnum))
-                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For
+                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For Else oOperator = Nothing
                 Next
             Catch ex As Exception
             End Try
@@ -151,8 +150,7 @@ Partial Public Class frmMain
                 enmAction = PRIRALIN.Action.UpdateWorkspace
         End Select
 
-        ' No selected connection raises an error here, outside any Try.
-        ConnectionName = Me.cboConnection.SelectedItem.ToString
+        ConnectionName = Me.txtSearch.Text
 
         If FilterText = "" Then
             FilterText = ""
@@ -168,7 +166,7 @@ Partial Public Class frmMain
             MsgBox("" & CStr(cmsType) & "" & BatchName & "" & CStr(oOperator.OperatorEnum) & "" & ConnectionName & "" & CStr(enmAction) & "" & FilterText, MsgBoxStyle.OkOnly)
         End If
 
-        Updater.RunUpdate(cmsType, BatchName, oOperator.OperatorEnum, ConnectionName, enmAction, FilterText, objEntityEditing, False)
+        Updater.Execute(cmsType, BatchName, oOperator.OperatorEnum, ConnectionName, enmAction, FilterText, objEntityEditing, False)
 
     End Sub
 

@@ -73,6 +73,79 @@ Partial Public Class frmMain
                 If Not Me.cboSearchType.Items.Contains(oOperator.Name) Then Me.cboSearchType.Items.Add(oOperator.Name)
             Next
         Next
+        For Each control As System.Windows.Forms.Control In InputControls
+            Dim saved As Object = GetRegistryValue(Microsoft.Win32.RegistryHive.CurrentUser, SettingsKey(SelectedIndex), control.Name)
+            If saved IsNot Nothing Then control.Text = CStr(saved)
+        Next
+    End Sub
+
+    'The choices the user makes, kept in the registry for the next opening
+    Private ReadOnly Property InputControls As System.Windows.Forms.Control()
+        Get
+            Return New System.Windows.Forms.Control() {Me.cboEntity, Me.cboField, Me.cboSearchType, Me.txtSearch, Me.txtReplace, Me.cboReplaceType}
+        End Get
+    End Property
+
+    Private Function SettingsKey(ByVal index As Integer) As String
+        Return "Software\" & My.Application.Info.ProductName & "\" & index
+    End Function
+
+    Private Sub SaveSettings(ByVal index As Integer)
+        For Each control As System.Windows.Forms.Control In InputControls
+            SetRegistryValue(Microsoft.Win32.RegistryHive.CurrentUser, SettingsKey(index), control.Name, control.Text)
+        Next
+    End Sub
+
+    Private Sub DisableControls()
+        SetControlsEnabled(False)
+    End Sub
+
+    Private Sub SetControlsEnabled(ByVal enabled As Boolean)
+        For Each control As System.Windows.Forms.Control In New System.Windows.Forms.Control() {Me.grpbxRFF, Me.cmdOk, Me.cboEntity, Me.cboField, Me.cboSearchType, Me.txtSearch, Me.txtReplace, Me.cboReplaceType}
+            control.Enabled = enabled
+        Next
+    End Sub
+
+    'The record type that the field names of the window belong to
+    Private Function GetEntityDomain(ByVal entity As String) As String
+        If [Enum].IsDefined(GetType(Act.Framework.RecordType), entity) Then Return entity
+        Return Act.Framework.RecordType.Contact.ToString()
+    End Function
+
+    'OK runs the batch update with the window's choices, and the progress follows it
+    Private Sub cmdOk_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdOk.Click
+        EntityName = Me.cboEntity.Text
+        BatchName = Me.cboField.Text
+        CompareValue = Me.cboSearchType.Text
+        ConnectionName = Me.txtSearch.Text
+        FilterText = Me.txtReplace.Text
+        ActionName = Me.cboReplaceType.Text
+        ExecuteBatch()
+        _progressTimer.Start()
+    End Sub
+
+    Private Sub cmdCancel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdCancel.Click
+        Me.Close()
+    End Sub
+
+    Private WithEvents _progressTimer As New System.Windows.Forms.Timer With {.Interval = 200}
+
+    Private Sub ShowProgress() Handles _progressTimer.Tick
+        Me.ProgressBar1.Maximum = Math.Max(Updater.ProgressMax, Updater.ProgressVal)
+        Me.ProgressBar1.Value = Updater.ProgressVal
+        Me.lblProgressText.Text = Updater.CurrentEntityText
+        Me.lblCount.Text = Updater.CurrentEntity & " / " & Updater.TotalEntities
+    End Sub
+
+    'The engine ends its run on its own thread; the window takes it up on its own
+    Private Sub Updater_DoneExecuting() Handles Updater.DoneExecuting
+        Me.BeginInvoke(New System.Windows.Forms.MethodInvoker(AddressOf RunFinished))
+    End Sub
+
+    Private Sub RunFinished()
+        _progressTimer.Stop()
+        ShowProgress()
+        SetControlsEnabled(True)
     End Sub
 
 End Class

@@ -12,7 +12,7 @@ Partial Public Class ActionEvaluator
 
         ' Drops the time of day, so time units count from midnight; HOURS with 2 gives 02:00 AM
         ' today.
-        TodayDate = CDate(Format(Now, "MM/dd/yyyy"))
+        TodayDate = Today
 
         Try
 

@@ -42,8 +42,8 @@ Namespace PRIRALIN
     End Enum
 
     ''' <summary>
-    ''' Each action has an explicit number from 0 to 16, each used once; ReplaceData is 5 though
-    ''' listed before SetData.
+    ''' Each action has an explicit number from 0 to 20; ReplaceData is 5 though listed before
+    ''' SetData, and Add and Update are AppendData and SetData under the window's names.
     ''' </summary>
     Public Enum Action
         RemoveData = 0
@@ -63,6 +63,12 @@ Namespace PRIRALIN
         SetLimitedAccessToIncludeCompanyRecordManager = 14
         FieldActions = 15
         SetRecordManager = 16
+        Add = AppendData
+        Update = SetData
+        DeactivateRecords = 17
+        DeactivateRecordsWorkspace = 18
+        ReactivateRecords = 19
+        UpdateWorkspace = 20
     End Enum
 #End Region
 #End Region

@@ -1,0 +1,147 @@
+Imports Xunit
+Imports PRIRALIN
+Imports Act.Framework
+Imports Act.Framework.Contacts
+Imports Act.Framework.Lookups
+
+' The engine keeps one host framework for the whole assembly, so tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Class EngineTests
+
+    Private Shared Function SampleCopy() As String
+        Dim file As String = IO.Path.GetTempFileName()
+        IO.File.Copy("sample.dat", file, True)
+        Return file
+    End Function
+
+    ''' <summary>Runs one batch with errors hidden and waits for the worker to finish.</summary>
+    Private Shared Function Run(ByVal type As EntityType, ByVal field As String, ByVal op As OperatorEnum, ByVal value As String, ByVal action As PRIRALIN.Action, ByVal expression As String, Optional ByVal lookup As Object = Nothing, Optional ByVal engine As ActionEvaluator = Nothing) As ActionEvaluator
+        If engine Is Nothing Then engine = New ActionEvaluator(WindowTests.LogOnToSample(), Nothing)
+        engine.IsDone = False
+        engine.Execute(type, field, op, value, action, expression, lookup, True)
+        Dim limit As Date = Now.AddSeconds(30)
+        Do Until engine.IsDone OrElse Now > limit
+            Threading.Thread.Sleep(20)
+        Loop
+        Assert.True(engine.IsDone)
+        Return engine
+    End Function
+
+    Private Shared Function Contact(ByVal name As String) As Contact
+        Return GetActFramework().Contacts.GetContactList(Nothing).First(Function(c) c.ToString() = name)
+    End Function
+
+    Private Shared Function City(ByVal name As String) As Object
+        Return GetActFramework().Fields.GetFields(RecordType.Contact).First(Function(f) f.Name = "City").GetValue(Contact(name))
+    End Function
+
+    <Fact>
+    Public Sub LogsOnAndOff()
+        Dim file As String = SampleCopy()
+        Dim engine As New ActionEvaluator(file, "Chris", "chris", Nothing, True)
+        Assert.True(engine.IsLoggedOn)
+        Assert.Equal(file, engine.DB)
+        Assert.Equal("Chris", engine.Username)
+        engine.Logoff()
+        Assert.False(engine.IsLoggedOn)
+        Assert.Null(GetActFramework())
+    End Sub
+
+    <Fact>
+    Public Sub WrongPasswordLeavesTheEngineLoggedOff()
+        Dim engine As New ActionEvaluator(SampleCopy(), "Chris", "wrong", Nothing, True)
+        Assert.False(engine.IsLoggedOn)
+        Assert.False(engine.Initialized)
+    End Sub
+
+    <Fact>
+    Public Sub AttachesToARunningHost()
+        Dim framework As ActFramework = WindowTests.LogOnToSample()
+        Dim engine As New ActionEvaluator(framework, Nothing)
+        Assert.Same(framework, GetActFramework())
+        Assert.Equal("Chris", engine.Username)
+        Assert.True(engine.IsLoggedOn)
+    End Sub
+
+    <Fact>
+    Public Sub ReplaceDataChangesOnlyTheMatchingRecordsAndSavesThem()
+        Dim done As Integer = 0
+        Dim engine As New ActionEvaluator(WindowTests.LogOnToSample(), Nothing)
+        AddHandler engine.DoneExecuting, Sub() done += 1
+        Run(EntityType.Contact, "City", OperatorEnum.EqualTo, "Boston", PRIRALIN.Action.ReplaceData, "", engine:=engine)
+        ' The expression's literal parts are hidden, so the search value is replaced by nothing.
+        Assert.Equal("", City("Ann Smith"))
+        Assert.Equal("Denver", City("Carla Diaz"))
+        Assert.Equal(3, engine.TotalEntities)
+        Assert.Equal(3, engine.ProgressVal)
+        Assert.Equal(1, done)
+        Assert.False(engine.IsWorking)
+        Assert.Empty(Contact("Ann Smith").Pending)
+    End Sub
+
+    <Fact>
+    Public Sub DeleteEntityDeletesTheMatchingRecords()
+        Run(EntityType.Contact, "City", OperatorEnum.EqualTo, "Denver", PRIRALIN.Action.DeleteEntity, "")
+        Assert.Equal(3, GetActFramework().Contacts.GetContactList(Nothing).Count)
+    End Sub
+
+    <Fact>
+    Public Sub CurrentLookupLimitsTheRunAndIsForgottenByTheNextRun()
+        Dim engine As ActionEvaluator = Run(EntityType.Contact, "City", OperatorEnum.EqualTo, "Boston", PRIRALIN.Action.ReplaceData, "", New ContactList({Contact("Pat")}))
+        Assert.Equal("", City("Pat"))
+        Assert.Equal("Boston", City("Ann Smith"))
+        Run(EntityType.Contact, "City", OperatorEnum.EqualTo, "Denver", PRIRALIN.Action.ReplaceData, "", engine:=engine)
+        Assert.Equal("", City("Chris"))
+    End Sub
+
+    <Fact>
+    Public Sub ExitThreadStopsBeforeTheFirstRecord()
+        Dim engine As New ActionEvaluator(WindowTests.LogOnToSample(), Nothing)
+        engine.ExitThread = True
+        Run(EntityType.Contact, "City", OperatorEnum.EqualTo, "Boston", PRIRALIN.Action.ReplaceData, "", engine:=engine)
+        Assert.Equal(3, engine.TotalEntities)
+        Assert.Equal(0, engine.CurrentEntity)
+        Assert.Equal("Boston", City("Ann Smith"))
+    End Sub
+
+    <Fact>
+    Public Sub SetLimitedAccessAddsTheNamedUsersToTheAccessList()
+        Run(EntityType.Contact, "Contact", OperatorEnum.EqualTo, "Ann Smith", PRIRALIN.Action.SetLimitedAccess, "Pat")
+        Assert.Equal({"Pat"}, GetActFramework().Contacts.GetContactAccessors(Contact("Ann Smith")).Select(Function(a) a.Name))
+        Run(EntityType.Contact, "Contact", OperatorEnum.EqualTo, "Ann Smith", PRIRALIN.Action.SetLimitedAccess, "Chris", engine:=New ActionEvaluator(GetActFramework(), Nothing))
+        Assert.Equal({"Chris", "Pat"}, GetActFramework().Contacts.GetContactAccessors(Contact("Ann Smith")).Select(Function(a) a.Name))
+    End Sub
+
+    <Fact>
+    Public Sub CompanyRecordManagerPassesToItsContacts()
+        Run(EntityType.Company, "Company", OperatorEnum.EqualTo, "Northwind", PRIRALIN.Action.SetContactRecordManagersBasedOnCompany, "")
+        Assert.Equal("Pat", Contact("Ann Smith").RecordManager.UserName)
+        Assert.Equal("Chris", Contact("Carla Diaz").RecordManager.UserName)
+    End Sub
+
+    <Fact>
+    Public Sub CompanyRecordManagerJoinsEachContactsAccessList()
+        Run(EntityType.Company, "Company", OperatorEnum.EqualTo, "Northwind", PRIRALIN.Action.SetLimitedAccessToIncludeCompanyRecordManager, "")
+        For Each name As String In {"Ann Smith", "Bob Jones"}
+            Assert.Equal({"Pat"}, GetActFramework().Contacts.GetContactAccessors(Contact(name)).Select(Function(a) a.Name))
+        Next
+        Assert.Empty(GetActFramework().Contacts.GetContactAccessors(Contact("Carla Diaz")))
+    End Sub
+
+    <Fact>
+    Public Sub SetRecordManagerWritesTheNamedUser()
+        Run(EntityType.Contact, "City", OperatorEnum.EqualTo, "Denver", PRIRALIN.Action.SetRecordManager, "Pat")
+        Assert.Equal("Pat", Contact("Carla Diaz").RecordManager.UserName)
+        Assert.Null(Contact("Ann Smith").RecordManager)
+    End Sub
+
+    <Fact>
+    Public Sub DateMacrosShiftDates()
+        Dim engine As New ActionEvaluator(WindowTests.LogOnToSample(), Nothing)
+        Assert.Equal(New Date(2024, 2, 29).ToShortDateString(), engine.DateChange("2024/01/31", "fMONTH", "1"))
+        Assert.Equal(Today.AddDays(2).ToString("MM/dd/yyyy"), engine.TodayPlus("2", "days"))
+        Assert.Equal(Now.AddDays(1).ToString("MMM d, yyyy"), engine.NowPlus("1", "day").Substring(0, Now.AddDays(1).ToString("MMM d, yyyy").Length))
+        Assert.Equal(New Date(Today.Year, 3, 4).ToString(), engine.MakeCurrent("1999/03/04"))
+    End Sub
+End Class
