@@ -59,7 +59,7 @@ Namespace Act.Framework
                     Case "Link"
                         links.Add(parts)
                     Case "Field"
-                        FieldList.Add(New FieldDescriptor(CType([Enum].Parse(GetType(RecordType), parts(1)), RecordType), parts(2), CType([Enum].Parse(GetType(FieldDataType), parts(3)), FieldDataType), CInt(parts(4))))
+                        FieldList.Add(FieldDescriptor.Create(CType([Enum].Parse(GetType(RecordType), parts(1)), RecordType), parts(2), CType([Enum].Parse(GetType(FieldDataType), parts(3)), FieldDataType), CInt(parts(4))))
                     Case Else
                         Dim entity As MutableEntity = MutableEntity.Create(Me, CType([Enum].Parse(GetType(RecordType), parts(0)), RecordType))
                         If parts(1) <> "" Then entity.ID = New Guid(parts(1))

@@ -25,23 +25,23 @@ Partial Module ActivityHelpers
             Dim strCN As String = o.GetType.ToString.ToLower.Substring(o.GetType.ToString.LastIndexOf(".") + 1)
 
             'Try with the parameter
-            Dim fd As Object = ExtractFieldDescriptor(strO, strCN, False, False)
+            Dim fd As Object = GetFieldDescriptor(strO, strCN, False, False)
 
             'Try without articles
             If fd Is Nothing Then
                 If strO.Substring(0, 3) = "el-" Then
                     strO = "e-" & strO.Substring(3)
-                    fd = ExtractFieldDescriptor(strO, strCN, True, False)
+                    fd = GetFieldDescriptor(strO, strCN, True, False)
                 ElseIf strO.Substring(0, 3) = "the" Then
                     strO = "t" & strO.Substring(3)
-                    fd = ExtractFieldDescriptor(strO, strCN, True, False)
+                    fd = GetFieldDescriptor(strO, strCN, True, False)
                 ElseIf strO.Substring(0, 2) = "lo" Then
                     strO = "l" & strO.Substring(2)
-                    fd = ExtractFieldDescriptor(strO, strCN, True, False)
+                    fd = GetFieldDescriptor(strO, strCN, True, False)
                 End If
             End If
 
-            If fd Is Nothing Then fd = ExtractFieldDescriptor(strO, strCN, False, True)
+            If fd Is Nothing Then fd = GetFieldDescriptor(strO, strCN, False, True)
 
             If Trim(CStr(s)) = "" Then Exit Sub
 
@@ -58,7 +58,7 @@ Partial Module ActivityHelpers
 
             If CStr(s) = "Modification" Then
 
-                ISQLC = New SqlConnection(SQLConnectionString)
+                ISQLC = New SqlConnection(GetConnectionString())
                 ISQLC.Open()
                 ISQLC.ConnectionString = Act.Framework.Identity.GetUser.Connection.ConnectionString
 
@@ -98,11 +98,11 @@ Partial Module ActivityHelpers
 
             ElseIf CStr(s) = "DeleteA" Then
 
-                ISQLC = New SqlConnection(SQLConnectionString)
+                ISQLC = New SqlConnection(GetConnectionString())
                 ISQLC.Open()
                 ISQLC.ConnectionString = Act.Framework.Identity.GetUser.Connection.ConnectionString
 
-                Dim dt As DataTable = lm6VAo75jWSBnce05b.TabloExec.FillTableWithRetry(ISQLC, "select * from actgroups where referencedid='" & Replace(CStr(v), "'", "''") & "'")
+                Dim dt As DataTable = DataAccess.Utilities.FillTableWithRetry(ISQLC, "select * from actgroups where referencedid='" & Replace(CStr(v), "'", "''") & "'")
 
                 If dt.Rows.Count > 0 Then
                     Dim OT As String = o.GetType.ToString
@@ -399,42 +399,42 @@ Partial Module ActivityHelpers
                 Case "t-linked-group"
 
                     Dim contactFd As Act.Framework.Contacts.ContactFieldDescriptor = CType(fd, Act.Framework.Contacts.ContactFieldDescriptor)
-                    If contactFd Is Nothing Then contactFd = CType(ExtractFieldDescriptor(strO, strCN, True, True), Act.Framework.Contacts.ContactFieldDescriptor)
+                    If contactFd Is Nothing Then contactFd = CType(GetFieldDescriptor(strO, strCN, True, True), Act.Framework.Contacts.ContactFieldDescriptor)
 
                     UpdateFieldValue(o, contactFd, v, IsCustomField)
 
                 Case "e-linked-group"
 
                     Dim companyFd As Act.Framework.Companies.CompanyFieldDescriptor = CType(fd, Act.Framework.Companies.CompanyFieldDescriptor)
-                    If companyFd Is Nothing Then companyFd = CType(ExtractFieldDescriptor(strO, strCN, True, True), Act.Framework.Companies.CompanyFieldDescriptor)
+                    If companyFd Is Nothing Then companyFd = CType(GetFieldDescriptor(strO, strCN, True, True), Act.Framework.Companies.CompanyFieldDescriptor)
 
                     UpdateFieldValue(o, companyFd, v, IsCustomField)
 
                 Case "l-linked-group"
 
                     Dim groupFd As Act.Framework.Groups.GroupFieldDescriptor = CType(fd, Act.Framework.Groups.GroupFieldDescriptor)
-                    If groupFd Is Nothing Then groupFd = CType(ExtractFieldDescriptor(strO, strCN, True, True), Act.Framework.Groups.GroupFieldDescriptor)
+                    If groupFd Is Nothing Then groupFd = CType(GetFieldDescriptor(strO, strCN, True, True), Act.Framework.Groups.GroupFieldDescriptor)
 
                     UpdateFieldValue(o, groupFd, v, IsCustomField)
 
                 Case "n-note"
 
                     Dim noteFd As Act.Framework.Notes.NoteFieldDescriptor = CType(fd, Act.Framework.Notes.NoteFieldDescriptor)
-                    If noteFd Is Nothing Then noteFd = CType(ExtractFieldDescriptor(strO, strCN, True, True), Act.Framework.Notes.NoteFieldDescriptor)
+                    If noteFd Is Nothing Then noteFd = CType(GetFieldDescriptor(strO, strCN, True, True), Act.Framework.Notes.NoteFieldDescriptor)
 
                     UpdateFieldValue(o, noteFd, v, IsCustomField)
 
                 Case "h-history"
 
                     Dim historyFd As Act.Framework.Histories.HistoryFieldDescriptor = CType(fd, Act.Framework.Histories.HistoryFieldDescriptor)
-                    If historyFd Is Nothing Then historyFd = CType(ExtractFieldDescriptor(strO, strCN, True, True), Act.Framework.Histories.HistoryFieldDescriptor)
+                    If historyFd Is Nothing Then historyFd = CType(GetFieldDescriptor(strO, strCN, True, True), Act.Framework.Histories.HistoryFieldDescriptor)
 
                     UpdateFieldValue(o, historyFd, v, IsCustomField)
 
                 Case "e-created-with"
 
                     Dim entityFd As Act.Framework.MutableEntities.MutableEntityFieldDescriptor = CType(fd, Act.Framework.MutableEntities.MutableEntityFieldDescriptor)
-                    If entityFd Is Nothing Then entityFd = CType(ExtractFieldDescriptor(strO, strCN, True, True), Act.Framework.MutableEntities.MutableEntityFieldDescriptor)
+                    If entityFd Is Nothing Then entityFd = CType(GetFieldDescriptor(strO, strCN, True, True), Act.Framework.MutableEntities.MutableEntityFieldDescriptor)
 
                     UpdateFieldValue(o, entityFd, v, IsCustomField)
 
@@ -448,17 +448,17 @@ Partial Module ActivityHelpers
                     End Try
 
                     Try
-                        If t Is Nothing Then t = ExtractFieldDescriptor(s, strCN, True, True)
+                        If t Is Nothing Then t = GetFieldDescriptor(s, strCN, True, True)
                     Catch ex As Exception
                     End Try
 
                     Try
-                        If t Is Nothing Then t = ExtractFieldDescriptor(strO, strCN, True, True)
+                        If t Is Nothing Then t = GetFieldDescriptor(strO, strCN, True, True)
                     Catch ex As Exception
                     End Try
 
                     Try
-                        If t Is Nothing Then t = ExtractFieldDescriptor(s, strO, True, True)
+                        If t Is Nothing Then t = GetFieldDescriptor(s, strO, True, True)
                     Catch ex As Exception
                     End Try
 
@@ -467,9 +467,13 @@ Partial Module ActivityHelpers
                 Case ""
 
                     Dim contactFd As Act.Framework.Contacts.ContactFieldDescriptor = CType(fd, Act.Framework.Contacts.ContactFieldDescriptor)
-                    If contactFd Is Nothing Then contactFd = CType(ExtractFieldDescriptor(s, strO, True, True), Act.Framework.Contacts.ContactFieldDescriptor)
+                    If contactFd Is Nothing Then contactFd = CType(GetFieldDescriptor(s, strO, True, True), Act.Framework.Contacts.ContactFieldDescriptor)
 
                     UpdateFieldValue(o, contactFd, v, IsCustomField)
+
+                Case Else
+
+                    UpdateFieldValue(o, fd, v, IsCustomField)
 
             End Select
 

@@ -156,7 +156,7 @@ Partial Module ActivityHelpers
                         If Not ex4.Message.Equals("FIELD_CONTEXT_REQUIRED") Then
                             Try
                                 '針對convert发生錯誤嘗試採用substring
-                                Dim entry As New CatalogEntry(s.FieldType.ToString, CStr(Trim(o.GetType.Name)))
+                                Dim entry As New CatalogEntry(s.Name.ToString, CStr(Trim(o.GetType.Name)))
                                 If NeedsResolve(entry) Then entry = ResolveEntry(entry)
                                 ' Mid is 1-based, so "ABCDEFG" with entry.Length 5 is written as
                                 ' "ABCDE".

@@ -121,10 +121,10 @@ Partial Module ActivityHelpers
             lastLine = "Line 20996: If Not (cf Is Nothing) Then"
             If Not (entry Is Nothing) Then
                 lastLine = "Line 21036: cf = Me.MapDataTypeLength(cf)"
-                entry = MapDataTypeLength(entry)
+                entry = ResolveEntry(entry)
                 lastLine = "Line 21086: cc = cf.oField.GetType.GetProperty(cf.a2FieldDesc)"
                 Dim value As Object
-                Dim propInfo As Object = GetPropertyInfo(entry.a2TableName, entry.a2FieldDesc, False, False)
+                Dim propInfo As Object = GetFieldDescriptor(entry.a2TableName, entry.a2FieldDesc, False, False)
                 Dim sourceName As String = ""
                 Dim defaultName As String = ""
                 Dim lookupColumn As String = ""

@@ -66,7 +66,7 @@ Namespace ActivityScheduling
                 End If
 
                 Try
-                    Dim connection As New SqlConnection(DBCon)
+                    Dim connection As New SqlConnection(GetConnectionString())
                     connection.Open()
                     ' The table name is the enum member name of context. Any exception while
                     ' opening or querying is swallowed, and the method returns 0.

@@ -424,7 +424,7 @@ Partial Module ActivityHelpers
 						End If
 					Else
 						' evaluate for when the CriteriaColumn is not a field in a table
-						Dim specialColumns() As Act.Framework.Lookups.CriteriaColumn = GetSpecialCriteriaColumns()
+						Dim specialColumns() As Act.Framework.Lookups.CriteriaColumn = GetFilterableColumns()
 						' The trimmed name is matched against either the column name or the field
 						' display name. Without a match, CriteriaColumn1 stays Nothing and no
 						' criterion is built.

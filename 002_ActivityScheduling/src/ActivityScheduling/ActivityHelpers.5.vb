@@ -41,14 +41,16 @@ Partial Module ActivityHelpers
 					Exit Try
 				End If
 
+				column = Nothing
+
 				If Not CStr(fieldNames(n)).Contains(StringTable.Lookup(9402)) And Mid(CStr(fieldNames(n)), 1, 4) <> StringTable.Lookup(9426) Then
-					Dim descriptor As ContactFieldDescriptor = CType(GetSmartField(CStr(fieldNames(n)), StringTable.Lookup(2868), False, True), ContactFieldDescriptor)
+					Dim descriptor As ContactFieldDescriptor = CType(GetFieldDescriptor(CStr(fieldNames(n)), StringTable.Lookup(2868), False, True), ContactFieldDescriptor)
 					If Not descriptor Is Nothing Then column = ReadCriteria(ConnectionDetail, descriptor)
 
 
 					If column Is Nothing Then
-						Dim fieldPart As String = CStr(RightOfSeparator(fieldNames(n), StringTable.Lookup(2868), True, False, False))
-						Dim tablePart As String = CStr(LeftOfSeparator(fieldNames(n), StringTable.Lookup(2868), True, False, False))
+						Dim fieldPart As String = CStr(GetColumnName(fieldNames(n), StringTable.Lookup(2868), True, False, False))
+						Dim tablePart As String = CStr(GetTableName(fieldNames(n), StringTable.Lookup(2868), True, False, False))
 
 						strFieldName = StringTable.Lookup(7578) & tablePart & StringTable.Lookup(7622) & fieldPart
 
@@ -73,7 +75,7 @@ Partial Module ActivityHelpers
 							' overwrites the caller's value. If that write fails, the error is
 							' ignored.
 							If descriptor.EntityFieldType = 0 Then
-								If IsNumeric(values(n)) Then
+								If CBool(values(n)) Then
 									value = ValueEnum.intoperand
 								Else
 									value = ValueEnum.stringoperand
@@ -86,7 +88,7 @@ Partial Module ActivityHelpers
 
 							Else
 								If TypeOf values(n) Is Date Or TypeOf values(n) Is DateTime Then
-									value = CDateNull(values(n)).ToString
+									value = CDate(values(n)).ToString
 								ElseIf TypeOf values(n) Is String Then
 									' Strings are cut to the field length. With a length of 10, a
 									' 15-character value keeps its first 10 characters.
@@ -145,7 +147,7 @@ Partial Module ActivityHelpers
 
 			Try
 				' If the message box itself fails, the original exception is rethrown instead.
-				MsgBox(StringTable.Lookup(9342) & ErrorMessage(ex) & StringTable.Lookup(4014) & strFieldName & StringTable.Lookup(2064) & strCriteria & StringTable.Lookup(7872) & CStr(criteriaList.Length) & StringTable.Lookup(9458) & ErrorContext(ex))
+				MsgBox(StringTable.Lookup(9342) & ex.Message & StringTable.Lookup(4014) & strFieldName & StringTable.Lookup(2064) & strCriteria & StringTable.Lookup(7872) & CStr(criteriaList.Length) & StringTable.Lookup(9458) & ex.StackTrace)
 			Catch tx As Exception
 				Throw ex
 			End Try
@@ -196,8 +198,8 @@ Partial Module ActivityHelpers
 
 			strFieldName = StringTable.Lookup(7464) & fieldNames(z)
 
-			fieldPart = RightOfSeparator(fieldNames(z), StringTable.Lookup(9508), False, False, False)
-			tablePart = LeftOfSeparator(fieldNames(z), StringTable.Lookup(9508), False, False, False)
+			fieldPart = GetColumnName(fieldNames(z), StringTable.Lookup(9508), False, False, False)
+			tablePart = GetTableName(fieldNames(z), StringTable.Lookup(9508), False, False, False)
 
 			strFieldName = StringTable.Lookup(7578) & tablePart & StringTable.Lookup(7622) & fieldPart
 
@@ -205,13 +207,13 @@ Partial Module ActivityHelpers
 
 			strFieldName = StringTable.Lookup(7636) & CStr(z) & StringTable.Lookup(3668)
 
-			' An empty value always gives an isNull operand. Operator 100 becomes equal and every
-			' other operator becomes begins.
+			' An empty value always gives an isNull operand. Operator 100 stays, and every other
+			' operator becomes 101.
 			If CStr(values(z)) = "" Then
 				If operators(z) = 100 Then
-					criteriaList(z) = New Criteria(CType(logicalOperators(z), LogicalOperator), openBrackets(z), closeBrackets(z), column, OperatorEnum.equal, ValueEnum.isNull)
+					criteriaList(z) = New Criteria(CType(logicalOperators(z), LogicalOperator), openBrackets(z), closeBrackets(z), column, CType(100, OperatorEnum), ValueEnum.isNull)
 				Else
-					criteriaList(z) = New Criteria(CType(logicalOperators(z), LogicalOperator), openBrackets(z), closeBrackets(z), column, OperatorEnum.begins, ValueEnum.isNull)
+					criteriaList(z) = New Criteria(CType(logicalOperators(z), LogicalOperator), openBrackets(z), closeBrackets(z), column, CType(101, OperatorEnum), ValueEnum.isNull)
 				End If
 
 			Else
