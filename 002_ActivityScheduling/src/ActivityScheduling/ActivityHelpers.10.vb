@@ -29,13 +29,13 @@ Partial Module ActivityHelpers
 
             'Try without articles
             If fd Is Nothing Then
-                If strO.Substring(0, 3) = "el-" Then
+                If Left(strO, 3) = "el-" Then
                     strO = "e-" & strO.Substring(3)
                     fd = GetFieldDescriptor(strO, strCN, True, False)
-                ElseIf strO.Substring(0, 3) = "the" Then
+                ElseIf Left(strO, 3) = "the" Then
                     strO = "t" & strO.Substring(3)
                     fd = GetFieldDescriptor(strO, strCN, True, False)
-                ElseIf strO.Substring(0, 2) = "lo" Then
+                ElseIf Left(strO, 2) = "lo" Then
                     strO = "l" & strO.Substring(2)
                     fd = GetFieldDescriptor(strO, strCN, True, False)
                 End If

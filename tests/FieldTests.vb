@@ -1,0 +1,190 @@
+Imports Xunit
+Imports Act.Framework
+Imports Act.Framework.Lookups
+Imports Act.Framework.MutableEntities
+Imports ActivityScheduling
+
+' The field read/write path and the record lookups of ActivityHelpers, over the host stand-in.
+' Reads pass v = True, the code's own flag that returns Nothing instead of showing an error.
+Public Class FieldTests
+
+    Private Shared Function LogOn(Optional ByVal extraLines As String = "") As ActFramework
+        Dim file As String = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(file, IO.File.ReadAllText("sample.dat") & extraLines)
+        Dim framework As New ActFramework()
+        framework.LogOn(file, "Chris", "chris")
+        PRIRALIN.BootstrapManager(framework)
+        Return framework
+    End Function
+
+    Private Shared Function ID(ByVal last As Integer) As Guid
+        Return New Guid("6a1f0d6e-0000-4000-8000-0000000000" & last.ToString("00"))
+    End Function
+
+    ' Sample records: Ann Smith, the Customers group, the Denver pilot opportunity.
+    Private Shared Function Ann() As MutableEntity
+        Return PRIRALIN.GetActFramework().Contacts.GetContactsByID(Nothing, {ID(11)})(0)
+    End Function
+
+    Private Shared Function Customers() As MutableEntity
+        Return PRIRALIN.GetActFramework().Groups.GetGroupsByID(Nothing, {ID(21)})(0)
+    End Function
+
+    Private Shared Function DenverPilot() As MutableEntity
+        Return PRIRALIN.GetActFramework().Opportunities.GetOpportunitiesByID(Nothing, {ID(32)})(0)
+    End Function
+
+    Private Shared Function Staged(ByVal record As MutableEntity, ByVal field As String) As Object
+        Return PRIRALIN.GetActFramework().Fields.GetFields(record.RecordType).First(Function(f) f.Name = field).GetValue(record)
+    End Function
+
+    Private Shared Function Read(ByVal record As Object, ByVal field As String) As Object
+        Return ActivityHelpers.InvokeMember(record, field, True, False, True)
+    End Function
+
+    Private Shared Function Names(ByVal records As IEnumerable, Optional ByVal field As String = Nothing) As String
+        Return String.Join(",", records.Cast(Of Object)().Select(Function(r) If(field Is Nothing, r.ToString(), CStr(Read(r, field)))).OrderBy(Function(n) n))
+    End Function
+
+    <Fact>
+    Public Sub ReadsAFieldAsText()
+        LogOn()
+        Assert.Equal("Boston", Read(Ann(), "City"))
+        Assert.Equal("Proposal", Read(DenverPilot(), "Stage"))
+    End Sub
+
+    <Fact>
+    Public Sub WritesAFieldThatUpdateSaves()
+        LogOn()
+        Dim contact As MutableEntity = Ann()
+        ActivityHelpers.WriteFieldValue(contact, "City", "Paris", False, False, False)
+        contact.Update()
+        Assert.Equal("Paris", Read(contact, "City"))
+    End Sub
+
+    <Fact>
+    Public Sub WritesTheRecordManager()
+        LogOn()
+        Dim group As MutableEntity = Customers()
+        Assert.Equal("", Read(group, "Record Manager"))
+        ActivityHelpers.WriteFieldValue(group, "Record Manager", "Pat", False, False, False)
+        group.Update()
+        Assert.Equal("Pat", Read(group, "Record Manager"))
+        Assert.Equal("Pat", group.RecordManager.UserName)
+    End Sub
+
+    <Fact>
+    Public Sub FindsContactsByFieldAndOperator()
+        LogOn()
+        Dim found = ActivityHelpers.FindContacts(New String() {"City"}, New Object() {"Boston"}, New Byte() {0}, New Byte() {0}, New Byte() {0}, New Byte() {OperatorEnum.EqualTo})
+        Assert.Equal("Ann Smith,Bob Jones,Pat", Names(found))
+        found = ActivityHelpers.FindContacts(New String() {"Contact"}, New Object() {"a"}, New Byte() {0}, New Byte() {0}, New Byte() {0}, New Byte() {OperatorEnum.Contains})
+        Assert.Equal("Ann Smith,Carla Diaz,Pat", Names(found))
+    End Sub
+
+    <Fact>
+    Public Sub FindsCompaniesSortedByName()
+        LogOn()
+        Dim found = ActivityHelpers.FindCompanies(New String() {"City"}, New Object() {"Boston"}, New Byte() {0}, New Byte() {0}, New Byte() {0}, New Byte() {OperatorEnum.NotEqualTo})
+        Assert.Equal("Contoso", Names(found))
+        found = ActivityHelpers.FindCompanies(New String() {"Company"}, New Object() {"Z"}, New Byte() {0}, New Byte() {0}, New Byte() {0}, New Byte() {OperatorEnum.LessThan})
+        Assert.Equal(New String() {"Contoso", "Northwind"}, found.Select(Function(c) c.ToString()).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub FindsGroups()
+        LogOn()
+        Dim found = ActivityHelpers.BuildGroupList(New String() {"Group"}, New Object() {"cust"}, New Byte() {0}, New Byte() {OperatorEnum.StartsWith}, New Byte() {0}, New Byte() {0})
+        Assert.Equal("Customers", Names(found))
+    End Sub
+
+    <Fact>
+    Public Sub FindsOpportunitiesWhoseFieldsEqualTheValues()
+        LogOn()
+        Assert.Equal("Denver pilot", Names(ActivityHelpers.CollectMatchingOpportunities(New String() {"Stage"}, New Object() {"Proposal"}), "Opportunity Name"))
+        Assert.Equal("Boston rollout,Denver pilot", Names(ActivityHelpers.CollectMatchingOpportunities(Nothing, Nothing), "Opportunity Name"))
+    End Sub
+
+    <Fact>
+    Public Sub FindsTheActivitiesOfADateWindow()
+        LogOn("Activity" & vbTab & vbTab & "Activity=Call" & vbTab & "Start Date=2024-01-05" & vbLf &
+              "Activity" & vbTab & vbTab & "Activity=Visit" & vbTab & "Start Date=2024-03-01" & vbLf)
+        Dim found = ActivityHelpers.GetActivitiesBetween(#1/1/2024#, #1/31/2024#)
+        Assert.Equal("Call", Names(found))
+    End Sub
+
+    <Fact>
+    Public Sub GivesHalfTheFieldLength()
+        LogOn()
+        Assert.Equal(16, ActivityHelpers.GetMaxFieldLength("City", ActivityHelpers.ProcessContext.Contact))
+        Assert.Equal(0, ActivityHelpers.GetMaxFieldLength("Nope", ActivityHelpers.ProcessContext.Contact))
+    End Sub
+
+    ' Rules and error paths.
+
+    <Fact>
+    Public Sub AnEmptyValueLooksForEmptyFieldsAndSaysSoInTheOperators()
+        LogOn()
+        Dim operators() As Byte = {OperatorEnum.EqualTo}
+        Dim found = ActivityHelpers.FindContacts(New String() {"Phone"}, New Object() {""}, New Byte() {0}, New Byte() {0}, New Byte() {0}, operators)
+        Assert.Equal("Chris,Pat", Names(found))
+        Assert.Equal(OperatorEnum.IsEmpty, CType(operators(0), OperatorEnum))
+        operators = New Byte() {OperatorEnum.IsNotEmpty}
+        Dim companies = ActivityHelpers.FindCompanies(New String() {"Record Manager"}, New Object() {""}, New Byte() {0}, New Byte() {0}, New Byte() {0}, operators)
+        Assert.Equal("Northwind", Names(companies))
+        Assert.Equal(OperatorEnum.IsNotEmpty, CType(operators(0), OperatorEnum))
+    End Sub
+
+    <Fact>
+    Public Sub AnEmptyGroupValueKeepsOperator100AndMakesAnyOther101()
+        Dim framework As ActFramework = LogOn()
+        Dim group As MutableEntity = Customers()
+        group.RecordManager = framework.CurrentUser
+        group.Update()
+        Dim search = Function(op As OperatorEnum) Names(ActivityHelpers.BuildGroupList(New String() {"Record Manager"}, New Object() {""}, New Byte() {0}, New Byte() {op}, New Byte() {0}, New Byte() {0}))
+        Assert.Equal("Customers", search(OperatorEnum.IsNotEmpty))
+        Assert.Equal("Prospects", search(OperatorEnum.Contains))
+    End Sub
+
+    <Fact>
+    Public Sub CriteriaJoinByTheirLogicalOperators()
+        LogOn()
+        Dim columns() As String = {"City", "Contact"}
+        Dim values() As Object = {"Denver", "Ann"}
+        Dim operators() As Byte = {OperatorEnum.EqualTo, OperatorEnum.StartsWith}
+        Assert.Equal("Ann Smith,Carla Diaz,Chris", Names(ActivityHelpers.FindContacts(columns, values, New Byte() {LogicalOperator.Or, 0}, New Byte() {0, 0}, New Byte() {0, 0}, operators)))
+        Assert.Equal("", Names(ActivityHelpers.FindContacts(columns, values, New Byte() {LogicalOperator.And, 0}, New Byte() {0, 0}, New Byte() {0, 0}, operators)))
+    End Sub
+
+    <Fact>
+    Public Sub EachRowOfACriteriaListFindsItsOwnColumn()
+        LogOn()
+        Dim criteria() As Criteria = ActivityHelpers.BuildCriteria(New Object() {"City", "Nope"}, New Object() {"", ""}, New Byte() {0, 0}, New Byte() {3, 3}, New Byte() {0, 0}, New Byte() {0, 0})
+        Assert.Equal("City", criteria(0).Column.FieldName)
+        Assert.Null(criteria(1).Column.FieldDescriptor)
+    End Sub
+
+    <Fact>
+    Public Sub ValuesAreConvertedToTheFieldsType()
+        LogOn()
+        Dim contact As MutableEntity = Ann()
+        ActivityHelpers.WriteFieldValue(contact, "Birth Date", "1/1/1900", False, False, False)
+        Assert.Null(Staged(contact, "Birth Date"))
+        Dim deal As MutableEntity = DenverPilot()
+        ActivityHelpers.WriteFieldValue(deal, "Total", "4750.5", False, False, False)
+        Assert.Equal(4750.5D, Staged(deal, "Total"))
+        ActivityHelpers.WriteFieldValue(deal, "Total", "", False, False, False)
+        Assert.Null(Staged(deal, "Total"))
+    End Sub
+
+    <Fact>
+    Public Sub UnknownAndBlankFieldNamesWriteNothing()
+        LogOn()
+        Dim contact As MutableEntity = Ann()
+        ActivityHelpers.WriteFieldValue(contact, "No", "x", False, False, False)
+        ActivityHelpers.WriteFieldValue(contact, "", "x", False, False, False)
+        Assert.Equal("", Read(contact, "No"))
+        Assert.Equal("Boston", Read(contact, "City"))
+    End Sub
+
+End Class
