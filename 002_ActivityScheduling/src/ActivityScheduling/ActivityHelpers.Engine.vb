@@ -33,7 +33,7 @@ Partial Module ActivityHelpers
     End Function
 
     ''' <summary>Registers an activity for a kind of record, given by its ProcessContext number.</summary>
-    Public Function RegisterActivity(ByVal name As String, ByVal contextCode As String, ByVal replace As Boolean, ByVal hideErrors As Boolean) As Boolean
+    Public Function RegisterActivity(ByVal name As String, ByVal contextCode As String, ByVal replace As Boolean, ByVal option2 As Boolean) As Boolean
         If _registeredActivities.ContainsKey(name) And Not replace Then Return False
         _registeredActivities(name) = CType(CInt(contextCode), ProcessContext)
         Return True

@@ -21,7 +21,7 @@ Partial Module ActivityHelpers
     ''' The table of a field given as "table.column", else the table of the entity's field of that
     ''' name ("" when there is none).
     ''' </summary>
-    Public Function GetTableName(ByVal field As Object, ByVal entity As Object, ByVal byDisplayName As Boolean, ByVal ignoreCase As Boolean, ByVal trimName As Boolean) As String
+    Public Function GetTableName(ByVal field As Object, ByVal entity As Object, ByVal byDisplayName As Boolean, ByVal ignoreCase As Boolean, ByVal option3 As Boolean) As String
         Dim spec As String = CStr(field)
         If InStrRev(spec, ".") > 0 Then Return Left(spec, InStrRev(spec, ".") - 1)
         Dim descriptor As Object = GetFieldDescriptor(spec, entity, byDisplayName, ignoreCase)
@@ -32,7 +32,7 @@ Partial Module ActivityHelpers
     ''' The column of a field given as "table.column", else the column of the entity's field of
     ''' that name (the name itself when there is none).
     ''' </summary>
-    Public Function GetColumnName(ByVal field As Object, ByVal entity As Object, ByVal byDisplayName As Boolean, ByVal ignoreCase As Boolean, ByVal trimName As Boolean) As String
+    Public Function GetColumnName(ByVal field As Object, ByVal entity As Object, ByVal byDisplayName As Boolean, ByVal ignoreCase As Boolean, ByVal option3 As Boolean) As String
         Dim spec As String = CStr(field)
         If InStrRev(spec, ".") > 0 Then Return Mid(spec, InStrRev(spec, ".") + 1)
         Dim descriptor As Object = GetFieldDescriptor(spec, entity, byDisplayName, ignoreCase)
