@@ -77,7 +77,13 @@ Public Class EngineTests
         Assert.Equal(3, engine.ProgressVal)
         Assert.Equal(1, done)
         Assert.False(engine.IsWorking)
-        Assert.Empty(Contact("Ann Smith").Pending)
+        ' Saved: the change survives logging off and on again.
+        Dim file As String = engine.DB
+        engine.Logoff()
+        Dim framework As New ActFramework()
+        framework.LogOn(file, "Chris", "chris")
+        BootstrapManager(framework)
+        Assert.Equal("", City("Ann Smith"))
     End Sub
 
     <Fact>
@@ -88,7 +94,8 @@ Public Class EngineTests
 
     <Fact>
     Public Sub CurrentLookupLimitsTheRunAndIsForgottenByTheNextRun()
-        Dim engine As ActionEvaluator = Run(EntityType.Contact, "City", OperatorEnum.EqualTo, "Boston", PRIRALIN.Action.ReplaceData, "", New ContactList({Contact("Pat")}))
+        Dim engine As New ActionEvaluator(WindowTests.LogOnToSample(), Nothing)
+        Run(EntityType.Contact, "City", OperatorEnum.EqualTo, "Boston", PRIRALIN.Action.ReplaceData, "", New ContactList({Contact("Pat")}), engine)
         Assert.Equal("", City("Pat"))
         Assert.Equal("Boston", City("Ann Smith"))
         Run(EntityType.Contact, "City", OperatorEnum.EqualTo, "Denver", PRIRALIN.Action.ReplaceData, "", engine:=engine)

@@ -63,6 +63,27 @@ Namespace Act.Framework.Database
 
         Public ReadOnly Property RecordType As RecordType
         Public ReadOnly Property FieldDataType As FieldDataType
+
+        Public ReadOnly Property OperatorKind As MetaData.OperatorKind
+            Get
+                Select Case FieldDataType
+                    Case FieldDataType.Number, FieldDataType.Decimal
+                        Return MetaData.OperatorKind.Number
+                    Case FieldDataType.Currency
+                        Return MetaData.OperatorKind.Currency
+                    Case FieldDataType.Date, FieldDataType.DateTime, FieldDataType.Annual
+                        Return MetaData.OperatorKind.Date
+                    Case FieldDataType.Time
+                        Return MetaData.OperatorKind.Time
+                    Case FieldDataType.YesNo
+                        Return MetaData.OperatorKind.YesNo
+                    Case FieldDataType.Picture, FieldDataType.Guid
+                        Return MetaData.OperatorKind.Other
+                    Case Else
+                        Return MetaData.OperatorKind.Text
+                End Select
+            End Get
+        End Property
         Public ReadOnly Property Length As Integer
 
         ' The project reads the data type under these names as well.

@@ -264,6 +264,12 @@ Namespace Act.Framework.Lookups
             Return If(found.FieldDescriptor Is Nothing, Nothing, found)
         End Function
 
+        ''' <summary>The column of the field whose table and column names the key joins; Nothing when none.</summary>
+        Public Function GetCriteriaColumn(ByVal key As String, ByVal useDisplayName As Boolean) As CriteriaColumn
+            Dim field As FieldDescriptor = _framework.FieldList.Find(Function(f) key.StartsWith(f.TableName, StringComparison.OrdinalIgnoreCase) AndAlso key.EndsWith(f.ColumnName, StringComparison.OrdinalIgnoreCase))
+            Return If(field Is Nothing, Nothing, New CriteriaColumn(field))
+        End Function
+
         Public Function GetCriteriaColumn(ByVal field As FieldDescriptor) As CriteriaColumn
             Return New CriteriaColumn(field)
         End Function
@@ -289,6 +295,23 @@ Namespace Act.Framework.MetaData
         Currency
         Other
     End Enum
+
+    ''' <summary>The kind of search a field's values allow, by its data type.</summary>
+    Public Enum OperatorKind
+        Text
+        Number
+        [Date]
+        Time
+        YesNo
+        Currency
+        Other
+    End Enum
+
+    Public NotInheritable Class Enums
+        Public Shared Function GetDomainEnumFromOperatorKindEnum(ByVal kind As OperatorKind) As DomainEnum
+            Return CType([Enum].Parse(GetType(DomainEnum), kind.ToString()), DomainEnum)
+        End Function
+    End Class
 
     ''' <summary>A kind of record, as the lookups name it.</summary>
     Public Class Entity

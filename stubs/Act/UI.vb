@@ -10,6 +10,11 @@ Namespace Act.UI
         Public ReadOnly Property ApplicationState As New ApplicationState
     End Class
 
+    ''' <summary>The records the user has looked up in the host, by record type.</summary>
     Public Class ApplicationState
+        Public Property CurrentContactLookup As Act.Framework.Contacts.ContactList
+        Public Property CurrentCompanyLookup As Act.Framework.Companies.CompanyList
+        Public Property CurrentGroupLookup As Act.Framework.Groups.GroupList
+        Public Property CurrentOpportunityLookup As Act.Framework.Opportunities.OpportunityList
     End Class
 End Namespace
