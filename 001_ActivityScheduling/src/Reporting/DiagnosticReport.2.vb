@@ -85,7 +85,7 @@ Namespace Reporting
 
             Try
                 'Create the connection
-                sqlConnection = CreateSqlConnection(server, "PRIRALINAddInCommunications", CStr(login), CStr(password), CStr(catalog), 90, 500, "")
+                sqlConnection = getSQLConnection(server, "PRIRALINAddInCommunications", CStr(catalog), CStr(login), CStr(password), 90, 500, "")
                 'Open the connection
                 If sqlConnection.State <> ConnectionState.Open Then
                     sqlConnection.Open()

@@ -4,8 +4,9 @@ Namespace DataAccess
 Partial Module Utilities
 
     ''' <summary>
-    ''' Runs the command until it succeeds. The loop has no other exit, so failures are retried at
-    ''' 500 ms intervals and never reach the caller.
+    ''' Runs the command with up to 10 attempts, 500 ms apart, and never reaches the caller with a
+    ''' failure. After the tenth failure it writes the query and the last error to the event log and
+    ''' returns 0.
     ''' </summary>
     Friend Function ExecuteNonQueryWithRetry(ByVal commandText As Object, ByRef connection As SqlConnection) As Integer
         Dim success As Boolean = False
@@ -14,9 +15,10 @@ Partial Module Utilities
         Dim lastError As System.Exception = Nothing
         Do Until success
             ' The check runs before each attempt, so the event log entry is written once, after
-            ' the tenth failure, when lastError is already set. Retries continue after logging.
+            ' the tenth failure, when lastError is already set. The loop ends after logging.
             If attempts = 10 Then
                 EventLog.WriteEntry(Process.GetCurrentProcess().MainModule.FileVersionInfo.ProductName, "SQL timeout. Query: " & CStr(commandText) & vbLf & lastError.Message & vbLf & lastError.StackTrace, EventLogEntryType.Error)
+                Exit Do
             End If
             Try
                 result = New SqlCommand(CStr(commandText), connection).ExecuteNonQuery()

@@ -84,7 +84,7 @@ Partial Module TxuUtea9BLpdpTeUSA
         Dim readConnection As SqlClient.SqlConnection = Nothing
         Dim vals As String = ""
         Try
-            readConnection = CreateConnection(link, "PRIRALIN", server, uid, pwd, 90, 500, "")
+            readConnection = DataAccess.Utilities.GetSqlConnection(server, "PRIRALIN", link, uid, pwd, 90, 500, "")
             If readConnection.State <> ConnectionState.Open Then readConnection.Open()
             Dim keyName As String = GetPrimaryKey(readConnection, tableName)
             If originalRow Is Nothing Then
