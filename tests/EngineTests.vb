@@ -8,6 +8,8 @@ Imports Act.Framework.Lookups
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class EngineTests
+    ' Field reads ask the host's database server first.
+    Implements IClassFixture(Of SqlServerFixture)
 
     Private Shared Function SampleCopy() As String
         Dim file As String = IO.Path.GetTempFileName()

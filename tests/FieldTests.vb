@@ -7,6 +7,8 @@ Imports ActivityScheduling
 ' The field read/write path and the record lookups of ActivityHelpers, over the host stand-in.
 ' Reads pass v = True, the code's own flag that returns Nothing instead of showing an error.
 Public Class FieldTests
+    ' Field reads ask the host's database server first.
+    Implements IClassFixture(Of SqlServerFixture)
 
     Private Shared Function LogOn(Optional ByVal extraLines As String = "") As ActFramework
         Dim file As String = IO.Path.GetTempFileName()

@@ -13,6 +13,8 @@ Public Class SqlServerFixture
     Public ReadOnly Host As New Act.Framework.ActFramework()
 
     Public Sub New()
+        ' Pooled connections to an earlier class's server are gone with it.
+        SqlConnection.ClearAllPools()
         Server.Start()
         Host.LogOn("sample.dat", "Chris", "chris")
         Using connection As New SqlConnection(Host.ConnectionString)
