@@ -22,3 +22,58 @@ Public Class WindowTests
         End Try
     End Sub
 End Class
+
+Public Class WindowRunTests
+    ' Field reads ask the host's database server first.
+    Implements IClassFixture(Of SqlServerFixture)
+
+    ''' <summary>
+    ''' Sets the window's controls, presses OK and waits until the run gives the controls back.
+    ''' The engine shows its errors from the window (hidden literals make its merge-token step
+    ''' fail on every record), so message boxes are closed as they come.
+    ''' </summary>
+    Private Shared Function RunFromWindow(ByVal field As String, ByVal operatorName As String, ByVal value As String, ByVal action As String) As BatchUpdater4ActAddin.frmMain
+        Dim form As BatchUpdater4ActAddin.frmMain = BatchUpdater4ActAddin.AddIn.Start(New Act.UI.ActApplication(WindowTests.LogOnToSample()))
+        form.cboField.Text = field
+        form.cboSearchType.Text = operatorName
+        form.txtSearch.Text = value
+        form.cboReplaceType.Text = action
+        form.cmdOk.PerformClick()
+        Dim limit As Date = Now.AddSeconds(60)
+        Do Until form.cmdOk.Enabled OrElse Now > limit
+            Application.DoEvents()
+            For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name.Contains("MessageBox")).ToArray()
+                box.BeginInvoke(New MethodInvoker(AddressOf box.Close))
+            Next
+            Threading.Thread.Sleep(10)
+        Loop
+        Assert.True(form.cmdOk.Enabled)
+        form.Close()
+        Return form
+    End Function
+
+    Private Shared Function Cities() As String()
+        Dim city As Act.Framework.Database.FieldDescriptor = CurrentFrameworkOfWindow().Fields.GetFields(Act.Framework.RecordType.Contact).First(Function(f) f.Name = "City")
+        Return CurrentFrameworkOfWindow().Contacts.GetContactList(Nothing).Select(Function(c) CStr(city.GetValue(c))).ToArray()
+    End Function
+
+    Private Shared Function CurrentFrameworkOfWindow() As Act.Framework.ActFramework
+        Return BatchUpdater4ActAddin.AddIn.CurrentFramework
+    End Function
+
+    <Fact>
+    Public Sub OkRunsTheChosenActionOverTheMatchingRecords()
+        ' An action name that no label matches leaves the first action, which removes the
+        ' expression; with "Is not empty" it clears the field.
+        Dim form As BatchUpdater4ActAddin.frmMain = RunFromWindow("City", "Is not empty", "", "Remove")
+        Assert.All(Cities(), Sub(c) Assert.Equal("", c))
+        Assert.Equal("5 / 5", form.lblCount.Text)
+    End Sub
+
+    <Fact>
+    Public Sub AnOperatorTheFieldLacksIsTakenFromTheNextTable()
+        ' "Greater than" is no text operator; the date operators have it.
+        Dim form As BatchUpdater4ActAddin.frmMain = RunFromWindow("City", "Greater than", "C", "")
+        Assert.Equal("2 / 2", form.lblCount.Text)
+    End Sub
+End Class
