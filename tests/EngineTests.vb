@@ -117,10 +117,12 @@ Public Class EngineTests
     <Fact>
     Public Sub SetLimitedAccessAddsTheNamedUsersToTheAccessList()
         Run(EntityType.Contact, "Contact", OperatorEnum.EqualTo, "Ann Smith", PRIRALIN.Action.SetLimitedAccess, "Pat")
-        Assert.Equal({"Pat"}, GetActFramework().Contacts.GetContactAccessors(Contact("Ann Smith")).Select(Function(a) a.Name))
-        Run(EntityType.Contact, "Contact", OperatorEnum.EqualTo, "Ann Smith", PRIRALIN.Action.SetLimitedAccess, "Chris", engine:=New ActionEvaluator(GetActFramework(), Nothing))
-        Assert.Equal({"Chris", "Pat"}, GetActFramework().Contacts.GetContactAccessors(Contact("Ann Smith")).Select(Function(a) a.Name))
+        Assert.Equal({"Chris", "Pat"}, Accessors("Ann Smith"))
     End Sub
+
+    Private Shared Function Accessors(ByVal name As String) As String()
+        Return GetActFramework().Contacts.GetContactAccessors(Contact(name)).Select(Function(a) a.Name).ToArray()
+    End Function
 
     <Fact>
     Public Sub CompanyRecordManagerPassesToItsContacts()
@@ -132,10 +134,10 @@ Public Class EngineTests
     <Fact>
     Public Sub CompanyRecordManagerJoinsEachContactsAccessList()
         Run(EntityType.Company, "Company", OperatorEnum.EqualTo, "Northwind", PRIRALIN.Action.SetLimitedAccessToIncludeCompanyRecordManager, "")
-        For Each name As String In {"Ann Smith", "Bob Jones"}
-            Assert.Equal({"Pat"}, GetActFramework().Contacts.GetContactAccessors(Contact(name)).Select(Function(a) a.Name))
-        Next
-        Assert.Empty(GetActFramework().Contacts.GetContactAccessors(Contact("Carla Diaz")))
+        Assert.Equal({"Chris", "Pat"}, Accessors("Ann Smith"))
+        ' Each contact's list starts again from the record manager, not from the one before.
+        Assert.Equal({"Pat"}, Accessors("Bob Jones"))
+        Assert.Empty(Accessors("Carla Diaz"))
     End Sub
 
     <Fact>
@@ -143,6 +145,13 @@ Public Class EngineTests
         Run(EntityType.Contact, "City", OperatorEnum.EqualTo, "Denver", PRIRALIN.Action.SetRecordManager, "Pat")
         Assert.Equal("Pat", Contact("Carla Diaz").RecordManager.UserName)
         Assert.Null(Contact("Ann Smith").RecordManager)
+    End Sub
+
+    <Fact>
+    Public Sub WithoutAFieldTheNeedleAndExpressionAreEvaluated()
+        Dim engine As ActionEvaluator = Run(EntityType.Contact, "", OperatorEnum.EqualTo, "2*3", PRIRALIN.Action.SetData, "1+2")
+        Assert.Equal("3", engine.CurrentEntityText)
+        Assert.Equal("Boston", City("Ann Smith"))
     End Sub
 
     <Fact>
