@@ -24,6 +24,8 @@ Namespace Act.Framework.Database
         Guid = 15
         Address = 16
         User = 17
+        Lowercase = 18
+        Uppercase = 19
     End Enum
 
     Public Enum FieldDescriptorAccess
@@ -38,7 +40,7 @@ Namespace Act.Framework.Database
             MyBase.New(name, Nothing)
             Me.RecordType = recordType
             FieldDataType = dataType
-            Me.Length = length
+            _attributes(0) = New LengthAttribute(length)
         End Sub
 
         ''' <summary>A descriptor of the class that belongs to the record type.</summary>
@@ -84,7 +86,6 @@ Namespace Act.Framework.Database
                 End Select
             End Get
         End Property
-        Public ReadOnly Property Length As Integer
 
         ' The project reads the data type under these names as well.
         Public ReadOnly Property FieldType As FieldDataType

@@ -4,8 +4,13 @@
 '
 ' Data file: one record a line, fields parted by tabs; blank lines and lines starting with # are
 ' skipped.
-'   User    <user name>  <password>
-'   Field   <record type>  <field name>  <FieldDataType>  <length>
+'   User    <user name>  <password>  [<reference>]
+'   Field   <record type>  <field name>  <FieldDataType>  <length>  [<setting>=<value> ...]
+'           (settings: Mask, Default, PickList, Decimals=<places>,<scale>, DisplayName, AllowEmpty,
+'           Primary, History)
+'   PickList  <name>  <item>  <item> ...
+'   Template  Address|Phone  <record type>  <name>
+'   Delegate  <user>  <user>    (the first user's calendar is open to the second)
 '   <record type>  <ID or empty>  <field name>=<value>  ...
 '   Link    <ID>  <ID>          (two records that belong together, e.g. a contact and its group)
 Imports System.IO
@@ -47,6 +52,7 @@ Namespace Act.Framework
             Dim links As New List(Of String())
             Records.Clear()
             FieldList.Clear()
+            ClearSettings()
             For Each kind As RecordType In [Enum].GetValues(GetType(RecordType))
                 Records(kind) = New List(Of MutableEntity)
             Next
@@ -55,11 +61,13 @@ Namespace Act.Framework
                 Dim parts() As String = line.Split(ControlChars.Tab)
                 Select Case parts(0)
                     Case "User"
-                        users.Add(New User(parts(1), parts(2)))
+                        users.Add(New User(parts(1), parts(2)) With {.Framework = Me, .Reference = If(parts.Length > 3, parts(3), "")})
                     Case "Link"
                         links.Add(parts)
+                    Case "PickList", "Template", "Delegate"
+                        LoadSetting(parts)
                     Case "Field"
-                        FieldList.Add(FieldDescriptor.Create(CType([Enum].Parse(GetType(RecordType), parts(1)), RecordType), parts(2), CType([Enum].Parse(GetType(FieldDataType), parts(3)), FieldDataType), CInt(parts(4))))
+                        FieldList.Add(FieldDescriptor.Create(CType([Enum].Parse(GetType(RecordType), parts(1)), RecordType), parts(2), CType([Enum].Parse(GetType(FieldDataType), parts(3)), FieldDataType), CInt(parts(4))).LoadSettings(parts))
                     Case Else
                         Dim entity As MutableEntity = MutableEntity.Create(Me, CType([Enum].Parse(GetType(RecordType), parts(0)), RecordType))
                         If parts(1) <> "" Then entity.ID = New Guid(parts(1))
@@ -90,11 +98,12 @@ Namespace Act.Framework
             If Not IsLoggedOn Then Return
             Using writer As New StreamWriter(DatabaseFile)
                 For Each u As User In UserList
-                    writer.WriteLine(String.Join(ControlChars.Tab, "User", u.UserName, u.Password))
+                    writer.WriteLine(String.Join(ControlChars.Tab, "User", u.UserName, u.Password, u.Reference))
                 Next
                 For Each f As FieldDescriptor In FieldList
-                    writer.WriteLine(String.Join(ControlChars.Tab, "Field", f.RecordType.ToString(), f.Name, f.FieldDataType.ToString(), CStr(f.Length)))
+                    writer.WriteLine(String.Join(ControlChars.Tab, "Field", f.RecordType.ToString(), f.Name, f.FieldDataType.ToString(), CStr(f.Length)) & f.SaveSettings())
                 Next
+                WriteSettings(writer)
                 For Each list As List(Of MutableEntity) In Records.Values
                     For Each entity As MutableEntity In list
                         Dim parts As New List(Of String) From {entity.RecordType.ToString(), entity.ID.ToString()}

@@ -58,6 +58,7 @@ Namespace Act.Framework.Histories
             history.Pending("End") = endTime
             history.Pending("Regarding") = regarding
             history.Pending("Details") = details
+            history.Pending("Attachment") = If(attachment Is Nothing, "", CType(attachment, SupplementalFiles.Attachment).FileName)
             Return history
         End Function
     End Class
