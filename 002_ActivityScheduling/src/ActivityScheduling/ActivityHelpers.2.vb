@@ -97,7 +97,7 @@ Partial Module ActivityHelpers
             System.IO.File.WriteAllBytes(tempStrage, filedata)
 
             Dim att As Act.Framework.SupplementalFiles.Attachment
-            att = connexion.SupplementalFiles.CreateAttachmentFromFile(Act.Framework.SupplementalFiles.AttachmentMate.Action, tempStrage, filedescription, False)
+            att = connexion.SupplementalFiles.CreateAttachmentFromFile(Global.Act.Framework.SupplementalFiles.AttachmentMate.Action, tempStrage, filedescription, False)
             act.Attachment = att
          End If
 
@@ -166,7 +166,7 @@ Partial Module ActivityHelpers
          ' without a contact. If that lookup fails, the activity is saved with no links.
          If act.Links.Count = 0 Then
             Try
-               act.Links.Add(connexion.LocalCompanyWide.SelectMates(Nothing, New Guid() {connexion.LocalUser.Guid})(0))
+               act.Links.Add(connexion.LocalCompanyWide.SelectMates(Nothing, New Guid() {connexion.LocalUser.ContactID})(0))
             Catch ex As Exception
             End Try
          End If

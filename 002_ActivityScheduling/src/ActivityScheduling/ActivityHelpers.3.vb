@@ -292,7 +292,7 @@ Partial Module ActivityHelpers
 
             ' Any exception up to here is shown to the user and turns into a False result; none is
             ' passed on to the caller.
-            icActivity.Create()
+            _lastCreatedActivity = icActivity.Create()
             Return True
         Catch ex As Exception
             MsgBox("PRIRALIN - 011 - Error in module CreateActivity_v5, line " & ex.Message & "error: " & ex.StackTrace, MsgBoxStyle.OkOnly)

@@ -99,7 +99,7 @@ Partial Module ActivityHelpers
 					End If
 
 					' result starts as one Nothing slot that the first item replaces. If nothing
-					' passes, the list is built from that single Nothing entry.
+					' passes, that slot is left out and the list is empty.
 					If result.Length = 1 And result(0) Is Nothing Then
 						result(0) = item
 					Else
@@ -113,7 +113,7 @@ Partial Module ActivityHelpers
 					End If
 				Next
 
-				Return New ActivityList(result, sortDescriptor, ListSortDirection.Ascending)
+				Return New ActivityList(If(result(0) Is Nothing, New Activity() {}, result), sortDescriptor, ListSortDirection.Ascending)
 			End If
 
 		Catch ex As Exception

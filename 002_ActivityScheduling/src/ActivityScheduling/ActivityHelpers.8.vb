@@ -53,39 +53,39 @@ Partial Module ActivityHelpers
         selectedKind = kind
         Select Case selectedKind
             Case DataKind.Character
-                dataType = CType(0, FieldDataType)
+                dataType = FieldDataType.Character
             Case DataKind.Currency
-                dataType = CType(1, FieldDataType)
+                dataType = FieldDataType.Currency
             Case DataKind.Date
-                dataType = CType(2, FieldDataType)
+                dataType = FieldDataType.[Date]
             Case DataKind.DateTime
-                dataType = CType(3, FieldDataType)
+                dataType = FieldDataType.DateTime
             Case DataKind.Email
-                dataType = CType(4, FieldDataType)
+                dataType = FieldDataType.Email
             Case DataKind.InitialCaps
-                dataType = CType(5, FieldDataType)
+                dataType = FieldDataType.Initials
             Case DataKind.Lowercase
-                dataType = CType(6, FieldDataType)
+                dataType = FieldDataType.Lowercase
             Case DataKind.Memo
-                dataType = CType(7, FieldDataType)
+                dataType = FieldDataType.Memo
             Case DataKind.Decimal
-                dataType = CType(8, FieldDataType)
+                dataType = FieldDataType.[Decimal]
             Case DataKind.Number
-                dataType = CType(9, FieldDataType)
+                dataType = FieldDataType.Number
             Case DataKind.Phone
-                dataType = CType(10, FieldDataType)
+                dataType = FieldDataType.Phone
             Case DataKind.Picture
-                dataType = CType(11, FieldDataType)
+                dataType = FieldDataType.Picture
             Case DataKind.Time
-                dataType = CType(12, FieldDataType)
+                dataType = FieldDataType.Time
             Case DataKind.Uppercase
-                dataType = CType(13, FieldDataType)
+                dataType = FieldDataType.Uppercase
             Case DataKind.Url
-                dataType = CType(14, FieldDataType)
+                dataType = FieldDataType.URL
             Case DataKind.YesNo
-                dataType = CType(15, FieldDataType)
+                dataType = FieldDataType.YesNo
             Case DataKind.AnnualEvent
-                dataType = CType(16, FieldDataType)
+                dataType = FieldDataType.Annual
             Case DataKind.PhoneGroup, DataKind.AddressGroup
                 isSimple = False
         End Select
@@ -163,7 +163,7 @@ Partial Module ActivityHelpers
             Catch ex As Exception
             End Try
             Try
-                If length <> "" Then
+                If CStr(length) <> "" Then
                     If length = 0 Then
                         length = 1
                     End If
@@ -178,8 +178,8 @@ Partial Module ActivityHelpers
             Catch ex As Exception
             End Try
             Try
-                If kind = DataKind.Decimal Or DataKind.Number Then
-                    If Not (precision = "") And Not (scale = "") Then
+                If kind = DataKind.Decimal Or kind = DataKind.Number Then
+                    If Not (CStr(precision) = "") And Not (CStr(scale) = "") Then
                         SetPrecision(fieldName, context, precision, scale)
                     End If
                 End If

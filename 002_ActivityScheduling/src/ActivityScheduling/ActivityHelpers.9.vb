@@ -48,17 +48,17 @@ Namespace ActivityScheduling
 
             ' The lock is taken before the Try. If Lock throws, Unlock is never reached, and
             ' neither is AddTemplate.
-            m_Svc.Framework.Lock(CType(6, DatabaseLockReason))
+            CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
 
             ' A failed AddTemplate is swallowed so that Unlock below always runs once the lock is
             ' held. The caller still gets the text back as if it had been registered.
             Try
-                m_Svc.Framework.Phones.AddTemplate(t)
+                CurrentFramework.Templates.Add(t)
             Catch ex As Exception
 
             End Try
 
-            m_Svc.Framework.Unlock()
+            CurrentFramework.Database.UnlockDatabase()
 
             Return CStr(o)
         End Function
@@ -91,7 +91,7 @@ Namespace ActivityScheduling
             Dim sql As String = ""
             ' Names are fetched once, before the search. Names created later in this run are not
             ' in this array.
-            existingNames = lm6VAo75jWSBnce05b.DataQueries.FetchFirstColumnWithOptions(conn, False)
+            existingNames = lm6VAo75jWSBnce05b.TxuUtea9BLpdpTeUSA.FetchFirstColumnWithOptions(conn, False)
             Dim i As Integer = 0
             found = True
             generatedId = Guid.NewGuid()
@@ -259,7 +259,7 @@ Namespace ActivityScheduling
                 command.Parameters.Add(New SqlParameter("@UnqualifiedName", kindCode))
                 command.Parameters.Add(New SqlParameter("@DisplayType", includeName))
                 command.Parameters.Add(New SqlParameter("@ForceDisplay", comboListName))
-                command.Parameters.Add(New SqlParameter("@FrameworkAction", CStr(m_Svc.CurrentUser)))
+                command.Parameters.Add(New SqlParameter("@FrameworkAction", m_Svc.CurrentUser.UserName))
                 command.Parameters.Add(New SqlParameter("@DBEventsTrapped", Now.Ticks))
                 command.Parameters.Add(New SqlParameter("@DBActionMask", 1))
                 command.ExecuteNonQuery()

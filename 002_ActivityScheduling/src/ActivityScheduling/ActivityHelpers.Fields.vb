@@ -11,6 +11,24 @@ Partial Module ActivityHelpers
         [Decimal]
         DateTime
         NullableBoolean
+        ' The kinds of a new field (ApplyFieldSettings).
+        Character
+        Currency
+        [Date]
+        Email
+        InitialCaps
+        Lowercase
+        Memo
+        Number
+        Phone
+        Picture
+        Time
+        Uppercase
+        Url
+        YesNo
+        AnnualEvent
+        PhoneGroup
+        AddressGroup
     End Enum
 
     ' Set once an indexed write failed: later writes go straight to SetValue.

@@ -45,10 +45,10 @@ Partial Module ActivityHelpers
             ' Without contacts the history goes to the current user's own record
             If contacts Is Nothing Then
                 contacts = ActFramework.Contacts.GetContactsByID(Nothing, New Guid() {ActFramework.CurrentUser.ContactID})
-            ElseIf Len(contacts) = 0 Then
+            ElseIf GetCount(contacts) = 0 Then
                 contacts = ActFramework.Contacts.GetContactsByID(Nothing, New Guid() {ActFramework.CurrentUser.ContactID})
             End If
-            ReturnString = ReturnString & LookupText(2262) & CStrSafe(Len(contacts)) & LookupText(2064)
+            ReturnString = ReturnString & LookupText(2262) & CStrSafe(GetCount(contacts)) & LookupText(2064)
 
             ' CreateHistory receives empty strings rather than Nothing for these two fields.
             If regarding Is Nothing Then regarding = ""
@@ -62,13 +62,13 @@ Partial Module ActivityHelpers
 
             ' Links are added before the single Update so they are saved together with the
             ' history.
-            If groupIds IsNot Nothing AndAlso Len(groupIds) > 0 Then
+            If groupIds IsNot Nothing AndAlso GetCount(groupIds) > 0 Then
                 AddHistoryGroups(newHistory, groupIds)
             End If
-            If companyIds IsNot Nothing AndAlso Len(companyIds) > 0 Then
+            If companyIds IsNot Nothing AndAlso GetCount(companyIds) > 0 Then
                 AddHistoryCompanies(newHistory, companyIds)
             End If
-            If opportunityIds IsNot Nothing AndAlso Len(opportunityIds) > 0 Then
+            If opportunityIds IsNot Nothing AndAlso GetCount(opportunityIds) > 0 Then
                 AddHistoryOpportunities(newHistory, opportunityIds)
             End If
 
@@ -117,7 +117,7 @@ Partial Module ActivityHelpers
                 ' Matches the login name or the contact name, ignoring case. The first match wins
                 ' because the loop exits there.
                 If UCase(candidate.Name) = UCase(scheduleForUser) Or UCase(candidate.ContactName) = UCase(scheduleForUser) Then
-                    grantor = ActFramework.CalendarDelegates.GetCalendarDelegateGrantor(candidate.ContactID)
+                    grantor = ActFramework.CalendarDelegates.GetCalendarDelegateGrantor(candidate.ID)
                     Exit While
                 End If
                 Index += 1
@@ -205,7 +205,7 @@ Partial Module ActivityHelpers
             While Index < allUsers.Length
                 candidate = allUsers(Index)
                 If UCase(candidate.Name) = UCase(scheduleForUser) Or UCase(candidate.ContactName) = UCase(scheduleForUser) Then
-                    grantor = ActFramework.CalendarDelegates.GetCalendarDelegateGrantor(candidate.ContactID)
+                    grantor = ActFramework.CalendarDelegates.GetCalendarDelegateGrantor(candidate.ID)
                     Exit While
                 End If
                 Index += 1
