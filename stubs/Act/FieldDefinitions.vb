@@ -93,7 +93,7 @@ Namespace Act.Framework
         ''' </summary>
         Public Sub UpdateField(ByVal field As FieldDescriptor)
             _framework.CheckLocked()
-            If _framework.FieldList.Contains(field) Then Return
+            If _framework.FieldList.Exists(Function(f) f Is field) Then Return
             If _framework.FieldList.Exists(Function(f) f.RecordType = field.RecordType AndAlso String.Equals(f.Name, field.Name, StringComparison.OrdinalIgnoreCase)) Then Throw New ArgumentException("A field named " & field.Name & " exists already.")
             _framework.FieldList.Add(field.Typed())
         End Sub
