@@ -64,6 +64,18 @@ Namespace Act.Framework.Users
             End Get
         End Property
 
+        Public ReadOnly Property UserLogin As String
+            Get
+                Return UserName
+            End Get
+        End Property
+
+        Public ReadOnly Property Guid As Guid
+            Get
+                Return ID
+            End Get
+        End Property
+
         ''' <summary>The user's own contact: the contact named as the user.</summary>
         Private Function OwnContact() As Contact
             Return Framework.All(Of Contact)(RecordType.Contact).FirstOrDefault(Function(c) String.Equals(c.ToString(), UserName, StringComparison.OrdinalIgnoreCase))
@@ -116,6 +128,37 @@ Namespace Act.Framework.Contacts
     Partial Public Class ContactManager
         Public Function SelectMates(ByVal sort As Object, ByVal ids() As Guid) As ContactList
             Return GetContactsByID(sort, ids)
+        End Function
+    End Class
+End Namespace
+
+Namespace Act.Framework.MutableEntities
+    Partial Public MustInherit Class MutableEntity
+        ' Other names the project uses for the record manager: the user, or the user's ID.
+        Public WriteOnly Property GroupEntity As User
+            Set(ByVal value As User)
+                RecordManager = value
+            End Set
+        End Property
+
+        Public WriteOnly Property AssignedFromGuid As Guid
+            Set(ByVal value As Guid)
+                RecordManager = Framework.Users.GetUser(value)
+            End Set
+        End Property
+    End Class
+End Namespace
+
+Namespace Act.Framework.Opportunities
+    ''' <summary>A product line of an opportunity; the stand-in's opportunities have none.</summary>
+    Public Class OpportunityProduct
+    End Class
+End Namespace
+
+Namespace Act.Framework.Lookups
+    Partial Public Class GroupLookup
+        Public Function SortBy(ByVal sort() As Act.Shared.Collections.SortCriteria) As Groups.GroupList
+            Return GetGroups(sort)
         End Function
     End Class
 End Namespace
@@ -265,6 +308,14 @@ Namespace Act.Framework.Activities
             Return GetActivityPriority(name)
         End Function
 
+        Public Function GetPriority(ByVal name As String) As ActivityPriority
+            Return GetActivityPriority(name)
+        End Function
+
+        Public Function Add(ByVal subject As Object, ByVal startTime As Date, ByVal endTime As Date, ByVal userID As Guid) As ActivityTemplate
+            Return CreateAct(subject, startTime, endTime, userID)
+        End Function
+
         Public Function GetActivityType(ByVal type As StandardActivityType) As ActivityType
             Return New ActivityType(type.ToString())
         End Function
@@ -318,6 +369,11 @@ Namespace Act.Framework.Activities
         Public Property Notify As Boolean
         Public Property NotifyBefore As Integer
         Public Property Reference As String = ""
+        Public Property Recurring As Boolean
+        Public Property TableID As Object
+        Public Property SecurityLevel As String = ""
+        Public Property PositiveFeedback As Boolean
+        Public Property BreakIntoHours As Integer
 
         ''' <summary>Puts the activity on the grantor's calendar.</summary>
         Public Property CalendarDelegateGrantor As CalendarDelegateGrantor
@@ -390,11 +446,109 @@ Namespace Act.Framework.Activities
             End Set
         End Property
 
+        Public ReadOnly Property RegardingIDs As ContactList
+            Get
+                Return Contacts
+            End Get
+        End Property
+
+        Public Property Description As String
+            Get
+                Return Details
+            End Get
+            Set(ByVal value As String)
+                Details = value
+            End Set
+        End Property
+
+        Public Property StartDate As Date
+            Get
+                Return StartTime
+            End Get
+            Set(ByVal value As Date)
+                StartTime = value
+            End Set
+        End Property
+
+        Public Property EndDate As Date
+            Get
+                Return EndTime
+            End Get
+            Set(ByVal value As Date)
+                EndTime = value
+            End Set
+        End Property
+
+        Public Property EnableNotifications As Boolean
+            Get
+                Return Notify
+            End Get
+            Set(ByVal value As Boolean)
+                Notify = value
+            End Set
+        End Property
+
+        Public Property OccursRepeatedly As Boolean
+            Get
+                Return Recurring
+            End Get
+            Set(ByVal value As Boolean)
+                Recurring = value
+            End Set
+        End Property
+
+        Public Property Completed As Boolean
+            Get
+                Return Done
+            End Get
+            Set(ByVal value As Boolean)
+                Done = value
+            End Set
+        End Property
+
+        Public Property ReminderEnabled As Boolean
+            Get
+                Return Reminder
+            End Get
+            Set(ByVal value As Boolean)
+                Reminder = value
+            End Set
+        End Property
+
+        Public Property AssignmentUser As CalendarDelegateGrantor
+            Get
+                Return CalendarDelegateGrantor
+            End Get
+            Set(ByVal value As CalendarDelegateGrantor)
+                CalendarDelegateGrantor = value
+            End Set
+        End Property
+
+        Public Sub SetCurrentUser(ByVal userID As Guid)
+            _owner = userID
+        End Sub
+
+        Public Sub AddAttachment(ByVal attachment As Attachment)
+            Me.Attachment = attachment
+        End Sub
+
+        Public Sub AddCompanies(ByVal companies As CompanyList)
+            Me.Companies = companies
+        End Sub
+
+        Public Sub AddGroups(ByVal groups As GroupList)
+            Me.Groups = groups
+        End Sub
+
         Public Sub SetOpportunities(ByVal opportunities As OpportunityList)
             _opportunities = opportunities
         End Sub
 
         Public Sub InvokeLink(ByVal opportunities As OpportunityList)
+            _opportunities = opportunities
+        End Sub
+
+        Public Sub AddOpportunities(ByVal opportunities As OpportunityList)
             _opportunities = opportunities
         End Sub
 
@@ -404,9 +558,10 @@ Namespace Act.Framework.Activities
                 {"Regarding", Regarding}, {"Details", Details}, {"Start Date", StartTime}, {"End Date", EndTime},
                 {"Type", If(ActivityType Is Nothing, "", ActivityType.ToString())}, {"Priority", If(ActivityPriority Is Nothing, "", ActivityPriority.Name)},
                 {"Private", IsPrivate}, {"All Day", IsAllDay}, {"Days", DurationDays}, {"Multi Day", IsMultiDay}, {"Multi Day Items", MultiDayItems},
-                {"Timeless", IsTimeless}, {"Location", Location}, {"Color", Color.ToArgb()}, {"Recurring", RecurSpec IsNot Nothing},
+                {"Timeless", IsTimeless}, {"Location", Location}, {"Color", Color.ToArgb()}, {"Recurring", Recurring Or RecurSpec IsNot Nothing},
                 {"Attachment", If(Attachment Is Nothing, "", Attachment.FileName)}, {"Done", Done}, {"Reminder", Reminder},
-                {"Alarm", Notify}, {"Alarm Minutes", NotifyBefore}, {"Reference", Reference},
+                {"Alarm", Notify}, {"Alarm Minutes", NotifyBefore}, {"Reference", Reference}, {"Table ID", TableID},
+                {"Security Level", SecurityLevel}, {"Positive Feedback", PositiveFeedback}, {"Break Into Hours", BreakIntoHours},
                 {"Scheduled For", _framework.Users.GetUser(_owner).UserName}, {"Scheduled By", _framework.CurrentUser.UserName}}
             For Each pair As KeyValuePair(Of String, Object) In values
                 _activity.Pending(pair.Key) = pair.Value

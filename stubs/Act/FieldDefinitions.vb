@@ -97,6 +97,10 @@ Namespace Act.Framework
             If _framework.FieldList.Exists(Function(f) f.RecordType = field.RecordType AndAlso String.Equals(f.Name, field.Name, StringComparison.OrdinalIgnoreCase)) Then Throw New ArgumentException("A field named " & field.Name & " exists already.")
             _framework.FieldList.Add(field.Typed())
         End Sub
+
+        Public Sub Update(ByVal field As FieldDescriptor)
+            UpdateField(field)
+        End Sub
     End Class
 End Namespace
 
@@ -204,6 +208,15 @@ Namespace Act.Framework.Database
             settings.Add("History=" & KeepsHistory)
             Return String.Concat(settings.Select(Function(s) ControlChars.Tab & s))
         End Function
+    End Class
+
+    Partial Public Class FieldDescriptor
+        ' Another name the project uses.
+        Public ReadOnly Property Target As String
+            Get
+                Return ColumnName
+            End Get
+        End Property
     End Class
 
     Partial Public Class FieldDescriptorCollection
