@@ -13,7 +13,7 @@ Partial Module AccessorSynchronizer
     ''' </summary>
     Public Function ProcessAddress(ByVal e As Object, ByVal o As RecordSource) As String
 
-        Dim TargetType As RecordType = GetRecordType(o)
+        Dim TargetType As RecordType = ToRecordType(o)
 
         Dim AddressFormat As New AddressTemplate(CStr(e), TargetType)
         CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
@@ -29,7 +29,7 @@ Partial Module AccessorSynchronizer
     ''' </summary>
     Public Function ProcessPhone(ByVal e As Object, ByVal o As RecordSource) As String
 
-        Dim TargetType As RecordType = GetRecordType(o)
+        Dim TargetType As RecordType = ToRecordType(o)
 
         ' Compares the last six characters and, on a match, keeps the first Len-5 characters and
         ' trims them. A string shorter than six makes Mid start below 1 and throw; the empty Catch
@@ -99,7 +99,7 @@ Partial Module AccessorSynchronizer
 
             Select Case e
 
-                Case RecordSource.Contacts
+                Case RecordSource.Contact
                     Stage = 1
                     ' Takes the lowest number from 1 to 999 whose checked name is not in
                     ' ExistingTables, compared case-sensitively. Exit Select leaves the For and
@@ -129,7 +129,7 @@ Partial Module AccessorSynchronizer
                         Next
                     Loop
 
-                Case RecordSource.Companies
+                Case RecordSource.Company
                     Stage = 1
                     Do While TableExists
                         For TableNumber As Integer = 1 To 999
@@ -151,7 +151,7 @@ Partial Module AccessorSynchronizer
                         Next
                     Loop
 
-                Case RecordSource.Groups
+                Case RecordSource.Group
                     Stage = 1
                     Do While TableExists
                         For TableNumber As Integer = 1 To 999
@@ -173,7 +173,7 @@ Partial Module AccessorSynchronizer
                         Next
                     Loop
 
-                Case RecordSource.Opportunities
+                Case RecordSource.Opportunity
                     Stage = 1
                     Do While TableExists
                         For TableNumber As Integer = 1 To 999
@@ -216,7 +216,7 @@ Partial Module AccessorSynchronizer
             r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15140), TableType))
             r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15172), TableName))
             r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15196), TableRecordIDName))
-            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15224), CurrentFramework.CurrentUser.UserLogin))
+            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15224), CurrentFramework.CurrentUser.UserName))
             r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15254), DateTime.Now))
             r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15280), CObj(1)))
             r.ExecuteNonQuery()

@@ -80,14 +80,14 @@ Partial Module AccessorSynchronizer
 
             source = GetString(19110) & CStr(o)
             If LCase(o) = GetString(19196) Then
-                AssignUserToEntity(e, CStr(s))
+                AssignUserToEntity(e, FindUser(GetUserManager(CurrentFramework), CStr(s)))
                 Exit Sub
             End If
 
             Dim conn As SqlClient.SqlConnection
             If LCase(o) = GetString(19228) Then
 
-                conn = New SqlClient.SqlConnection(ConnectionString)
+                conn = New SqlClient.SqlConnection(GetConnectionString())
                 conn.Open()
 
                 conn.ChangeDatabase(GetDatabaseName(CurrentFramework))
@@ -118,7 +118,7 @@ Partial Module AccessorSynchronizer
 
             ElseIf LCase(o) = GetString(19766) Then
 
-                conn = New SqlClient.SqlConnection(ConnectionString)
+                conn = New SqlClient.SqlConnection(GetConnectionString())
                 conn.Open()
 
                 conn.ChangeDatabase(GetDatabaseName(CurrentFramework))
@@ -519,6 +519,9 @@ Partial Module AccessorSynchronizer
                             afd = CType(GetBuaField(o, fieldname, True, True), Act.Framework.Contacts.ContactFieldDescriptor)
                         End If
                         UpdateRecordField(e, afd, s, addText)
+
+                    Case Else
+                        UpdateRecordField(e, fd, s, addText)
 
                 End Select
 

@@ -33,71 +33,71 @@ Partial Module AccessorSynchronizer
                     sFieldType = "FieldValue - Empty"
                     ' A type code not listed below writes nothing, yet the method still returns as
                     ' if the field were cleared.
-                    Select Case fieldDescriptor.GetFieldByName
+                    Select Case fieldDescriptor.FieldType
 
                         Case CType(13, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, "''")
-                            fieldDescriptor.FieldValue(targetRecord, "")
-                            fieldDescriptor.FieldValue(targetRecord, Nothing)
+                            fieldDescriptor.SetValue(targetRecord, "''")
+                            fieldDescriptor.SetValue(targetRecord, "")
+                            fieldDescriptor.SetValue(targetRecord, Nothing)
                         Case CType(15, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, Nothing)
+                            fieldDescriptor.SetValue(targetRecord, Nothing)
                         Case CType(1, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, "")
+                            fieldDescriptor.SetValue(targetRecord, "")
                         Case CType(8, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, Nothing)
+                            fieldDescriptor.SetValue(targetRecord, Nothing)
                         Case CType(10, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, "''")
-                            fieldDescriptor.FieldValue(targetRecord, "")
-                            fieldDescriptor.FieldValue(targetRecord, Nothing)
+                            fieldDescriptor.SetValue(targetRecord, "''")
+                            fieldDescriptor.SetValue(targetRecord, "")
+                            fieldDescriptor.SetValue(targetRecord, Nothing)
                         Case CType(12, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, "''")
-                            fieldDescriptor.FieldValue(targetRecord, "")
-                            fieldDescriptor.FieldValue(targetRecord, Nothing)
+                            fieldDescriptor.SetValue(targetRecord, "''")
+                            fieldDescriptor.SetValue(targetRecord, "")
+                            fieldDescriptor.SetValue(targetRecord, Nothing)
                         Case CType(9, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, Nothing)
+                            fieldDescriptor.SetValue(targetRecord, Nothing)
                         Case CType(16, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, "")
+                            fieldDescriptor.SetValue(targetRecord, "")
                         Case CType(2, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, "")
+                            fieldDescriptor.SetValue(targetRecord, "")
                         Case CType(3, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, "")
+                            fieldDescriptor.SetValue(targetRecord, "")
                         Case CType(5, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, "")
+                            fieldDescriptor.SetValue(targetRecord, "")
                         Case CType(7, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, Nothing)
+                            fieldDescriptor.SetValue(targetRecord, Nothing)
                         Case CType(17, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, "")
+                            fieldDescriptor.SetValue(targetRecord, "")
                         Case CType(14, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, Nothing)
+                            fieldDescriptor.SetValue(targetRecord, Nothing)
                         Case CType(11, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, "''")
-                            fieldDescriptor.FieldValue(targetRecord, "")
-                            fieldDescriptor.FieldValue(targetRecord, Nothing)
+                            fieldDescriptor.SetValue(targetRecord, "''")
+                            fieldDescriptor.SetValue(targetRecord, "")
+                            fieldDescriptor.SetValue(targetRecord, Nothing)
                         Case CType(4, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, "")
+                            fieldDescriptor.SetValue(targetRecord, "")
                         Case CType(6, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
-                            fieldDescriptor.FieldValue(targetRecord, "")
+                            fieldDescriptor.SetValue(targetRecord, "")
                         Case CType(0, Database.FieldDataType)
                             sFieldType = "FieldValue - Clear"
                             ' This type is cleared with False rather than an empty value.
-                            fieldDescriptor.FieldValue(targetRecord, False)
+                            fieldDescriptor.SetValue(targetRecord, False)
                     End Select
                     sFieldType = "Field"
                     ' Empty values return here, so they never reach PrepareFieldValue or the retry
@@ -108,12 +108,12 @@ Partial Module AccessorSynchronizer
             Try
                 ' If preparation fails, the value is still written unprepared. This message box
                 ' appears whatever throwOnError and CompatibilityMode are set to.
-                FieldValueTmp = PrepareFieldValue(fieldDescriptor, FieldValueTmp)
+                FieldValueTmp = ConvertToFieldType(fieldDescriptor, FieldValueTmp)
             Catch ex As Exception
                 Try
                     ' If the field name itself cannot be read, the inner handler falls back to a
                     ' message without it.
-                    MsgBox("Cannot retrieve Field current Value [" & fieldDescriptor.FieldShortName.ToString() & "]" & vbCrLf & ex.Message, MsgBoxStyle.OkOnly)
+                    MsgBox("Cannot retrieve Field current Value [" & fieldDescriptor.Name.ToString() & "]" & vbCrLf & ex.Message, MsgBoxStyle.OkOnly)
                 Catch ex2 As Exception
                     MsgBox("Cannot retrieve Field current Value : " & ex2.Message, MsgBoxStyle.OkOnly)
                 End Try
@@ -122,14 +122,14 @@ Partial Module AccessorSynchronizer
             Try
                 ' The nullable path is taken only when both descriptor strings match. Every other
                 ' field is written directly.
-                If Not (CStr(fieldDescriptor.GetFieldNullable).Contains("True") And CStr(fieldDescriptor.GetFieldDataType).Contains("Boolean")) Then
-                    fieldDescriptor.FieldValue(targetRecord, FieldValueTmp)
+                If Not (CStr(fieldDescriptor.TableName).Contains("True") And CStr(fieldDescriptor.ColumnName).Contains("Boolean")) Then
+                    fieldDescriptor.SetValue(targetRecord, FieldValueTmp)
                 Else
                     Try
                         ' HasFullNullSupport is module state. Once one nullable write fails, it
                         ' stays True, and every later call writes directly.
                         If HasFullNullSupport Then
-                            fieldDescriptor.FieldValue(targetRecord, FieldValueTmp)
+                            fieldDescriptor.SetValue(targetRecord, FieldValueTmp)
                         Else
                             ' A type name not listed here writes nothing and raises no error.
                             Select Case fieldDescriptor.GetFieldNullable.Name
@@ -154,7 +154,7 @@ Partial Module AccessorSynchronizer
                         End If
                     Catch exNull As Exception
                         HasFullNullSupport = True
-                        fieldDescriptor.FieldValue(targetRecord, FieldValueTmp)
+                        fieldDescriptor.SetValue(targetRecord, FieldValueTmp)
                     End Try
                 End If
             Catch exSet As Exception
@@ -164,9 +164,9 @@ Partial Module AccessorSynchronizer
                     ' MaxLength 4 is written as "abcd".
                     If Not exSet.Message.Contains("Shadow field") Then
                         Try
-                            Dim fieldEntry As New ContactFieldEntry(fieldDescriptor.FieldShortName.ToString(), targetRecord.GetType().Name.ToLower())
-                            If IsFieldEntryCached(fieldEntry) Then fieldEntry = GetCachedFieldEntry(fieldEntry)
-                            fieldDescriptor.FieldValue(targetRecord, Mid(CStr(FieldValueTmp), 1, fieldEntry.MaxLength))
+                            Dim fieldEntry As New ContactFieldEntry(fieldDescriptor.Name.ToString(), targetRecord.GetType().Name.ToLower())
+                            If IsFieldEntryCached(fieldEntry) Then fieldEntry = FindMatchingItem(fieldEntry)
+                            fieldDescriptor.SetValue(targetRecord, Mid(CStr(FieldValueTmp), 1, fieldEntry.MaxLength))
                         Catch exTrunc As Exception
                             Dim handled As Boolean = False
                             ' The conversion is picked by matching text in the first error's
@@ -175,19 +175,19 @@ Partial Module AccessorSynchronizer
                             ' "2.5" is written as 2.
                             If exSet.Message.Contains("Integer") Then
                                 Try
-                                    fieldDescriptor.FieldValue(targetRecord, CInt(Val(FieldValueTmp)))
+                                    fieldDescriptor.SetValue(targetRecord, CInt(Val(FieldValueTmp)))
                                     handled = True
                                 Catch exConv As Exception
                                 End Try
                             ElseIf exSet.Message.Contains("Decimal number") Then
                                 Try
-                                    fieldDescriptor.FieldValue(targetRecord, CDec(Val(FieldValueTmp)))
+                                    fieldDescriptor.SetValue(targetRecord, CDec(Val(FieldValueTmp)))
                                     handled = True
                                 Catch exConv As Exception
                                 End Try
                             ElseIf exSet.Message.Contains("Long") Then
                                 Try
-                                    fieldDescriptor.FieldValue(targetRecord, ToLongValue(Val(FieldValueTmp)))
+                                    fieldDescriptor.SetValue(targetRecord, ToLongValue(Val(FieldValueTmp)))
                                     handled = True
                                 Catch exConv As Exception
                                 End Try
@@ -196,7 +196,7 @@ Partial Module AccessorSynchronizer
                                 ' A value that could not be converted is only reported, never
                                 ' rethrown, even when throwOnError is set.
                                 If Not handled And CompatibilityMode Then
-                                    MsgBox("Cannot convert value for field [" & fieldDescriptor.FieldShortName.ToString() & "] value [" & FieldValueTmp & "] -" & vbCrLf & exSet.Message, MsgBoxStyle.OkOnly)
+                                    MsgBox("Cannot convert value for field [" & fieldDescriptor.Name.ToString() & "] value [" & FieldValueTmp & "] -" & vbCrLf & exSet.Message, MsgBoxStyle.OkOnly)
                                 End If
                             Catch exMsg As Exception
                             End Try
@@ -216,10 +216,10 @@ Partial Module AccessorSynchronizer
                                 Case "opportunity"
                                     source = RecordSource.Opportunity
                             End Select
-                            SynchronizeField(fieldDescriptor.FieldShortName.ToString(), source, False)
+                            SynchronizeField(fieldDescriptor.Name.ToString(), source, False)
                             ' The write is retried once after re-registering the field. A second
                             ' failure goes to the report handler below.
-                            fieldDescriptor.FieldValue(targetRecord, FieldValueTmp)
+                            fieldDescriptor.SetValue(targetRecord, FieldValueTmp)
                         Catch exShadow As Exception
                             Throw exShadow
                         End Try
@@ -232,7 +232,7 @@ Partial Module AccessorSynchronizer
                     Try
                         If Not throwOnError Then
                             If CompatibilityMode Then
-                                MsgBox("Error setting value for field [" & fieldDescriptor.FieldShortName.ToString() & "]" & vbCrLf & exReport.Message, MsgBoxStyle.OkOnly)
+                                MsgBox("Error setting value for field [" & fieldDescriptor.Name.ToString() & "]" & vbCrLf & exReport.Message, MsgBoxStyle.OkOnly)
                             End If
                         Else
                             Throw exReport

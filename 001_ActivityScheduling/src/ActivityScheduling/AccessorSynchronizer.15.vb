@@ -6,7 +6,7 @@ Namespace ActivityScheduling
 
     Partial Module AccessorSynchronizer
 
-        Public Function ReadDynamicField(ByVal record As Object, _
+        Public Function GetFieldValue(ByVal record As Object, _
                                          ByVal fieldName As Object, _
                                          Optional ByVal silent As Boolean = False, _
                                          Optional ByVal skipBasicCheck As Boolean = False, _

@@ -139,7 +139,7 @@ Namespace ActivityScheduling
             Dim dataType As Object
 
             ' This is a late-bound member access on Object, so a missing member fails at run time.
-            dataType = field.Aa1scCJBNJaM
+            dataType = field.ACTFieldType
 
             Select Case dataType
                 Case CType(13, FieldDataType)

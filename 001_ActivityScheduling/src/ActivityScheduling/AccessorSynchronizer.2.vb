@@ -34,14 +34,14 @@ Partial Module AccessorSynchronizer
                 colr = Color.Black
             End If
 
-            Dim currentUser As Act.Framework.Users.User = currentDatabase.CurrentUser
+            Dim currentUser As Act.Framework.Users.User = CurrentFramework.CurrentUser
 
             If scheduledForUser <> "" Then
                 ' The first user whose trimmed display text matches wins. If none matches, the
                 ' activity stays with the current database user.
-                For i As Integer = 0 To currentDatabase.Users.GetUsers().Length - 1
-                    If Trim(currentDatabase.Users.GetUsers()(i).ToString) = Trim(scheduledForUser) Then
-                        currentUser = currentDatabase.Users.GetUsers()(i)
+                For i As Integer = 0 To CurrentFramework.Users.GetUsers().Length - 1
+                    If Trim(CurrentFramework.Users.GetUsers()(i).ToString) = Trim(scheduledForUser) Then
+                        currentUser = CurrentFramework.Users.GetUsers()(i)
                         Exit For
                     End If
                 Next
@@ -50,7 +50,7 @@ Partial Module AccessorSynchronizer
             Dim newActivity As Act.Framework.Activities.ActivityTemplate
             ' Every contact in contacts is added as a regarding contact. If contacts is Nothing,
             ' the loop throws and the outer handler returns False.
-            newActivity = currentDatabase.Activities.Add(subject, startdate, enddate, currentUser.ID)
+            newActivity = CurrentFramework.Activities.Add(subject, startdate, enddate, currentUser.ID)
 
             For Each contact As Act.Framework.Contacts.Contact In contacts
                 Call newActivity.RegardingIDs.Add(contact)
@@ -61,7 +61,7 @@ Partial Module AccessorSynchronizer
             newActivity.Subject = subject
             newActivity.EnableNotifications = enableNotification
             newActivity.PositiveFeedback = positivefeedback
-            newActivity.Priority = currentDatabase.Activities.GetPriority(priority)
+            newActivity.Priority = CurrentFramework.Activities.GetPriority(priority)
             newActivity.Location = location
             If createseries Then
                 newActivity.OccursRepeatedly = True
@@ -91,7 +91,7 @@ Partial Module AccessorSynchronizer
                 ' The file must exist on disk before the attachment is created, because the
                 ' attachment refers to this path.
                 System.IO.File.WriteAllBytes(retrievalString, SupplementalFilenameRetrievalData)
-                Dim attachment As Act.Framework.SupplementalFiles.Attachment = currentDatabase.SupplementalFileManager.NewAttachment(Act.Framework.SupplementalFiles.AttachmentMate.File, retrievalString, SupplementalFilename, False)
+                Dim attachment As Act.Framework.SupplementalFiles.Attachment = CurrentFramework.SupplementalFileManager.NewAttachment(Act.Framework.SupplementalFiles.AttachmentMate.File, retrievalString, SupplementalFilename, False)
                 newActivity.Attachment = attachment
             End If
 
@@ -142,19 +142,19 @@ Partial Module AccessorSynchronizer
 
         Try
 
-            Dim currentUser As Act.Framework.Users.User = currentDatabase.CurrentUser
+            Dim currentUser As Act.Framework.Users.User = CurrentFramework.CurrentUser
 
             If scheduledForUser <> "" Then
-                For i As Integer = 0 To currentDatabase.Users.GetUsers().Length - 1
-                    If Trim(currentDatabase.Users.GetUsers()(i).ToString) = Trim(scheduledForUser) Then
-                        currentUser = currentDatabase.Users.GetUsers()(i)
+                For i As Integer = 0 To CurrentFramework.Users.GetUsers().Length - 1
+                    If Trim(CurrentFramework.Users.GetUsers()(i).ToString) = Trim(scheduledForUser) Then
+                        currentUser = CurrentFramework.Users.GetUsers()(i)
                         Exit For
                     End If
                 Next
             End If
 
             Dim newActivity As Act.Framework.Activities.ActivityTemplate
-            newActivity = currentDatabase.Activities.Add(subject, startdate, enddate, currentUser.ID)
+            newActivity = CurrentFramework.Activities.Add(subject, startdate, enddate, currentUser.ID)
 
             ' Unlike CreateActivity, Nothing contacts are skipped here rather than failing.
             If Not contacts Is Nothing Then
@@ -167,7 +167,7 @@ Partial Module AccessorSynchronizer
             ' record, not the scheduled user's. Failure is ignored.
             If newActivity.RegardingIDs.Count = 0 Then
                 Try
-                    newActivity.RegardingIDs.Add(currentDatabase.Contacts.GetContactsByID(Nothing, New Guid() {currentDatabase.CurrentUser.ContactID})(0))
+                    newActivity.RegardingIDs.Add(CurrentFramework.Contacts.GetContactsByID(Nothing, New Guid() {CurrentFramework.CurrentUser.ContactID})(0))
                 Catch ex As Exception
                 End Try
             End If
@@ -179,7 +179,7 @@ Partial Module AccessorSynchronizer
             newActivity.Subject = subject
             newActivity.EnableNotifications = enableNotification
             newActivity.PositiveFeedback = positivefeedback
-            newActivity.Priority = currentDatabase.Activities.GetPriority(priority)
+            newActivity.Priority = CurrentFramework.Activities.GetPriority(priority)
             newActivity.Location = location
             If createseries Then
                 newActivity.OccursRepeatedly = True

@@ -24,7 +24,7 @@ Partial Module AccessorSynchronizer
 
         ' This is created outside the Try, so a failure here reaches the caller instead of the
         ' message box.
-        Dim template As Act.Framework.Activities.ActivityTemplate = ActFramework.Activities.CreateActivityTemplate()
+        Dim template As Act.Framework.Activities.ActivityTemplate = CurrentFramework.Activities.CreateActivityTemplate()
 
         Try
 
@@ -34,7 +34,7 @@ Partial Module AccessorSynchronizer
             If Len(attachmentPath) > 0 Then
                 'A file on disk is attached directly, anything else is treated as a mail item
                 If File.Exists(attachmentPath) Then
-                    attachment = ActFramework.SupplementalFileManager.CreateAttachment(Act.Framework.SupplementalFiles.AttachmentMate.Activity, attachmentPath, Path.GetFileName(attachmentPath), False)
+                    attachment = CurrentFramework.SupplementalFileManager.CreateAttachment(Act.Framework.SupplementalFiles.AttachmentMate.Activity, attachmentPath, Path.GetFileName(attachmentPath), False)
                 Else
                     Dim outlookItem As Object = Nothing
                     'get the file path where the item will be persisted
@@ -50,7 +50,7 @@ Partial Module AccessorSynchronizer
                     outlookItem.Format = 4
                     outlookItem.Save()
 
-                    attachment = ActFramework.SupplementalFileManager.CreateAttachment(Act.Framework.SupplementalFiles.AttachmentMate.Activity, attachmentFile, Path.GetFileName(attachmentFile), False)
+                    attachment = CurrentFramework.SupplementalFileManager.CreateAttachment(Act.Framework.SupplementalFiles.AttachmentMate.Activity, attachmentFile, Path.GetFileName(attachmentFile), False)
                 End If
 
                 ' A failed attachment leaves the activity without one rather than stopping
@@ -68,7 +68,7 @@ Partial Module AccessorSynchronizer
 
             ' A missing activity type falls back to Meeting.
             If template.ActivityType Is Nothing Then
-                template.ActivityType = ActFramework.Activities.GetActivityType(Act.Framework.Activities.StandardActivityType.Meeting)
+                template.ActivityType = CurrentFramework.Activities.GetActivityType(Act.Framework.Activities.StandardActivityType.Meeting)
             End If
             template.Recurring = recurring
 
@@ -88,7 +88,7 @@ Partial Module AccessorSynchronizer
                 ' Errors are swallowed here. An empty result sends the name through the list
                 ' parsing below.
                 Try
-                    userNameTemp = ActFramework.Users.GetUser(userName).Name
+                    userNameTemp = CurrentFramework.Users.GetUser(userName).Name
                 Catch ex As Exception
 
                 End Try
@@ -112,15 +112,15 @@ Partial Module AccessorSynchronizer
                     ' Each lookup falls back to the next. The last fallback is the logged-in user,
                     ' so a name that matches nothing still yields an owner.
                     Try
-                        userNameTemp = ActFramework.Users.GetUser(userNameTemp).Name
+                        userNameTemp = CurrentFramework.Users.GetUser(userNameTemp).Name
                     Catch ex1 As Exception
                         Try
                             userNameTemp = GetUserByName(userNameTemp).Name
                         Catch ex2 As Exception
                             Try
-                                userNameTemp = ActFramework.Users.GetUser(userName).Name
+                                userNameTemp = CurrentFramework.Users.GetUser(userName).Name
                             Catch ex3 As Exception
-                                userNameTemp = ActFramework.CurrentUser.Name
+                                userNameTemp = CurrentFramework.CurrentUser.Name
                             End Try
                         End Try
                     End Try
@@ -133,12 +133,12 @@ Partial Module AccessorSynchronizer
                     Dim contactIDs As List(Of Guid)
                     For intCount As Integer = 1 To strNameArray.Length - 1
                         Dim bFound As Boolean = False
-                        For i As Integer = 0 To ActFramework.Users.GetUsers().Length - 1
-                            Dim contact As Act.Framework.Contacts.Contact = ActFramework.Contacts.GetContactsByID(Nothing, New Guid() {ActFramework.Users.GetUsers()(i).ContactID})(0)
+                        For i As Integer = 0 To CurrentFramework.Users.GetUsers().Length - 1
+                            Dim contact As Act.Framework.Contacts.Contact = CurrentFramework.Contacts.GetContactsByID(Nothing, New Guid() {CurrentFramework.Users.GetUsers()(i).ContactID})(0)
                             ' Matching is trimmed and case-insensitive against contact name, user
                             ' ID text or contact full name. The first user that matches wins.
-                            If UCase(Trim(ActFramework.Users.GetUsers()(i).ContactName)) = UCase(Trim(strNameArray(intCount))) _
-                            Or UCase(Trim(ActFramework.Users.GetUsers()(i).ID.ToString())) = UCase(Trim(strNameArray(intCount))) _
+                            If UCase(Trim(CurrentFramework.Users.GetUsers()(i).ContactName)) = UCase(Trim(strNameArray(intCount))) _
+                            Or UCase(Trim(CurrentFramework.Users.GetUsers()(i).ID.ToString())) = UCase(Trim(strNameArray(intCount))) _
                             Or UCase(Trim(contact.FullName)) = UCase(Trim(strNameArray(intCount))) Then
                                 extraContacts.Add(contact)
                                 bFound = True
@@ -151,7 +151,7 @@ Partial Module AccessorSynchronizer
                             Dim foundContact As Act.Framework.Contacts.Contact = FindContact("fullname", Trim(strNameArray(intCount)), Act.Framework.Lookups.OperatorEnum.EqualTo)
                             If foundContact Is Nothing Then
                                 Try
-                                    foundContact = ActFramework.Contacts.GetContactsByID(Nothing, New Guid() {New Guid(strNameArray(intCount))})(0)
+                                    foundContact = CurrentFramework.Contacts.GetContactsByID(Nothing, New Guid() {New Guid(strNameArray(intCount))})(0)
                                 Catch ex4 As Exception
                                     foundContact = Nothing
                                 End Try
@@ -170,7 +170,7 @@ Partial Module AccessorSynchronizer
                     For i As Integer = 0 To extraContacts.Count - 1
                         contactIDs.Add(extraContacts(i).ID)
                     Next
-                    contacts = ActFramework.Contacts.GetContactsByID(Nothing, contactIDs.ToArray())
+                    contacts = CurrentFramework.Contacts.GetContactsByID(Nothing, contactIDs.ToArray())
                 End If
             Else
                 userNameTemp = currentUser.Name
@@ -182,13 +182,13 @@ Partial Module AccessorSynchronizer
                 Next
             End If
 
-            Dim activityPriority As Act.Framework.Activities.ActivityPriority = ActFramework.Activities.GetActivityPriority(priority)
+            Dim activityPriority As Act.Framework.Activities.ActivityPriority = CurrentFramework.Activities.GetActivityPriority(priority)
             Dim owningUserID As Guid = Nothing
 
             ' The user list is loaded once and reused on later calls, so users added afterwards
             ' are not seen until the module is reloaded.
             If _cachedDelegates Is Nothing Then
-                _cachedDelegates = ActFramework.Users.GetUsers()
+                _cachedDelegates = CurrentFramework.Users.GetUsers()
             End If
 
             ' ownerName picks the owning user and userNameTemp picks the assignee. The first match
@@ -197,7 +197,7 @@ Partial Module AccessorSynchronizer
                 For i As Integer = 0 To DirectCast(_cachedDelegates, Array).Length - 1
                     If UCase(Trim(DirectCast(_cachedDelegates, Object())(i).Name)) = UCase(Trim(ownerName)) _
                     Or UCase(Trim(DirectCast(_cachedDelegates, Object())(i).ContactName)) = UCase(Trim(ownerName)) Then
-                        delegateCurrentUser = ActFramework.CalendarDelegates.GetCalendarDelegateGrantor(DirectCast(_cachedDelegates, Object())(i).ID)
+                        delegateCurrentUser = CurrentFramework.CalendarDelegates.GetCalendarDelegateGrantor(DirectCast(_cachedDelegates, Object())(i).ID)
                         owningUserID = DirectCast(_cachedDelegates, Object())(i).ID
                         Exit For
                     End If
@@ -206,7 +206,7 @@ Partial Module AccessorSynchronizer
                 For i As Integer = 0 To DirectCast(_cachedDelegates, Array).Length - 1
                     If UCase(Trim(DirectCast(_cachedDelegates, Object())(i).Name)) = UCase(Trim(userNameTemp)) _
                     Or UCase(Trim(DirectCast(_cachedDelegates, Object())(i).ContactName)) = UCase(Trim(userNameTemp)) Then
-                        delegateAssignedUser = ActFramework.CalendarDelegates.GetCalendarDelegateGrantor(DirectCast(_cachedDelegates, Object())(i).ID)
+                        delegateAssignedUser = CurrentFramework.CalendarDelegates.GetCalendarDelegateGrantor(DirectCast(_cachedDelegates, Object())(i).ID)
                         Exit For
                     End If
                 Next
@@ -214,7 +214,7 @@ Partial Module AccessorSynchronizer
                 ' With an explicit assignedUser, ownerName is ignored and delegateCurrentUser
                 ' stays Nothing, so SetCurrentUser is skipped.
                 owningUserID = assignedUser.ID
-                delegateAssignedUser = ActFramework.CalendarDelegates.GetCalendarDelegateGrantor(assignedUser.ID)
+                delegateAssignedUser = CurrentFramework.CalendarDelegates.GetCalendarDelegateGrantor(assignedUser.ID)
             End If
 
             If delegateAssignedUser IsNot Nothing Then
@@ -262,9 +262,9 @@ Partial Module AccessorSynchronizer
             ' contact is used, or else the logged-in user's contact.
             If template.Contacts.Count = 0 Then
                 If delegateAssignedUser IsNot Nothing Then
-                    template.Contacts.Add(ActFramework.Contacts.GetContactsByID(Nothing, New Guid() {delegateAssignedUser.ContactID})(0))
+                    template.Contacts.Add(CurrentFramework.Contacts.GetContactsByID(Nothing, New Guid() {delegateAssignedUser.ContactID})(0))
                 Else
-                    template.Contacts.Add(ActFramework.Contacts.GetContactsByID(Nothing, New Guid() {ActFramework.CurrentUser.ContactID})(0))
+                    template.Contacts.Add(CurrentFramework.Contacts.GetContactsByID(Nothing, New Guid() {CurrentFramework.CurrentUser.ContactID})(0))
                 End If
             End If
 

@@ -58,15 +58,15 @@ Partial Module AccessorSynchronizer
                 ' Failures looking the column up by table and short name are swallowed so the
                 ' descriptor-based lookup below still gets a chance.
                 Try
-                    fn = GetShortName(FieldName(i), "CMP", False, False, False)
+                    fn = GetColumnName(FieldName(i), "CMP", False, False, False)
                     BPfn = GetTableName(FieldName(i), "CMP", False, False, False)
                     critStr = "fieldname:" & BPfn & ";this:" & fn & FieldName(i) & " "
-                    cr = Client.Lookups.GetCriteriaColumn(BPfn, fn, True)
+                    cr = CurrentFramework.Lookups.GetCriteriaColumn(BPfn, fn, True)
                 Catch ex As Exception
                     'ignore
                 End Try
                 If cr Is Nothing Then
-                    cr = Client.Lookups.GetCriteriaColumn(CType(GetFieldDescriptor(FieldName(i), "CMP", False, True), CompanyFieldDescriptor))
+                    cr = CurrentFramework.Lookups.GetCriteriaColumn(CType(GetFieldDescriptor(FieldName(i), "CMP", False, True), CompanyFieldDescriptor))
                 End If
                 critStr = "value:" & i & " "
                 Dim os As Object
@@ -97,7 +97,7 @@ Partial Module AccessorSynchronizer
             Next
 
             critStr = "lookupq"
-            acc = Client.Lookups.LookupCompaniesReplace(CrArray)
+            acc = CurrentFramework.Lookups.LookupCompaniesReplace(CrArray)
             critStr = "lookupdone"
             If Sorting IsNot Nothing Then
                 rVal = acc.GetCompanies(Sorting)
@@ -149,9 +149,9 @@ Partial Module AccessorSynchronizer
 
             ' The column is looked for first in "lu.audit.date" and then through the contact field
             ' descriptor.
-            myCR = Client.Lookups.GetCriteriaColumn("lu.audit.date", FieldName, False)
+            myCR = CurrentFramework.Lookups.GetCriteriaColumn("lu.audit.date", FieldName, False)
             If myCR Is Nothing Then
-                myCR = Client.Lookups.GetCriteriaColumn(GetFieldDescriptor(FieldName, "COM", False, False))
+                myCR = CurrentFramework.Lookups.GetCriteriaColumn(GetFieldDescriptor(FieldName, "COM", False, False))
             End If
 
             ' Operators 100 and 101 ignore Value and always send ValueEnum 100.
@@ -181,7 +181,7 @@ Partial Module AccessorSynchronizer
              SearchRegard, _
              vstring)}
 
-            FindContactsByField = Client.Lookups.LookupContactsReplace(CrArray, True, True).GetContacts(Nothing)
+            FindContactsByField = CurrentFramework.Lookups.LookupContactsReplace(CrArray, True, True).GetContacts(Nothing)
 
         Catch ex As Exception
             FindContactsByField = Nothing
@@ -226,7 +226,7 @@ Partial Module AccessorSynchronizer
                     'ignore
                 End Try
                 If tryID Then
-                    rVal = Client.Contacts.GetContactsByID(Nothing, New Guid() {myID})
+                    rVal = CurrentFramework.Contacts.GetContactsByID(Nothing, New Guid() {myID})
                 End If
             Else
                 critStr = "start"
@@ -248,14 +248,14 @@ Partial Module AccessorSynchronizer
                         Dim dBP As Act.Framework.Contacts.ContactFieldDescriptor = Nothing
                         dBP = CType(GetFieldDescriptor(FieldName(i).ToString, "COM", False, True), ContactFieldDescriptor)
                         If dBP IsNot Nothing Then
-                            cr = Client.Lookups.GetCriteriaColumn(dBP)
+                            cr = CurrentFramework.Lookups.GetCriteriaColumn(dBP)
                         End If
                         Dim fn As String, BPfn As String
                         If cr Is Nothing Then
-                            fn = GetShortName(FieldName(i), "COM", True, False, False).ToString
+                            fn = GetColumnName(FieldName(i), "COM", True, False, False).ToString
                             BPfn = GetTableName(FieldName(i), "COM", True, False, False).ToString
                             critStr = "fieldname:" & BPfn & ";this:" & fn
-                            cr = Client.Lookups.GetCriteriaColumn(BPfn, fn, True)
+                            cr = CurrentFramework.Lookups.GetCriteriaColumn(BPfn, fn, True)
                         End If
                         critStr = "value:" & i & " "
 
@@ -313,7 +313,7 @@ Partial Module AccessorSynchronizer
 
                         ' Keyword columns match on column name or display name, ignoring case. The
                         ' first match wins.
-                        Dim allCols() As Act.Framework.Lookups.CriteriaColumn = AllkeywordLookupFields()
+                        Dim allCols() As Act.Framework.Lookups.CriteriaColumn = GetCriteriaColumns()
                         For ix As Integer = 0 To allCols.Length - 1
                             If LCase(CStr(allCols(ix).Column.Name)) = LCase(CStr(FieldName(i))) Or _
                                 LCase(CStr(allCols(ix).FieldDescriptor.DisplayName)) = LCase(CStr(FieldName(i))) Then
@@ -344,7 +344,7 @@ Partial Module AccessorSynchronizer
                     'ignore
                 End Try
                 critStr = "lookupq"
-                acc = Client.Lookups.LookupContactsReplace(CrArray, True, True)
+                acc = CurrentFramework.Lookups.LookupContactsReplace(CrArray, True, True)
                 critStr = "lookupdone"
 
                 If Sorting IsNot Nothing Then

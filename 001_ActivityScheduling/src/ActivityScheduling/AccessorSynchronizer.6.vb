@@ -41,6 +41,7 @@ Partial Module AccessorSynchronizer
                 Dim strsearch As Object
                 'If I give the index of the row to get the criteria for, loop through a do one
                 strok = "Get Value " & CStr(DirectCast(pdesc, Object())(i))
+                searchcrit = Nothing
                 'Check if a value is found for type, common ones are first
                 If Trim(CStr(DirectCast(pdesc, Object())(i))) = "" Then
                     ' One blank description cancels the whole lookup, not just that row, so
@@ -54,7 +55,7 @@ Partial Module AccessorSynchronizer
                     Dim cdFound As Contacts.ContactFieldDescriptor
                     cdFound = CType(ParseForTokens(CStr(DirectCast(pdesc, Object())(i)), "", False, True), Contacts.ContactFieldDescriptor)
                     If Not cdFound Is Nothing Then
-                        searchcrit = ActSystem.CurrentAct.CreateCriteriaColumn(cdFound)
+                        searchcrit = CurrentFramework.Lookups.GetCriteriaColumn(cdFound)
                     End If
                     If searchcrit Is Nothing Then
                         Dim entityname, descname As String
@@ -65,7 +66,7 @@ Partial Module AccessorSynchronizer
                         strok = "{fld:" & descname & "," & entityname
                         ' strok records the field being built so a failure here is named in the
                         ' error message.
-                        searchcrit = ActSystem.CurrentAct.CreateCriteriaColumn(descname, entityname, True)
+                        searchcrit = CurrentFramework.Lookups.GetCriteriaColumn(descname, entityname, True)
                     End If
                     strok = "Criteria " & i.ToString & "}"
 
@@ -148,7 +149,7 @@ Partial Module AccessorSynchronizer
                     End If
                 Else
                     ' A row matches on either the column text or its display name. If nothing
-                    ' matches, searchcrit keeps whatever an earlier row set.
+                    ' matches, searchcrit stays Nothing.
                     Dim usercods() As Framework.Lookups.CriteriaColumn = GetCriteriaColumns()
                     For p As Integer = 0 To usercods.Length - 1
                         If GetValueAsString(Trim(usercods(p).ToString)) = GetValueAsString(DirectCast(pdesc, Object())(i)) _
@@ -211,10 +212,10 @@ Partial Module AccessorSynchronizer
         Dim tblcolheads1 As Framework.MetaData.Entity
         Dim myentityinfo As List(Of Framework.Lookups.CriteriaColumn)
 
-        tblcolheads1 = CType(ActSystem.MetaData.Entities("Contact"), Framework.MetaData.Entity)
+        tblcolheads1 = CType(EntityConfigurations.GetByNameSingular("Contact"), Framework.MetaData.Entity)
         'Load the info held in the selected table columns to the array
 
-        usercods = CType(ActSystem.CurrentAct.GetCriteriaColumns(tblcolheads1), Framework.Lookups.CriteriaColumn())
+        usercods = CType(GetEntityFieldDescriptors(CurrentFramework, tblcolheads1), Framework.Lookups.CriteriaColumn())
 
         myentityinfo = New List(Of Framework.Lookups.CriteriaColumn)
 
@@ -267,7 +268,7 @@ Partial Module AccessorSynchronizer
             ' passed to CreateCriteriaColumn in reverse order.
             strfieldnamedisp = ParseFirstToken(DirectCast(pdesc, Object())(i), "", False, False, False)
             strgroup = ParseSecondToken(DirectCast(pdesc, Object())(i), "", False, False, False)
-            searchcrit = ActSystem.CurrentAct.CreateCriteriaColumn(strgroup, strfieldnamedisp, True)
+            searchcrit = CurrentFramework.Lookups.GetCriteriaColumn(strgroup, strfieldnamedisp, True)
 
             'Check if a value is found for type, common ones are first
             If Not CStr(DirectCast(psearch, Object())(i)) = "" Then
@@ -324,12 +325,12 @@ Partial Module AccessorSynchronizer
         Next
 
 
-        Groups = ActSystem.CurrentAct.GetGroups(Searchcriteria)
+        Groups = New Framework.Lookups.GroupLookup(CurrentFramework, Searchcriteria)
 
         If Not psort Is Nothing Then
-            BuildGroupList = Groups.SortBy(psort)
+            BuildGroupList = Groups.GetGroups(psort)
         Else
-            BuildGroupList = Groups.SortBy(Nothing)
+            BuildGroupList = Groups.GetGroups(Nothing)
         End If
     End Function
 

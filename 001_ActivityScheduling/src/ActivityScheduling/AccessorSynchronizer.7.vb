@@ -56,7 +56,7 @@ Namespace ActivityScheduling
 
                 ' The query window is widened by two days on each side; the exact overlap test
                 ' below trims it back to the requested range.
-                foundActivities = CType(GetActivities(GetActivityManager(GetActFramework()), sortCriteria, filters, _
+                foundActivities = CType(GetActivities(GetActivityManager(CurrentFramework), sortCriteria, filters, _
                                         startDate.AddDays(-2), endDate.AddDays(2)), ActivityList)
 
                 ' Sized for every fetched activity; slots left unfilled stay Nothing and are
@@ -128,7 +128,7 @@ Namespace ActivityScheduling
             Dim result() As Opportunity
 
             matchingList = New System.Collections.ArrayList()
-            opportunities = CType(GetOpportunities(GetOpportunityManager(GetActFramework()), Nothing), OpportunityList)
+            opportunities = CType(GetOpportunities(GetOpportunityManager(CurrentFramework), Nothing), OpportunityList)
             isMatch = True
 
             For Each currentOpportunity In opportunities
@@ -137,7 +137,7 @@ Namespace ActivityScheduling
                 ' arrays paired by index.
                 If fieldNames IsNot Nothing And fieldValues IsNot Nothing Then
                     For index = 0 To CType(fieldNames, Array).Length - 1
-                        If IsTrue(EvaluateComparison(CompareObjects(GetOpportunityFieldValue(currentOpportunity, CType(fieldNames, Object())(index), False, False, True), _
+                        If IsTrue(EvaluateComparison(CompareObjects(GetFieldValue(currentOpportunity, CType(fieldNames, Object())(index), False, False, True), _
                                                                      CType(fieldValues, Object())(index), False))) Then
                             ' One field whose comparison evaluates true is enough to exclude the
                             ' opportunity.

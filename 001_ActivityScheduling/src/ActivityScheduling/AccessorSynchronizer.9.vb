@@ -13,7 +13,7 @@ Namespace ActivityScheduling
             Dim index As Integer
 
             fieldRecordType = ToRecordType(recordSource)
-            Dim fields As Object = GetFields(GetFieldManager(GetFramework()), fieldRecordType)
+            Dim fields As Object = GetFields(GetFieldManager(CurrentFramework), fieldRecordType)
             field = Nothing
             field = CType(GetField(fields, fieldName), FieldDescriptor)
             lastIndex = GetCount(GetAttributes(field)) - 1
@@ -23,9 +23,9 @@ Namespace ActivityScheduling
                     SetItem(GetAttributes(field), index, defaultAttribute)
                 End If
             Next
-            LockDatabase(GetDatabase(GetFramework()), CType(6, DatabaseLockReason))
-            SaveField(GetFieldManager(GetFramework()), field)
-            UnlockDatabase(GetDatabase(GetFramework()))
+            LockDatabase(GetDatabase(CurrentFramework), CType(6, DatabaseLockReason))
+            SaveField(GetFieldManager(CurrentFramework), field)
+            UnlockDatabase(GetDatabase(CurrentFramework))
             Return CStr(value)
         End Function
 
@@ -37,7 +37,7 @@ Namespace ActivityScheduling
             Dim lastIndex As Integer
 
             fieldRecordType = ToRecordType(recordSource)
-            Dim fields As Object = GetFields(GetFieldManager(GetFramework()), fieldRecordType)
+            Dim fields As Object = GetFields(GetFieldManager(CurrentFramework), fieldRecordType)
             field = Nothing
             field = CType(GetField(fields, fieldName), FieldDescriptor)
             value = ""
@@ -66,7 +66,7 @@ Namespace ActivityScheduling
 
             fieldRecordType = ToRecordType(recordSource)
             If category = 17 Then
-                CreatePhoneField(fieldName, recordSource)
+                ProcessPhone(fieldName, recordSource)
                 result = True
                 Return result
             End If
@@ -114,7 +114,7 @@ Namespace ActivityScheduling
                 columnName = CStr(fieldName)
                 columnName = Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(CStr(fieldName), GetString(4990), ""), GetString(4216), ""), GetString(148), ""), GetString(13224), ""), GetString(13230), ""), GetString(6220), ""), GetString(13236), ""), GetString(13242), "")
                 field = New FieldDescriptor(columnName, fieldRecordType, dataType)
-                LockDatabase(GetDatabase(GetFramework()), CType(4, DatabaseLockReason))
+                LockDatabase(GetDatabase(CurrentFramework), CType(4, DatabaseLockReason))
                 Try
                     Try
                         Dim lengthAttribute As New LengthAttribute(length)
@@ -125,25 +125,25 @@ Namespace ActivityScheduling
                         Next
                     Catch ex As Exception
                     End Try
-                    SaveField(GetFieldManager(GetFramework()), field)
+                    SaveField(GetFieldManager(CurrentFramework), field)
                 Catch ex As Exception
                     If ex.Message.Contains(GetString(13248)) Then
                         RefreshFields(recordSource)
                         Throw New Exception(GetString(13318))
                     End If
-                    UnlockDatabase(GetDatabase(GetFramework()))
+                    UnlockDatabase(GetDatabase(CurrentFramework))
                     Throw New Exception(ex.Message, ex)
                 End Try
 
                 If columnName <> CStr(fieldName) Then
                     connection = New SqlConnection(GetConnectionString())
                     connection.Open()
-                    SelectDatabase(connection, GetDatabaseName(GetFramework()))
+                    SelectDatabase(connection, GetDatabaseName(CurrentFramework))
                     Dim command As New SqlCommand(GetString(13346) & Replace(CStr(fieldName), GetString(5546), GetString(13430)) & GetString(13438) & Replace(columnName, GetString(5546), GetString(13430)) & GetString(13488) & ToText(GetEnumName(GetType(RecordSource), recordSource)) & GetString(13750), connection)
                     command.ExecuteNonQuery()
                     connection.Close()
                 End If
-                UnlockDatabase(GetDatabase(GetFramework()))
+                UnlockDatabase(GetDatabase(CurrentFramework))
 
                 Try
                     SetUnique(fieldName, recordSource, isUnique)
@@ -193,16 +193,16 @@ Namespace ActivityScheduling
                 Catch ex As Exception
                 End Try
             Else
-                LockDatabase(GetDatabase(GetFramework()), CType(4, DatabaseLockReason))
+                LockDatabase(GetDatabase(CurrentFramework), CType(4, DatabaseLockReason))
                 Select Case category
                     Case 17
                         phone = New PhoneTemplate(CStr(fieldName), fieldRecordType)
-                        AddTemplate(GetTemplateManager(GetFramework()), phone)
+                        AddTemplate(GetTemplateManager(CurrentFramework), phone)
                     Case 18
                         address = New AddressTemplate(CStr(fieldName), fieldRecordType)
-                        AddTemplate(GetTemplateManager(GetFramework()), address)
+                        AddTemplate(GetTemplateManager(CurrentFramework), address)
                 End Select
-                UnlockDatabase(GetDatabase(GetFramework()))
+                UnlockDatabase(GetDatabase(CurrentFramework))
             End If
 
             result = True
@@ -217,12 +217,12 @@ Namespace ActivityScheduling
                 Dim fieldRecordType As RecordType = ToRecordType(recordSource)
                 Dim field As FieldDescriptor = Nothing
                 Try
-                    field = CType(GetField(GetFields(GetFieldManager(GetFramework()), fieldRecordType), fieldName), FieldDescriptor)
+                    field = CType(GetField(GetFields(GetFieldManager(CurrentFramework), fieldRecordType), fieldName), FieldDescriptor)
                 Catch ex As Exception
                 End Try
                 Try
                     If field Is Nothing Then
-                        Dim fields As FieldDescriptorCollection = CType(GetFields(GetFieldManager(GetFramework()), fieldRecordType), FieldDescriptorCollection)
+                        Dim fields As FieldDescriptorCollection = CType(GetFields(GetFieldManager(CurrentFramework), fieldRecordType), FieldDescriptorCollection)
                         lastIndex = GetFieldCount(fields) - 1
                         For index = 0 To lastIndex
                             If ToText(GetName(GetFieldAt(fields, index))) = CStr(fieldName) Or ToText(GetDisplayName(GetFieldAt(fields, index))) = CStr(fieldName) Then
@@ -234,16 +234,16 @@ Namespace ActivityScheduling
                 Catch ex As Exception
                 End Try
                 If field IsNot Nothing Then
-                    LockDatabase(GetDatabase(GetFramework()), CType(6, DatabaseLockReason))
+                    LockDatabase(GetDatabase(CurrentFramework), CType(6, DatabaseLockReason))
                     ApplyFieldValue(field, value)
-                    SaveField(GetFieldManager(GetFramework()), field)
+                    SaveField(GetFieldManager(CurrentFramework), field)
                     result = CStr(value)
                 End If
             Catch ex As Exception
                 result = ex.Message
             End Try
             Try
-                UnlockDatabase(GetDatabase(GetFramework()))
+                UnlockDatabase(GetDatabase(CurrentFramework))
             Catch ex As Exception
             End Try
             Return result

@@ -25,7 +25,7 @@ Namespace ActivityScheduling
 			Dim historyId As Guid
 			Dim report As String = GetText(4616) & templateFilePath & GetText(4634)
 			Try
-				Dim actType As HistoryType = GetHistoryType(GetHistoryManager(GetFramework()), historyTypeKey)
+				Dim actType As HistoryType = GetHistoryType(GetHistoryManager(CurrentFramework), historyTypeKey)
 
 				If (Not actType Is Nothing) Then
 					report = report & GetText(4686) & GetHistoryTypeName(actType) & GetText(4634)
@@ -36,7 +36,7 @@ Namespace ActivityScheduling
 				' set the template file as an attachment of the history
 				displayName = GetFileName(templateFilePath)
 				report = report & GetText(4710) & ToText(displayName) & GetText(4634)
-				templateAttachment = CreateAttachment(GetSupplementalFileManager(GetFramework()), CType(2, AttachmentMate), templateFilePath, displayName, False)
+				templateAttachment = CreateAttachment(GetSupplementalFileManager(CurrentFramework), CType(2, AttachmentMate), templateFilePath, displayName, False)
 				' DirectCast requires templateFilePath to be a String; anything else throws here
 				' and ends up in the returned log.
 				report = report & ToText(GetText(4742) & FormatText(GetAttachmentName(templateAttachment)) & GetText(4776) & LengthToText(GetFileLength(New System.IO.FileInfo(DirectCast(templateFilePath, String))))) & GetText(4634)
@@ -44,9 +44,9 @@ Namespace ActivityScheduling
 				' Null or empty contacts fall back to the current user's own contact, so the
 				' history is always attached to someone.
 				If (contacts Is Nothing) Then
-					contacts = GetContactsById(GetContactManager(GetFramework()), Nothing, New Guid() {GetUserContactId(GetCurrentUser(GetFramework()))})
+					contacts = GetContactsById(GetContactManager(CurrentFramework), Nothing, New Guid() {GetUserContactId(GetCurrentUser(CurrentFramework))})
 				ElseIf (GetCount(contacts) = 0) Then
-					contacts = GetContactsById(GetContactManager(GetFramework()), Nothing, New Guid() {GetUserContactId(GetCurrentUser(GetFramework()))})
+					contacts = GetContactsById(GetContactManager(CurrentFramework), Nothing, New Guid() {GetUserContactId(GetCurrentUser(CurrentFramework))})
 				End If
 				report = report & GetText(4832) & ToText(GetCount(contacts)) & GetText(4634)
 
@@ -61,7 +61,7 @@ Namespace ActivityScheduling
 				report = report & GetText(4870) & historyDate.ToString() & GetText(4634)
 
 				' Build history
-				newHistory = CreateHistory(GetHistoryManager(GetFramework()), contacts, New Guid(), actType, False, historyDate, historyDate.AddSeconds(durationSeconds), regarding, details, templateAttachment)
+				newHistory = CreateHistory(GetHistoryManager(CurrentFramework), contacts, New Guid(), actType, False, historyDate, historyDate.AddSeconds(durationSeconds), regarding, details, templateAttachment)
 				If (Not groups Is Nothing) Then
 					If (GetCount(groups) > 0) Then
 						AddGroups(newHistory, groups)
@@ -110,24 +110,24 @@ Namespace ActivityScheduling
 
 				grantor = Nothing
 				If (_cachedDelegates Is Nothing) Then
-					_cachedDelegates = GetAllUsers(GetUserManager(GetFramework()))
+					_cachedDelegates = GetAllUsers(GetUserManager(CurrentFramework))
 				End If
 				' The first user whose login name or full name matches userName wins; with no
 				' match grantor stays Nothing and the activity goes on the current user's
 				' calendar.
 				For Each actUser In CType(_cachedDelegates, User())
 					If (NormalizeText(GetUserName(actUser)) = NormalizeText(userName) Or NormalizeText(GetUserFullName(actUser)) = NormalizeText(userName)) Then
-						grantor = GetDelegateGrantor(GetCalendarDelegateManager(GetFramework()), GetUserContactId(actUser))
+						grantor = GetDelegateGrantor(GetCalendarDelegateManager(CurrentFramework), GetUserContactId(actUser))
 						Exit For
 					End If
 				Next
 
 				If (grantor Is Nothing) Then
-					actTemplate = CreateActivityTemplate(GetActivityManager(GetFramework()))
+					actTemplate = CreateActivityTemplate(GetActivityManager(CurrentFramework))
 				Else
 					' actUser still holds the matched user here because the loop exits as soon as
 					' the grantor is found.
-					actTemplate = CreateDelegatedActivityTemplate(GetActivityManager(GetFramework()), regarding, startTime, endTime, GetUserId(actUser))
+					actTemplate = CreateDelegatedActivityTemplate(GetActivityManager(CurrentFramework), regarding, startTime, endTime, GetUserId(actUser))
 				End If
 
 				AddContacts(GetTemplateContacts(actTemplate), contacts)
@@ -152,11 +152,11 @@ Namespace ActivityScheduling
 				' Only three recognised priority names set a priority; any other value leaves the
 				' template's default.
 				If (priorityKey = GetText(4898)) Then
-					SetPriority(actTemplate, GetPriority(GetActivityManager(GetFramework()), CType(2, StandardActivityPriority)))
+					SetPriority(actTemplate, GetPriority(GetActivityManager(CurrentFramework), CType(2, StandardActivityPriority)))
 				ElseIf (priorityKey = GetText(4908)) Then
-					SetPriority(actTemplate, GetPriority(GetActivityManager(GetFramework()), CType(1, StandardActivityPriority)))
+					SetPriority(actTemplate, GetPriority(GetActivityManager(CurrentFramework), CType(1, StandardActivityPriority)))
 				ElseIf (priorityKey = GetText(4924)) Then
-					SetPriority(actTemplate, GetPriority(GetActivityManager(GetFramework()), CType(0, StandardActivityPriority)))
+					SetPriority(actTemplate, GetPriority(GetActivityManager(CurrentFramework), CType(0, StandardActivityPriority)))
 				End If
 
 				' The default colorArgb of -16777216 is 0xFF000000, opaque black.
@@ -180,19 +180,19 @@ Namespace ActivityScheduling
 
 				grantor = Nothing
 				If (_cachedDelegates Is Nothing) Then
-					_cachedDelegates = GetAllUsers(GetUserManager(GetFramework()))
+					_cachedDelegates = GetAllUsers(GetUserManager(CurrentFramework))
 				End If
 				For Each actUser In CType(_cachedDelegates, User())
 					If (NormalizeText(GetUserName(actUser)) = NormalizeText(userName) Or NormalizeText(GetUserFullName(actUser)) = NormalizeText(userName)) Then
-						grantor = GetDelegateGrantor(GetCalendarDelegateManager(GetFramework()), GetUserContactId(actUser))
+						grantor = GetDelegateGrantor(GetCalendarDelegateManager(CurrentFramework), GetUserContactId(actUser))
 						Exit For
 					End If
 				Next
 
 				If (grantor Is Nothing) Then
-					actTemplate = CreateActivityTemplate(GetActivityManager(GetFramework()))
+					actTemplate = CreateActivityTemplate(GetActivityManager(CurrentFramework))
 				Else
-					actTemplate = CreateDelegatedActivityTemplate(GetActivityManager(GetFramework()), regarding, startTime, endTime, GetUserId(actUser))
+					actTemplate = CreateDelegatedActivityTemplate(GetActivityManager(CurrentFramework), regarding, startTime, endTime, GetUserId(actUser))
 				End If
 
 				AddContacts(GetTemplateContacts(actTemplate), contacts)
