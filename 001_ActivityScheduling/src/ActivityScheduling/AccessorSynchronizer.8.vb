@@ -32,7 +32,7 @@ Partial Friend Module AccessorSynchronizer
                     Try
                         Dim pla As Act.Framework.Database.PickListAttribute = CType(fd.Attributes(i), Act.Framework.Database.PickListAttribute)
 
-                        stringval = CType(CurrentFramework.PickLists(pla.Name), String)
+                        stringval = CurrentFramework.PickLists(pla.Name).Name
                     Catch ex As Exception
                         stringval = ""
                     End Try
@@ -85,12 +85,13 @@ Partial Friend Module AccessorSynchronizer
         ' For a list of 3 items this allocates indices 0 to 2 and copies each item's Value as a
         ' string.
         If pil Is Nothing = False Then
-            ReDim GetPickListLabels(pil.Count - 1)
+            Dim labels(pil.Count - 1) As String
             Dim ub As Integer = (pil.Count - 1)
 
             For i = 0 To ub
-                GetPickListLabels(i) = CType(pil.Item(i).Value, String)
+                labels(i) = CType(pil.Item(i).Value, String)
             Next
+            GetPickListLabels = labels
         End If
     End Function
 
@@ -127,13 +128,13 @@ Partial Friend Module AccessorSynchronizer
             ' TypeOf also matches subclasses of LengthAttribute, unlike the exact type-name checks
             ' in the other methods.
             If TypeOf fd.Attributes(i) Is Act.Framework.Database.LengthAttribute Then
-                fd.Attributes.Insert(i, la)
+                fd.Attributes(i) = la
             End If
             i = i + 1
         Loop
         ' The database is locked only around the save of the changed field definition.
         CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
-        CurrentFramework.Fields.Update(fd)
+        CurrentFramework.Fields.UpdateField(fd)
         CurrentFramework.Database.UnlockDatabase()
         Return la.Length
     End Function
@@ -163,12 +164,12 @@ Partial Friend Module AccessorSynchronizer
         Do Until i > ub
             If fd.Attributes(i).GetType.ToString = GetType(Act.Framework.Database.MaskAttribute).ToString() Then
                 mask = New Act.Framework.Database.MaskAttribute(DirectCast(s, String))
-                fd.Attributes.Insert(i, mask)
+                fd.Attributes(i) = mask
             End If
             i = i + 1
         Loop
         CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
-        CurrentFramework.Fields.Update(fd)
+        CurrentFramework.Fields.UpdateField(fd)
         CurrentFramework.Database.UnlockDatabase()
         Return DirectCast(s, String)
     End Function
@@ -233,7 +234,7 @@ Partial Friend Module AccessorSynchronizer
         Do Until i > ub
             If fd.Attributes(i).GetType.ToString() = GetType(Act.Framework.Database.DecimalPrecisionAttribute).ToString Then
                 da = New Act.Framework.Database.DecimalPrecisionAttribute(size, rightDigits)
-                fd.Attributes.Insert(i, da)
+                fd.Attributes(i) = da
             End If
             i = i + 1
         Loop
@@ -247,7 +248,7 @@ Partial Friend Module AccessorSynchronizer
         Catch ex As Exception
         End Try
 
-        CurrentFramework.Fields.Update(fd)
+        CurrentFramework.Fields.UpdateField(fd)
         ' Unlock errors are swallowed so that they cannot hide a completed update.
         Try
             If locked = True Then CurrentFramework.Database.UnlockDatabase()

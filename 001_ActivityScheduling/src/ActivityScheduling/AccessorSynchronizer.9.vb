@@ -128,7 +128,7 @@ Namespace ActivityScheduling
                     SaveField(GetFieldManager(CurrentFramework), field)
                 Catch ex As Exception
                     If ex.Message.Contains(GetString(13248)) Then
-                        RefreshFields(recordSource)
+                        ImportRecords(recordSource)
                         Throw New Exception(GetString(13318))
                     End If
                     UnlockDatabase(GetDatabase(CurrentFramework))
@@ -138,8 +138,8 @@ Namespace ActivityScheduling
                 If columnName <> CStr(fieldName) Then
                     connection = New SqlConnection(GetConnectionString())
                     connection.Open()
-                    SelectDatabase(connection, GetDatabaseName(CurrentFramework))
-                    Dim command As New SqlCommand(GetString(13346) & Replace(CStr(fieldName), GetString(5546), GetString(13430)) & GetString(13438) & Replace(columnName, GetString(5546), GetString(13430)) & GetString(13488) & ToText(GetEnumName(GetType(RecordSource), recordSource)) & GetString(13750), connection)
+                    connection.ChangeDatabase(GetDatabaseName(CurrentFramework))
+                    Dim command As New SqlCommand(GetString(13346) & Replace(CStr(fieldName), GetString(5546), GetString(13430)) & GetString(13438) & Replace(columnName, GetString(5546), GetString(13430)) & GetString(13488) & ToText([Enum].GetName(GetType(RecordSource), recordSource)) & GetString(13750), connection)
                     command.ExecuteNonQuery()
                     connection.Close()
                 End If
@@ -174,20 +174,20 @@ Namespace ActivityScheduling
                         If length = 0 Then
                             length = 1
                         End If
-                        SetLength(fieldName, recordSource, length)
+                        GetFieldLength(fieldName, recordSource, length)
                     End If
                 Catch ex As Exception
                 End Try
                 Try
                     If CStr(defaultValue) <> "" Then
-                        SetDefaultValue(fieldName, recordSource, defaultValue)
+                        SetDefaultValueAttribute(fieldName, recordSource, defaultValue)
                     End If
                 Catch ex As Exception
                 End Try
                 Try
                     If category = 8 Or category = 9 Then
                         If Not (minimum = ToNumber("")) And Not (maximum = ToNumber("")) Then
-                            SetRange(fieldName, recordSource, minimum, maximum)
+                            SetDecimalPrecision(fieldName, recordSource, minimum, maximum)
                         End If
                     End If
                 Catch ex As Exception
