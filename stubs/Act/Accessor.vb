@@ -10,6 +10,15 @@ Namespace Act.Framework.MutableEntities
     End Class
 End Namespace
 
+Namespace Act.Framework.Database
+    Partial Public Class FieldDescriptor
+        ' Options and a note that a field definition may carry.
+        Public Property IsUnique As Boolean
+        Public Property IsIndexed As Boolean
+        Public Property Comment As String = ""
+    End Class
+End Namespace
+
 Namespace Act.Framework.Opportunities
     ''' <summary>A sales process: its name and its stages in order.</summary>
     Public Class Process

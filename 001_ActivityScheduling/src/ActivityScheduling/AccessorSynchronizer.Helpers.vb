@@ -350,7 +350,7 @@ Namespace ActivityScheduling
         End Function
 
         Public Function FindUser(ByVal manager As Users.UserManager, ByVal name As Object) As Users.User
-            Return CObj(manager).GetUser(CStr(name))
+            Return manager.GetUser(CStr(name))
         End Function
 
         ' A new opportunity: its name, option, products and save.
