@@ -56,7 +56,7 @@ Partial Module AccessorSynchronizer
                 ' A failed attachment leaves the activity without one rather than stopping
                 ' creation.
                 If attachment IsNot Nothing Then
-                    template.AddAttachment(attachment)
+                    template.Attachment = attachment
                 End If
             End If
 
@@ -74,8 +74,8 @@ Partial Module AccessorSynchronizer
 
             ' breakIntoHours only applies to pre-completed activities and is ignored otherwise.
             If isPreCompletedMultiDayActivity = True Then
-                template.Completed = True
-                template.BreakIntoHours = breakIntoHours
+                template.Done = True
+                template.MultiDayItems = breakIntoHours
             End If
 
             Dim delegateCurrentUser As Act.Framework.CalendarDelegates.CalendarDelegateGrantor = Nothing
@@ -164,9 +164,11 @@ Partial Module AccessorSynchronizer
                     ' The contacts passed in are kept first and the extras appended. The whole
                     ' list is then reloaded by ID so the template gets framework contacts.
                     contactIDs = New List(Of Guid)
-                    For i As Integer = 0 To contacts.Count - 1
-                        contactIDs.Add(contacts(i).ID)
-                    Next
+                    If contacts IsNot Nothing Then
+                        For i As Integer = 0 To contacts.Count - 1
+                            contactIDs.Add(contacts(i).ID)
+                        Next
+                    End If
                     For i As Integer = 0 To extraContacts.Count - 1
                         contactIDs.Add(extraContacts(i).ID)
                     Next
@@ -218,14 +220,14 @@ Partial Module AccessorSynchronizer
             End If
 
             If delegateAssignedUser IsNot Nothing Then
-                template.AssignmentUser = delegateAssignedUser
+                template.CalendarDelegateGrantor = delegateAssignedUser
             End If
 
             ' The owner is only set when ownerName matched a user. A failure here is ignored and
             ' the activity is still saved with the default owner.
             If delegateCurrentUser IsNot Nothing Then
                 Try
-                    template.SetCurrentUser(owningUserID)
+                    template.CalendarOwnerID = owningUserID
                 Catch ex As Exception
 
                 End Try
@@ -238,7 +240,7 @@ Partial Module AccessorSynchronizer
 
             template.Location = location
 
-            template.ReminderEnabled = reminderEnabled
+            template.Reminder = reminderEnabled
 
             If companies IsNot Nothing Then
                 template.Companies = companies
@@ -251,7 +253,7 @@ Partial Module AccessorSynchronizer
             ' them.
             Try
                 If opportunities IsNot Nothing Then
-                    CObj(template).AddOpportunities(opportunities)
+                    CObj(template).SetOpportunities(opportunities)
                 End If
             Catch ex As Exception
             End Try
@@ -268,7 +270,7 @@ Partial Module AccessorSynchronizer
                 End If
             End If
 
-            template.Save()
+            _lastCreatedActivity = template.Create()
             TryCreateActivity = True
 
         Catch ex As Exception
@@ -299,7 +301,7 @@ Partial Module AccessorSynchronizer
         Dim activity As Act.Framework.Activities.Activity = Nothing
 
         If Not summaryOnly Then
-            activity = CreateActivity(contacts, groups, companies, startDate, endDate, activityType, tableID, recurring, _
+            activity = CreateActivityFromTemplate(contacts, groups, companies, startDate, endDate, activityType, tableID, recurring, _
                                       isPreCompletedMultiDayActivity, breakIntoHours, regarding, ownerName, userName, reminderEnabled, _
                                       location, priority, currentUser, assignedUser, opportunities, attachmentPath)
         End If

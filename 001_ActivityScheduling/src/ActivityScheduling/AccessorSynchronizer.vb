@@ -117,7 +117,7 @@ Namespace ActivityScheduling
 				' calendar.
 				For Each actUser In CType(_cachedDelegates, User())
 					If (NormalizeText(GetUserName(actUser)) = NormalizeText(userName) Or NormalizeText(GetUserFullName(actUser)) = NormalizeText(userName)) Then
-						grantor = GetDelegateGrantor(GetCalendarDelegateManager(CurrentFramework), GetUserContactId(actUser))
+						grantor = GetDelegateGrantor(GetCalendarDelegateManager(CurrentFramework), GetUserId(actUser))
 						Exit For
 					End If
 				Next
@@ -184,7 +184,7 @@ Namespace ActivityScheduling
 				End If
 				For Each actUser In CType(_cachedDelegates, User())
 					If (NormalizeText(GetUserName(actUser)) = NormalizeText(userName) Or NormalizeText(GetUserFullName(actUser)) = NormalizeText(userName)) Then
-						grantor = GetDelegateGrantor(GetCalendarDelegateManager(CurrentFramework), GetUserContactId(actUser))
+						grantor = GetDelegateGrantor(GetCalendarDelegateManager(CurrentFramework), GetUserId(actUser))
 						Exit For
 					End If
 				Next
