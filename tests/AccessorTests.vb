@@ -17,6 +17,8 @@ Public Class AccessorTests
         Dim framework As New ActFramework()
         framework.LogOn(file, "Chris", "chris")
         BatchUpdater4ActAddin.AddIn.CurrentFramework = framework
+        ' The module keeps the users it met first for its lifetime: a new session starts it afresh.
+        GetType(AccessorSynchronizer).GetField("_cachedDelegates", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
         Return framework
     End Function
 
@@ -39,6 +41,22 @@ Public Class AccessorTests
 
     Private Shared Function Descriptor(ByVal kind As RecordType, ByVal field As String) As Database.FieldDescriptor
         Return BatchUpdater4ActAddin.AddIn.CurrentFramework.Fields.GetFields(kind).First(Function(f) f.Name = field)
+    End Function
+
+    ' Pat's calendar is open to Chris; a pick list and a field that uses it.
+    Private Shared ReadOnly Settings As String = "Delegate" & vbTab & "Pat" & vbTab & "Chris" & vbLf &
+        "PickList" & vbTab & "Regions" & vbTab & "North" & vbTab & "South" & vbLf &
+        "Field" & vbTab & "Contact" & vbTab & "Region" & vbTab & "Character" & vbTab & "20" & vbTab & "PickList=Regions" & vbTab & "Mask=AA" & vbTab & "Decimals=5,2" & vbLf
+
+    ''' <summary>The data-file line of the record with that ID, once the session wrote it back.</summary>
+    Private Shared Function SavedLine(ByVal framework As ActFramework, ByVal id As Guid) As String
+        framework.LogOff()
+        Return IO.File.ReadAllLines(framework.DatabaseFile).First(Function(l) Not l.StartsWith("Link") AndAlso l.Contains(id.ToString()))
+    End Function
+
+    Private Shared Function Activities(ByVal framework As ActFramework) As Act.Framework.Activities.ActivityList
+        Dim sort As New Act.Framework.Activities.ActivitySortCriteria(New Act.Framework.Activities.ActivityFieldDescriptor(Act.Framework.Activities.ActivityField.DueDate), ComponentModel.ListSortDirection.Ascending)
+        Return framework.Activities.GetActivities(sort, Nothing, #1/1/2000#, #1/1/2030#)
     End Function
 
     Private Shared Function Names(ByVal records As IEnumerable) As String
@@ -104,6 +122,119 @@ Public Class AccessorTests
         Assert.Equal(AccessorSynchronizer.TypeCategory.FloatingPoint, AccessorSynchronizer.GetValueCategory(1.5))
     End Sub
 
+    <Fact>
+    Public Sub LogsAFileAsAHistory()
+        Dim framework As ActFramework = LogOn()
+        Dim file As String = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(file, "minutes")
+        Dim groups = framework.Groups.GetGroupsByID(Nothing, {ID(21)})
+        Dim historyID As Guid = New Guid(AccessorSynchronizer.CreateHistoryRecord(Nothing, file, #1/2/2024 10:00:00 AM#, "Call", "Talked", "Phone Call", groups, Nothing, Nothing, 1800))
+        Dim line As String = SavedLine(framework, historyID)
+        Assert.Contains("Regarding=Call", line)
+        Assert.Contains("End=" & CStr(#1/2/2024 10:30:00 AM#), line)
+        Assert.Contains(IO.Path.GetFileName(file), line)
+        Assert.Contains("Link" & vbTab & ID(14).ToString() & vbTab & historyID.ToString(), IO.File.ReadAllText(framework.DatabaseFile))
+    End Sub
+
+    <Fact>
+    Public Sub SchedulesOnANamedUsersCalendar()
+        Dim framework As ActFramework = LogOn(Settings)
+        Dim contacts = framework.Contacts.GetContactsByID(Nothing, {ID(11)})
+        Assert.True(AccessorSynchronizer.TryScheduleActivity(contacts, #1/3/2024 9:00:00 AM#, #1/3/2024 10:00:00 AM#, "Review", "Plan", userName:="Pat"))
+        Dim activityID As Guid = AccessorSynchronizer.ScheduleActivity(contacts, #1/4/2024 9:00:00 AM#, #1/4/2024 10:00:00 AM#, "Visit", "Bring samples", "Meeting", location:="Boston", userName:="Pat")
+        Dim line As String = SavedLine(framework, activityID)
+        Assert.Contains("Scheduled For=Pat", line)
+        Assert.Contains("Location=Boston", line)
+        Assert.Contains("Type=Meeting", line)
+        Assert.Equal(2, IO.File.ReadAllLines(framework.DatabaseFile).Count(Function(l) l.StartsWith("Activity") And l.Contains("Scheduled For=Pat")))
+    End Sub
+
+    <Fact>
+    Public Sub CreatesActivitiesWithAttachmentBytesAndLinks()
+        Dim framework As ActFramework = LogOn()
+        Dim contacts = framework.Contacts.GetContactsByID(Nothing, {ID(11)})
+        Dim companies = framework.Companies.GetCompaniesByID(Nothing, {ID(1)})
+        Dim written As String = IO.Path.Combine(AccessorSynchronizer.CurrentApplicationPath, "minutes.txt")
+        Try
+            Assert.True(AccessorSynchronizer.CreateActivity(contacts, #1/5/2024 9:00:00 AM#, #1/5/2024 10:00:00 AM#, "Kick-off", "Agenda", priority:="High", scheduledForUser:="Pat", SupplementalFilenameRetrievalData:=New Byte() {65, 66}, SupplementalFilename:="minutes.txt", oCompanies:=companies))
+            Assert.Equal("AB", IO.File.ReadAllText(written))
+        Finally
+            IO.File.Delete(written)
+        End Try
+        Assert.True(AccessorSynchronizer.CreateScheduledActivity(Nothing, Nothing, Nothing, Nothing, #1/6/2024 9:00:00 AM#, #1/6/2024 10:00:00 AM#, "Follow-up", "Notes"))
+        Dim created = Activities(framework)
+        Assert.Equal("Ann Smith", Names(created(0).GetActivityContacts(Nothing)))
+        Assert.Equal("Chris", Names(created(1).GetActivityContacts(Nothing)))
+        Dim line As String = SavedLine(framework, created(0).ID)
+        Assert.Contains("Scheduled For=Pat", line)
+        Assert.Contains("Priority=High", line)
+        Assert.Contains("-minutes.txt", line)
+    End Sub
+
+    <Fact>
+    Public Sub CreatesActivitiesForAnOwnerAndAListOfAttendees()
+        Dim framework As ActFramework = LogOn(Settings)
+        Dim contacts = framework.Contacts.GetContactsByID(Nothing, {ID(11)})
+        Assert.True(AccessorSynchronizer.TryCreateActivity(contacts, Nothing, Nothing, #1/8/2024 9:00:00 AM#, #1/8/2024 10:00:00 AM#, Nothing, "T1", regarding:="Board", ownerName:="Pat", userName:="Chris;" & ID(13).ToString()))
+        Dim activity = AccessorSynchronizer.CreateActivityWithSummary(contacts, Nothing, Nothing, #1/9/2024 9:00:00 AM#, #1/9/2024 10:00:00 AM#, Nothing, "T2", False, regarding:="Lunch")
+        Assert.Null(AccessorSynchronizer.CreateActivityWithSummary(contacts, Nothing, Nothing, #1/9/2024 9:00:00 AM#, #1/9/2024 10:00:00 AM#, Nothing, "T3", True))
+        Dim created = Activities(framework)
+        Assert.Equal(2, created.Count)
+        Assert.Equal("Ann Smith,Carla Diaz", Names(created(0).GetActivityContacts(Nothing)))
+        Assert.Equal(created(1).ID, activity.ID)
+        Dim line As String = SavedLine(framework, created(0).ID)
+        Assert.Contains("Scheduled For=Pat", line)
+        Assert.Contains("Type=Meeting", line)
+        Assert.Contains("Table ID=T1", line)
+    End Sub
+
+    <Fact>
+    Public Sub ReadsAndChangesFieldDefinitions()
+        LogOn(Settings)
+        Dim contact As AccessorSynchronizer.RecordSource = AccessorSynchronizer.RecordSource.Contact
+        Assert.Equal("Regions", AccessorSynchronizer.GetPickListLabel("Region", contact))
+        Assert.Equal(New String() {"North", "South"}, AccessorSynchronizer.GetPickListLabels("Region", contact))
+        Assert.Equal(30, AccessorSynchronizer.GetFieldLength("Region", contact, 30))
+        Assert.Equal("BB", AccessorSynchronizer.ApplyFieldMask("Region", contact, "BB"))
+        Assert.Equal(8, AccessorSynchronizer.SetDecimalPrecision("Region", contact, 8, 3))
+        Assert.Equal("BB", AccessorSynchronizer.GetFieldMask("Region", contact))
+        Assert.Equal(8, AccessorSynchronizer.GetDecimalPrecision("Region", contact))
+        Assert.Equal(3, AccessorSynchronizer.GetDecimalScale("Region", contact))
+        Assert.Equal(30, Descriptor(RecordType.Contact, "Region").Length)
+        Assert.Equal("Town", AccessorSynchronizer.UpdateFieldValue("City", "Town", contact))
+        Assert.Equal("Town", Descriptor(RecordType.Contact, "City").DisplayName)
+    End Sub
+
+    <Fact>
+    Public Sub CreatesFieldsAndTemplates()
+        Dim framework As ActFramework = LogOn(Settings)
+        Dim contact As AccessorSynchronizer.RecordSource = AccessorSynchronizer.RecordSource.Contact
+        Assert.True(AccessorSynchronizer.CreateField("Shoe Size", contact, CType(9, AccessorSynchronizer.TypeCategory), True, False, True, True, "Regions", 12, "In EU sizes", "", 4, 1))
+        Dim field = Descriptor(RecordType.Contact, "Shoe Size")
+        Assert.Equal(Database.FieldDataType.Decimal, field.FieldDataType)
+        Assert.Equal(12, field.Length)
+        Assert.True(field.IsUnique And Not field.IsIndexed And Not field.AllowEmpty)
+        Assert.Equal("In EU sizes", field.Comment)
+        Assert.Equal("Regions", AccessorSynchronizer.GetPickListLabel("Shoe Size", contact))
+        Assert.Equal(4, AccessorSynchronizer.GetDecimalPrecision("Shoe Size", contact))
+        Assert.True(AccessorSynchronizer.CreateField("Mobile", contact, CType(17, AccessorSynchronizer.TypeCategory), False, False, False, False, Nothing, 0, "", "", 0, 0))
+        Assert.Equal("Home", AccessorSynchronizer.ProcessAddress("Home", AccessorSynchronizer.RecordSource.Company))
+        Assert.Equal(New String() {"Mobile", "Home"}, framework.Templates.Select(Function(t) t.Name).ToArray())
+        ' The field changes left the database unlocked.
+        framework.Database.LockDatabase(DatabaseLockReason.UpdateField)
+    End Sub
+
+    <Fact>
+    Public Sub OpportunitiesAndCompaniesGoThroughHiddenMembers()
+        Dim framework As ActFramework = LogOn()
+        framework.Opportunities.Processes.Add(New Act.Framework.Opportunities.Process("Sales", "Initial", "Proposal"))
+        ' The new opportunity comes from a member whose name the code hides, so none is made.
+        Assert.Null(AccessorSynchronizer.CreateOpportunity(Nothing, "Pilot", 1, #2/1/2024#, False, 0, 1, 100.0))
+        Assert.Throws(Of IndexOutOfRangeException)(Function() AccessorSynchronizer.CreateOpportunity(Nothing, "Pilot", 1, #2/1/2024#, False, 0, 2, 100.0))
+        ' The overwrite rule reads the setting as a Boolean, and the default setting is hidden text.
+        Assert.Throws(Of InvalidCastException)(Function() AccessorSynchronizer.FillCompany(Northwind(), New AccessorSynchronizer.CompanyValues With {.CompanyName = "Northwind"}))
+    End Sub
+
     ' Rules and error paths.
 
     <Fact>
@@ -148,6 +279,45 @@ Public Class AccessorTests
         Assert.Equal(0, AccessorSynchronizer.GetFieldLength("Nope", AccessorSynchronizer.RecordSource.Contact))
         Assert.Throws(Of InvalidCastException)(Sub() AccessorSynchronizer.AssignUserToEntity(Ann(), "Pat"))
         Assert.Equal(AccessorSynchronizer.TypeCategory.Text, AccessorSynchronizer.GetValueCategory(5L))
+    End Sub
+
+    <Fact>
+    Public Sub FailuresReturnTheLogOrAnEmptyID()
+        Dim framework As ActFramework = LogOn()
+        Dim contacts = framework.Contacts.GetContactsByID(Nothing, {ID(11)})
+        Dim log As String = AccessorSynchronizer.CreateHistoryRecord(contacts, IO.Path.Combine(IO.Path.GetTempPath(), "no-such-file.txt"), Now, "", "", "Call", Nothing, Nothing, Nothing, 60)
+        Assert.Contains("no-such-file.txt", log)
+        Assert.Equal(Guid.Empty, AccessorSynchronizer.ScheduleActivity(New Object() {"not a contact"}, Now, Now, "", "", "Call"))
+        Assert.Empty(Activities(framework))
+    End Sub
+
+    <Fact>
+    Public Sub WithoutADelegateTheActivityStaysOnTheUsersCalendar()
+        Dim framework As ActFramework = LogOn()
+        Dim activityID As Guid = AccessorSynchronizer.ScheduleActivity(Nothing, #1/4/2024 9:00:00 AM#, #1/4/2024 10:00:00 AM#, "Visit", "", "Call", userName:="Pat")
+        Assert.Contains("Scheduled For=Chris", SavedLine(framework, activityID))
+    End Sub
+
+    <Fact>
+    Public Sub ChangingADefinitionReplacesTheSettingInPlace()
+        LogOn(Settings)
+        Dim field = Descriptor(RecordType.Contact, "Region")
+        Dim count As Integer = field.Attributes.Count
+        AccessorSynchronizer.ApplyFieldMask("Region", AccessorSynchronizer.RecordSource.Contact, "CC")
+        AccessorSynchronizer.ApplyFieldMask("Region", AccessorSynchronizer.RecordSource.Contact, "DD")
+        Assert.Equal(count, field.Attributes.Count)
+        Assert.Equal("DD", AccessorSynchronizer.GetFieldMask("Region", AccessorSynchronizer.RecordSource.Contact))
+        Assert.Equal("", AccessorSynchronizer.GetPickListLabel("City", AccessorSynchronizer.RecordSource.Contact))
+        Assert.Null(AccessorSynchronizer.GetPickListLabels("City", AccessorSynchronizer.RecordSource.Contact))
+        Assert.Equal("", AccessorSynchronizer.UpdateFieldValue("Nope", "X", AccessorSynchronizer.RecordSource.Contact))
+    End Sub
+
+    <Fact>
+    Public Sub NumberedTablesStopAtTheFirstHiddenStatement()
+        LogOn()
+        Dim import = GetType(AccessorSynchronizer).GetMethod("ImportRecords", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Dim ex = Assert.Throws(Of Reflection.TargetInvocationException)(Function() import.Invoke(Nothing, {AccessorSynchronizer.RecordSource.Company}))
+        Assert.IsType(Of SqlClient.SqlException)(ex.InnerException.InnerException)
     End Sub
 
 End Class
