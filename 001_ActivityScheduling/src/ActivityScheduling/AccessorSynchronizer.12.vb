@@ -100,7 +100,7 @@ Partial Module AccessorSynchronizer
                             fieldDescriptor.SetValue(targetRecord, False)
                     End Select
                     sFieldType = "Field"
-                    ' Empty values return here, so they never reach PrepareFieldValue or the retry
+                    ' Empty values return here, so they never reach ConvertToFieldType or the retry
                     ' logic below.
                     Return
                 End If

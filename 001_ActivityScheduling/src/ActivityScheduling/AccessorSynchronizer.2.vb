@@ -187,7 +187,7 @@ Partial Module AccessorSynchronizer
             End If
             newActivity.SecurityLevel = securityLevel
 
-            ' These parameters are Object, so Count and the Add calls are resolved at run time.
+            ' These parameters are Object, so Count and the assignments are resolved at run time.
             If Not oCompanies Is Nothing Then
                 If oCompanies.Count > 0 Then newActivity.Companies = oCompanies
             End If

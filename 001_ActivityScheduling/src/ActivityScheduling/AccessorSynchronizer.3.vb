@@ -214,7 +214,7 @@ Partial Module AccessorSynchronizer
                 Next
             Else
                 ' With an explicit assignedUser, ownerName is ignored and delegateCurrentUser
-                ' stays Nothing, so SetCurrentUser is skipped.
+                ' stays Nothing, so CalendarOwnerID is not set.
                 owningUserID = assignedUser.ID
                 delegateAssignedUser = CurrentFramework.CalendarDelegates.GetCalendarDelegateGrantor(assignedUser.ID)
             End If

@@ -265,7 +265,7 @@ Partial Module AccessorSynchronizer
 
             Dim intmaxlen As Integer
             ' The first token is the field display name and the second is the group, and they are
-            ' passed to CreateCriteriaColumn in reverse order.
+            ' passed to GetCriteriaColumn in reverse order.
             strfieldnamedisp = ParseFirstToken(DirectCast(pdesc, Object())(i), "", False, False, False)
             strgroup = ParseSecondToken(DirectCast(pdesc, Object())(i), "", False, False, False)
             searchcrit = CurrentFramework.Lookups.GetCriteriaColumn(strgroup, strfieldnamedisp, True)
