@@ -93,9 +93,13 @@ Namespace Act.Framework
         ''' </summary>
         Public Sub UpdateField(ByVal field As FieldDescriptor)
             _framework.CheckLocked()
-            If _framework.FieldList.Contains(field) Then Return
+            If _framework.FieldList.Exists(Function(f) f Is field) Then Return
             If _framework.FieldList.Exists(Function(f) f.RecordType = field.RecordType AndAlso String.Equals(f.Name, field.Name, StringComparison.OrdinalIgnoreCase)) Then Throw New ArgumentException("A field named " & field.Name & " exists already.")
             _framework.FieldList.Add(field.Typed())
+        End Sub
+
+        Public Sub Update(ByVal field As FieldDescriptor)
+            UpdateField(field)
         End Sub
     End Class
 End Namespace
@@ -204,6 +208,15 @@ Namespace Act.Framework.Database
             settings.Add("History=" & KeepsHistory)
             Return String.Concat(settings.Select(Function(s) ControlChars.Tab & s))
         End Function
+    End Class
+
+    Partial Public Class FieldDescriptor
+        ' Another name the project uses.
+        Public ReadOnly Property Target As String
+            Get
+                Return ColumnName
+            End Get
+        End Property
     End Class
 
     Partial Public Class FieldDescriptorCollection
