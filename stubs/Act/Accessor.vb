@@ -36,10 +36,6 @@ Namespace Act.Framework.Opportunities
         End Function
     End Class
 
-    ''' <summary>A product line of an opportunity.</summary>
-    Public Class OpportunityProduct
-    End Class
-
     Partial Public Class OpportunityManager
         ''' <summary>The sales processes; the data file holds none, a session may add them.</summary>
         Public ReadOnly Property Processes As New List(Of Process)
@@ -54,41 +50,5 @@ Namespace Act.Framework.Opportunities
         Public Sub UpdateContactGuid(ByVal user As User, ByVal since As Date)
             RecordManager = user
         End Sub
-    End Class
-End Namespace
-
-Namespace Act.Framework.Activities
-    Partial Public Class ActivityTemplate
-        ' Settings only the add-in's activity helpers give; they wait on the activity record.
-        Public WriteOnly Property TableID As Object
-            Set(ByVal value As Object)
-                _activity.Pending("Table ID") = value
-            End Set
-        End Property
-
-        ''' <summary>Whether the activity repeats: it gets a recurrence, or none.</summary>
-        Public WriteOnly Property Recurring As Boolean
-            Set(ByVal value As Boolean)
-                RecurSpec = If(value, New ActivityRecurSpec(), Nothing)
-            End Set
-        End Property
-
-        Public WriteOnly Property OccursRepeatedly As Boolean
-            Set(ByVal value As Boolean)
-                Recurring = value
-            End Set
-        End Property
-
-        Public WriteOnly Property PositiveFeedback As Boolean
-            Set(ByVal value As Boolean)
-                _activity.Pending("Positive Feedback") = value
-            End Set
-        End Property
-
-        Public WriteOnly Property SecurityLevel As String
-            Set(ByVal value As String)
-                _activity.Pending("Security Level") = value
-            End Set
-        End Property
     End Class
 End Namespace

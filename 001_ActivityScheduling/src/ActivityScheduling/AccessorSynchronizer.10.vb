@@ -216,7 +216,7 @@ Partial Module AccessorSynchronizer
             r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15140), TableType))
             r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15172), TableName))
             r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15196), TableRecordIDName))
-            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15224), CurrentFramework.CurrentUser.UserName))
+            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15224), CurrentFramework.CurrentUser.UserLogin))
             r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15254), DateTime.Now))
             r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15280), CObj(1)))
             r.ExecuteNonQuery()

@@ -54,7 +54,7 @@ Partial Module AccessorSynchronizer
                         ' For flag fields a failed conversion gives False, not Nothing.
                         Return False
                     End Try
-                ElseIf DirectCast(e, MutableEntityFieldDescriptor).Name = GetString(22808) And DirectCast(e, MutableEntityFieldDescriptor).TableName = GetString(22830) Then
+                ElseIf DirectCast(e, MutableEntityFieldDescriptor).Name = GetString(22808) And DirectCast(e, MutableEntityFieldDescriptor).Target = GetString(22830) Then
 
                     ' Status text that matches none of the four strings falls through to the
                     ' Select.
@@ -124,7 +124,7 @@ Partial Module AccessorSynchronizer
 
                 Case CType(1, FieldDataType)
                     Try
-                        If DirectCast(e, MutableEntityFieldDescriptor).TableName = GetString(22906) And DirectCast(e, MutableEntityFieldDescriptor).Name = GetString(20480) Then
+                        If DirectCast(e, MutableEntityFieldDescriptor).Target = GetString(22906) And DirectCast(e, MutableEntityFieldDescriptor).Name = GetString(20480) Then
                             Return ToText(o)
                         Else
                             Return ToText(o)
@@ -180,7 +180,7 @@ Partial Module AccessorSynchronizer
 
                     Try
 
-                        If DirectCast(e, MutableEntityFieldDescriptor).Name = GetString(22808) And DirectCast(e, MutableEntityFieldDescriptor).TableName = GetString(22830) Then
+                        If DirectCast(e, MutableEntityFieldDescriptor).Name = GetString(22808) And DirectCast(e, MutableEntityFieldDescriptor).Target = GetString(22830) Then
                             If TextMatches(ToText(o), GetString(6690)) Then
                                 Return CType(0, OpportunityStatus)
 
@@ -245,33 +245,34 @@ Partial Module AccessorSynchronizer
             Case "Contact"
 
                 Dim user = DirectCast(e, Act.Framework.Contacts.Contact)
-                ' Contacts, companies, groups, notes and histories take the user as RecordManager.
-                user.RecordManager = cmp
+                ' Contacts, companies and groups take the user as GroupEntity. Notes and histories
+                ' store only its Guid.
+                user.GroupEntity = cmp
                 Return
 
             Case "Company"
                 Dim user = DirectCast(e, Act.Framework.Companies.Company)
-                user.RecordManager = cmp
+                user.GroupEntity = cmp
 
                 Return
 
             Case "Group"
 
                 Dim user1 = DirectCast(e, Act.Framework.Groups.Group)
-                user1.RecordManager = cmp
+                user1.GroupEntity = cmp
                 Return
 
 
             Case "Note"
 
                 Dim user = DirectCast(e, Act.Framework.Notes.Note)
-                user.RecordManager = cmp
+                user.AssignedFromGuid = cmp.Guid
                 Return
 
             Case "History"
 
                 Dim user = DirectCast(e, Act.Framework.Histories.History)
-                user.RecordManager = cmp
+                user.AssignedFromGuid = cmp.Guid
                 Return
 
             Case "Opportunity"

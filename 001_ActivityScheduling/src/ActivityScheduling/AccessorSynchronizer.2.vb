@@ -50,18 +50,18 @@ Partial Module AccessorSynchronizer
             Dim newActivity As Act.Framework.Activities.ActivityTemplate
             ' Every contact in contacts is added as a regarding contact. If contacts is Nothing,
             ' the loop throws and the outer handler returns False.
-            newActivity = CurrentFramework.Activities.CreateAct(subject, startdate, enddate, currentUser.ID)
+            newActivity = CurrentFramework.Activities.Add(subject, startdate, enddate, currentUser.ID)
 
             For Each contact As Act.Framework.Contacts.Contact In contacts
-                Call newActivity.Contacts.Add(contact)
+                Call newActivity.RegardingIDs.Add(contact)
             Next
-            newActivity.Details = FixLineFeeds(description)
-            newActivity.StartTime = startdate
-            newActivity.EndTime = enddate
+            newActivity.Description = FixLineFeeds(description)
+            newActivity.StartDate = startdate
+            newActivity.EndDate = enddate
             newActivity.Subject = subject
-            newActivity.Notify = enableNotification
+            newActivity.EnableNotifications = enableNotification
             newActivity.PositiveFeedback = positivefeedback
-            newActivity.Priority = CurrentFramework.Activities.GetActivityPriority(priority)
+            newActivity.Priority = CurrentFramework.Activities.GetPriority(priority)
             newActivity.Location = location
             If createseries Then
                 newActivity.OccursRepeatedly = True
@@ -96,11 +96,11 @@ Partial Module AccessorSynchronizer
             End If
 
             If Not oCompanies Is Nothing Then
-                If oCompanies.Count > 0 Then newActivity.Companies = oCompanies
+                If oCompanies.Count > 0 Then newActivity.AddCompanies(oCompanies)
             End If
 
             If Not oGroups Is Nothing Then
-                If oGroups.Count > 0 Then newActivity.Groups = oGroups
+                If oGroups.Count > 0 Then newActivity.AddGroups(oGroups)
             End If
 
             ' A failure to link opportunities is ignored, and the activity is still saved without
@@ -108,7 +108,7 @@ Partial Module AccessorSynchronizer
             Try
                 If Not oOpportunities Is Nothing Then
                     If oOpportunities.Count > 0 Then
-                        newActivity.SetOpportunities(oOpportunities)
+                        newActivity.AddOpportunities(oOpportunities)
                     End If
                 End If
             Catch ex As Exception
@@ -154,32 +154,32 @@ Partial Module AccessorSynchronizer
             End If
 
             Dim newActivity As Act.Framework.Activities.ActivityTemplate
-            newActivity = CurrentFramework.Activities.CreateAct(subject, startdate, enddate, currentUser.ID)
+            newActivity = CurrentFramework.Activities.Add(subject, startdate, enddate, currentUser.ID)
 
             ' Unlike CreateActivity, Nothing contacts are skipped here rather than failing.
             If Not contacts Is Nothing Then
                 For Each contact As Act.Framework.Contacts.Contact In contacts
-                    Call newActivity.Contacts.Add(contact)
+                    Call newActivity.RegardingIDs.Add(contact)
                 Next
             End If
 
             ' With no contacts given, the activity is linked to the current user's own contact
             ' record, not the scheduled user's. Failure is ignored.
-            If newActivity.Contacts.Count = 0 Then
+            If newActivity.RegardingIDs.Count = 0 Then
                 Try
-                    newActivity.Contacts.Add(CurrentFramework.Contacts.GetContactsByID(Nothing, New Guid() {CurrentFramework.CurrentUser.ContactID})(0))
+                    newActivity.RegardingIDs.Add(CurrentFramework.Contacts.GetContactsByID(Nothing, New Guid() {CurrentFramework.CurrentUser.ContactID})(0))
                 Catch ex As Exception
                 End Try
             End If
 
 
-            newActivity.Details = FixLineFeeds(description)
-            newActivity.StartTime = startdate
-            newActivity.EndTime = enddate
+            newActivity.Description = FixLineFeeds(description)
+            newActivity.StartDate = startdate
+            newActivity.EndDate = enddate
             newActivity.Subject = subject
-            newActivity.Notify = enableNotification
+            newActivity.EnableNotifications = enableNotification
             newActivity.PositiveFeedback = positivefeedback
-            newActivity.Priority = CurrentFramework.Activities.GetActivityPriority(priority)
+            newActivity.Priority = CurrentFramework.Activities.GetPriority(priority)
             newActivity.Location = location
             If createseries Then
                 newActivity.OccursRepeatedly = True
@@ -187,19 +187,19 @@ Partial Module AccessorSynchronizer
             End If
             newActivity.SecurityLevel = securityLevel
 
-            ' These parameters are Object, so Count and the assignments are resolved at run time.
+            ' These parameters are Object, so Count and the Add calls are resolved at run time.
             If Not oCompanies Is Nothing Then
-                If oCompanies.Count > 0 Then newActivity.Companies = oCompanies
+                If oCompanies.Count > 0 Then newActivity.AddCompanies(oCompanies)
             End If
 
             If Not oGroups Is Nothing Then
-                If oGroups.Count > 0 Then newActivity.Groups = oGroups
+                If oGroups.Count > 0 Then newActivity.AddGroups(oGroups)
             End If
 
             Try
                 If Not oOpportunities Is Nothing Then
                     If oOpportunities.Count > 0 Then
-                        newActivity.SetOpportunities(oOpportunities)
+                        newActivity.AddOpportunities(oOpportunities)
                     End If
                 End If
             Catch ex As Exception

@@ -56,7 +56,7 @@ Partial Module AccessorSynchronizer
                 ' A failed attachment leaves the activity without one rather than stopping
                 ' creation.
                 If attachment IsNot Nothing Then
-                    template.Attachment = attachment
+                    template.AddAttachment(attachment)
                 End If
             End If
 
@@ -74,8 +74,8 @@ Partial Module AccessorSynchronizer
 
             ' breakIntoHours only applies to pre-completed activities and is ignored otherwise.
             If isPreCompletedMultiDayActivity = True Then
-                template.Done = True
-                template.MultiDayItems = breakIntoHours
+                template.Completed = True
+                template.BreakIntoHours = breakIntoHours
             End If
 
             Dim delegateCurrentUser As Act.Framework.CalendarDelegates.CalendarDelegateGrantor = Nothing
@@ -214,20 +214,20 @@ Partial Module AccessorSynchronizer
                 Next
             Else
                 ' With an explicit assignedUser, ownerName is ignored and delegateCurrentUser
-                ' stays Nothing, so CalendarOwnerID is not set.
+                ' stays Nothing, so SetCurrentUser is skipped.
                 owningUserID = assignedUser.ID
                 delegateAssignedUser = CurrentFramework.CalendarDelegates.GetCalendarDelegateGrantor(assignedUser.ID)
             End If
 
             If delegateAssignedUser IsNot Nothing Then
-                template.CalendarDelegateGrantor = delegateAssignedUser
+                template.AssignmentUser = delegateAssignedUser
             End If
 
             ' The owner is only set when ownerName matched a user. A failure here is ignored and
             ' the activity is still saved with the default owner.
             If delegateCurrentUser IsNot Nothing Then
                 Try
-                    template.CalendarOwnerID = owningUserID
+                    template.SetCurrentUser(owningUserID)
                 Catch ex As Exception
 
                 End Try
@@ -240,7 +240,7 @@ Partial Module AccessorSynchronizer
 
             template.Location = location
 
-            template.Reminder = reminderEnabled
+            template.ReminderEnabled = reminderEnabled
 
             If companies IsNot Nothing Then
                 template.Companies = companies
@@ -253,7 +253,7 @@ Partial Module AccessorSynchronizer
             ' them.
             Try
                 If opportunities IsNot Nothing Then
-                    CObj(template).SetOpportunities(opportunities)
+                    CObj(template).AddOpportunities(opportunities)
                 End If
             Catch ex As Exception
             End Try

@@ -328,9 +328,9 @@ Partial Module AccessorSynchronizer
         Groups = New Framework.Lookups.GroupLookup(CurrentFramework, Searchcriteria)
 
         If Not psort Is Nothing Then
-            BuildGroupList = Groups.GetGroups(psort)
+            BuildGroupList = Groups.SortBy(psort)
         Else
-            BuildGroupList = Groups.GetGroups(Nothing)
+            BuildGroupList = Groups.SortBy(Nothing)
         End If
     End Function
 

@@ -134,7 +134,7 @@ Partial Friend Module AccessorSynchronizer
         Loop
         ' The database is locked only around the save of the changed field definition.
         CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
-        CurrentFramework.Fields.UpdateField(fd)
+        CurrentFramework.Fields.Update(fd)
         CurrentFramework.Database.UnlockDatabase()
         Return la.Length
     End Function
@@ -169,7 +169,7 @@ Partial Friend Module AccessorSynchronizer
             i = i + 1
         Loop
         CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
-        CurrentFramework.Fields.UpdateField(fd)
+        CurrentFramework.Fields.Update(fd)
         CurrentFramework.Database.UnlockDatabase()
         Return DirectCast(s, String)
     End Function
@@ -248,7 +248,7 @@ Partial Friend Module AccessorSynchronizer
         Catch ex As Exception
         End Try
 
-        CurrentFramework.Fields.UpdateField(fd)
+        CurrentFramework.Fields.Update(fd)
         ' Unlock errors are swallowed so that they cannot hide a completed update.
         Try
             If locked = True Then CurrentFramework.Database.UnlockDatabase()
