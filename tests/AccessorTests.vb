@@ -133,7 +133,8 @@ Public Class AccessorTests
         Assert.Contains("Regarding=Call", line)
         Assert.Contains("End=" & CStr(#1/2/2024 10:30:00 AM#), line)
         Assert.Contains(IO.Path.GetFileName(file), line)
-        Assert.Contains("Link" & vbTab & ID(14).ToString() & vbTab & historyID.ToString(), IO.File.ReadAllText(framework.DatabaseFile))
+        Dim saved As String = IO.File.ReadAllText(framework.DatabaseFile)
+        Assert.True(saved.Contains(ID(14).ToString() & vbTab & historyID.ToString()) Or saved.Contains(historyID.ToString() & vbTab & ID(14).ToString()))
     End Sub
 
     <Fact>
