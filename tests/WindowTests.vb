@@ -39,12 +39,17 @@ Public Class WindowRunTests
         form.txtSearch.Text = value
         form.cboReplaceType.Text = action
         form.cmdOk.PerformClick()
+        ' While the engine's thread shows its boxes, this thread pumps no messages of its own.
+        Dim engine As PRIRALIN.ActionEvaluator = CType(form.GetType().GetField("_Updater", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(form), PRIRALIN.ActionEvaluator)
         Dim limit As Date = Now.AddSeconds(60)
-        Do Until form.cmdOk.Enabled OrElse Now > limit
-            Application.DoEvents()
+        Do Until engine.IsDone OrElse Now > limit
             For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name.Contains("MessageBox")).ToArray()
                 box.BeginInvoke(New MethodInvoker(AddressOf box.Close))
             Next
+            Threading.Thread.Sleep(10)
+        Loop
+        Do Until form.cmdOk.Enabled OrElse Now > limit
+            Application.DoEvents()
             Threading.Thread.Sleep(10)
         Loop
         Assert.True(form.cmdOk.Enabled)
