@@ -11,10 +11,10 @@ Namespace Act.Framework
         End Function
     End Class
 
-    ''' <summary>The stand-in has no database server, so it has no connection to give.</summary>
+    ''' <summary>The stand-in keeps no signed-in identity; its connection string is on ActFramework.</summary>
     Public NotInheritable Class Identity
         Public Shared Function GetUser() As Object
-            Throw New NotSupportedException("The stand-in has no database connection.")
+            Throw New NotSupportedException("The stand-in keeps no signed-in identity.")
         End Function
     End Class
 
