@@ -125,10 +125,7 @@ Namespace Act.Framework.Database
         End Property
 
         Public Overrides Function GetValue(ByVal component As Object) As Object
-            Dim entity As MutableEntity = CType(component, MutableEntity)
-            Dim value As Object = Nothing
-            If Not entity.Pending.TryGetValue(Name, value) Then entity.Values.TryGetValue(Name, value)
-            Return value
+            Return CType(component, MutableEntity).GetValue(Name)
         End Function
 
         ''' <summary>Stages the value until the record's Update. A user field keeps the user's name.</summary>

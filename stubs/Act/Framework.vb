@@ -79,10 +79,7 @@ Namespace Act.Framework
                 End Select
             Next
             For Each link As String() In links
-                Dim first As MutableEntity = Find(New Guid(link(1)))
-                Dim second As MutableEntity = Find(New Guid(link(2)))
-                first.Links.Add(second)
-                second.Links.Add(first)
+                Find(New Guid(link(1))).LinkRecords({Find(New Guid(link(2)))})
             Next
             Dim found As User = users.Find(Function(u) String.Equals(u.UserName, user, StringComparison.OrdinalIgnoreCase))
             If found Is Nothing OrElse found.Password <> password Then

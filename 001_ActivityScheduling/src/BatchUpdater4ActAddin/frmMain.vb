@@ -101,7 +101,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub SetControlsEnabled(ByVal enabled As Boolean)
-        For Each control As System.Windows.Forms.Control In New System.Windows.Forms.Control() {Me.grpbxRFF, Me.cmdOk, Me.cboEntity, Me.cboField, Me.cboSearchType, Me.txtSearch, Me.txtReplace, Me.cboReplaceType}
+        For Each control As System.Windows.Forms.Control In InputControls.Concat({Me.grpbxRFF, Me.cmdOk})
             control.Enabled = enabled
         Next
     End Sub
