@@ -118,8 +118,10 @@ Namespace Act.Framework.Database
             End Get
         End Property
 
+        ''' <summary>The name without spaces, in capitals; a contact's name field is FULLNAME.</summary>
         Public ReadOnly Property ColumnName As String
             Get
+                If RecordType = RecordType.Contact AndAlso Name = "Contact" Then Return "FULLNAME"
                 Return Name.Replace(" ", "").ToUpperInvariant()
             End Get
         End Property

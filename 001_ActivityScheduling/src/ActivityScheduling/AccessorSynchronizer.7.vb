@@ -86,7 +86,8 @@ Namespace ActivityScheduling
                     End If
                 Next
 
-                ' A lone Nothing slot marks the empty state; the first activity replaces it.
+                ' A lone Nothing slot marks the empty state; the first activity replaces it. If
+                ' none comes, that slot is left out and the list is empty.
                 collected = New Activity(0) {}
                 collected(0) = Nothing
 
@@ -111,7 +112,7 @@ Namespace ActivityScheduling
                     End If
                 Next
 
-                result = New ActivityList(collected, sortField, System.ComponentModel.ListSortDirection.Ascending)
+                result = New ActivityList(If(collected(0) Is Nothing, New Activity() {}, collected), sortField, System.ComponentModel.ListSortDirection.Ascending)
             Catch ex As Exception
                 ' Any failure gives Nothing rather than an empty list.
                 result = Nothing

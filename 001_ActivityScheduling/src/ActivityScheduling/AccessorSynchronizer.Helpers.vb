@@ -70,7 +70,8 @@ Namespace ActivityScheduling
         ''' The host's descriptor of a field for the record type an entity names (a record class name,
         ''' singular or plural, or the codes "CMP" company and "COM" contact); Nothing when there is none.
         ''' With byDisplayName display names match too; with ignoreCase the case does not matter. A field
-        ''' name that is the entity's own code stands for the field that names the record.
+        ''' name that is the entity's own code stands for the field that names the record. A database
+        ''' column name ("fullname") matches in any case.
         ''' </summary>
         Public Function GetFieldDescriptor(ByVal fieldName As Object, ByVal entity As Object, ByVal byDisplayName As Boolean, ByVal ignoreCase As Boolean) As Object
             Dim recType As RecordType
@@ -94,7 +95,7 @@ Namespace ActivityScheduling
             If String.Equals(name, CStr(entity), StringComparison.OrdinalIgnoreCase) Then name = recType.ToString()
             Dim comparison As StringComparison = If(ignoreCase, StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal)
             For Each field As FieldDescriptor In CurrentFramework.Fields.GetFields(recType)
-                If String.Equals(field.Name, name, comparison) Or (byDisplayName And String.Equals(field.DisplayName, name, comparison)) Then Return field
+                If String.Equals(field.Name, name, comparison) Or (byDisplayName And String.Equals(field.DisplayName, name, comparison)) Or String.Equals(field.ColumnName, name, StringComparison.OrdinalIgnoreCase) Then Return field
             Next
             Return Nothing
         End Function
