@@ -102,6 +102,16 @@ Public Class EngineTests
         Assert.Equal("Boston", City("Ann Smith"))
         Run(EntityType.Contact, "City", OperatorEnum.EqualTo, "Denver", PRIRALIN.Action.ReplaceData, "", engine:=engine)
         Assert.Equal("", City("Chris"))
+        ' A run that finds nothing shows none of the last run's progress.
+        Run(EntityType.Contact, "City", OperatorEnum.EqualTo, "Nowhere", PRIRALIN.Action.ReplaceData, "", engine:=engine)
+        Assert.Equal({0, 0, 0}, {engine.TotalEntities, engine.CurrentEntity, engine.ProgressVal})
+        Assert.Null(engine.CurrentEntityText)
+    End Sub
+
+    <Fact>
+    Public Sub AnOpportunityRunShowsTheOpportunitysName()
+        Dim engine As ActionEvaluator = Run(EntityType.Opportunity, "Stage", OperatorEnum.EqualTo, "Proposal", PRIRALIN.Action.ReplaceData, "")
+        Assert.Equal("Denver pilot", engine.CurrentEntityText)
     End Sub
 
     <Fact>

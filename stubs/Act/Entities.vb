@@ -110,6 +110,11 @@ Namespace Act.Framework.Opportunities
             MyBase.New(framework)
         End Sub
         Public Overrides ReadOnly Property RecordType As RecordType = RecordType.Opportunity
+
+        ' Its name field is not named after its record type.
+        Public Overrides Function ToString() As String
+            Return CStr(GetValue("Opportunity Name"))
+        End Function
     End Class
 
     Public Class OpportunityList

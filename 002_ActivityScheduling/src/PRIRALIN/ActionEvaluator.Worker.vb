@@ -7,6 +7,9 @@ Partial Public Class ActionEvaluator
 
     'Runs the action over every record found, one record after another
     Private Sub DoAction()
+        CurrentEntity = 0
+        ProgressVal = 0
+        CurrentEntityText = Nothing
         Try
             Dim records As IList
             If _hasLookup Then
