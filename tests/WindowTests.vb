@@ -32,8 +32,14 @@ Public Class WindowRunTests
     ''' The engine shows its errors from the window (hidden literals make its merge-token step
     ''' fail on every record), so message boxes are closed as they come.
     ''' </summary>
-    Private Shared Function RunFromWindow(ByVal field As String, ByVal operatorName As String, ByVal value As String, ByVal action As String) As BatchUpdater4ActAddin.frmMain
-        Dim form As BatchUpdater4ActAddin.frmMain = BatchUpdater4ActAddin.AddIn.Start(New Act.UI.ActApplication(WindowTests.LogOnToSample()))
+    Private Shared Function RunFromWindow(ByVal field As String, ByVal operatorName As String, ByVal value As String, ByVal action As String, Optional ByVal listedName As String = Nothing) As BatchUpdater4ActAddin.frmMain
+        Dim host As New Act.UI.ActApplication(WindowTests.LogOnToSample())
+        Dim form As BatchUpdater4ActAddin.frmMain = BatchUpdater4ActAddin.AddIn.Start(host)
+        If listedName IsNot Nothing Then
+            ' "Files from list": the host's current lookup holds that one contact.
+            host.ApplicationState.CurrentContactLookup = New Act.Framework.Contacts.ContactList(host.ActFramework.Contacts.GetContactList(Nothing).Where(Function(c) c.ToString() = listedName))
+            form.radLookup.Checked = True
+        End If
         form.cboField.Text = field
         form.cboSearchType.Text = operatorName
         form.txtSearch.Text = value
@@ -73,6 +79,14 @@ Public Class WindowRunTests
         Dim form As BatchUpdater4ActAddin.frmMain = RunFromWindow("City", "Is not empty", "", "Remove")
         Assert.All(Cities(), Sub(c) Assert.Equal("", c))
         Assert.Equal("5 / 5", form.lblCount.Text)
+        Assert.True(form.ClientRectangle.Contains(form.lblCount.Bounds))
+    End Sub
+
+    <Fact>
+    Public Sub FilesFromListRunsOverTheHostsCurrentLookupOnly()
+        Dim form As BatchUpdater4ActAddin.frmMain = RunFromWindow("City", "Is not empty", "", "Remove", "Pat")
+        Assert.Equal({"Boston", "Boston", "Denver", "Denver", ""}, Cities())
+        Assert.Equal("1 / 1", form.lblCount.Text)
     End Sub
 
     <Fact>

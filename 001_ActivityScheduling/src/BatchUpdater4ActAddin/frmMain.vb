@@ -120,6 +120,8 @@ Partial Public Class frmMain
         ConnectionName = Me.txtSearch.Text
         FilterText = Me.txtReplace.Text
         ActionName = Me.cboReplaceType.Text
+        'The progress controls lie below the choices; the window grows to show them
+        Me.ClientSize = New System.Drawing.Size(Me.ClientSize.Width, Me.lblCount.Bottom + 8)
         ExecuteBatch()
         _progressTimer.Start()
     End Sub
