@@ -12,10 +12,7 @@ Public Class AccessorTests
     Implements IClassFixture(Of SqlServerFixture)
 
     Private Shared Function LogOn(Optional ByVal extraLines As String = "") As ActFramework
-        Dim file As String = IO.Path.GetTempFileName()
-        IO.File.WriteAllText(file, IO.File.ReadAllText("sample.dat") & extraLines)
-        Dim framework As New ActFramework()
-        framework.LogOn(file, "Chris", "chris")
+        Dim framework As ActFramework = WindowTests.LogOnToSample(extraLines)
         BatchUpdater4ActAddin.AddIn.CurrentFramework = framework
         ' The module keeps the users it met first for its lifetime: a new session starts it afresh.
         GetType(AccessorSynchronizer).GetField("_cachedDelegates", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)

@@ -24,10 +24,7 @@ Public Class ActivityTests
         "Field" & vbTab & "Opportunity" & vbTab & "Margin" & vbTab & "Decimal" & vbTab & "12" & vbTab & "Decimals=10,2" & vbLf
 
     Private Shared Function LogOn() As ActFramework
-        Dim file As String = IO.Path.GetTempFileName()
-        IO.File.WriteAllText(file, IO.File.ReadAllText("sample.dat") & Extra)
-        Dim framework As New ActFramework()
-        framework.LogOn(file, "Chris", "chris")
+        Dim framework As ActFramework = WindowTests.LogOnToSample(Extra)
         PRIRALIN.BootstrapManager(framework)
         ' The module keeps the users of its first scheduling call for good; each test logs on anew.
         GetType(AH).GetField("_cachedDelegates", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)

@@ -11,12 +11,6 @@ Public Class EngineTests
     ' Field reads ask the host's database server first.
     Implements IClassFixture(Of SqlServerFixture)
 
-    Private Shared Function SampleCopy() As String
-        Dim file As String = IO.Path.GetTempFileName()
-        IO.File.Copy("sample.dat", file, True)
-        Return file
-    End Function
-
     ''' <summary>Runs one batch with errors hidden and waits for the worker to finish.</summary>
     Private Shared Function Run(ByVal type As EntityType, ByVal field As String, ByVal op As OperatorEnum, ByVal value As String, ByVal action As PRIRALIN.Action, ByVal expression As String, Optional ByVal lookup As Object = Nothing, Optional ByVal engine As ActionEvaluator = Nothing) As ActionEvaluator
         If engine Is Nothing Then engine = New ActionEvaluator(WindowTests.LogOnToSample(), Nothing)
@@ -40,7 +34,7 @@ Public Class EngineTests
 
     <Fact>
     Public Sub LogsOnAndOff()
-        Dim file As String = SampleCopy()
+        Dim file As String = WindowTests.SampleCopy()
         Dim engine As New ActionEvaluator(file, "Chris", "chris", Nothing, True)
         Assert.True(engine.IsLoggedOn)
         Assert.Equal(file, engine.DB)
@@ -52,7 +46,7 @@ Public Class EngineTests
 
     <Fact>
     Public Sub WrongPasswordLeavesTheEngineLoggedOff()
-        Dim engine As New ActionEvaluator(SampleCopy(), "Chris", "wrong", Nothing, True)
+        Dim engine As New ActionEvaluator(WindowTests.SampleCopy(), "Chris", "wrong", Nothing, True)
         Assert.False(engine.IsLoggedOn)
         Assert.False(engine.Initialized)
     End Sub

@@ -11,10 +11,7 @@ Public Class FieldTests
     Implements IClassFixture(Of SqlServerFixture)
 
     Private Shared Function LogOn(Optional ByVal extraLines As String = "") As ActFramework
-        Dim file As String = IO.Path.GetTempFileName()
-        IO.File.WriteAllText(file, IO.File.ReadAllText("sample.dat") & extraLines)
-        Dim framework As New ActFramework()
-        framework.LogOn(file, "Chris", "chris")
+        Dim framework As ActFramework = WindowTests.LogOnToSample(extraLines)
         PRIRALIN.BootstrapManager(framework)
         Return framework
     End Function

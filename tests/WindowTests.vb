@@ -1,12 +1,17 @@
 Imports Xunit
 
 Public Class WindowTests
-    ''' <summary>A host logged on to a fresh copy of the sample data.</summary>
-    Friend Shared Function LogOnToSample() As Act.Framework.ActFramework
+    ''' <summary>A fresh copy of the sample data, with the extra lines at its end.</summary>
+    Friend Shared Function SampleCopy(Optional ByVal extraLines As String = "") As String
         Dim file As String = IO.Path.GetTempFileName()
-        IO.File.Copy("sample.dat", file, True)
+        IO.File.WriteAllText(file, IO.File.ReadAllText("sample.dat") & extraLines)
+        Return file
+    End Function
+
+    ''' <summary>A host logged on to a fresh copy of the sample data.</summary>
+    Friend Shared Function LogOnToSample(Optional ByVal extraLines As String = "") As Act.Framework.ActFramework
         Dim framework As New Act.Framework.ActFramework()
-        framework.LogOn(file, "Chris", "chris")
+        framework.LogOn(SampleCopy(extraLines), "Chris", "chris")
         Return framework
     End Function
 
