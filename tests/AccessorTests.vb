@@ -170,6 +170,24 @@ Public Class AccessorTests
     End Sub
 
     <Fact>
+    Public Sub ATakenAttachmentNameGetsItsNumberBeforeTheExtension()
+        Dim framework As ActFramework = LogOn()
+        Dim contacts = framework.Contacts.GetContactsByID(Nothing, {ID(11)})
+        Dim folder As String = AccessorSynchronizer.CurrentApplicationPath
+        Try
+            For Each name As String In {"minutes.docx", "minutes"}
+                IO.File.WriteAllText(IO.Path.Combine(folder, name), "taken")
+                Assert.True(AccessorSynchronizer.CreateActivity(contacts, #1/5/2024 9:00:00 AM#, #1/5/2024 10:00:00 AM#, "Kick-off", "Agenda", SupplementalFilenameRetrievalData:=New Byte() {65, 66}, SupplementalFilename:=name))
+            Next
+            Assert.Equal({"AB", "AB"}, {IO.File.ReadAllText(IO.Path.Combine(folder, "minutes_1.docx")), IO.File.ReadAllText(IO.Path.Combine(folder, "minutes_1"))})
+        Finally
+            For Each name As String In {"minutes.docx", "minutes_1.docx", "minutes", "minutes_1"}
+                IO.File.Delete(IO.Path.Combine(folder, name))
+            Next
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CreatesActivitiesForAnOwnerAndAListOfAttendees()
         Dim framework As ActFramework = LogOn(Settings)
         Dim contacts = framework.Contacts.GetContactsByID(Nothing, {ID(11)})

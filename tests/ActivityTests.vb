@@ -106,6 +106,23 @@ Public Class ActivityTests
     End Sub
 
     <Fact>
+    Public Sub ATakenAttachmentNameGetsItsNumberBeforeTheExtension()
+        LogOn()
+        Dim temp As String = IO.Path.GetTempPath()
+        Try
+            For Each name As String In {"ah-test-plan.docx", "ah-test-plan"}
+                IO.File.WriteAllText(temp & name, "taken")
+                Assert.True(AH.CreateActRendezVous(Contacts(11), #5/6/2024 2:00:00 PM#, #5/6/2024 3:00:00 PM#, "Visit", "Site A", filedata:=New Byte() {65, 66}, filedescription:=name))
+            Next
+            Assert.Equal({"AB", "AB"}, {IO.File.ReadAllText(temp & "ah-test-plan(file1.docx"), IO.File.ReadAllText(temp & "ah-test-plan(file1")})
+        Finally
+            For Each name As String In {"ah-test-plan.docx", "ah-test-plan(file1.docx", "ah-test-plan", "ah-test-plan(file1"}
+                IO.File.Delete(temp & name)
+            Next
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CreatesAnActivityForAnOwnerAndAttendeeList()
         Dim framework As ActFramework = LogOn()
         Dim file As String = IO.Path.GetTempFileName()

@@ -77,10 +77,10 @@ Partial Module AccessorSynchronizer
                 Dim retrievalString As String = Replace(CurrentApplicationPath & "\" & _
                     Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(System.IO.Path.GetFileName(SupplementalFilename), _
                     "/", ""), ":", ""), "*", ""), "?", ""), """", ""), "<", ""), ">", ""), "|", ""), "\\", "\")
-                ' The last four characters are treated as the extension, e.g. "C:\App\report.pdf"
-                ' splits into "C:\App\report" and ".pdf".
-                Dim filestub As String = Mid(retrievalString, 1, Len(retrievalString) - 4)
-                Dim filext As String = Mid(retrievalString, Len(retrievalString) - 3, 4)
+                ' The extension is the text from the name's last dot, e.g. "C:\App\report.pdf"
+                ' splits into "C:\App\report" and ".pdf"; a name without a dot has none.
+                Dim filestub As String = Mid(retrievalString, 1, Len(retrievalString) - Len(System.IO.Path.GetExtension(retrievalString)))
+                Dim filext As String = System.IO.Path.GetExtension(retrievalString)
                 Dim increment As Integer = 0
                 ' If the name is taken, tries report_1.pdf, report_2.pdf and so on, up to 100000
                 ' attempts.

@@ -83,11 +83,11 @@ Partial Module ActivityHelpers
          If (filedata IsNot Nothing) Then
             'le code ci-dessous prépare le nom de fichier temporaire qui va être stocké dans le attachement extensions
             Dim tempStrage As String = Replace(connexionWeb.AttachementsTempStorage & "" & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Path.GetFileName(Trim(filedescription)), "", ""), "", ""), "", ""), "", ""), "", ""), "", ""), "", ""), "", ""), "", "")
-            ' Assumes a dot and three-letter extension. For "C:\tmp\report.pdf", filename2 is
+            ' The extension is the text from the name's last dot. For "C:\tmp\report.pdf", filename2 is
             ' "C:\tmp\report" and filename3 is ".pdf", so a clash gives "C:\tmp\report(file1.pdf".
-            ' A name under 4 characters makes Mid throw, which the outer handler reports.
-            Dim filename2 As String = Mid(tempStrage, 1, Len(tempStrage) - 4)
-            Dim filename3 As String = Mid(tempStrage, Len(tempStrage) - 3, 4)
+            ' A name without a dot has no extension.
+            Dim filename2 As String = Mid(tempStrage, 1, Len(tempStrage) - Len(Path.GetExtension(tempStrage)))
+            Dim filename3 As String = Path.GetExtension(tempStrage)
             Dim i As Integer = 0
             ' Gives up after 100000 tries. WriteAllBytes then overwrites the last candidate name.
             Do While System.IO.File.Exists(tempStrage) And (i < 100000)
