@@ -88,8 +88,8 @@ Partial Module AccessorSynchronizer
                     'ignore
                 End Try
                 ' The value is cut to the field's length, so with dl = 5 the value "ABCDEFGH" is
-                ' sent as "ABCDE".
-                If dl > 0 Then
+                ' sent as "ABCDE". The empty-value marker is sent as it is.
+                If dl > 0 And Not TypeOf os Is Act.Framework.Lookups.ValueEnum Then
                     CrArray(i) = New Criteria(CType(LogOp(i), LogicalOperator), CByte(Like1(i)), CByte(Like2(i)), cr, CType(Operators(i), OperatorEnum), Mid(os.ToString, 1, dl))
                 Else
                     CrArray(i) = New Criteria(CType(LogOp(i), LogicalOperator), CByte(Like1(i)), CByte(Like2(i)), cr, CType(Operators(i), OperatorEnum), os)

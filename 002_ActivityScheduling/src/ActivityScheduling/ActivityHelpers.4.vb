@@ -123,9 +123,9 @@ Partial Module ActivityHelpers
 				Catch ex As Exception
 				End Try
 
-				If iLength > -1 Then
+				If iLength > -1 And Not TypeOf objValue Is Act.Framework.Lookups.ValueEnum Then
 					' The value is cut to the field length. For example, with length 10, "Northern
-					' Supplies" becomes "Northern S".
+					' Supplies" becomes "Northern S". The empty-value marker is sent as it is.
 					ColumnCriteria(i) = New Act.Framework.Lookups.Criteria(
 					  CType(DirectCast(LogicalOperators, Byte())(i), LogicalOperator), DirectCast(ValueExpressions, Byte())(i), DirectCast(ColumnExpressions, Byte())(i), cColumn,
 					  CType(DirectCast(OperatorEnum, Byte())(i), Act.Framework.Lookups.OperatorEnum), Mid(CStr(objValue), 1, iLength))
