@@ -141,6 +141,14 @@ Public Class ActivityTests
     End Sub
 
     <Fact>
+    Public Sub AnAttendeeAfterASpaceIsFoundByHisEMailAddress()
+        Dim framework As ActFramework = LogOn()
+        Assert.True(AH.SaveActivity(Nothing, Nothing, Nothing, #6/3/2024 9:00:00 AM#, #6/3/2024 10:00:00 AM#, Nothing, "Spaced", ownerName:="Chris; dana@example.com"))
+        Dim lines() As String = SaveAll(framework)
+        Assert.Equal("new", Links(lines, Saved(lines, "Regarding=Spaced")("ID")))
+    End Sub
+
+    <Fact>
     Public Sub FindsContactsByOneFieldAndSplitsCriteriaFromSorting()
         LogOn()
         Assert.Equal("Dana Lee", AH.FindContactsByField("[User_NEW_EMAIL_ADDRESS]", "dana@example.com").Single().ToString())

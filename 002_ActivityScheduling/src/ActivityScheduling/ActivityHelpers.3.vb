@@ -160,7 +160,7 @@ Partial Module ActivityHelpers
                         ' Unmatched entries are tried as an e-mail address, then as a contact
                         ' GUID. Entries that match neither are dropped without any message.
                         If Not contact_found Then
-                            Dim contact As Contact = FindContactByField("[User_NEW_EMAIL_ADDRESS]", LCase(sSplit(i)), OperatorEnum.Equal)
+                            Dim contact As Contact = FindContactByField("[User_NEW_EMAIL_ADDRESS]", LCase(Trim(sSplit(i))), OperatorEnum.Equal)
                             If contact Is Nothing Then
                                 Try
                                     contact = GetAct.Contacts.GetContactsByID(Nothing, New Guid() {New Guid(sSplit(i))})(0)
