@@ -282,6 +282,12 @@ Public Class AccessorTests
     End Sub
 
     <Fact>
+    Public Sub ShortParallelArraysShowTheFailureAndGiveNothing()
+        LogOn()
+        Assert.Null(FieldTests.ClosingMessageBoxes(Function() AccessorSynchronizer.BuildCriteria(New Object() {"City", "Phone"}, New Object() {"Boston", "x"}, New Byte() {0, 0}, New Byte() {3}, New Byte() {0, 0}, New Byte() {0, 0})))
+    End Sub
+
+    <Fact>
     Public Sub YesNoValuesSearchAsTruthAndDatesAsText()
         LogOn("Field" & vbTab & "Contact" & vbTab & "Active" & vbTab & "YesNo" & vbTab & "1" & vbLf)
         Dim values() As Object = {True}

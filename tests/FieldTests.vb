@@ -163,6 +163,31 @@ Public Class FieldTests
         Assert.Null(criteria(1).Column.FieldDescriptor)
     End Sub
 
+    ''' <summary>What run gives, while another thread closes the message boxes it shows.</summary>
+    Friend Shared Function ClosingMessageBoxes(Of T)(ByVal run As Func(Of T)) As T
+        Dim done As Boolean = False
+        Dim closer As New Threading.Thread(Sub()
+                                               Do Until done
+                                                   For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name.Contains("MessageBox")).ToArray()
+                                                       box.BeginInvoke(New MethodInvoker(AddressOf box.Close))
+                                                   Next
+                                                   Threading.Thread.Sleep(10)
+                                               Loop
+                                           End Sub)
+        closer.Start()
+        Try
+            Return run()
+        Finally
+            done = True
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub ShortParallelArraysShowTheFailureAndGiveNothing()
+        LogOn()
+        Assert.Null(ClosingMessageBoxes(Function() ActivityHelpers.BuildCriteria(New Object() {"City", "Phone"}, New Object() {"Boston", "x"}, New Byte() {0, 0}, New Byte() {3}, New Byte() {0, 0}, New Byte() {0, 0})))
+    End Sub
+
     <Fact>
     Public Sub ValuesAreConvertedToTheFieldsType()
         LogOn()

@@ -183,12 +183,16 @@ Partial Module AccessorSynchronizer
             End Try
             Return Searchcriteria
         Catch ex As Exception
-            For i As Integer = 0 To Searchcriteria.Length - 1
-                strmsg = CStr(strmsg & "  {Search Crit: " & i.ToString & "    {Link Operator " & DirectCast(plink, Framework.Lookups.LogicalOperator())(i).ToString & "}  {Bracket1 " _
-                    & CStr(DirectCast(pbrack, Byte())(i)) & "}  {Bracket2 " _
-                    & CStr(DirectCast(pbrack2, Byte())(i)) & "} {" _
-                    & DirectCast(DirectCast(pdesc, Object())(i), String) & "," & DirectCast(pfnot, Framework.Lookups.OperatorEnum())(i).ToString & "," & DirectCast(psearch, Object())(i) & "}" & vbCrLf)
-            Next
+            ' An array shorter than pdesc ends the list at the rows it has.
+            Try
+                For i As Integer = 0 To Searchcriteria.Length - 1
+                    strmsg = CStr(strmsg & "  {Search Crit: " & i.ToString & "    {Link Operator " & DirectCast(plink, Framework.Lookups.LogicalOperator())(i).ToString & "}  {Bracket1 " _
+                        & CStr(DirectCast(pbrack, Byte())(i)) & "}  {Bracket2 " _
+                        & CStr(DirectCast(pbrack2, Byte())(i)) & "} {" _
+                        & DirectCast(DirectCast(pdesc, Object())(i), String) & "," & DirectCast(pfnot, Framework.Lookups.OperatorEnum())(i).ToString & "," & DirectCast(psearch, Object())(i) & "}" & vbCrLf)
+                Next
+            Catch
+            End Try
 
             Try
                 ' If the message box itself fails, the original exception is rethrown instead of

@@ -141,9 +141,13 @@ Partial Module ActivityHelpers
 		Catch ex As Exception
 			Dim strCriteria As String = ""
 
-			For n As Integer = 0 To criteriaList.Length - 1 Step 1
-				strCriteria &= StringTable.Lookup(7780) & CStr(n) & StringTable.Lookup(7802) & CType(logicalOperators(n), LogicalOperator).ToString & StringTable.Lookup(7840) & CStr(openBrackets(n)) & StringTable.Lookup(7850) & CStr(closeBrackets(n)) & StringTable.Lookup(7862) & CStr(fieldNames(n)) & StringTable.Lookup(2986) & CType(operators(n), OperatorEnum).ToString & StringTable.Lookup(2986) & values(n) & StringTable.Lookup(3668) & StringTable.Lookup(2064)
-			Next
+			' A collection shorter than fieldNames ends the list at the rows it has.
+			Try
+				For n As Integer = 0 To criteriaList.Length - 1 Step 1
+					strCriteria &= StringTable.Lookup(7780) & CStr(n) & StringTable.Lookup(7802) & CType(logicalOperators(n), LogicalOperator).ToString & StringTable.Lookup(7840) & CStr(openBrackets(n)) & StringTable.Lookup(7850) & CStr(closeBrackets(n)) & StringTable.Lookup(7862) & CStr(fieldNames(n)) & StringTable.Lookup(2986) & CType(operators(n), OperatorEnum).ToString & StringTable.Lookup(2986) & values(n) & StringTable.Lookup(3668) & StringTable.Lookup(2064)
+				Next
+			Catch lx As Exception
+			End Try
 
 			Try
 				' If the message box itself fails, the original exception is rethrown instead.
