@@ -159,6 +159,13 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub AnExpressionThatCannotBeEvaluatedLeavesTheEngineIdle()
+        Dim engine As New ActionEvaluator(WindowTests.LogOnToSample(), Nothing)
+        engine.Execute(EntityType.Contact, "", OperatorEnum.EqualTo, "2*3", PRIRALIN.Action.SetData, "1+", Nothing, True)
+        Assert.False(engine.IsWorking)
+    End Sub
+
+    <Fact>
     Public Sub DateMacrosShiftDates()
         Dim engine As New ActionEvaluator(WindowTests.LogOnToSample(), Nothing)
         Assert.Equal(New Date(2024, 2, 29).ToShortDateString(), engine.DateChange("2024/01/31", "fMONTH", "1"))

@@ -149,12 +149,13 @@ Partial Public Class ActionEvaluator
                 Try
                     IsWorking = True
                     ' Both strings are evaluated on the calling thread; if either throws, the
-                    ' message is shown and no worker thread starts.
+                    ' message is shown, no worker thread starts and the job is no longer busy.
                     _resolvedNeedle = Evaluate(MyNeedle)
                     _resolvedExpression = Evaluate(MyExpression)
                     Worker = New System.Threading.Thread(AddressOf DoWork)
                     SafeStartThread(Worker)
                 Catch ex As Exception
+                    IsWorking = False
                     If Not _hideErrors Then
                         MsgBox(Language(45756) & GetErrorMessage(ex), MsgBoxStyle.OkOnly)
                     End If
