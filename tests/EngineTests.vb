@@ -170,6 +170,8 @@ Public Class EngineTests
         Dim engine As New ActionEvaluator(WindowTests.LogOnToSample(), Nothing)
         Assert.Equal(New Date(2024, 2, 29).ToShortDateString(), engine.DateChange("2024/01/31", "fMONTH", "1"))
         Assert.Equal(Today.AddDays(2).ToString("MM/dd/yyyy"), engine.TodayPlus("2", "days"))
+        Assert.Equal(Today.AddDays(2).ToString("MM/dd/yyyy"), engine.TodayPlus("2", "DAYS"))
+        Assert.Equal(Today.AddSeconds(5).ToString("MM/dd/yyyy hh:mm:ss tt"), engine.TodayPlus("5", "SECONDS"))
         Assert.Equal(Now.AddDays(1).ToString("MMM d, yyyy"), engine.NowPlus("1", "day").Substring(0, Now.AddDays(1).ToString("MMM d, yyyy").Length))
         Assert.Equal(New Date(Today.Year, 3, 4).ToString(), engine.MakeCurrent("1999/03/04"))
     End Sub

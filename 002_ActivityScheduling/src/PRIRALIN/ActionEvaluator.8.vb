@@ -8,7 +8,7 @@ Partial Public Class ActionEvaluator
         Dim Result As String = Nothing
 
         Number = Trim(Replace(Number, "D", ""))
-        Units = Trim(Replace(Units, "D", ""))
+        Units = Trim(Units)
 
         ' Drops the time of day, so time units count from midnight; HOURS with 2 gives 02:00 AM
         ' today.
