@@ -175,4 +175,18 @@ Public Class EngineTests
         Assert.Equal(Now.AddDays(1).ToString("MMM d, yyyy"), engine.NowPlus("1", "day").Substring(0, Now.AddDays(1).ToString("MMM d, yyyy").Length))
         Assert.Equal(New Date(Today.Year, 3, 4).ToString(), engine.MakeCurrent("1999/03/04"))
     End Sub
+
+    <Fact>
+    Public Sub TokensWithoutTheirBracketsStayInTheText()
+        Dim engine As New ActionEvaluator(WindowTests.LogOnToSample(), Nothing)
+        GetType(ActionEvaluator).GetField("_hideErrors", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(engine, True)
+        Dim expand As Reflection.MethodInfo = GetType(ActionEvaluator).GetMethod("ExpandTemplate", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        ' The brackets and the date tokens' names are hidden; the template tokens' names are the markers.
+        Dim names As String = String.Join(" ", {51036, 51052, 51072, 51086, 51140, 51156, 51168, 51192, 51218, 51324, 51340, 51356, 51378, 51526, 51738, 51756, 51786}.Select(Function(id) PRIRALIN.General.DecryptString(id)))
+        For Each text As String In {"Due soon", "Due " & names}
+            Dim result As Task(Of Object) = Task.Run(Function() expand.Invoke(engine, {text}))
+            Assert.True(result.Wait(10000))
+            Assert.Equal(text, result.Result)
+        Next
+    End Sub
 End Class

@@ -9,7 +9,8 @@ Namespace PRIRALIN
 
         ''' <summary>
         ''' Expands each macro kind in a fixed order. Each loop runs until no token of its kind is
-        ''' left, so text produced by a later kind is not seen by an earlier loop. On any uncaught
+        ''' left, or until a token's opening is missing or never closed, which then stays as text;
+        ''' text produced by a later kind is not seen by an earlier loop. On any uncaught
         ''' exception the function returns Nothing instead of partly expanded text.
         ''' </summary>
         Private Function ExpandTemplate(ByVal sText As String) As String
@@ -23,6 +24,7 @@ Namespace PRIRALIN
                     ' The search lowercases the text and compares without case, so tokens match in
                     ' any case. The token is cut from its first position to the end of the text.
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51036), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     Dim sInput As String = SplitAndSelect(sMacro, 1, True)
                     ' Arguments are expanded first, so macros nested inside them are resolved
                     ' before the pattern runs.
@@ -44,14 +46,15 @@ Namespace PRIRALIN
                         Next
                     Catch ex As Exception
                     End Try
-                    ' Replace swaps every identical copy of the token at once. The loop ends only
-                    ' when the replacement no longer contains the token.
+                    ' Replace swaps every identical copy of the token at once. A replacement that
+                    ' still contains the token is picked up again by the loop.
                     sText = Replace(sText, sMacro, sMatches, 1, -1, CompareMethod.Text)
                 End While
 
                 'search and replace
                 While InStr(LCase(sText), DecryptString(51052), CompareMethod.Text) > 0
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51052), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     Dim sSource As String = SplitAndSelect(sMacro, 1, True)
                     sSource = ExpandTemplate(sSource)
                     ' The find and replace texts are trimmed but the source is not. The find is
@@ -67,6 +70,7 @@ Namespace PRIRALIN
                     ' expressions.
                     MyEval = New Evaluator()
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51072), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     ' The result replaces the whole text, not only the token, so anything around
                     ' the token is dropped.
                     sText = CStr(MyEval.Evaluate(SplitAndSelect(sMacro, 1, False)))
@@ -75,6 +79,7 @@ Namespace PRIRALIN
                 'date shifts
                 While InStr(LCase(sText), DecryptString(51086), CompareMethod.Text) > 0
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51086), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     ' The date and amount are parsed with the current culture.
                     Dim dtBase As DateTime = CDate(SplitAndSelect(sMacro, 1, True))
                     Dim sUnit As String = Trim(SplitAndSelect(sMacro, 2, True))
@@ -121,6 +126,7 @@ Namespace PRIRALIN
                 'position of a text
                 While InStr(LCase(sText), DecryptString(51140), CompareMethod.Text) > 0
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51140), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     Dim sIn As String = SplitAndSelect(sMacro, 1, True)
                     Dim sSearch As String = SplitAndSelect(sMacro, 2, True)
                     ' InStr is 1-based and gives 0 when the text is not found. These arguments are
@@ -131,6 +137,7 @@ Namespace PRIRALIN
                 'part of a text
                 While InStr(LCase(sText), DecryptString(51156), CompareMethod.Text) > 0
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51156), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     Dim sSource As String = SplitAndSelect(sMacro, 1, True)
                     sSource = ExpandTemplate(sSource)
                     ' Going through CDbl lets decimal text be accepted. CInt then rounds half to
@@ -145,6 +152,7 @@ Namespace PRIRALIN
                 'days since a date
                 While InStr(LCase(sText), DecryptString(51168), CompareMethod.Text) > 0
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51168), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     ' A date equal to the constant compared below is treated as no date, and the
                     ' token becomes empty.
                     Dim dtStart As DateTime = CDate(SplitAndSelect(sMacro, 1, False))
@@ -161,6 +169,7 @@ Namespace PRIRALIN
                 'years since a date
                 While InStr(LCase(sText), DecryptString(51192), CompareMethod.Text) > 0
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51192), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     Dim dtFrom As DateTime = CDate(SplitAndSelect(sMacro, 1, False))
                     If dtFrom <> CDate(DecryptString(10344)) Then
                         Dim dtCheck As DateTime = dtFrom
@@ -189,6 +198,7 @@ Namespace PRIRALIN
                         sMacro = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51218), CompareMethod.Text), Len(sText)))
                     Catch ex As Exception
                     End Try
+                    If sMacro Is Nothing Then Exit While
                     Dim sContent As String = ""
                     Try
                         ' This skips the first seven characters of the token and drops its last
@@ -275,6 +285,7 @@ Namespace PRIRALIN
                 'upper case
                 While InStr(LCase(sText), DecryptString(51324), CompareMethod.Text) > 0
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51324), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     Dim sContent As String = ""
                     Try
                         ' This skips a six-character prefix and the closing character of the
@@ -288,6 +299,7 @@ Namespace PRIRALIN
                 'lower case
                 While InStr(LCase(sText), DecryptString(51340), CompareMethod.Text) > 0
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51340), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     Dim sContent As String = ""
                     Try
                         sContent = Mid(sMacro, 7, Len(sMacro) - 7)
@@ -298,6 +310,7 @@ Namespace PRIRALIN
 
                 While InStr(LCase(sText), DecryptString(51356), CompareMethod.Text) > 0
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51356), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     ' The converted argument replaces every identical copy of the token.
                     sText = Replace(sText, sMacro, ConvertParameter(SplitAndSelect(sMacro, 1, False)), 1, -1, CompareMethod.Text)
                 End While
@@ -305,6 +318,7 @@ Namespace PRIRALIN
                 'activities for the current record
                 While InStr(LCase(sText), DecryptString(51378), CompareMethod.Text) > 0
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51378), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     Dim sActivity As String = SplitAndSelect(sMacro, 1, False)
                     ' The context comes from the runtime type name. An unmatched type keeps the
                     ' context from an earlier token, or the enum default.
@@ -337,6 +351,7 @@ Namespace PRIRALIN
                 End If
                 While InStr(LCase(sText), DecryptString(51526), CompareMethod.Text) > 0
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51526), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     ' Identical tokens all get the same number, so the counter advances once per
                     ' distinct token text. With seed 5, two different tokens give 5 and 6.
                     sText = Replace(sText, sMacro, CStr(_pendingCount), 1, -1, CompareMethod.Text)
@@ -382,6 +397,7 @@ Namespace PRIRALIN
                 End If
                 While InStr(LCase(sText), DecryptString(51576), CompareMethod.Text) > 0
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51576), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     Dim sMask As String = SplitAndSelect(sMacro, 1, True)
                     Dim sNumber As String = CStr(_retryCount)
                     ' The number is padded on the left with the constant character up to the mask
@@ -397,6 +413,7 @@ Namespace PRIRALIN
                 'field values
                 While InStr(LCase(sText), DecryptString(51738), CompareMethod.Text) > 0
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51738), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     ' The token is removed before the write, so the field write adds no text.
                     sText = Replace(sText, sMacro, String.Empty, 1, -1, CompareMethod.Text)
                     Dim sValue As String = SplitAndSelect(sMacro, 2, True)
@@ -411,6 +428,7 @@ Namespace PRIRALIN
 
                 While InStr(LCase(sText), DecryptString(51756), CompareMethod.Text) > 0
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51756), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     If LCase(sMacro) <> DecryptString(51770) Then
                         Dim sNumber As String = SplitAndSelect(sMacro, 1, True)
                         ' The round trip normalizes the number under the current culture, so
@@ -425,6 +443,7 @@ Namespace PRIRALIN
                 'formatted values
                 While InStr(LCase(sText), DecryptString(51786), CompareMethod.Text) > 0
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51786), CompareMethod.Text), Len(sText)))
+                    If sMacro Is Nothing Then Exit While
                     If LCase(sMacro) <> DecryptString(51804) Then
                         Dim sValue As String = SplitAndSelect(sMacro, 1, True)
                         Dim sFormat As String = SplitAndSelect(sMacro, 2, True)

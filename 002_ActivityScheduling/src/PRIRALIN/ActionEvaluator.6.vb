@@ -25,13 +25,15 @@ Partial Public Class ActionEvaluator
                 Select Case tokens(i)
 
                     Case ""
-                        ' The loop ends only when no occurrence of the token remains in any
-                        ' casing, so each pass must remove the text it found; a result that still
-                        ' contains the token name is picked up again on the next pass.
+                        ' The loop ends when no occurrence of the token remains in any casing,
+                        ' so each pass must remove the text it found; a result that still
+                        ' contains the token name is picked up again on the next pass. A token
+                        ' whose opening is missing or never closed ends the loop and stays as text.
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             ' The text from the first match to the end is handed over, so the
                             ' token is always taken from its leftmost occurrence.
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             ' Replace swaps every copy of this exact token text at once, so
                             ' identical tokens are evaluated a single time.
                             txt = Replace(txt, item, DateChange(SplitAndSelect(item, 1, True), SplitAndSelect(item, 2, True), SplitAndSelect(item, 3, True)))
@@ -40,36 +42,42 @@ Partial Public Class ActionEvaluator
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             txt = Replace(txt, item, NowPlus(SplitAndSelect(item, 1, True), SplitAndSelect(item, 2, True)))
                         Loop
 
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             txt = Replace(txt, item, TodayPlus(SplitAndSelect(item, 1, True), SplitAndSelect(item, 2, True)))
                         Loop
 
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             txt = Replace(txt, item, MakeCurrent(SplitAndSelect(item, 1, True)))
                         Loop
 
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             txt = Replace(txt, item, GetNextDate(SplitAndSelect(item, 1, True), SplitAndSelect(item, 2, True)))
                         Loop
 
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             txt = Replace(txt, item, Trim(Replace(EvaluateValue(SplitAndSelect(item, 1, False)), "", "")))
                         Loop
 
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             Dim source As String = EvaluateValue(Replace(SplitAndSelect(item, 1, False), "", ""))
                             Dim search As String = EvaluateValue(Replace(SplitAndSelect(item, 2, False), "", ""))
                             ' InStr is 1-based and returns 0 when the search text is absent, e.g.
@@ -80,6 +88,7 @@ Partial Public Class ActionEvaluator
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             Dim value As String = EvaluateValue(Replace(SplitAndSelect(item, 1, False), "", ""))
                             ' Len of Nothing is 0.
                             txt = Replace(txt, item, CStr(Len(value)))
@@ -88,6 +97,7 @@ Partial Public Class ActionEvaluator
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             Dim value As Object = Replace(EvaluateValue(SplitAndSelect(item, 1, True)), "", "")
                             Dim style As String = Replace(EvaluateValue(SplitAndSelect(item, 2, True)), "", "")
                             ' A value that cannot be read as a number makes CDbl throw, and the
@@ -110,30 +120,35 @@ Partial Public Class ActionEvaluator
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             txt = Replace(txt, item, General.ConvertString(Replace(EvaluateValue(SplitAndSelect(item, 1, True)), "", ""), False, False, False))
                         Loop
 
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             txt = Replace(txt, item, UCase(Replace(EvaluateValue(SplitAndSelect(item, 1, True)), "", "")))
                         Loop
 
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             txt = Replace(txt, item, LCase(Replace(EvaluateValue(SplitAndSelect(item, 1, True)), "", "")))
                         Loop
 
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             txt = Replace(txt, item, WCase(Replace(EvaluateValue(SplitAndSelect(item, 1, True)), "", "")))
                         Loop
 
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             Dim value As String = EvaluateValue(Replace(SplitAndSelect(item, 1, False), "", ""))
                             ' CInt throws on non-numeric text and nothing here catches it, so a
                             ' bad start or length aborts the whole expansion; fractions round to
@@ -148,6 +163,7 @@ Partial Public Class ActionEvaluator
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             ' CDate parses with the current culture and throws on an unreadable
                             ' date, which leaves this method.
                             Dim firstDate As Date = CDate(SplitAndSelect(item, 1, True))
@@ -164,18 +180,21 @@ Partial Public Class ActionEvaluator
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             txt = Replace(txt, item, Now.ToString(""))
                         Loop
 
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             txt = Replace(txt, item, Now.ToString(""))
                         Loop
 
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             ' Short date and time formats follow the current thread culture.
                             txt = Replace(txt, item, Now.ToShortDateString)
                         Loop
@@ -183,12 +202,14 @@ Partial Public Class ActionEvaluator
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             txt = Replace(txt, item, Now.ToShortTimeString)
                         Loop
 
                     Case ""
                         Do While InStr(UCase(txt), tokens(i).ToUpper & "") > 0
                             Dim item As String = ExtractTokenAt(Mid(txt, InStr(UCase(txt), tokens(i).ToUpper & "", CompareMethod.Text), Len(txt)))
+                            If item Is Nothing Then Exit Do
                             ' The date and the time come from two separate reads of Now.
                             txt = Replace(txt, item, Now.ToShortDateString & "" & Now.ToShortTimeString)
                         Loop
