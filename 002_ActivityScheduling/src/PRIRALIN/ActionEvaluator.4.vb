@@ -71,9 +71,8 @@ Namespace PRIRALIN
                     MyEval = New Evaluator()
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51072), CompareMethod.Text), Len(sText)))
                     If sMacro Is Nothing Then Exit While
-                    ' The result replaces the whole text, not only the token, so anything around
-                    ' the token is dropped.
-                    sText = CStr(MyEval.Evaluate(SplitAndSelect(sMacro, 1, False)))
+                    ' The result replaces the token only, so the text around it is kept.
+                    sText = Replace(sText, sMacro, CStr(MyEval.Evaluate(SplitAndSelect(sMacro, 1, False))), 1, -1, CompareMethod.Text)
                 End While
 
                 'date shifts
