@@ -177,9 +177,10 @@ Namespace PRIRALIN
                         ' calendar years gives 23.
                         Dim iYears As Integer = Now.Year - dtFrom.Year
                         Do While dtCheck.Year <> Now.Year
+                            ' Steps a year toward this year, backwards for a date in a later year.
                             ' AddYears moves 29 February to 28 February in non-leap years, so that
                             ' anniversary counts from the 28th.
-                            dtCheck = dtCheck.AddYears(1)
+                            dtCheck = dtCheck.AddYears(Math.Sign(Now.Year - dtCheck.Year))
                         Loop
                         If dtCheck > Now Then
                             iYears -= 1
