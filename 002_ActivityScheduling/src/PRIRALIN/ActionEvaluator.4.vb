@@ -381,7 +381,7 @@ Namespace PRIRALIN
                         End If
                         _lastError = _lastError & My.Application.Info.ProductName & DecryptString(51714)
                         If File.Exists(_lastError) Then
-                            Dim fs As FileStream = New FileStream(_lastError, FileMode.Open)
+                            Dim fs As FileStream = New FileStream(_lastError, FileMode.Open, FileAccess.Read)
                             ' An empty file gives a zero-length array, and Val of empty text is 0.
                             Dim bytes(CInt(fs.Length - 1)) As Byte
                             fs.Read(bytes, 0, CInt(fs.Length))
