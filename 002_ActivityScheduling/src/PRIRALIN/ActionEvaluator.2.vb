@@ -1381,11 +1381,12 @@ Namespace PRIRALIN
                             ' Match.Index is zero-based and Mid is one-based, hence Index + 1. For
                             ' "abc-xyz-1" with a match at Index 4 and Length 3, Mid(s, 5, 3)
                             ' returns "xyz".
-                            ThingToReplaceWith = ThingToReplaceWith.Replace("", Mid(TargetStringToProcess, ListOfMatches(I).Index + 1, ListOfMatches(I).Length))
+                            Dim ReplacementText As String = ThingToReplaceWith.Replace("", Mid(TargetStringToProcess, ListOfMatches(I).Index + 1, ListOfMatches(I).Length))
 
-                            ThingToReplaceWith = ExpandMergeTokens(ThingToReplaceWith, Entity)
-                            ThingToReplaceWith = ExpandTemplate(ThingToReplaceWith)
+                            ReplacementText = ExpandMergeTokens(ReplacementText, Entity)
+                            ReplacementText = ExpandTemplate(ReplacementText)
 
+                            TargetStringClone = TargetStringToProcess
                             Try
                                 ' Keeps the Index characters before the match. A match at Index 0
                                 ' keeps nothing, because Mid with length 0 returns an empty
@@ -1396,14 +1397,15 @@ Namespace PRIRALIN
                             End Try
 
                             Try
-                                TargetStringToProcess = TargetStringToProcess & ThingToReplaceWith
+                                TargetStringToProcess = TargetStringToProcess & ReplacementText
                             Catch ex As Exception
 
                             End Try
 
                             Try
-                                ' The tail comes from TargetStringClone, the unmodified field
-                                ' text, starting just past the match. In the example above the
+                                ' The tail comes from TargetStringClone, the text as it stood
+                                ' before this match was cut (so later replacements are kept),
+                                ' starting just past the match. In the example above the
                                 ' start is 4 + 3 + 1 = 8, which gives "-1". A match that ends the
                                 ' string yields an empty tail, because Mid returns an empty string
                                 ' when the start lies past the end.
