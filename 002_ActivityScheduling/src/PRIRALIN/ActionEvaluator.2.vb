@@ -275,10 +275,10 @@ Namespace PRIRALIN
                                         ThisContacts = Entity.GetContacts(Nothing)
                                 End Select
 
-                                If ThisContacts.Count > 0 Then
+                                If Not ThisContacts Is Nothing AndAlso ThisContacts.Count > 0 Then
                                     ThisContact = ThisContacts(0)
                                 End If
-                                History_Contacts = Current.Contacts.GetContactList(ThisContact)
+                                If Not ThisContact Is Nothing Then History_Contacts = Current.Contacts.GetContactList(ThisContact)
 
                             Case Is = "Record Manager"
 
@@ -646,10 +646,10 @@ Namespace PRIRALIN
                                         ThisContacts = Entity.GetContacts(Nothing)
                                 End Select
 
-                                If ThisContacts.Count > 0 Then
+                                If Not ThisContacts Is Nothing AndAlso ThisContacts.Count > 0 Then
                                     ThisContact = ThisContacts(0)
                                 End If
-                                Note_Contacts = Current.Contacts.GetContactList(ThisContact)
+                                If Not ThisContact Is Nothing Then Note_Contacts = Current.Contacts.GetContactList(ThisContact)
 
                             Case Is = "Record Manager"
 
