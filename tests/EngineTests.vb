@@ -159,11 +159,34 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub AnExpressionThatCannotBeEvaluatedLeavesTheEngineIdle()
+        Dim engine As New ActionEvaluator(WindowTests.LogOnToSample(), Nothing)
+        engine.Execute(EntityType.Contact, "", OperatorEnum.EqualTo, "2*3", PRIRALIN.Action.SetData, "1+", Nothing, True)
+        Assert.False(engine.IsWorking)
+    End Sub
+
+    <Fact>
     Public Sub DateMacrosShiftDates()
         Dim engine As New ActionEvaluator(WindowTests.LogOnToSample(), Nothing)
         Assert.Equal(New Date(2024, 2, 29).ToShortDateString(), engine.DateChange("2024/01/31", "fMONTH", "1"))
         Assert.Equal(Today.AddDays(2).ToString("MM/dd/yyyy"), engine.TodayPlus("2", "days"))
+        Assert.Equal(Today.AddDays(2).ToString("MM/dd/yyyy"), engine.TodayPlus("2", "DAYS"))
+        Assert.Equal(Today.AddSeconds(5).ToString("MM/dd/yyyy hh:mm:ss tt"), engine.TodayPlus("5", "SECONDS"))
         Assert.Equal(Now.AddDays(1).ToString("MMM d, yyyy"), engine.NowPlus("1", "day").Substring(0, Now.AddDays(1).ToString("MMM d, yyyy").Length))
         Assert.Equal(New Date(Today.Year, 3, 4).ToString(), engine.MakeCurrent("1999/03/04"))
+    End Sub
+
+    <Fact>
+    Public Sub TokensWithoutTheirBracketsStayInTheText()
+        Dim engine As New ActionEvaluator(WindowTests.LogOnToSample(), Nothing)
+        GetType(ActionEvaluator).GetField("_hideErrors", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(engine, True)
+        Dim expand As Reflection.MethodInfo = GetType(ActionEvaluator).GetMethod("ExpandTemplate", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        ' The brackets and the date tokens' names are hidden; the template tokens' names are the markers.
+        Dim names As String = String.Join(" ", {51036, 51052, 51072, 51086, 51140, 51156, 51168, 51192, 51218, 51324, 51340, 51356, 51378, 51526, 51738, 51756, 51786}.Select(Function(id) PRIRALIN.General.DecryptString(id)))
+        For Each text As String In {"Due soon", "Due " & names}
+            Dim result As Task(Of Object) = Task.Run(Function() expand.Invoke(engine, {text}))
+            Assert.True(result.Wait(10000))
+            Assert.Equal(text, result.Result)
+        Next
     End Sub
 End Class
