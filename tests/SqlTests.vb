@@ -101,6 +101,15 @@ Public Class SqlTests
     End Sub
 
     <Fact>
+    Public Sub FindsTheStatementEnd()
+        ' The end is the terminator's offset in the text: line feeds count, and a terminator at the start gives 0.
+        Dim findEnd As Reflection.MethodInfo = GetType(TX).GetNestedType("LineParser", Reflection.BindingFlags.NonPublic).GetMethod("FindStatementEnd")
+        Dim terminator As String = CryptoSupport.CryptoHelper.DecryptString(33236)
+        Assert.Equal(6, findEnd.Invoke(Nothing, New Object() {0, "ab" & vbLf & "cd" & vbLf & terminator, False}))
+        Assert.Equal(0, findEnd.Invoke(Nothing, New Object() {0, terminator, False}))
+    End Sub
+
+    <Fact>
     Public Sub ExecuteCommandGivesUpOnAFailingStatement()
         ' Ten tries with pauses of up to half a second, then 0 instead of an exception.
         Assert.Equal(0, DR.ExecuteCommandWithLogging("INSERT INTO Missing VALUES (1)", Open()))

@@ -167,10 +167,12 @@ Partial Friend Module TxuUtea9BLpdpTeUSA
          tokenizer = New Regex(CryptoHelper.DecryptString(94690))
          ' From here on, every position counts from startIndex.
          text = DirectCast(text, String).Substring(startIndex)
-         ' Lines are split on LF only, so a CR stays at the end of each line's text.
+         ' Lines are split on LF only, so a CR stays at the end of each line's text. The LF before
+         ' each line after the first is counted at the line's start.
          lines = DirectCast(text, String).Split(New Char() {ChrW(10)})
 
          For lineIndex = 0 To lines.Length - 1
+            If lineIndex > 0 Then position += 1
             line = lines(lineIndex)
             tokens = tokenizer.Split(line)
 
@@ -241,8 +243,9 @@ Partial Friend Module TxuUtea9BLpdpTeUSA
                   ch = ""
                   ' Mid is 1-based. The loop steps back over the listed characters and
                   ' beyond-the-end results (""), then moves forward one onto the first character
-                  ' that is not in the set.
+                  ' that is not in the set. It stops at the start of the text.
                   Do
+                     If position <= 1 Then Exit Do
                      position -= 1
                      ch = Mid(text, position, 1)
 
