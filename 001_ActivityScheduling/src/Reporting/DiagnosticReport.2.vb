@@ -174,10 +174,11 @@ Namespace Reporting
                     script = String.Concat(script, assignments.ToString)
                     script = String.Concat(script, " WHERE """, keyColumn, """=""", DirectCast(originalRow, DataRow)(keyColumn).ToString.Replace("""", """"""), """")
                     If changedColumns.Count = 0 Then
-                        script = String.Concat("", tableName, """")
+                        script = ""
                     End If
                 End If
             Catch ex As Exception
+                script = ""
                 CoreFuncs.WriteError()
             End Try
             If Not sqlConnection Is Nothing Then

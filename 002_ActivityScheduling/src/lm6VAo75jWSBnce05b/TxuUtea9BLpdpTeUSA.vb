@@ -163,10 +163,11 @@ Partial Module TxuUtea9BLpdpTeUSA
                 vals = vals & stringBuilder.ToString()
                 vals = vals & " where " & keyName & "='" & originalRow(keyName).ToString().Replace("'", "") & "'"
                 If changedColumns.Count = 0 Then
-                    vals = "" & tableName & ""
+                    vals = ""
                 End If
             End If
         Catch ex As Exception
+            vals = ""
         End Try
         If Not readConnection Is Nothing Then
             If readConnection.State = ConnectionState.Open Then
