@@ -61,6 +61,7 @@ Public Class SqlTests
         Assert.Equal("Pen", DR.FillDataTable(conn, "SELECT Name FROM Items WHERE ID = 1").Rows(0)(0))
         Assert.Equal(3, DR.FillDataTableWithReconnect("SELECT * FROM DrNotes", login.DataSource, login.InitialCatalog, login.UserID, login.Password).Rows.Count)
         Assert.Equal({"a", "b", "c"}, DR.GetFirstColumnValues(conn, "SELECT Text FROM DrNotes ORDER BY Text"))
+        Assert.Equal({""}, DR.GetFirstColumnValues(conn, "SELECT NULL"))
     End Sub
 
     <Fact>

@@ -377,7 +377,7 @@ Partial Module DiagnosticReport
 
         For listInt = 0 To cAS2
 
-            commands2.Add(tDataTable.Rows(listInt).Item(0))
+            commands2.Add(tDataTable.Rows(listInt).Item(0) & "")
 
         Next
 
