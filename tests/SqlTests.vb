@@ -154,7 +154,7 @@ Public Class SqlTests
         db.Server.Start()
         SqlConnection.ClearAllPools()
         ' The call that meets the dropped connection fails; the next one rebuilds the connection
-        ' (the reconnect loops have no limit, so the test waits a bounded time).
+        ' (the test waits a bounded time, in case a reconnect loop does not end).
         Assert.True(Task.Run(
             Sub()
                 Assert.Throws(Of Exception)(Function() DR.FillDataTable(conn, "SELECT Name FROM Items"))
@@ -162,5 +162,15 @@ Public Class SqlTests
                 Assert.Throws(Of Exception)(Function() UT.FillTableWithRetry(conn2, "SELECT Name FROM Items"))
                 Assert.Equal("Pen", UT.FillTableWithRetry(conn2, "SELECT Name FROM Items WHERE ID = 1").Rows(0)(0))
             End Sub).Wait(20000))
+    End Sub
+
+    <Fact>
+    Public Sub FillStopsWhenItCannotLogInAgain()
+        ' A connection opened without Persist Security Info gives back no password, so every rebuilt
+        ' connection fails to log in: the fill ends with its error instead of trying forever.
+        Dim conn As New SqlConnection(New SqlConnectionStringBuilder(db.Host.ConnectionString) With {.PersistSecurityInfo = False}.ConnectionString)
+        conn.Open()
+        conn.Close()
+        Assert.True(Task.Run(Sub() Assert.Throws(Of Exception)(Function() DR.FillDataTable(conn, "SELECT Name FROM Items"))).Wait(20000))
     End Sub
 End Class

@@ -181,14 +181,15 @@ Partial Module DiagnosticReport
                     End Try
                     success = True
                 Catch ex As Exception
-                    ' tries counts every failure, but only errors that fall to the Else branch are
-                    ' capped at 30. Deadlocks, reconnects and timeouts keep looping.
+                    ' tries counts every failure, but only reconnects and errors that fall to the Else
+                    ' branch are capped at 30. Deadlocks and timeouts keep looping.
                     tries += 1
 
                     If getError(ex) = "1205" Or getError(ex) = "1222" Then
 
                         System.Threading.Thread.Sleep(TimeThing.Random.Next(0, 500))
                     ElseIf getError(ex) = "18456" Or getError(ex) = "2812" Then
+                        If tries >= 30 Then Throw New Exception("Error excuting SQL command. Table: " & cmd, ex)
                         Dim dbString As String = ConnectionDB.ConnectionString
 
                         Dim localdbString As String = ConnectionDB.Database
