@@ -52,6 +52,14 @@ Public Class SqlTests
         Return connection
     End Function
 
+    ''' <summary>The local ports of the client links to the server stand-in that are open now (pooled ones are closed first).</summary>
+    Private Function OpenLinks() As Integer()
+        SqlConnection.ClearAllPools()
+        Return (From c In Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections()
+                Where c.RemoteEndPoint.Port = db.Server.Port AndAlso c.State = Net.NetworkInformation.TcpState.Established
+                Select c.LocalEndPoint.Port).ToArray()
+    End Function
+
     <Fact>
     Public Sub DiagnosticReportRunsAndFills()
         Dim conn As SqlConnection = Open()
@@ -139,11 +147,14 @@ Public Class SqlTests
         Assert.Equal("SysErrorTable", DR.FillDataTable(conn, "SELEC Name FROM Items").TableName)
         Assert.Equal(208, Assert.IsType(Of SqlException)(Assert.Throws(Of Exception)(Function() DR.FillDataTable(conn, "SELECT * FROM Missing")).InnerException).Number)
         Assert.Equal("SELECT * FROM Missing", Assert.Throws(Of Exception)(Function() UT.FillTableWithRetry(conn, "SELECT * FROM Missing")).Message)
-        ' The reconnecting twins pass on an error that they neither wait for nor reconnect on.
+        ' The reconnecting twins pass on an error that they neither wait for nor reconnect on, and
+        ' close the connection that they opened for it.
+        Dim links() As Integer = OpenLinks()
         Assert.Equal(208, Assert.Throws(Of SqlException)(Function() DR.ExecuteWithReconnect("DELETE FROM Missing", login.DataSource, login.InitialCatalog, login.UserID, login.Password)).Number)
         Assert.Throws(Of SqlException)(Function() DR.FillDataTableWithReconnect("SELECT * FROM Missing", login.DataSource, login.InitialCatalog, login.UserID, login.Password))
         Assert.Throws(Of SqlException)(Function() UT.ExecuteNonQueryWithReconnect("DELETE FROM Missing", login.DataSource, login.InitialCatalog, login.UserID, login.Password))
         Assert.Throws(Of SqlException)(Function() UT.FillTableWithReconnect("SELECT * FROM Missing", login.DataSource, login.InitialCatalog, login.UserID, login.Password))
+        Assert.Empty(OpenLinks().Except(links))
     End Sub
 
     <Fact>

@@ -93,6 +93,7 @@ Partial Module DiagnosticReport
 
                 Else
 
+                    connection.Dispose()
                     Throw ex
 
                 End If
@@ -324,6 +325,7 @@ Partial Module DiagnosticReport
                     ElseIf getError(ex) = "-2" Then
 
                     Else
+                        connection.Dispose()
                         Throw ex
                     End If
                 End Try

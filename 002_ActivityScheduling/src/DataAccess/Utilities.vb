@@ -35,8 +35,9 @@ Partial Module Utilities
     End Function
 
     ''' <summary>
-    ''' Opens its own connection from GetSqlConnection and closes and disposes it before returning.
-    ''' Errors are sorted by exact message text, so any other wording falls through to the rethrow.
+    ''' Opens its own connection from GetSqlConnection and closes and disposes it before returning,
+    ''' also when it rethrows. Errors are sorted by exact message text, so any other wording falls
+    ''' through to the rethrow.
     ''' </summary>
     Friend Function ExecuteNonQueryWithReconnect(ByVal commandText As Object, ByVal source As Object, ByVal param1 As Object, ByVal param2 As Object, ByVal param3 As Object) As Integer
         Dim connection As SqlConnection
@@ -73,6 +74,7 @@ Partial Module Utilities
                 ElseIf ex.Message <> "There is no row at position 0." Then
                     ' Any other message is rethrown. Only "There is no row at position 0." leads
                     ' to another attempt without a pause or reconnect.
+                    connection.Dispose()
                     Throw ex
                 End If
             End Try
@@ -249,6 +251,7 @@ Partial Module Utilities
                             connection.Open()
                         End If
                     ElseIf ex.Message <> "There is no row at position 0." Then
+                        connection.Dispose()
                         Throw ex
                     End If
                 End Try
