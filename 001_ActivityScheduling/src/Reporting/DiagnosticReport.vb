@@ -38,15 +38,17 @@ Partial Module DiagnosticReport
     End Function
 
     ''' <summary>
-    ''' Opens its own connection and retries without a limit. Deadlocks (1205) and lock timeouts
-    ''' (1222) wait and retry. Login failures (18456) and missing procedures (2812) reconnect and
-    ''' retry. Client timeouts (-2) retry at once. Any other error is rethrown.
+    ''' Opens its own connection. Deadlocks (1205) and lock timeouts (1222) wait and retry without a
+    ''' limit. Login failures (18456) and missing procedures (2812) reconnect and retry, and client
+    ''' timeouts (-2) retry at once, 10 times in all. After that, and on any other error, the error
+    ''' is rethrown and the connection disposed.
     ''' </summary>
     Friend Function ExecuteWithReconnect(ByVal cmd As Object, ByVal server As Object, ByVal DB As Object, ByVal user As Object, ByVal pass As Object) As Integer
 
         Dim connection As SqlClient.SqlConnection
         Dim success As Boolean
         Dim Result As Integer
+        Dim tries As Integer
 
         connection = getSQLConnection(server, "ApplicationName", DB, user, pass, 90, 500, "")
 
@@ -72,8 +74,9 @@ Partial Module DiagnosticReport
 
                     System.Threading.Thread.Sleep(TimeThing.Random.Next(0, 500))
 
-                ElseIf getError(ex) = "18456" Or getError(ex) = "2812" Then
+                ElseIf (getError(ex) = "18456" Or getError(ex) = "2812") And tries < 10 Then
 
+                    tries += 1
                     Try
                         connection.Close()
                     Catch e As Exception
@@ -89,7 +92,9 @@ Partial Module DiagnosticReport
                         connection.Open()
                     End If
 
-                ElseIf getError(ex) = "-2" Then
+                ElseIf getError(ex) = "-2" And tries < 10 Then
+
+                    tries += 1
 
                 Else
 
@@ -263,13 +268,14 @@ Partial Module DiagnosticReport
     End Function
 
     ''' <summary>
-    ''' Same retry rules as ExecuteWithReconnect, but it returns the first result set as a
-    ''' DataTable.
+    ''' Same retry rules as ExecuteWithReconnect, but its command has no timeout, and it returns the
+    ''' first result set as a DataTable.
     ''' </summary>
     Friend Function FillDataTableWithReconnect(ByVal cmd As Object, ByVal server As Object, ByVal DB As Object, ByVal user As Object, ByVal pass As Object) As DataTable
         Dim connection As SqlClient.SqlConnection
         Dim tempdata As DataTable
         Dim outputTable As DataTable
+        Dim tries As Integer
 
         connection = getSQLConnection(server, "ApplicationName", DB, user, pass, 90, 500, "")
 
@@ -307,8 +313,9 @@ Partial Module DiagnosticReport
 
                         System.Threading.Thread.Sleep(TimeThing.Random.Next(0, 500))
 
-                    ElseIf getError(ex) = "18456" Or getError(ex) = "2812" Then
+                    ElseIf (getError(ex) = "18456" Or getError(ex) = "2812") And tries < 10 Then
 
+                        tries += 1
                         Try
                             connection.Close()
                         Catch e As Exception

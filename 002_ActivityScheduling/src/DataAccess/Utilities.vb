@@ -43,6 +43,7 @@ Partial Module Utilities
         Dim connection As SqlConnection
         Dim result As Integer
         Dim done As Boolean
+        Dim attempts As Integer
         connection = GetSqlConnection(source, "connstr", CStr(param1), CStr(param2), CStr(param3), 90, 500, "")
         If connection.State <> ConnectionState.Open Then
             connection.Open()
@@ -55,8 +56,9 @@ Partial Module Utilities
                 done = True
             Catch ex As System.Exception
                 ' Timeouts and dropped shared-memory transports are retried on the same connection
-                ' after a 500 ms pause.
-                If ex.Message = "Timeout expired.  The timeout period elapsed prior to completion of the operation or the server is not responding." Or ex.Message = "A transport-level error has occurred when receiving results from the server. (provider: Shared Memory Provider, error: 0 - No process is on the other end of the pipe.)" Then
+                ' after a 500 ms pause, 10 times at most; after that they are rethrown.
+                If (ex.Message = "Timeout expired.  The timeout period elapsed prior to completion of the operation or the server is not responding." Or ex.Message = "A transport-level error has occurred when receiving results from the server. (provider: Shared Memory Provider, error: 0 - No process is on the other end of the pipe.)") And attempts < 10 Then
+                    attempts += 1
                     System.Threading.Thread.Sleep(500)
                 ElseIf ex.Message = "The connection object cannot be reused." Or ex.Message = "The connection is closed." Then
                     ' A closed or unusable connection is replaced with a fresh one built from the
