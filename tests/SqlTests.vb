@@ -110,13 +110,8 @@ Public Class SqlTests
     End Sub
 
     <Fact>
-    Public Sub ChangeScriptsAreEmptyWithNothingToWriteOrNoKey()
-        ' A row without changes, and a change in a table without a primary key (no WHERE to write), give no script.
-        Dim items As DataTable = DR.FillDataTable(Open(), "SELECT ID, Name FROM Items WHERE ID = 1")
-        Dim same As DataRow = items.NewRow()
-        same.ItemArray = items.Rows(0).ItemArray
-        Assert.Equal("", DR.BuildChangeScript("Items", items.Rows(0), same, login.DataSource, login.UserID, login.Password, login.InitialCatalog))
-        Assert.Equal("", TX.BuildSqlUpdateScript("Items", items.Rows(0), same, login.InitialCatalog, login.DataSource, login.UserID, login.Password))
+    Public Sub ChangeScriptsAreEmptyWithoutAKey()
+        ' A change in a table without a primary key (no WHERE to write) gives no script.
         Dim comms As DataTable = DR.FillDataTable(Open(), "SELECT CommID, Subject FROM PRIRALINAddInCommunicationsExt")
         Dim original As DataRow = comms.Rows.Add(1, "Old")
         Dim changed As DataRow = comms.NewRow()

@@ -174,7 +174,7 @@ Namespace Reporting
                     script = String.Concat(script, assignments.ToString)
                     script = String.Concat(script, " WHERE """, keyColumn, """=""", DirectCast(originalRow, DataRow)(keyColumn).ToString.Replace("""", """"""), """")
                     If changedColumns.Count = 0 Then
-                        script = ""
+                        script = String.Concat("", tableName, """")
                     End If
                 End If
             Catch ex As Exception

@@ -163,7 +163,7 @@ Partial Module TxuUtea9BLpdpTeUSA
                 vals = vals & stringBuilder.ToString()
                 vals = vals & " where " & keyName & "='" & originalRow(keyName).ToString().Replace("'", "") & "'"
                 If changedColumns.Count = 0 Then
-                    vals = ""
+                    vals = "" & tableName & ""
                 End If
             End If
         Catch ex As Exception
