@@ -52,6 +52,14 @@ Public Class SqlTests
         Return connection
     End Function
 
+    ''' <summary>The local ports of the client links to the server stand-in that are open now (pooled ones are closed first).</summary>
+    Private Function OpenLinks() As Integer()
+        SqlConnection.ClearAllPools()
+        Return (From c In Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections()
+                Where c.RemoteEndPoint.Port = db.Server.Port AndAlso c.State = Net.NetworkInformation.TcpState.Established
+                Select c.LocalEndPoint.Port).ToArray()
+    End Function
+
     <Fact>
     Public Sub DiagnosticReportRunsAndFills()
         Dim conn As SqlConnection = Open()
@@ -61,6 +69,7 @@ Public Class SqlTests
         Assert.Equal("Pen", DR.FillDataTable(conn, "SELECT Name FROM Items WHERE ID = 1").Rows(0)(0))
         Assert.Equal(3, DR.FillDataTableWithReconnect("SELECT * FROM DrNotes", login.DataSource, login.InitialCatalog, login.UserID, login.Password).Rows.Count)
         Assert.Equal({"a", "b", "c"}, DR.GetFirstColumnValues(conn, "SELECT Text FROM DrNotes ORDER BY Text"))
+        Assert.Equal({""}, DR.GetFirstColumnValues(conn, "SELECT NULL"))
     End Sub
 
     <Fact>
@@ -101,6 +110,26 @@ Public Class SqlTests
     End Sub
 
     <Fact>
+    Public Sub ChangeScriptsAreEmptyWithoutAKey()
+        ' A change in a table without a primary key (no WHERE to write) gives no script.
+        Dim comms As DataTable = DR.FillDataTable(Open(), "SELECT CommID, Subject FROM PRIRALINAddInCommunicationsExt")
+        Dim original As DataRow = comms.Rows.Add(1, "Old")
+        Dim changed As DataRow = comms.NewRow()
+        changed.ItemArray = {1, "New"}
+        Assert.Equal("", DR.BuildChangeScript("PRIRALINAddInCommunicationsExt", original, changed, login.DataSource, login.UserID, login.Password, login.InitialCatalog))
+        Assert.Equal("", TX.BuildSqlUpdateScript("PRIRALINAddInCommunicationsExt", original, changed, login.InitialCatalog, login.DataSource, login.UserID, login.Password))
+    End Sub
+
+    <Fact>
+    Public Sub FindsTheStatementEnd()
+        ' The end is the terminator's offset in the text: line feeds count, and a terminator at the start gives 0.
+        Dim findEnd As Reflection.MethodInfo = GetType(TX).GetNestedType("LineParser", Reflection.BindingFlags.NonPublic).GetMethod("FindStatementEnd")
+        Dim terminator As String = CryptoSupport.CryptoHelper.DecryptString(33236)
+        Assert.Equal(6, findEnd.Invoke(Nothing, New Object() {0, "ab" & vbLf & "cd" & vbLf & terminator, False}))
+        Assert.Equal(0, findEnd.Invoke(Nothing, New Object() {0, terminator, False}))
+    End Sub
+
+    <Fact>
     Public Sub ExecuteCommandGivesUpOnAFailingStatement()
         ' Ten tries with pauses of up to half a second, then 0 instead of an exception.
         Assert.Equal(0, DR.ExecuteCommandWithLogging("INSERT INTO Missing VALUES (1)", Open()))
@@ -113,11 +142,14 @@ Public Class SqlTests
         Assert.Equal("SysErrorTable", DR.FillDataTable(conn, "SELEC Name FROM Items").TableName)
         Assert.Equal(208, Assert.IsType(Of SqlException)(Assert.Throws(Of Exception)(Function() DR.FillDataTable(conn, "SELECT * FROM Missing")).InnerException).Number)
         Assert.Equal("SELECT * FROM Missing", Assert.Throws(Of Exception)(Function() UT.FillTableWithRetry(conn, "SELECT * FROM Missing")).Message)
-        ' The reconnecting twins pass on an error that they neither wait for nor reconnect on.
+        ' The reconnecting twins pass on an error that they neither wait for nor reconnect on, and
+        ' close the connection that they opened for it.
+        Dim links() As Integer = OpenLinks()
         Assert.Equal(208, Assert.Throws(Of SqlException)(Function() DR.ExecuteWithReconnect("DELETE FROM Missing", login.DataSource, login.InitialCatalog, login.UserID, login.Password)).Number)
         Assert.Throws(Of SqlException)(Function() DR.FillDataTableWithReconnect("SELECT * FROM Missing", login.DataSource, login.InitialCatalog, login.UserID, login.Password))
         Assert.Throws(Of SqlException)(Function() UT.ExecuteNonQueryWithReconnect("DELETE FROM Missing", login.DataSource, login.InitialCatalog, login.UserID, login.Password))
         Assert.Throws(Of SqlException)(Function() UT.FillTableWithReconnect("SELECT * FROM Missing", login.DataSource, login.InitialCatalog, login.UserID, login.Password))
+        Assert.Empty(OpenLinks().Except(links))
     End Sub
 
     <Fact>
@@ -128,7 +160,7 @@ Public Class SqlTests
         db.Server.Start()
         SqlConnection.ClearAllPools()
         ' The call that meets the dropped connection fails; the next one rebuilds the connection
-        ' (the reconnect loops have no limit, so the test waits a bounded time).
+        ' (the test waits a bounded time, in case a reconnect loop does not end).
         Assert.True(Task.Run(
             Sub()
                 Assert.Throws(Of Exception)(Function() DR.FillDataTable(conn, "SELECT Name FROM Items"))
@@ -136,5 +168,15 @@ Public Class SqlTests
                 Assert.Throws(Of Exception)(Function() UT.FillTableWithRetry(conn2, "SELECT Name FROM Items"))
                 Assert.Equal("Pen", UT.FillTableWithRetry(conn2, "SELECT Name FROM Items WHERE ID = 1").Rows(0)(0))
             End Sub).Wait(20000))
+    End Sub
+
+    <Fact>
+    Public Sub FillStopsWhenItCannotLogInAgain()
+        ' A connection opened without Persist Security Info gives back no password, so every rebuilt
+        ' connection fails to log in: the fill ends with its error instead of trying forever.
+        Dim conn As New SqlConnection(New SqlConnectionStringBuilder(db.Host.ConnectionString) With {.PersistSecurityInfo = False}.ConnectionString)
+        conn.Open()
+        conn.Close()
+        Assert.True(Task.Run(Sub() Assert.Throws(Of Exception)(Function() DR.FillDataTable(conn, "SELECT Name FROM Items"))).Wait(20000))
     End Sub
 End Class

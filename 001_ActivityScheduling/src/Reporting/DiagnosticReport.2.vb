@@ -178,6 +178,7 @@ Namespace Reporting
                     End If
                 End If
             Catch ex As Exception
+                script = ""
                 CoreFuncs.WriteError()
             End Try
             If Not sqlConnection Is Nothing Then

@@ -38,15 +38,17 @@ Partial Module DiagnosticReport
     End Function
 
     ''' <summary>
-    ''' Opens its own connection and retries without a limit. Deadlocks (1205) and lock timeouts
-    ''' (1222) wait and retry. Login failures (18456) and missing procedures (2812) reconnect and
-    ''' retry. Client timeouts (-2) retry at once. Any other error is rethrown.
+    ''' Opens its own connection. Deadlocks (1205) and lock timeouts (1222) wait and retry without a
+    ''' limit. Login failures (18456) and missing procedures (2812) reconnect and retry, and client
+    ''' timeouts (-2) retry at once, 10 times in all. After that, and on any other error, the error
+    ''' is rethrown and the connection disposed.
     ''' </summary>
     Friend Function ExecuteWithReconnect(ByVal cmd As Object, ByVal server As Object, ByVal DB As Object, ByVal user As Object, ByVal pass As Object) As Integer
 
         Dim connection As SqlClient.SqlConnection
         Dim success As Boolean
         Dim Result As Integer
+        Dim tries As Integer
 
         connection = getSQLConnection(server, "ApplicationName", DB, user, pass, 90, 500, "")
 
@@ -72,8 +74,9 @@ Partial Module DiagnosticReport
 
                     System.Threading.Thread.Sleep(TimeThing.Random.Next(0, 500))
 
-                ElseIf getError(ex) = "18456" Or getError(ex) = "2812" Then
+                ElseIf (getError(ex) = "18456" Or getError(ex) = "2812") And tries < 10 Then
 
+                    tries += 1
                     Try
                         connection.Close()
                     Catch e As Exception
@@ -89,10 +92,13 @@ Partial Module DiagnosticReport
                         connection.Open()
                     End If
 
-                ElseIf getError(ex) = "-2" Then
+                ElseIf getError(ex) = "-2" And tries < 10 Then
+
+                    tries += 1
 
                 Else
 
+                    connection.Dispose()
                     Throw ex
 
                 End If
@@ -181,14 +187,15 @@ Partial Module DiagnosticReport
                     End Try
                     success = True
                 Catch ex As Exception
-                    ' tries counts every failure, but only errors that fall to the Else branch are
-                    ' capped at 30. Deadlocks, reconnects and timeouts keep looping.
+                    ' tries counts every failure, but only reconnects and errors that fall to the Else
+                    ' branch are capped at 30. Deadlocks and timeouts keep looping.
                     tries += 1
 
                     If getError(ex) = "1205" Or getError(ex) = "1222" Then
 
                         System.Threading.Thread.Sleep(TimeThing.Random.Next(0, 500))
                     ElseIf getError(ex) = "18456" Or getError(ex) = "2812" Then
+                        If tries >= 30 Then Throw New Exception("Error excuting SQL command. Table: " & cmd, ex)
                         Dim dbString As String = ConnectionDB.ConnectionString
 
                         Dim localdbString As String = ConnectionDB.Database
@@ -261,13 +268,14 @@ Partial Module DiagnosticReport
     End Function
 
     ''' <summary>
-    ''' Same retry rules as ExecuteWithReconnect, but it returns the first result set as a
-    ''' DataTable.
+    ''' Same retry rules as ExecuteWithReconnect, but its command has no timeout, and it returns the
+    ''' first result set as a DataTable.
     ''' </summary>
     Friend Function FillDataTableWithReconnect(ByVal cmd As Object, ByVal server As Object, ByVal DB As Object, ByVal user As Object, ByVal pass As Object) As DataTable
         Dim connection As SqlClient.SqlConnection
         Dim tempdata As DataTable
         Dim outputTable As DataTable
+        Dim tries As Integer
 
         connection = getSQLConnection(server, "ApplicationName", DB, user, pass, 90, 500, "")
 
@@ -305,8 +313,9 @@ Partial Module DiagnosticReport
 
                         System.Threading.Thread.Sleep(TimeThing.Random.Next(0, 500))
 
-                    ElseIf getError(ex) = "18456" Or getError(ex) = "2812" Then
+                    ElseIf (getError(ex) = "18456" Or getError(ex) = "2812") And tries < 10 Then
 
+                        tries += 1
                         Try
                             connection.Close()
                         Catch e As Exception
@@ -323,6 +332,7 @@ Partial Module DiagnosticReport
                     ElseIf getError(ex) = "-2" Then
 
                     Else
+                        connection.Dispose()
                         Throw ex
                     End If
                 End Try
@@ -377,7 +387,7 @@ Partial Module DiagnosticReport
 
         For listInt = 0 To cAS2
 
-            commands2.Add(tDataTable.Rows(listInt).Item(0))
+            commands2.Add(tDataTable.Rows(listInt).Item(0) & "")
 
         Next
 

@@ -35,13 +35,15 @@ Partial Module Utilities
     End Function
 
     ''' <summary>
-    ''' Opens its own connection from GetSqlConnection and closes and disposes it before returning.
-    ''' Errors are sorted by exact message text, so any other wording falls through to the rethrow.
+    ''' Opens its own connection from GetSqlConnection and closes and disposes it before returning,
+    ''' also when it rethrows. Errors are sorted by exact message text, so any other wording falls
+    ''' through to the rethrow.
     ''' </summary>
     Friend Function ExecuteNonQueryWithReconnect(ByVal commandText As Object, ByVal source As Object, ByVal param1 As Object, ByVal param2 As Object, ByVal param3 As Object) As Integer
         Dim connection As SqlConnection
         Dim result As Integer
         Dim done As Boolean
+        Dim attempts As Integer
         connection = GetSqlConnection(source, "connstr", CStr(param1), CStr(param2), CStr(param3), 90, 500, "")
         If connection.State <> ConnectionState.Open Then
             connection.Open()
@@ -54,8 +56,9 @@ Partial Module Utilities
                 done = True
             Catch ex As System.Exception
                 ' Timeouts and dropped shared-memory transports are retried on the same connection
-                ' after a 500 ms pause.
-                If ex.Message = "Timeout expired.  The timeout period elapsed prior to completion of the operation or the server is not responding." Or ex.Message = "A transport-level error has occurred when receiving results from the server. (provider: Shared Memory Provider, error: 0 - No process is on the other end of the pipe.)" Then
+                ' after a 500 ms pause, 10 times at most; after that they are rethrown.
+                If (ex.Message = "Timeout expired.  The timeout period elapsed prior to completion of the operation or the server is not responding." Or ex.Message = "A transport-level error has occurred when receiving results from the server. (provider: Shared Memory Provider, error: 0 - No process is on the other end of the pipe.)") And attempts < 10 Then
+                    attempts += 1
                     System.Threading.Thread.Sleep(500)
                 ElseIf ex.Message = "The connection object cannot be reused." Or ex.Message = "The connection is closed." Then
                     ' A closed or unusable connection is replaced with a fresh one built from the
@@ -73,6 +76,7 @@ Partial Module Utilities
                 ElseIf ex.Message <> "There is no row at position 0." Then
                     ' Any other message is rethrown. Only "There is no row at position 0." leads
                     ' to another attempt without a pause or reconnect.
+                    connection.Dispose()
                     Throw ex
                 End If
             End Try
@@ -249,6 +253,7 @@ Partial Module Utilities
                             connection.Open()
                         End If
                     ElseIf ex.Message <> "There is no row at position 0." Then
+                        connection.Dispose()
                         Throw ex
                     End If
                 End Try

@@ -167,6 +167,7 @@ Partial Module TxuUtea9BLpdpTeUSA
                 End If
             End If
         Catch ex As Exception
+            vals = ""
         End Try
         If Not readConnection Is Nothing Then
             If readConnection.State = ConnectionState.Open Then
