@@ -73,6 +73,24 @@ Public Class FieldTests
     End Sub
 
     <Fact>
+    Public Sub RecordsAModificationAndClearsAReference()
+        Dim framework As ActFramework = LogOn()
+        Dim group As MutableEntity = Customers()
+        Using connection As New SqlClient.SqlConnection(framework.ConnectionString)
+            connection.Open()
+            For Each sql As String In {"CREATE TABLE actgroupsmodification (groupid NVARCHAR(40), date DATETIME, time NVARCHAR(8))",
+                                       "CREATE TABLE actgroups (a, b, c, d, e, referencedid NVARCHAR(40), referencedentitytype NVARCHAR(20))",
+                                       "INSERT INTO actgroups VALUES (1, 2, 3, 4, 5, '" & group.ID.ToString() & "', 'Contact')"}
+                Call New SqlClient.SqlCommand(sql, connection).ExecuteNonQuery()
+            Next
+            ActivityHelpers.WriteFieldValue(group, "Modification", #1/5/2024 3:45:00 PM#, False, False, False)
+            ActivityHelpers.WriteFieldValue(group, "DeleteA", group.ID.ToString(), False, False, False)
+            Assert.Equal({group.ID.ToString(), #1/5/2024#, "15:45:00"}, DataAccess.Utilities.FillTableWithRetry(connection, "SELECT groupid, date, time FROM actgroupsmodification").Rows(0).ItemArray)
+            Assert.Equal({DBNull.Value, "Contact"}, DataAccess.Utilities.FillTableWithRetry(connection, "SELECT referencedid, referencedentitytype FROM actgroups").Rows(0).ItemArray)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FindsContactsByFieldAndOperator()
         LogOn()
         Dim found = ActivityHelpers.FindContacts(New String() {"City"}, New Object() {"Boston"}, New Byte() {0}, New Byte() {0}, New Byte() {0}, New Byte() {OperatorEnum.EqualTo})

@@ -59,8 +59,9 @@ Partial Module ActivityHelpers
             If CStr(s) = "Modification" Then
 
                 ISQLC = New SqlConnection(GetConnectionString())
+                Using ISQLC
                 ISQLC.Open()
-                ISQLC.ConnectionString = Act.Framework.Identity.GetUser.Connection.ConnectionString
+                ISQLC.ChangeDatabase(GetDatabaseName(CurrentFramework))
 
 
                 Dim OT As String = o.GetType.ToString
@@ -68,60 +69,67 @@ Partial Module ActivityHelpers
                 If OT = GetType(Act.Framework.Contacts.Contact).ToString Then
 
 
-                    Dim ISQLCommand As New SqlCommand("insert into actcontactsmodification(contactid,date,time,actuserdefid,actgroupdefid) values('" & CType(v, Date).ToShortDateString & "','" & CType(v, Date).ToShortTimeString & "','" & o.ContactID.ToString & "')", ISQLC)
+                    Dim ISQLCommand As New SqlCommand("insert into actcontactsmodification(contactid,date,time) values(@id,@date,@time)", ISQLC)
+                    ISQLCommand.Parameters.AddRange({New SqlParameter("@id", o.ID.ToString), New SqlParameter("@date", CType(v, Date).Date), New SqlParameter("@time", CType(v, Date).ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture))})
                     ISQLCommand.ExecuteNonQuery()
 
                 ElseIf OT = GetType(Act.Framework.Groups.Group).ToString Then
 
 
-                    Dim ISQLCommand As New SqlCommand("insert into actgroupsmodification(groupid,date,time,actuserdefid,actgroupdefid) values('" & CType(v, Date).ToShortDateString & "','" & CType(v, Date).ToShortTimeString & "','" & o.ContactID.ToString & "')", ISQLC)
+                    Dim ISQLCommand As New SqlCommand("insert into actgroupsmodification(groupid,date,time) values(@id,@date,@time)", ISQLC)
+                    ISQLCommand.Parameters.AddRange({New SqlParameter("@id", o.ID.ToString), New SqlParameter("@date", CType(v, Date).Date), New SqlParameter("@time", CType(v, Date).ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture))})
                     ISQLCommand.ExecuteNonQuery()
 
                 ElseIf OT = GetType(Act.Framework.Companies.Company).ToString Then
 
 
-                    Dim ISQLCommand As New SqlCommand("insert into actcompaniesmodification(companyid,date,time,actuserdefid,actgroupdefid) values('" & CType(v, Date).ToShortDateString & "','" & CType(v, Date).ToShortTimeString & "','" & o.ContactID.ToString & "')", ISQLC)
+                    Dim ISQLCommand As New SqlCommand("insert into actcompaniesmodification(companyid,date,time) values(@id,@date,@time)", ISQLC)
+                    ISQLCommand.Parameters.AddRange({New SqlParameter("@id", o.ID.ToString), New SqlParameter("@date", CType(v, Date).Date), New SqlParameter("@time", CType(v, Date).ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture))})
                     ISQLCommand.ExecuteNonQuery()
 
                 ElseIf OT = GetType(Act.Framework.Opportunities.Opportunity).ToString Then
 
 
-                    Dim ISQLCommand As New SqlCommand("insert into actopportunitiesmodification(opportunityid,date,time,actuserdefid,actgroupdefid) values('" & CType(v, Date).ToShortDateString & "','" & CType(v, Date).ToShortTimeString & "','" & o.ContactID.ToString & "')", ISQLC)
+                    Dim ISQLCommand As New SqlCommand("insert into actopportunitiesmodification(opportunityid,date,time) values(@id,@date,@time)", ISQLC)
+                    ISQLCommand.Parameters.AddRange({New SqlParameter("@id", o.ID.ToString), New SqlParameter("@date", CType(v, Date).Date), New SqlParameter("@time", CType(v, Date).ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture))})
                     ISQLCommand.ExecuteNonQuery()
 
                 End If
 
 
                 ISQLC.Close()
+                End Using
 
                 Exit Sub
 
             ElseIf CStr(s) = "DeleteA" Then
 
                 ISQLC = New SqlConnection(GetConnectionString())
+                Using ISQLC
                 ISQLC.Open()
-                ISQLC.ConnectionString = Act.Framework.Identity.GetUser.Connection.ConnectionString
+                ISQLC.ChangeDatabase(GetDatabaseName(CurrentFramework))
 
                 Dim dt As DataTable = DataAccess.Utilities.FillTableWithRetry(ISQLC, "select * from actgroups where referencedid='" & Replace(CStr(v), "'", "''") & "'")
 
                 If dt.Rows.Count > 0 Then
                     Dim OT As String = o.GetType.ToString
                     If OT = GetType(Act.Framework.Contacts.Contact).ToString Then
-                        Dim ISQLCommand As New SqlCommand("update actgroups set referencedid=null,referencedentitytype='" & Replace(dt.Rows(0)(6).ToString, "'", "''") & "' where referencedid='" & o.ContactID.ToString & "'", ISQLC)
+                        Dim ISQLCommand As New SqlCommand("update actgroups set referencedid=null,referencedentitytype='" & Replace(dt.Rows(0)(6).ToString, "'", "''") & "' where referencedid='" & o.ID.ToString & "'", ISQLC)
                         ISQLCommand.ExecuteNonQuery()
                     ElseIf OT = GetType(Act.Framework.Groups.Group).ToString Then
-                        Dim ISQLCommand As New SqlCommand("update actgroups set referencedid=null,referencedentitytype='" & Replace(dt.Rows(0)(6).ToString, "'", "''") & "' where referencedid='" & o.ContactID.ToString & "'", ISQLC)
+                        Dim ISQLCommand As New SqlCommand("update actgroups set referencedid=null,referencedentitytype='" & Replace(dt.Rows(0)(6).ToString, "'", "''") & "' where referencedid='" & o.ID.ToString & "'", ISQLC)
                         ISQLCommand.ExecuteNonQuery()
                     ElseIf OT = GetType(Act.Framework.Companies.Company).ToString Then
-                        Dim ISQLCommand As New SqlCommand("update actgroups set referencedid=null,referencedentitytype='" & Replace(dt.Rows(0)(6).ToString, "'", "''") & "' where referencedid='" & o.ContactID.ToString & "'", ISQLC)
+                        Dim ISQLCommand As New SqlCommand("update actgroups set referencedid=null,referencedentitytype='" & Replace(dt.Rows(0)(6).ToString, "'", "''") & "' where referencedid='" & o.ID.ToString & "'", ISQLC)
                         ISQLCommand.ExecuteNonQuery()
                     ElseIf OT = GetType(Act.Framework.Opportunities.Opportunity).ToString Then
-                        Dim ISQLCommand As New SqlCommand("update actgroups set referencedid=null,referencedentitytype='" & Replace(dt.Rows(0)(6).ToString, "'", "''") & "' where referencedid='" & o.ContactID.ToString & "'", ISQLC)
+                        Dim ISQLCommand As New SqlCommand("update actgroups set referencedid=null,referencedentitytype='" & Replace(dt.Rows(0)(6).ToString, "'", "''") & "' where referencedid='" & o.ID.ToString & "'", ISQLC)
                         ISQLCommand.ExecuteNonQuery()
                     End If
                 End If
 
                 ISQLC.Close()
+                End Using
 
                 Exit Sub
 
