@@ -88,37 +88,40 @@ Partial Module AccessorSynchronizer
             If LCase(o) = GetString(19228) Then
 
                 conn = New SqlClient.SqlConnection(GetConnectionString())
+                Using conn
                 conn.Open()
 
                 conn.ChangeDatabase(GetDatabaseName(CurrentFramework))
 
                 Dim tab As String = e.GetType.ToString
                 If CStr(tab) = GetType(Act.Framework.Contacts.Contact).ToString Then
-                    Dim command As New SqlClient.SqlCommand(GetString(19254) & CDate(s).ToShortDateString & GetString(3904) & CDate(s).ToShortTimeString & GetString(19332) & CallByName(e, GetString(19378), CallType.Get).ToString & GetString(5546), conn)
+                    Dim command As New SqlClient.SqlCommand(GetString(19254) & CDate(s).ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture) & GetString(3904) & CDate(s).ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & GetString(19332) & CallByName(e, GetString(19378), CallType.Get).ToString & GetString(5546), conn)
                     command.ExecuteNonQuery()
                     command.Dispose()
 
                 ElseIf CStr(tab) = GetType(Act.Framework.Groups.Group).ToString Then
-                    Dim command As New SqlClient.SqlCommand(GetString(19386) & CDate(s).ToShortDateString & GetString(3904) & CDate(s).ToShortTimeString & GetString(19460) & CallByName(e, GetString(19378), CallType.Get).ToString & GetString(5546), conn)
+                    Dim command As New SqlClient.SqlCommand(GetString(19386) & CDate(s).ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture) & GetString(3904) & CDate(s).ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & GetString(19460) & CallByName(e, GetString(19378), CallType.Get).ToString & GetString(5546), conn)
                     command.ExecuteNonQuery()
                     command.Dispose()
 
                 ElseIf CStr(tab) = GetType(Act.Framework.Companies.Company).ToString Then
-                    Dim command As New SqlClient.SqlCommand(GetString(19502) & CDate(s).ToShortDateString & GetString(3904) & CDate(s).ToShortTimeString & GetString(19580) & CallByName(e, GetString(19378), CallType.Get).ToString & GetString(5546), conn)
+                    Dim command As New SqlClient.SqlCommand(GetString(19502) & CDate(s).ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture) & GetString(3904) & CDate(s).ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & GetString(19580) & CallByName(e, GetString(19378), CallType.Get).ToString & GetString(5546), conn)
                     command.ExecuteNonQuery()
                     command.Dispose()
 
                 ElseIf CStr(tab) = GetType(Act.Framework.Opportunities.Opportunity).ToString Then
-                    Dim command As New SqlClient.SqlCommand(GetString(19626) & CDate(s).ToShortDateString & GetString(3904) & CDate(s).ToShortTimeString & GetString(19712) & CallByName(e, GetString(19378), CallType.Get).ToString & GetString(5546), conn)
+                    Dim command As New SqlClient.SqlCommand(GetString(19626) & CDate(s).ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture) & GetString(3904) & CDate(s).ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & GetString(19712) & CallByName(e, GetString(19378), CallType.Get).ToString & GetString(5546), conn)
                     command.ExecuteNonQuery()
                     command.Dispose()
                 End If
 
                 conn.Close()
+                End Using
 
             ElseIf LCase(o) = GetString(19766) Then
 
                 conn = New SqlClient.SqlConnection(GetConnectionString())
+                Using conn
                 conn.Open()
 
                 conn.ChangeDatabase(GetDatabaseName(CurrentFramework))
@@ -150,6 +153,7 @@ Partial Module AccessorSynchronizer
                 End If
 
                 conn.Close()
+                End Using
 
             ElseIf LCase(o) = GetString(20256) Then
                 Dim itm As Contact = CType(e, Contact)
