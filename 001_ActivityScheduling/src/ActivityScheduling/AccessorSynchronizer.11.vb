@@ -208,7 +208,7 @@ Partial Module AccessorSynchronizer
 
                 Try
 
-                    If UCase(Mid(Trim(surname), Len(Trim(surname)) - Len(Trim(middlename)), Len(Trim(middlename)))) = UCase(Trim(middlename)) Then
+                    If UCase(Mid(Trim(surname), Len(Trim(surname)) - Len(Trim(middlename)) + 1, Len(Trim(middlename)))) = UCase(Trim(middlename)) Then
                         surname = Mid(Trim(surname), 1, Len(Trim(surname)) - Len(Trim(middlename)))
                     End If
 
@@ -279,7 +279,7 @@ Partial Module AccessorSynchronizer
 
                 Try
 
-                    If UCase(Mid(Trim(middlename), Len(Trim(middlename)) - Len(Trim(surname)), Len(Trim(surname)))) = UCase(Trim(surname)) Then
+                    If UCase(Mid(Trim(middlename), Len(Trim(middlename)) - Len(Trim(surname)) + 1, Len(Trim(surname)))) = UCase(Trim(surname)) Then
                         middlename = Mid(Trim(middlename), 1, Len(Trim(middlename)) - Len(Trim(surname)))
                     End If
 

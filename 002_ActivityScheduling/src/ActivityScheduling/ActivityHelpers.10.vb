@@ -181,7 +181,7 @@ Partial Module ActivityHelpers
                 v1 = Trim(v1)
 
                 Try
-                    If LCase(Mid(Trim(v1), Len(Trim(v1)) - Len(Trim(a2)), Len(Trim(a2)))) = LCase(Trim(a2)) Then
+                    If LCase(Mid(Trim(v1), Len(Trim(v1)) - Len(Trim(a2)) + 1, Len(Trim(a2)))) = LCase(Trim(a2)) Then
                         v1 = Mid(Trim(v1), 1, Len(Trim(v1)) - Len(Trim(a2)))
                     End If
                 Catch ex As Exception
@@ -250,7 +250,7 @@ Partial Module ActivityHelpers
                 v1 = Trim(v1)
 
                 Try
-                    If LCase(Mid(Trim(v1), Len(Trim(v1)) - Len(Trim(a2)), Len(Trim(a2)))) = LCase(Trim(a2)) Then
+                    If LCase(Mid(Trim(v1), Len(Trim(v1)) - Len(Trim(a2)) + 1, Len(Trim(a2)))) = LCase(Trim(a2)) Then
                         v1 = Mid(Trim(v1), 1, Len(Trim(v1)) - Len(Trim(a2)))
                     End If
                 Catch ex As Exception
