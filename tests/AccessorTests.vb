@@ -104,6 +104,14 @@ Public Class AccessorTests
     End Sub
 
     <Fact>
+    Public Sub AFailedWriteReachesACallerWhoAsks()
+        LogOn()
+        Dim failing As New FieldTests.FakeField With {.Failure = "disk full"}
+        AccessorSynchronizer.UpdateRecordField(Ann(), failing, "x")
+        Assert.Equal("disk full", Assert.Throws(Of InvalidOperationException)(Sub() AccessorSynchronizer.UpdateRecordField(Ann(), failing, "x", True)).Message)
+    End Sub
+
+    <Fact>
     Public Sub ReadsARecordsOwnValue()
         LogOn()
         Assert.Equal(ID(11).ToString(), AccessorSynchronizer.GetFieldValue(Ann(), "", True, False, True))

@@ -45,6 +45,22 @@ Public Class FieldTests
         Return String.Join(",", records.Cast(Of Object)().Select(Function(r) If(field Is Nothing, r.ToString(), CStr(Read(r, field)))).OrderBy(Function(n) n))
     End Function
 
+    ''' <summary>A field descriptor as the host hands one to the write path; its write may fail.</summary>
+    Public Class FakeField
+        Public Name As String = "Nope"
+        Public TableName As String = "TBL_CONTACT"
+        Public ColumnName As String = "NOPE"
+        Public FieldType As Database.FieldDataType = Database.FieldDataType.Character
+        Public FieldDataType As Database.FieldDataType = Database.FieldDataType.Character
+        Public Failure As String
+        Public Written As Object
+
+        Public Sub SetValue(ByVal record As Object, ByVal value As Object)
+            If Failure IsNot Nothing Then Throw New InvalidOperationException(Failure)
+            Written = value
+        End Sub
+    End Class
+
     <Fact>
     Public Sub ReadsAFieldAsText()
         LogOn()
@@ -192,6 +208,17 @@ Public Class FieldTests
         Assert.Equal(4750.5D, Staged(deal, "Total"))
         ActivityHelpers.WriteFieldValue(deal, "Total", "", False, False, False)
         Assert.Null(Staged(deal, "Total"))
+    End Sub
+
+    <Fact>
+    Public Sub TheIndexedTablesFieldIsWrittenAndAFailedWriteReachesACallerWhoAsks()
+        LogOn()
+        Dim indexed As New FakeField With {.TableName = "TABLE_NAME", .ColumnName = "COLUMN_NAME"}
+        ActivityHelpers.UpdateFieldValue(Ann(), indexed, "x")
+        Assert.Equal("x", indexed.Written)
+        Dim failing As New FakeField With {.Failure = "disk full"}
+        ActivityHelpers.UpdateFieldValue(Ann(), failing, "x")
+        Assert.Equal("disk full", Assert.Throws(Of InvalidOperationException)(Sub() ActivityHelpers.UpdateFieldValue(Ann(), failing, "x", True)).Message)
     End Sub
 
     <Fact>

@@ -193,13 +193,14 @@ Partial Module AccessorSynchronizer
                                 End Try
                             End If
                             Try
-                                ' A value that could not be converted is only reported, never
-                                ' rethrown, even when throwOnError is set.
+                                ' A value that could not be converted is shown in CompatibilityMode,
+                                ' and rethrown when throwOnError is set.
                                 If Not handled And CompatibilityMode Then
                                     MsgBox("Cannot convert value for field [" & fieldDescriptor.Name.ToString() & "] value [" & FieldValueTmp & "] -" & vbCrLf & exSet.Message, MsgBoxStyle.OkOnly)
                                 End If
                             Catch exMsg As Exception
                             End Try
+                            If Not handled And throwOnError Then Throw exSet
                         End Try
                     Else
                         Try

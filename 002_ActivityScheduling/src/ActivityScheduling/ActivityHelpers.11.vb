@@ -124,7 +124,7 @@ Partial Module ActivityHelpers
                                 s.SetValue(o, val)
                             Else
                                 Dim part As Object = s.TableName.ToUpper
-                                ' A table name not listed here writes nothing and raises no error.
+                                ' A table name not listed here is written through SetValue.
                                 Select Case part
                                     Case "PART0"
                                         o.Item(0) = val
@@ -142,6 +142,8 @@ Partial Module ActivityHelpers
                                         o.Item(6) = val
                                     Case "PART7"
                                         o.Item(7) = val
+                                    Case Else
+                                        s.SetValue(o, val)
                                 End Select
                             End If
                         Catch ex3 As Exception
@@ -197,6 +199,7 @@ Partial Module ActivityHelpers
                                 Catch ex7 As Exception
 
                                 End Try
+                                If Not nochk And an Then Throw ex4
                             End Try
                         Else
                             Try
