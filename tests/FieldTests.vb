@@ -211,6 +211,13 @@ Public Class FieldTests
     End Sub
 
     <Fact>
+    Public Sub ANullDateIsNoDate()
+        LogOn()
+        Dim birthDate As Object = PRIRALIN.GetActFramework().Fields.GetFields(RecordType.Contact).First(Function(f) f.Name = "Birth Date")
+        Assert.Null(ActivityHelpers.ConvertFieldValue(birthDate, Nothing))
+    End Sub
+
+    <Fact>
     Public Sub TheIndexedTablesFieldIsWrittenAndAFailedWriteReachesACallerWhoAsks()
         LogOn()
         Dim indexed As New FakeField With {.TableName = "TABLE_NAME", .ColumnName = "COLUMN_NAME"}

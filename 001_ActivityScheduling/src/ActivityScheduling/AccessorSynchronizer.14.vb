@@ -41,6 +41,7 @@ Partial Module AccessorSynchronizer
                 ElseIf CallByName(e, GetString(12696), CallType.Get) = CType(10, FieldDataType) Or CallByName(e, GetString(12696), CallType.Get) = CType(12, FieldDataType) Or CallByName(e, GetString(12696), CallType.Get) = CType(13, FieldDataType) Then
                     ' A date-type value that CDate cannot parse returns Nothing here. A parseable
                     ' value falls through to the Select below.
+                    If o Is Nothing Then Return Nothing
                     Try
                         Dim checkedDate As Date = CDate(o)
 

@@ -30,6 +30,7 @@ Namespace ActivityScheduling
                     Or o.FieldDataType = CType(12, Act.Framework.Database.FieldDataType) _
                     Or o.FieldDataType = CType(13, Act.Framework.Database.FieldDataType) Then
 
+                        If s Is Nothing Then Return Nothing
                         Try
                             ' This only tests that s parses as a date. The value is discarded, and
                             ' the real conversion happens in the Select.
