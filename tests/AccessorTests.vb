@@ -118,6 +118,19 @@ Public Class AccessorTests
     End Sub
 
     <Fact>
+    Public Sub FailedLookupsGiveTheirConnectionsBack()
+        ' The lookups' SQL is hidden text, so each read's lookup fails and the value comes from the
+        ' descriptor; a one-character field's length is looked up in the database too.
+        Dim framework As ActFramework = LogOn("Field" & vbTab & "Contact" & vbTab & "Active" & vbTab & "YesNo" & vbTab & "1" & vbLf)
+        Dim before As Integer = FieldTests.OpenConnections(framework)
+        For i As Integer = 1 To 3
+            AccessorSynchronizer.GetFieldValue(Ann(), "City", True, False, True)
+            Assert.Equal(0, AccessorSynchronizer.GetFieldLength("Active", AccessorSynchronizer.RecordSource.Contact))
+        Next
+        Assert.InRange(FieldTests.OpenConnections(framework) - before, 0, 1)
+    End Sub
+
+    <Fact>
     Public Sub GivesFieldLengthTypeAndCategories()
         LogOn()
         Assert.Equal(16, AccessorSynchronizer.GetFieldLength("City", AccessorSynchronizer.RecordSource.Contact))

@@ -45,6 +45,12 @@ Public Class FieldTests
         Return String.Join(",", records.Cast(Of Object)().Select(Function(r) If(field Is Nothing, r.ToString(), CStr(Read(r, field)))).OrderBy(Function(n) n))
     End Function
 
+    ''' <summary>This process's open connections to the host's database server.</summary>
+    Friend Shared Function OpenConnections(ByVal framework As ActFramework) As Integer
+        Dim port As Integer = CInt(New SqlClient.SqlConnectionStringBuilder(framework.ConnectionString).DataSource.Split(","c)(1))
+        Return Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = port AndAlso c.State = Net.NetworkInformation.TcpState.Established)
+    End Function
+
     ''' <summary>A field descriptor as the host hands one to the write path; its write may fail.</summary>
     Public Class FakeField
         Public Name As String = "Nope"
@@ -66,6 +72,21 @@ Public Class FieldTests
         LogOn()
         Assert.Equal("Boston", Read(Ann(), "City"))
         Assert.Equal("Proposal", Read(DenverPilot(), "Stage"))
+    End Sub
+
+    <Fact>
+    Public Sub FailedQueriesGiveTheirConnectionsBack()
+        ' The stand-in's database has no record tables, so each read's lookup fails and the value
+        ' comes from the descriptor; a one-character field's length is looked up in the database too;
+        ' a contact's modification has no table to go to.
+        Dim framework As ActFramework = LogOn("Field" & vbTab & "Contact" & vbTab & "Active" & vbTab & "YesNo" & vbTab & "1" & vbLf)
+        Dim before As Integer = OpenConnections(framework)
+        For i As Integer = 1 To 3
+            Assert.Equal("Boston", Read(Ann(), "City"))
+            Assert.Equal(0, ActivityHelpers.GetMaxFieldLength("Active", ActivityHelpers.ProcessContext.Contact))
+            Assert.Throws(Of Exception)(Sub() ActivityHelpers.WriteFieldValue(Ann(), "Modification", Now, False, False, False))
+        Next
+        Assert.InRange(OpenConnections(framework) - before, 0, 1)
     End Sub
 
     <Fact>

@@ -164,6 +164,7 @@ Namespace ActivityScheduling
                             scalar = Nothing
                         End If
                     Catch ex As Exception
+                        connection.Dispose()
                         scalar = Nothing
                         Try
                             scalar = CallByName(fieldDescriptor, "", CallType.Method, record)

@@ -82,6 +82,7 @@ Namespace ActivityScheduling
                         size = CInt(New SqlCommand("" & Replace(tableName, "", "") & "" & Replace(CStr(fieldName), "", "") & "", connection).ExecuteScalar())
                         connection.Close()
                     Catch ex As Exception
+                        If connection IsNot Nothing Then connection.Dispose()
                     End Try
                 End If
                 Return size

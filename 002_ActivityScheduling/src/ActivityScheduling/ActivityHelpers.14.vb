@@ -189,6 +189,7 @@ Partial Module ActivityHelpers
                         found = Nothing
                     End If
                 Catch ex As Exception
+                    conn.Dispose()
                     found = Nothing
                     Try
                         found = propInfo.GetValue(o)

@@ -66,7 +66,7 @@ Namespace ActivityScheduling
                 End If
 
                 Try
-                    Dim connection As New SqlConnection(GetConnectionString())
+                    Using connection As New SqlConnection(GetConnectionString())
                     connection.Open()
                     ' The table name is the enum member name of context. Any exception while
                     ' opening or querying is swallowed, and the method returns 0.
@@ -76,6 +76,7 @@ Namespace ActivityScheduling
                     ' 0.
                     maxLength = CInt(New SqlCommand(String.Concat(New String() {"QUERY_PART_1", Replace(tableName, "'", "''"), "QUERY_PART_2", Replace(CStr(fieldName), "'", "''"), "'"}), connection).ExecuteScalar())
                     connection.Close()
+                    End Using
                 Catch ex As Exception
                 End Try
                 Return maxLength
