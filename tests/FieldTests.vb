@@ -45,11 +45,48 @@ Public Class FieldTests
         Return String.Join(",", records.Cast(Of Object)().Select(Function(r) If(field Is Nothing, r.ToString(), CStr(Read(r, field)))).OrderBy(Function(n) n))
     End Function
 
+    ''' <summary>This process's open connections to the host's database server.</summary>
+    Friend Shared Function OpenConnections(ByVal framework As ActFramework) As Integer
+        Dim port As Integer = CInt(New SqlClient.SqlConnectionStringBuilder(framework.ConnectionString).DataSource.Split(","c)(1))
+        Return Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = port AndAlso c.State = Net.NetworkInformation.TcpState.Established)
+    End Function
+
+    ''' <summary>A field descriptor as the host hands one to the write path; its write may fail.</summary>
+    Public Class FakeField
+        Public Name As String = "Nope"
+        Public TableName As String = "TBL_CONTACT"
+        Public ColumnName As String = "NOPE"
+        Public FieldType As Database.FieldDataType = Database.FieldDataType.Character
+        Public FieldDataType As Database.FieldDataType = Database.FieldDataType.Character
+        Public Failure As String
+        Public Written As Object
+
+        Public Sub SetValue(ByVal record As Object, ByVal value As Object)
+            If Failure IsNot Nothing Then Throw New InvalidOperationException(Failure)
+            Written = value
+        End Sub
+    End Class
+
     <Fact>
     Public Sub ReadsAFieldAsText()
         LogOn()
         Assert.Equal("Boston", Read(Ann(), "City"))
         Assert.Equal("Proposal", Read(DenverPilot(), "Stage"))
+    End Sub
+
+    <Fact>
+    Public Sub FailedQueriesGiveTheirConnectionsBack()
+        ' The stand-in's database has no record tables, so each read's lookup fails and the value
+        ' comes from the descriptor; a one-character field's length is looked up in the database too;
+        ' a contact's modification has no table to go to.
+        Dim framework As ActFramework = LogOn("Field" & vbTab & "Contact" & vbTab & "Active" & vbTab & "YesNo" & vbTab & "1" & vbLf)
+        Dim before As Integer = OpenConnections(framework)
+        For i As Integer = 1 To 3
+            Assert.Equal("Boston", Read(Ann(), "City"))
+            Assert.Equal(0, ActivityHelpers.GetMaxFieldLength("Active", ActivityHelpers.ProcessContext.Contact))
+            Assert.Throws(Of Exception)(Sub() ActivityHelpers.WriteFieldValue(Ann(), "Modification", Now, False, False, False))
+        Next
+        Assert.InRange(OpenConnections(framework) - before, 0, 1)
     End Sub
 
     <Fact>
@@ -70,6 +107,24 @@ Public Class FieldTests
         group.Update()
         Assert.Equal("Pat", Read(group, "Record Manager"))
         Assert.Equal("Pat", group.RecordManager.UserName)
+    End Sub
+
+    <Fact>
+    Public Sub RecordsAModificationAndClearsAReference()
+        Dim framework As ActFramework = LogOn()
+        Dim group As MutableEntity = Customers()
+        Using connection As New SqlClient.SqlConnection(framework.ConnectionString)
+            connection.Open()
+            For Each sql As String In {"CREATE TABLE actgroupsmodification (groupid NVARCHAR(40), date DATETIME, time NVARCHAR(8))",
+                                       "CREATE TABLE actgroups (a, b, c, d, e, referencedid NVARCHAR(40), referencedentitytype NVARCHAR(20))",
+                                       "INSERT INTO actgroups VALUES (1, 2, 3, 4, 5, '" & group.ID.ToString() & "', 'Contact')"}
+                Call New SqlClient.SqlCommand(sql, connection).ExecuteNonQuery()
+            Next
+            ActivityHelpers.WriteFieldValue(group, "Modification", #1/5/2024 3:45:00 PM#, False, False, False)
+            ActivityHelpers.WriteFieldValue(group, "DeleteA", group.ID.ToString(), False, False, False)
+            Assert.Equal({group.ID.ToString(), #1/5/2024#, "15:45:00"}, DataAccess.Utilities.FillTableWithRetry(connection, "SELECT groupid, date, time FROM actgroupsmodification").Rows(0).ItemArray)
+            Assert.Equal({DBNull.Value, "Contact"}, DataAccess.Utilities.FillTableWithRetry(connection, "SELECT referencedid, referencedentitytype FROM actgroups").Rows(0).ItemArray)
+        End Using
     End Sub
 
     <Fact>
@@ -199,6 +254,24 @@ Public Class FieldTests
         Assert.Equal(4750.5D, Staged(deal, "Total"))
         ActivityHelpers.WriteFieldValue(deal, "Total", "", False, False, False)
         Assert.Null(Staged(deal, "Total"))
+    End Sub
+
+    <Fact>
+    Public Sub ANullDateIsNoDate()
+        LogOn()
+        Dim birthDate As Object = PRIRALIN.GetActFramework().Fields.GetFields(RecordType.Contact).First(Function(f) f.Name = "Birth Date")
+        Assert.Null(ActivityHelpers.ConvertFieldValue(birthDate, Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub TheIndexedTablesFieldIsWrittenAndAFailedWriteReachesACallerWhoAsks()
+        LogOn()
+        Dim indexed As New FakeField With {.TableName = "TABLE_NAME", .ColumnName = "COLUMN_NAME"}
+        ActivityHelpers.UpdateFieldValue(Ann(), indexed, "x")
+        Assert.Equal("x", indexed.Written)
+        Dim failing As New FakeField With {.Failure = "disk full"}
+        ActivityHelpers.UpdateFieldValue(Ann(), failing, "x")
+        Assert.Equal("disk full", Assert.Throws(Of InvalidOperationException)(Sub() ActivityHelpers.UpdateFieldValue(Ann(), failing, "x", True)).Message)
     End Sub
 
     <Fact>
