@@ -52,6 +52,11 @@ Public Class ScheduleTests
         Assert.False(IsDue(part, NewSchedule(part, 0, Now, 3, Today.AddDays(-7))))
         Assert.True(IsDue(part, NewSchedule(part, 0, Now, 3, Today)))
         Assert.False(IsDue(part, NewSchedule(part, 0, Now, 3, Today.AddDays(1))))
+        ' Built with weekdays, a Daily schedule has no interval to step by: the check ends, and only
+        ' the anchor day (here none) would match.
+        Dim due As Boolean = True
+        Assert.True(Threading.Tasks.Task.Run(Sub() due = IsDue(part, NewSchedule(part, 0, Now, New ArrayList From {Today.DayOfWeek}))).Wait(10000))
+        Assert.False(due)
     End Sub
 
     <Theory>

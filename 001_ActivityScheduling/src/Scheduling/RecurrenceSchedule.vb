@@ -171,9 +171,9 @@ Namespace Scheduling
             Dim counter As DateTime
             If Me._type = ScheduleKind.Daily Then
                 counter = Me.AnchorDate.Date
-                ' Needs EveryXDays above zero whenever the anchor is before today, or this loop
-                ' never ends. An anchor after today skips the loop and gives False.
-                Do While counter.Ticks < Now.Date.Ticks
+                ' An interval of zero or less does not step, so only the anchor day itself can
+                ' match. An anchor after today skips the loop and gives False.
+                Do While counter.Ticks < Now.Date.Ticks And Me._everyXDays > 0
                     counter = counter.AddDays(Me._everyXDays)
                 Loop
                 If counter.Date = Now.Date Then

@@ -159,8 +159,9 @@ Namespace Scheduling
                 nextRun = Me.AnchorDate.Date
                 ' Example: anchor 1 March, every 3 days. Today 7 March gives 1, 4, 7, so true.
                 ' Today 8 March stops at 10, so false. An anchor later than today skips the loop
-                ' and matches only if it is today.
-                Do While nextRun.Ticks < Now.Date.Ticks
+                ' and matches only if it is today, as does any anchor when EveryXDays is not above
+                ' zero.
+                Do While nextRun.Ticks < Now.Date.Ticks And Me.m_EveryXDays > 0
                     nextRun = nextRun.AddDays(Me.m_EveryXDays)
                 Loop
                 If nextRun.Date = Now.Date Then
