@@ -109,6 +109,14 @@ Public Class ScheduleTests
         Dim plain As Object = NewSchedule(part, 0, Now, 1, Today)
         plain.LoadFromXml(CStr(CallByName(source, saveName, CallType.Method, False)), False)
         Assert.Equal(#3/1/2024#, CDate(plain.AnchorDate))
+
+        ' An empty weekday list is saved too, so a new instance loads it as empty, not Nothing.
+        Dim empty As Object = Activator.CreateInstance(SType(part, "RecurrenceSchedule"))
+        empty.LoadFromXml(CStr(CallByName(NewSchedule(part, 1, Now, New ArrayList), saveName, CallType.Method, False)), False)
+        Assert.Empty(CType(empty.GetWeekDays(), ArrayList))
+        empty.EveryXDays = 1
+        empty.AnchorDate = Today
+        Assert.False(IsDue(part, empty))
     End Sub
 
     <Theory>

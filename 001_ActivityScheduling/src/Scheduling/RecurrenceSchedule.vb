@@ -362,6 +362,7 @@ Namespace Scheduling
             Dim row As DataRow
             Dim i As Integer
             Dim xml As String
+            Dim writer As StringWriter
 
             ds = New DataSet
             Me._daysTable = New DataTable
@@ -444,7 +445,11 @@ Namespace Scheduling
             ds.Tables.Add(Me._daysTable)
             ds.Tables.Add(Me._weeksTable)
             ds.Tables.Add(Me._settingsTable)
-            xml = ds.GetXml
+            ' The schema goes with the data, so a table without rows (an empty list) still loads
+            ' as an empty table rather than being missing.
+            writer = New StringWriter
+            ds.WriteXml(writer, XmlWriteMode.WriteSchema)
+            xml = writer.ToString
             ' A DataTable can belong to only one DataSet, so the tables are detached before they
             ' stay in the fields.
             ds.Tables.Remove(Me._daysTable)

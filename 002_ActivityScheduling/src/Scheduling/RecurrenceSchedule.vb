@@ -281,6 +281,7 @@ Namespace Scheduling
             Dim dr As DataRow
             Dim i As Integer
             Dim xml As String
+            Dim writer As StringWriter
 
             ds = New DataSet()
             ' The tables are built anew on every call, so stored fields never carry rows from an
@@ -312,8 +313,8 @@ Namespace Scheduling
             dc.ColumnName = CryptoHelper.DecryptString(45364)
             Me.m_SettingsTable.Columns.Add(dc)
 
-            ' A list set to Nothing writes no rows. An empty table adds no elements to the XML, so
-            ' on reload that list keeps its current value instead of becoming empty.
+            ' A list set to Nothing writes no rows. The XML carries its schema, so an empty table
+            ' still loads and that list becomes empty on reload.
             If Me.m_Days IsNot Nothing Then
                 For i = 0 To Me.m_Days.Count - 1
                     dr = Me.m_DaysTable.NewRow()
@@ -369,7 +370,9 @@ Namespace Scheduling
             ds.Tables.Add(Me.m_DaysTable)
             ds.Tables.Add(Me.m_WeeksTable)
             ds.Tables.Add(Me.m_SettingsTable)
-            xml = ds.GetXml()
+            writer = New StringWriter()
+            ds.WriteXml(writer, XmlWriteMode.WriteSchema)
+            xml = writer.ToString()
             ' A DataTable can belong to only one DataSet, so the tables are detached after the XML
             ' is taken.
             ds.Tables.Remove(Me.m_DaysTable)
