@@ -64,6 +64,8 @@ Public Class GeneralTests
     Public Sub CleansHtmlText()
         ' Attributes dropped, a non-breaking space and runs of spaces made one space, tables removed.
         Assert.Equal("<br><div>one two three", B4A.NormalizeText("<div class=""c"">one" & ChrW(160) & "two   three<br></div><table><tr><td>x</td></tr></table>"))
+        ' Each search entry is replaced by its own partner: the entity becomes a space.
+        Assert.Equal("one two", B4A.NormalizeText("one&nbsp;two"))
         ' The twin's patterns are hidden (empty), so its chain only adds line breaks around the text.
         Assert.Equal("ab", PG.CleanText("ab").Replace(vbCr, "").Replace(vbLf, ""))
     End Sub

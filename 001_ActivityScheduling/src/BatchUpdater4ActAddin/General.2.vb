@@ -119,9 +119,7 @@ Partial Public Module General
                                               "",
                                               "",
                                               "<b>",
-                                              "</b>",
                                               "<i>",
-                                              "</i>",
                                               "",
                                               " "}
             ' These entries go to Regex.Replace unescaped, so characters such as '.', '(' and '?'
