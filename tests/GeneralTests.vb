@@ -196,12 +196,18 @@ Public Class GeneralTests
 
     <Fact>
     Public Sub DateRules()
-        ' Eight digits: yyyymmdd first, then mmddyyyy; dates are taken as UTC and made local.
-        Assert.Equal(New Date(2024, 1, 15).ToLocalTime(), B4A.ParseDate("20240115"))
-        Assert.Equal(New Date(2024, 1, 15).ToLocalTime(), B4A.ParseDate("01152024"))
-        Assert.Equal(New Date(2024, 1, 15).ToLocalTime(), PG.ConvertToDateTime("01152024"))
-        ' Nine to eleven digits are seconds after 1 January 1899.
-        Assert.Equal(New Date(1899, 1, 1).AddSeconds(1000000000).ToLocalTime(), B4A.ParseDate("1000000000"))
+        ' Eight digits: yyyymmdd first, then mmddyyyy; the date is kept as read, not shifted as if
+        ' it were UTC (which would also make its Kind Local).
+        For Each d As Date In {B4A.ParseDate("20240115"), B4A.ParseDate("01152024"), PG.ConvertToDateTime("20240115"), PG.ConvertToDateTime("01152024")}
+            Assert.Equal(New Date(2024, 1, 15), d)
+            Assert.Equal(DateTimeKind.Unspecified, d.Kind)
+        Next
+        ' Nine to eleven digits are seconds after 1 January 1970 UTC.
+        Assert.Equal(New Date(2001, 9, 9, 1, 46, 40, DateTimeKind.Utc).ToLocalTime(), B4A.ParseDate("1000000000"))
+        ' The ISODATE wrapper is taken off before the fields are read.
+        Assert.Equal(New Date(2024, 5, 6, 7, 30, 15), B4A.ParseDate("ISODATE(""2024-05-06T07:30:15Z"")"))
+        ' A month name that holds the "sep" marker is a date, not the marker.
+        Assert.Equal(New Date(2024, 9, 15), B4A.ParseDate("15 sep 2024"))
         ' Day 31 passes the range check, CDate refuses 31 February, and so does the fallback.
         Assert.Equal(DateTime.MinValue, B4A.ParseDate("20240231"))
         Assert.Equal(DateTime.MinValue, PG.ConvertToDateTime("20240231"))

@@ -44,15 +44,15 @@ Namespace BatchUpdater4ActAddin
                         ' next.
                         If number = CDec(GetNumericPart(s, True, False, False)) Then
                             ' Digit strings of 9 to 11 characters are seconds counted from 1 Jan
-                            ' 1899, not from 1970.
+                            ' 1970, and 15 to 17 characters are milliseconds from the same date.
                             If Len(s) > 8 And Len(s) < 12 And Not s.Contains("-") And Not s.Contains("/") And Not s.Contains(":") Then
-                                Dim baseDate As Date = CDate("1/1/1899 00:00:00")
+                                Dim baseDate As Date = CDate("1/1/1970 00:00:00")
                                 baseDate = baseDate.AddSeconds(number)
                                 ' The base date has an unspecified kind, so ToLocalTime treats it
                                 ' as UTC and shifts it by the local offset.
                                 Return baseDate.ToLocalTime()
                             ElseIf Len(s) > 14 And Len(s) < 18 And Not s.Contains("/") And Not s.Contains(":") Then
-                                Dim baseDate As Date = CDate("1/1/1899 00:00:00")
+                                Dim baseDate As Date = CDate("1/1/1970 00:00:00")
                                 baseDate = baseDate.AddMilliseconds(number)
                                 Return baseDate.ToLocalTime()
                             ElseIf Len(s) = 8 Then
@@ -63,21 +63,21 @@ Namespace BatchUpdater4ActAddin
                                 ' length is left to CDate.
                                 If yyyy > 1900 And yyyy < 2100 And mm > 0 And mm < 13 And dd > 0 And dd < 32 Then
                                     Dim found As Date = CDate(yyyy & "/" & mm & "/" & dd)
-                                    Return found.ToLocalTime()
+                                    Return found
                                 End If
                                 yyyy = CInt(Mid(s, 5, 4))
                                 mm = CInt(Mid(s, 1, 2))
                                 dd = CInt(Mid(s, 3, 2))
                                 If yyyy > 1900 And yyyy < 2100 And mm > 0 And mm < 13 And dd > 0 And dd < 32 Then
                                     Dim found As Date = CDate(yyyy & "/" & mm & "/" & dd)
-                                    Return found.ToLocalTime()
+                                    Return found
                                 End If
                                 yyyy = CInt(Mid(s, 5, 4))
                                 mm = CInt(Mid(s, 3, 2))
                                 dd = CInt(Mid(s, 1, 2))
                                 If yyyy > 1900 And yyyy < 2100 And mm > 0 And mm < 13 And dd > 0 And dd < 32 Then
                                     Dim found As Date = CDate(yyyy & "/" & mm & "/" & dd)
-                                    Return found.ToLocalTime()
+                                    Return found
                                 End If
                             ElseIf Len(s) = 12 Then
                                 Dim yyyy As Integer = CInt(Mid(s, 1, 4))
@@ -104,11 +104,13 @@ Namespace BatchUpdater4ActAddin
                     End Try
 
                     'Greedy Datetime Returns
-                    If s.Contains("sep") Then Return DateTime.Now
+                    If s = "sep" Then Return DateTime.Now
                     ' When this branch is taken, the separated-text branches are skipped even if
                     ' nothing is returned here.
                     If s.Contains("ISODATE") And s.Contains(")") Then
                         Try
+                            ' The wrapper and any quotes around the date text are dropped first.
+                            s = Mid(s, InStr(s, "(") + 1, InStrRev(s, ")") - InStr(s, "(") - 1).Trim(""""c, "'"c, " "c)
                             ' Fixed positions assume one separator between fields: year at 1,
                             ' month 6, day 9, hour 12, minute 15, second 18, and three millisecond
                             ' digits at 21.

@@ -90,9 +90,9 @@ Partial Public Module General
 							 And m > 0 And m < 13 _
 							 And dd > 0 And dd < 32 Then
 								in_date = CDate(CStr(y) & cdateseparator & CStr(m) & cdateseparator & CStr(dd))
-								' ToLocalTime is applied to the 8-digit dates as well, but not to
-								' the 12-digit or separated forms below.
-								ConvertToDateTime = in_date.ToLocalTime()
+								' Like the 12-digit and separated forms below, the date is kept as
+								' read, with no time-zone shift.
+								ConvertToDateTime = in_date
 								Exit Function
 							End If
 							y = CInt(Mid(s, 5, 4))
@@ -102,7 +102,7 @@ Partial Public Module General
 							 And m > 0 And m < 13 _
 							 And dd > 0 And dd < 32 Then
 								in_date = CDate(CStr(y) & cdateseparator & CStr(m) & cdateseparator & CStr(dd))
-								ConvertToDateTime = in_date.ToLocalTime()
+								ConvertToDateTime = in_date
 								Exit Function
 							End If
 							y = CInt(Mid(s, 5, 4))
@@ -112,7 +112,7 @@ Partial Public Module General
 							 And m > 0 And m < 13 _
 							 And dd > 0 And dd < 32 Then
 								in_date = CDate(CStr(y) & cdateseparator & CStr(m) & cdateseparator & CStr(dd))
-								ConvertToDateTime = in_date.ToLocalTime()
+								ConvertToDateTime = in_date
 								Exit Function
 							End If
 						ElseIf Len(s) = 12 Then
