@@ -52,6 +52,11 @@ Public Class ScheduleTests
         Assert.False(IsDue(part, NewSchedule(part, 0, Now, 3, Today.AddDays(-7))))
         Assert.True(IsDue(part, NewSchedule(part, 0, Now, 3, Today)))
         Assert.False(IsDue(part, NewSchedule(part, 0, Now, 3, Today.AddDays(1))))
+        ' Built with weekdays, a Daily schedule has no interval to step by: the check ends, and only
+        ' the anchor day (here none) would match.
+        Dim due As Boolean = True
+        Assert.True(Threading.Tasks.Task.Run(Sub() due = IsDue(part, NewSchedule(part, 0, Now, New ArrayList From {Today.DayOfWeek}))).Wait(10000))
+        Assert.False(due)
     End Sub
 
     <Theory>
@@ -104,6 +109,14 @@ Public Class ScheduleTests
         Dim plain As Object = NewSchedule(part, 0, Now, 1, Today)
         plain.LoadFromXml(CStr(CallByName(source, saveName, CallType.Method, False)), False)
         Assert.Equal(#3/1/2024#, CDate(plain.AnchorDate))
+
+        ' An empty weekday list is saved too, so a new instance loads it as empty, not Nothing.
+        Dim empty As Object = Activator.CreateInstance(SType(part, "RecurrenceSchedule"))
+        empty.LoadFromXml(CStr(CallByName(NewSchedule(part, 1, Now, New ArrayList), saveName, CallType.Method, False)), False)
+        Assert.Empty(CType(empty.GetWeekDays(), ArrayList))
+        empty.EveryXDays = 1
+        empty.AnchorDate = Today
+        Assert.False(IsDue(part, empty))
     End Sub
 
     <Theory>
