@@ -224,6 +224,16 @@ Public Class AccessorTests
     End Sub
 
     <Fact>
+    Public Sub ATakenTemplateNameFailsAndLeavesTheDatabaseUnlocked()
+        Dim framework As ActFramework = LogOn()
+        Dim contact As AccessorSynchronizer.RecordSource = AccessorSynchronizer.RecordSource.Contact
+        AccessorSynchronizer.ProcessAddress("Home", contact)
+        Assert.Throws(Of ArgumentException)(Function() AccessorSynchronizer.CreateField("Home", contact, CType(18, AccessorSynchronizer.TypeCategory), False, False, False, False, Nothing, 0, "", "", 0, 0))
+        Assert.Throws(Of ArgumentException)(Function() AccessorSynchronizer.ProcessAddress("Home", contact))
+        framework.Database.LockDatabase(DatabaseLockReason.UpdateField)
+    End Sub
+
+    <Fact>
     Public Sub OpportunitiesAndCompaniesGoThroughHiddenMembers()
         Dim framework As ActFramework = LogOn()
         framework.Opportunities.Processes.Add(New Act.Framework.Opportunities.Process("Sales", "Initial", "Proposal"))

@@ -256,6 +256,16 @@ Public Class ActivityTests
     End Sub
 
     <Fact>
+    Public Sub ATakenAddressNameFailsAndLeavesTheDatabaseUnlocked()
+        Dim framework As ActFramework = LogOn()
+        Dim contact As AH.ProcessContext = AH.ProcessContext.Contact
+        AH.BuildAddress("Home", contact)
+        Assert.Throws(Of ArgumentException)(Function() AH.ApplyFieldSettings("Home", contact, AH.DataKind.AddressGroup, True, False, False, False, "", 0, "", "", 0, 0))
+        Assert.Throws(Of ArgumentException)(Function() AH.BuildAddress("Home", contact))
+        framework.Database.LockDatabase(DatabaseLockReason.UpdateField)
+    End Sub
+
+    <Fact>
     Public Sub ATakenPhoneTemplateNameIsSkippedAndAMarkerIsCut()
         Dim framework As ActFramework = LogOn()
         Dim contact As AH.ProcessContext = AH.ProcessContext.Contact

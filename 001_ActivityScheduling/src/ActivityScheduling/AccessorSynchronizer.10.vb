@@ -17,8 +17,11 @@ Partial Module AccessorSynchronizer
 
         Dim AddressFormat As New AddressTemplate(CStr(e), TargetType)
         CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
-        CurrentFramework.Templates.Add(AddressFormat)
-        CurrentFramework.Database.UnlockDatabase()
+        Try
+            CurrentFramework.Templates.Add(AddressFormat)
+        Finally
+            CurrentFramework.Database.UnlockDatabase()
+        End Try
         Return CStr(e)
 
     End Function

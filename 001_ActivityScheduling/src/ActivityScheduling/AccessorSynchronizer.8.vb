@@ -134,8 +134,11 @@ Partial Friend Module AccessorSynchronizer
         Loop
         ' The database is locked only around the save of the changed field definition.
         CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
-        CurrentFramework.Fields.Update(fd)
-        CurrentFramework.Database.UnlockDatabase()
+        Try
+            CurrentFramework.Fields.Update(fd)
+        Finally
+            CurrentFramework.Database.UnlockDatabase()
+        End Try
         Return la.Length
     End Function
 
@@ -169,8 +172,11 @@ Partial Friend Module AccessorSynchronizer
             i = i + 1
         Loop
         CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
-        CurrentFramework.Fields.Update(fd)
-        CurrentFramework.Database.UnlockDatabase()
+        Try
+            CurrentFramework.Fields.Update(fd)
+        Finally
+            CurrentFramework.Database.UnlockDatabase()
+        End Try
         Return DirectCast(s, String)
     End Function
 
@@ -248,11 +254,14 @@ Partial Friend Module AccessorSynchronizer
         Catch ex As Exception
         End Try
 
-        CurrentFramework.Fields.Update(fd)
-        ' Unlock errors are swallowed so that they cannot hide a completed update.
         Try
-            If locked = True Then CurrentFramework.Database.UnlockDatabase()
-        Catch ex As Exception
+            CurrentFramework.Fields.Update(fd)
+        Finally
+            ' Unlock errors are swallowed so that they cannot hide a completed update.
+            Try
+                If locked = True Then CurrentFramework.Database.UnlockDatabase()
+            Catch ex As Exception
+            End Try
         End Try
         Return size
     End Function

@@ -24,8 +24,11 @@ Namespace ActivityScheduling
                 End If
             Next
             LockDatabase(GetDatabase(CurrentFramework), CType(6, DatabaseLockReason))
-            SaveField(GetFieldManager(CurrentFramework), field)
-            UnlockDatabase(GetDatabase(CurrentFramework))
+            Try
+                SaveField(GetFieldManager(CurrentFramework), field)
+            Finally
+                UnlockDatabase(GetDatabase(CurrentFramework))
+            End Try
             Return CStr(value)
         End Function
 
@@ -128,6 +131,7 @@ Namespace ActivityScheduling
                     SaveField(GetFieldManager(CurrentFramework), field)
                 Catch ex As Exception
                     If ex.Message.Contains(GetString(13248)) Then
+                        UnlockDatabase(GetDatabase(CurrentFramework))
                         ImportRecords(recordSource)
                         Throw New Exception(GetString(13318))
                     End If
@@ -135,15 +139,18 @@ Namespace ActivityScheduling
                     Throw New Exception(ex.Message, ex)
                 End Try
 
-                If columnName <> CStr(fieldName) Then
-                    connection = New SqlConnection(GetConnectionString())
-                    connection.Open()
-                    connection.ChangeDatabase(GetDatabaseName(CurrentFramework))
-                    Dim command As New SqlCommand(GetString(13346) & Replace(CStr(fieldName), GetString(5546), GetString(13430)) & GetString(13438) & Replace(columnName, GetString(5546), GetString(13430)) & GetString(13488) & ToText([Enum].GetName(GetType(RecordSource), recordSource)) & GetString(13750), connection)
-                    command.ExecuteNonQuery()
-                    connection.Close()
-                End If
-                UnlockDatabase(GetDatabase(CurrentFramework))
+                Try
+                    If columnName <> CStr(fieldName) Then
+                        connection = New SqlConnection(GetConnectionString())
+                        connection.Open()
+                        connection.ChangeDatabase(GetDatabaseName(CurrentFramework))
+                        Dim command As New SqlCommand(GetString(13346) & Replace(CStr(fieldName), GetString(5546), GetString(13430)) & GetString(13438) & Replace(columnName, GetString(5546), GetString(13430)) & GetString(13488) & ToText([Enum].GetName(GetType(RecordSource), recordSource)) & GetString(13750), connection)
+                        command.ExecuteNonQuery()
+                    End If
+                Finally
+                    If connection IsNot Nothing Then connection.Close()
+                    UnlockDatabase(GetDatabase(CurrentFramework))
+                End Try
 
                 Try
                     SetUnique(fieldName, recordSource, isUnique)
@@ -194,15 +201,18 @@ Namespace ActivityScheduling
                 End Try
             Else
                 LockDatabase(GetDatabase(CurrentFramework), CType(4, DatabaseLockReason))
-                Select Case category
-                    Case 17
-                        phone = New PhoneTemplate(CStr(fieldName), fieldRecordType)
-                        AddTemplate(GetTemplateManager(CurrentFramework), phone)
-                    Case 18
-                        address = New AddressTemplate(CStr(fieldName), fieldRecordType)
-                        AddTemplate(GetTemplateManager(CurrentFramework), address)
-                End Select
-                UnlockDatabase(GetDatabase(CurrentFramework))
+                Try
+                    Select Case category
+                        Case 17
+                            phone = New PhoneTemplate(CStr(fieldName), fieldRecordType)
+                            AddTemplate(GetTemplateManager(CurrentFramework), phone)
+                        Case 18
+                            address = New AddressTemplate(CStr(fieldName), fieldRecordType)
+                            AddTemplate(GetTemplateManager(CurrentFramework), address)
+                    End Select
+                Finally
+                    UnlockDatabase(GetDatabase(CurrentFramework))
+                End Try
             End If
 
             result = True

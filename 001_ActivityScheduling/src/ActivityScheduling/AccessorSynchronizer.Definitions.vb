@@ -112,8 +112,11 @@ Namespace ActivityScheduling
             Dim field As FieldDescriptor = GetField(GetFields(GetFieldManager(CurrentFramework), ToRecordType(source)), fieldName)
             change(field)
             LockDatabase(GetDatabase(CurrentFramework), CType(6, DatabaseLockReason))
-            SaveField(GetFieldManager(CurrentFramework), field)
-            UnlockDatabase(GetDatabase(CurrentFramework))
+            Try
+                SaveField(GetFieldManager(CurrentFramework), field)
+            Finally
+                UnlockDatabase(GetDatabase(CurrentFramework))
+            End Try
         End Sub
 
     End Module

@@ -102,8 +102,11 @@ Partial Friend Module ActivityHelpers
         ' The changed attributes reach the database only through UpdateField, which runs between
         ' the lock and the unlock.
         ActApp.Database.LockDatabase(CType(6, Act.Framework.DatabaseLockReason))
-        ActApp.Fields.UpdateField(fd)
-        ActApp.Database.UnlockDatabase()
+        Try
+            ActApp.Fields.UpdateField(fd)
+        Finally
+            ActApp.Database.UnlockDatabase()
+        End Try
 
         ' Returns the requested length v, not a value read back from the database.
         Return la.Length
@@ -128,8 +131,11 @@ Partial Friend Module ActivityHelpers
         Next
 
         ActApp.Database.LockDatabase(CType(6, Act.Framework.DatabaseLockReason))
-        ActApp.Fields.UpdateField(fd)
-        ActApp.Database.UnlockDatabase()
+        Try
+            ActApp.Fields.UpdateField(fd)
+        Finally
+            ActApp.Database.UnlockDatabase()
+        End Try
 
         Return DirectCast(v, String)
     End Function
@@ -182,13 +188,15 @@ Partial Friend Module ActivityHelpers
         Catch ex As Exception
         End Try
 
-        ActApp.Fields.UpdateField(fd)
-
         Try
-            If WasLocked Then
-                ActApp.Database.UnlockDatabase()
-            End If
-        Catch ex As Exception
+            ActApp.Fields.UpdateField(fd)
+        Finally
+            Try
+                If WasLocked Then
+                    ActApp.Database.UnlockDatabase()
+                End If
+            Catch ex As Exception
+            End Try
         End Try
 
         ' Only v is returned. The scale n is not echoed back.
@@ -254,8 +262,11 @@ Partial Friend Module ActivityHelpers
         Next
 
         ActApp.Database.LockDatabase(CType(6, Act.Framework.DatabaseLockReason))
-        ActApp.Fields.UpdateField(fd)
-        ActApp.Database.UnlockDatabase()
+        Try
+            ActApp.Fields.UpdateField(fd)
+        Finally
+            ActApp.Database.UnlockDatabase()
+        End Try
 
         Return DirectCast(v, String)
     End Function

@@ -93,14 +93,17 @@ Partial Module ActivityHelpers
         If Not isSimple Then
             LockDatabase(GetDatabase(GetFramework()), CType(4, DatabaseLockReason))
             templateKind = kind
-            If templateKind = DataKind.PhoneGroup Then
-                phoneTemplate = New PhoneTemplate(CStr(fieldName), entityType)
-                AddTemplate(GetTemplates(GetFramework()), phoneTemplate)
-            ElseIf templateKind = DataKind.AddressGroup Then
-                addressTemplate = New AddressTemplate(CStr(fieldName), entityType)
-                AddTemplate(GetTemplates(GetFramework()), addressTemplate)
-            End If
-            UnlockDatabase(GetDatabase(GetFramework()))
+            Try
+                If templateKind = DataKind.PhoneGroup Then
+                    phoneTemplate = New PhoneTemplate(CStr(fieldName), entityType)
+                    AddTemplate(GetTemplates(GetFramework()), phoneTemplate)
+                ElseIf templateKind = DataKind.AddressGroup Then
+                    addressTemplate = New AddressTemplate(CStr(fieldName), entityType)
+                    AddTemplate(GetTemplates(GetFramework()), addressTemplate)
+                End If
+            Finally
+                UnlockDatabase(GetDatabase(GetFramework()))
+            End Try
         Else
             columnName = fieldName
             columnName = ReplaceText(ReplaceText(ReplaceText(ReplaceText(ReplaceText(ReplaceText(ReplaceText(ReplaceText(fieldName, GetText(2420), ""), GetText(1646), ""), GetText(7622), ""), GetText(10844), ""), GetText(10850), ""), GetText(3668), ""), GetText(10856), ""), GetText(10862), "")
@@ -122,6 +125,7 @@ Partial Module ActivityHelpers
 
             Catch saveError As Exception
                 If TextMatches(saveError.Message, GetText(10868)) Then
+                    UnlockDatabase(GetDatabase(GetFramework()))
                     ReleaseContext(context)
                     Throw New Exception(GetText(10938))
                 End If
@@ -129,14 +133,17 @@ Partial Module ActivityHelpers
                 Throw New Exception(saveError.Message, saveError)
             End Try
 
-            If columnName <> CStr(fieldName) Then
-                connection = New SqlConnection(GetConnectionString())
-                OpenConnection(connection)
-                ChangeDatabase(connection, GetDatabaseName(GetFramework()))
-                ExecuteCommand(New SqlCommand(GetText(10966) & ReplaceText(fieldName, GetText(2994), GetText(11050)) & GetText(11058) & ReplaceText(columnName, GetText(2994), GetText(11050)) & GetText(11108) & CStr(ToEnumValue(GetType(ProcessContext), context)) & GetText(11370), connection))
-                CloseConnection(connection)
-            End If
-            UnlockDatabase(GetDatabase(GetFramework()))
+            Try
+                If columnName <> CStr(fieldName) Then
+                    connection = New SqlConnection(GetConnectionString())
+                    OpenConnection(connection)
+                    ChangeDatabase(connection, GetDatabaseName(GetFramework()))
+                    ExecuteCommand(New SqlCommand(GetText(10966) & ReplaceText(fieldName, GetText(2994), GetText(11050)) & GetText(11058) & ReplaceText(columnName, GetText(2994), GetText(11050)) & GetText(11108) & CStr(ToEnumValue(GetType(ProcessContext), context)) & GetText(11370), connection))
+                End If
+            Finally
+                If connection IsNot Nothing Then CloseConnection(connection)
+                UnlockDatabase(GetDatabase(GetFramework()))
+            End Try
 
             Try
                 SetAllowEmpty(fieldName, context, allowEmpty)
@@ -238,8 +245,11 @@ Partial Module ActivityHelpers
         entityType = GetRecordType(context)
         template = New AddressTemplate(CStr(fieldName), entityType)
         LockDatabase(GetDatabase(GetFramework()), CType(6, DatabaseLockReason))
-        AddTemplate(GetTemplates(GetFramework()), template)
-        UnlockDatabase(GetDatabase(GetFramework()))
+        Try
+            AddTemplate(GetTemplates(GetFramework()), template)
+        Finally
+            UnlockDatabase(GetDatabase(GetFramework()))
+        End Try
         Return fieldName
     End Function
 End Module
