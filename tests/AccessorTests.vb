@@ -327,6 +327,10 @@ Public Class AccessorTests
         Dim import = GetType(AccessorSynchronizer).GetMethod("ImportRecords", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
         Dim ex = Assert.Throws(Of Reflection.TargetInvocationException)(Function() import.Invoke(Nothing, {AccessorSynchronizer.RecordSource.Company}))
         Assert.IsType(Of SqlClient.SqlException)(ex.InnerException.InnerException)
+        ' The failed run gave its connection back, so the next run takes it again.
+        Dim open As Integer = ActivityTests.OpenConnections()
+        Assert.Throws(Of Reflection.TargetInvocationException)(Function() import.Invoke(Nothing, {AccessorSynchronizer.RecordSource.Company}))
+        Assert.Equal(open, ActivityTests.OpenConnections())
     End Sub
 
 End Class

@@ -384,6 +384,8 @@ Partial Module AccessorSynchronizer
             ' Keeps the original exception as InnerException, and the message carries the stage
             ' reached.
             Throw New Exception(hT5sRsb2NGpcR8oO9HV(18572) & CStr(Stage) & hT5sRsb2NGpcR8oO9HV(18604) & ex.Message, ex)
+        Finally
+            Connection.Close()
         End Try
 
     End Sub

@@ -451,6 +451,8 @@ Namespace ActivityScheduling
                 ' The step number is added to the message, and the original exception stays as the
                 ' inner exception.
                 Throw New Exception("" & CStr(stepNumber) & "" & ex.Message, ex)
+            Finally
+                conn.Close()
             End Try
         End Sub
     End Module
