@@ -272,6 +272,7 @@ Public Class ActivityTests
         Assert.Equal("Mobile", AH.ParseTemplateText("Mobile", contact))
         Assert.Equal("Mobile", AH.ParseTemplateText("Mobile", contact))
         Assert.Equal("Fax", AH.ParseTemplateText("Fax 11380", contact))
+        Assert.Equal("", AH.ParseTemplateText("Fax 1111111380", contact))
         Assert.Equal({"Mobile", "Fax"}, framework.Templates.Select(Function(t) t.Name))
     End Sub
 

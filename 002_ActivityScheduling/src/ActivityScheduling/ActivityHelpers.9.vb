@@ -34,9 +34,9 @@ Namespace ActivityScheduling
 
             Try
 
-                ' Same pattern with a ten-character marker. Text shorter than ten characters
-                ' raises inside Mid and falls through to registration.
-                If (Mid(o, Len(o) - 9, 10) = " 1111111380") Then
+                ' Same pattern with an eleven-character marker. Text shorter than eleven
+                ' characters raises inside Mid and falls through to registration.
+                If (Mid(o, Len(o) - 10, 11) = " 1111111380") Then
                     Return ""
                 End If
 
