@@ -234,6 +234,14 @@ Public Class AccessorTests
     End Sub
 
     <Fact>
+    Public Sub ANumberFieldTakesItsPrecisionAndALengthOfZeroBecomesOne()
+        LogOn()
+        Dim deal As AccessorSynchronizer.RecordSource = AccessorSynchronizer.RecordSource.Opportunity
+        Assert.True(AccessorSynchronizer.CreateField("Rate", deal, CType(9, AccessorSynchronizer.TypeCategory), False, False, False, False, Nothing, 0, "", "", 8, 0))
+        Assert.Equal({1, 8, 0}, {Descriptor(RecordType.Opportunity, "Rate").Length, AccessorSynchronizer.GetDecimalPrecision("Rate", deal), AccessorSynchronizer.GetDecimalScale("Rate", deal)})
+    End Sub
+
+    <Fact>
     Public Sub OpportunitiesAndCompaniesGoThroughHiddenMembers()
         Dim framework As ActFramework = LogOn()
         framework.Opportunities.Processes.Add(New Act.Framework.Opportunities.Process("Sales", "Initial", "Proposal"))

@@ -177,7 +177,7 @@ Namespace ActivityScheduling
                 Catch ex As Exception
                 End Try
                 Try
-                    If length <> ToNumber("") Then
+                    If CStr(length) <> "" Then
                         If length = 0 Then
                             length = 1
                         End If
@@ -193,7 +193,7 @@ Namespace ActivityScheduling
                 End Try
                 Try
                     If category = 8 Or category = 9 Then
-                        If Not (minimum = ToNumber("")) And Not (maximum = ToNumber("")) Then
+                        If Not (CStr(minimum) = "") And Not (CStr(maximum) = "") Then
                             SetDecimalPrecision(fieldName, recordSource, minimum, maximum)
                         End If
                     End If
