@@ -263,6 +263,24 @@ Public Class AccessorTests
     End Sub
 
     <Fact>
+    Public Sub ATakenTemplateNameFailsAndLeavesTheDatabaseUnlocked()
+        Dim framework As ActFramework = LogOn()
+        Dim contact As AccessorSynchronizer.RecordSource = AccessorSynchronizer.RecordSource.Contact
+        AccessorSynchronizer.ProcessAddress("Home", contact)
+        Assert.Throws(Of ArgumentException)(Function() AccessorSynchronizer.CreateField("Home", contact, CType(18, AccessorSynchronizer.TypeCategory), False, False, False, False, Nothing, 0, "", "", 0, 0))
+        Assert.Throws(Of ArgumentException)(Function() AccessorSynchronizer.ProcessAddress("Home", contact))
+        framework.Database.LockDatabase(DatabaseLockReason.UpdateField)
+    End Sub
+
+    <Fact>
+    Public Sub ANumberFieldTakesItsPrecisionAndALengthOfZeroBecomesOne()
+        LogOn()
+        Dim deal As AccessorSynchronizer.RecordSource = AccessorSynchronizer.RecordSource.Opportunity
+        Assert.True(AccessorSynchronizer.CreateField("Rate", deal, CType(9, AccessorSynchronizer.TypeCategory), False, False, False, False, Nothing, 0, "", "", 8, 0))
+        Assert.Equal({1, 8, 0}, {Descriptor(RecordType.Opportunity, "Rate").Length, AccessorSynchronizer.GetDecimalPrecision("Rate", deal), AccessorSynchronizer.GetDecimalScale("Rate", deal)})
+    End Sub
+
+    <Fact>
     Public Sub OpportunitiesAndCompaniesGoThroughHiddenMembers()
         Dim framework As ActFramework = LogOn()
         framework.Opportunities.Processes.Add(New Act.Framework.Opportunities.Process("Sales", "Initial", "Proposal"))
@@ -362,6 +380,10 @@ Public Class AccessorTests
         Dim import = GetType(AccessorSynchronizer).GetMethod("ImportRecords", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
         Dim ex = Assert.Throws(Of Reflection.TargetInvocationException)(Function() import.Invoke(Nothing, {AccessorSynchronizer.RecordSource.Company}))
         Assert.IsType(Of SqlClient.SqlException)(ex.InnerException.InnerException)
+        ' The failed run gave its connection back, so the next run takes it again.
+        Dim open As Integer = ActivityTests.OpenConnections()
+        Assert.Throws(Of Reflection.TargetInvocationException)(Function() import.Invoke(Nothing, {AccessorSynchronizer.RecordSource.Company}))
+        Assert.Equal(open, ActivityTests.OpenConnections())
     End Sub
 
 End Class

@@ -281,12 +281,23 @@ Public Class ActivityTests
     End Sub
 
     <Fact>
+    Public Sub ATakenAddressNameFailsAndLeavesTheDatabaseUnlocked()
+        Dim framework As ActFramework = LogOn()
+        Dim contact As AH.ProcessContext = AH.ProcessContext.Contact
+        AH.BuildAddress("Home", contact)
+        Assert.Throws(Of ArgumentException)(Function() AH.ApplyFieldSettings("Home", contact, AH.DataKind.AddressGroup, True, False, False, False, "", 0, "", "", 0, 0))
+        Assert.Throws(Of ArgumentException)(Function() AH.BuildAddress("Home", contact))
+        framework.Database.LockDatabase(DatabaseLockReason.UpdateField)
+    End Sub
+
+    <Fact>
     Public Sub ATakenPhoneTemplateNameIsSkippedAndAMarkerIsCut()
         Dim framework As ActFramework = LogOn()
         Dim contact As AH.ProcessContext = AH.ProcessContext.Contact
         Assert.Equal("Mobile", AH.ParseTemplateText("Mobile", contact))
         Assert.Equal("Mobile", AH.ParseTemplateText("Mobile", contact))
         Assert.Equal("Fax", AH.ParseTemplateText("Fax 11380", contact))
+        Assert.Equal("", AH.ParseTemplateText("Fax 1111111380", contact))
         Assert.Equal({"Mobile", "Fax"}, framework.Templates.Select(Function(t) t.Name))
     End Sub
 
@@ -294,9 +305,17 @@ Public Class ActivityTests
     Public Sub ANumberedTableFailsAtTheServerWithItsStep()
         LogOn()
         Dim write As MethodInfo = GetType(AH).GetMethod("WriteTemplateRecords", BindingFlags.NonPublic Or BindingFlags.Static)
+        Dim open As Integer = OpenConnections()
         Dim failure As Exception = Assert.Throws(Of TargetInvocationException)(Function() write.Invoke(Nothing, {AH.ProcessContext.Contact})).InnerException
         Assert.StartsWith("2", failure.Message)
         Assert.IsType(Of SqlClient.SqlException)(failure.InnerException)
+        Assert.Equal(open, OpenConnections())
     End Sub
+
+    ''' <summary>The connections this machine holds open to the database server stand-in.</summary>
+    Friend Shared Function OpenConnections() As Integer
+        Dim port As Integer = CInt(If(Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_PORT"), "14330"))
+        Return Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = port AndAlso c.State = Net.NetworkInformation.TcpState.Established)
+    End Function
 
 End Class

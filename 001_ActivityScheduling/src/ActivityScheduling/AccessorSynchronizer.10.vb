@@ -17,8 +17,11 @@ Partial Module AccessorSynchronizer
 
         Dim AddressFormat As New AddressTemplate(CStr(e), TargetType)
         CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
-        CurrentFramework.Templates.Add(AddressFormat)
-        CurrentFramework.Database.UnlockDatabase()
+        Try
+            CurrentFramework.Templates.Add(AddressFormat)
+        Finally
+            CurrentFramework.Database.UnlockDatabase()
+        End Try
         Return CStr(e)
 
     End Function
@@ -381,6 +384,8 @@ Partial Module AccessorSynchronizer
             ' Keeps the original exception as InnerException, and the message carries the stage
             ' reached.
             Throw New Exception(hT5sRsb2NGpcR8oO9HV(18572) & CStr(Stage) & hT5sRsb2NGpcR8oO9HV(18604) & ex.Message, ex)
+        Finally
+            Connection.Close()
         End Try
 
     End Sub
