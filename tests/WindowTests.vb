@@ -100,4 +100,14 @@ Public Class WindowRunTests
         Dim form As BatchUpdater4ActAddin.frmMain = RunFromWindow("City", "Greater than", "C", "")
         Assert.Equal("2 / 2", form.lblCount.Text)
     End Sub
+
+    <Fact>
+    Public Sub AnOperatorNoTableHasStartsNoRun()
+        Dim form As BatchUpdater4ActAddin.frmMain = BatchUpdater4ActAddin.AddIn.Start(New Act.UI.ActApplication(WindowTests.LogOnToSample()))
+        form.cboField.Text = "City"
+        form.cboSearchType.Text = "Sounds like"
+        form.cmdOk.PerformClick()
+        Assert.True(form.cmdOk.Enabled)
+        form.Close()
+    End Sub
 End Class

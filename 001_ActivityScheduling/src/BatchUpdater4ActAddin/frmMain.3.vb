@@ -134,6 +134,8 @@ Partial Public Class frmMain
             Catch ex As Exception
             End Try
         End If
+        ' An operator that no table has leaves nothing to run with.
+        If oOperator Is Nothing Then Exit Sub
 
         Select Case ActionName
             Case ""
