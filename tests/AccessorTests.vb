@@ -376,14 +376,14 @@ Public Class AccessorTests
 
     <Fact>
     Public Sub NumberedTablesStopAtTheFirstHiddenStatement()
-        LogOn()
+        Dim framework As ActFramework = LogOn()
         Dim import = GetType(AccessorSynchronizer).GetMethod("ImportRecords", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
         Dim ex = Assert.Throws(Of Reflection.TargetInvocationException)(Function() import.Invoke(Nothing, {AccessorSynchronizer.RecordSource.Company}))
         Assert.IsType(Of SqlClient.SqlException)(ex.InnerException.InnerException)
         ' The failed run gave its connection back, so the next run takes it again.
-        Dim open As Integer = ActivityTests.OpenConnections()
+        Dim open As Integer = FieldTests.OpenConnections(framework)
         Assert.Throws(Of Reflection.TargetInvocationException)(Function() import.Invoke(Nothing, {AccessorSynchronizer.RecordSource.Company}))
-        Assert.Equal(open, ActivityTests.OpenConnections())
+        Assert.Equal(open, FieldTests.OpenConnections(framework))
     End Sub
 
 End Class

@@ -303,19 +303,13 @@ Public Class ActivityTests
 
     <Fact>
     Public Sub ANumberedTableFailsAtTheServerWithItsStep()
-        LogOn()
+        Dim framework As ActFramework = LogOn()
         Dim write As MethodInfo = GetType(AH).GetMethod("WriteTemplateRecords", BindingFlags.NonPublic Or BindingFlags.Static)
-        Dim open As Integer = OpenConnections()
+        Dim open As Integer = FieldTests.OpenConnections(framework)
         Dim failure As Exception = Assert.Throws(Of TargetInvocationException)(Function() write.Invoke(Nothing, {AH.ProcessContext.Contact})).InnerException
         Assert.StartsWith("2", failure.Message)
         Assert.IsType(Of SqlClient.SqlException)(failure.InnerException)
-        Assert.Equal(open, OpenConnections())
+        Assert.Equal(open, FieldTests.OpenConnections(framework))
     End Sub
-
-    ''' <summary>The connections this machine holds open to the database server stand-in.</summary>
-    Friend Shared Function OpenConnections() As Integer
-        Dim port As Integer = CInt(If(Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_PORT"), "14330"))
-        Return Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = port AndAlso c.State = Net.NetworkInformation.TcpState.Established)
-    End Function
 
 End Class
