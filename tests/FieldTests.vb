@@ -223,9 +223,7 @@ Public Class FieldTests
         Dim done As Boolean = False
         Dim closer As New Threading.Thread(Sub()
                                                Do Until done
-                                                   For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name.Contains("MessageBox")).ToArray()
-                                                       box.BeginInvoke(New MethodInvoker(AddressOf box.Close))
-                                                   Next
+                                                   WindowTests.CloseMessageBoxes()
                                                    Threading.Thread.Sleep(10)
                                                Loop
                                            End Sub)

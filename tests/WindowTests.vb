@@ -15,6 +15,13 @@ Public Class WindowTests
         Return framework
     End Function
 
+    ''' <summary>Closes the message boxes that are open now, from any thread.</summary>
+    Friend Shared Sub CloseMessageBoxes()
+        For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name.Contains("MessageBox")).ToArray()
+            box.BeginInvoke(New MethodInvoker(AddressOf box.Close))
+        Next
+    End Sub
+
     <Fact>
     Public Sub StartOpensTheWindowWithFieldsAndOperators()
         Dim form As BatchUpdater4ActAddin.frmMain = BatchUpdater4ActAddin.AddIn.Start(New Act.UI.ActApplication(LogOnToSample()))
@@ -54,9 +61,7 @@ Public Class WindowRunTests
         Dim engine As PRIRALIN.ActionEvaluator = CType(form.GetType().GetField("_Updater", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(form), PRIRALIN.ActionEvaluator)
         Dim limit As Date = Now.AddSeconds(60)
         Do Until engine.IsDone OrElse Now > limit
-            For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name.Contains("MessageBox")).ToArray()
-                box.BeginInvoke(New MethodInvoker(AddressOf box.Close))
-            Next
+            WindowTests.CloseMessageBoxes()
             Threading.Thread.Sleep(10)
         Loop
         Do Until form.cmdOk.Enabled OrElse Now > limit
