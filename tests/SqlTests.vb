@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports SqlServerStandIn
 Imports Xunit
 Imports DR = Reporting.DiagnosticReport
-Imports TX = lm6VAo75jWSBnce05b.TxuUtea9BLpdpTeUSA
+Imports TX = DataAccess.SqlScripts
 Imports UT = DataAccess.Utilities
 
 ''' <summary>The database server stand-in on the host stand-in's port, with a small schema.</summary>

@@ -91,7 +91,7 @@ Namespace ActivityScheduling
             Dim sql As String = ""
             ' Names are fetched once, before the search. Names created later in this run are not
             ' in this array.
-            existingNames = lm6VAo75jWSBnce05b.TxuUtea9BLpdpTeUSA.FetchFirstColumnWithOptions(conn, False)
+            existingNames = DataAccess.SqlScripts.FetchFirstColumnWithOptions(conn, False)
             Dim i As Integer = 0
             found = True
             generatedId = Guid.NewGuid()

@@ -1,8 +1,8 @@
 Imports System.Text.RegularExpressions
 Imports CryptoSupport
 
-Namespace lm6VAo75jWSBnce05b
-Partial Friend Module TxuUtea9BLpdpTeUSA
+Namespace DataAccess
+Partial Friend Module SqlScripts
 #Region "   ---   Class  --------------------------------------------------------------------------------------------------------"
 
    ''' <summary>
@@ -185,12 +185,12 @@ Partial Friend Module TxuUtea9BLpdpTeUSA
 
                   ' Openers count toward nesting only outside a toggled region. While depth is
                   ' above zero, toggles and terminators are ignored.
-                  If ClfQ4EgElyIGFDVvPwt(token, CryptoHelper.DecryptString(10856)) AndAlso Not inToggle Then
+                  If token.StartsWith(CryptoHelper.DecryptString(10856)) AndAlso Not inToggle Then
                      depth += 1
                      inBlock = True
 
-                  ElseIf (ClfQ4EgElyIGFDVvPwt(token, CryptoHelper.DecryptString(10862)) Or _
-                          se7AA6gCqTNXhKNXbXv(token, CryptoHelper.DecryptString(10862))) AndAlso Not inToggle Then
+                  ElseIf (token.StartsWith(CryptoHelper.DecryptString(10862)) Or _
+                          token.EndsWith(CryptoHelper.DecryptString(10862))) AndAlso Not inToggle Then
                      ' Unmatched closers can push depth below zero. inBlock is cleared at zero or
                      ' below.
                      depth -= 1
@@ -198,9 +198,9 @@ Partial Friend Module TxuUtea9BLpdpTeUSA
                         inBlock = False
                      End If
 
-                  ElseIf (ClfQ4EgElyIGFDVvPwt(token, CryptoHelper.DecryptString(2396)) Or _
-                          se7AA6gCqTNXhKNXbXv(token, CryptoHelper.DecryptString(2396)) Or _
-                          s6b0wigXDt0J7fS7RVg(token, CryptoHelper.DecryptString(2396)) > 0) AndAlso Not inBlock Then
+                  ElseIf (token.StartsWith(CryptoHelper.DecryptString(2396)) Or _
+                          token.EndsWith(CryptoHelper.DecryptString(2396)) Or _
+                          token.IndexOf(CryptoHelper.DecryptString(2396)) > 0) AndAlso Not inBlock Then
                      ' Each matching token flips the state, so the tokens work in pairs. They are
                      ' honoured only outside a nested block.
                      If Not inToggle Then
@@ -213,15 +213,15 @@ Partial Friend Module TxuUtea9BLpdpTeUSA
                      ' When ignoreTerminators is True, only the keyword-sequence check below can
                      ' end the scan.
                      If Not ignoreTerminators Then
-                        If ClfQ4EgElyIGFDVvPwt(token, CryptoHelper.DecryptString(33236)) OrElse _
-                           ClfQ4EgElyIGFDVvPwt(token, CryptoHelper.DecryptString(10850)) Then
+                        If token.StartsWith(CryptoHelper.DecryptString(33236)) OrElse _
+                           token.StartsWith(CryptoHelper.DecryptString(10850)) Then
                            isDone = True
                         End If
                      End If
 
                      If Not isDone Then
-                        If txFdAdgp5Ohxegi2Opk(token) = CryptoHelper.DecryptString(94724) Or _
-                           txFdAdgp5Ohxegi2Opk(token) = CryptoHelper.DecryptString(94736) Then
+                        If token.Trim() = CryptoHelper.DecryptString(94724) Or _
+                           token.Trim() = CryptoHelper.DecryptString(94736) Then
 
                            If keyword <> "" Then
                               keyword &= CryptoHelper.DecryptString(1316)
@@ -230,7 +230,7 @@ Partial Friend Module TxuUtea9BLpdpTeUSA
                            ' check runs on the whole sequence so far.
                            keyword &= token
 
-                           If aTvJlBgid1EYUySd2uL(txFdAdgp5Ohxegi2Opk(keyword), CryptoHelper.DecryptString(94760)) Then
+                           If String.Equals(keyword.Trim(), CryptoHelper.DecryptString(94760)) Then
                               position -= 5
                               isDone = True
                            End If
@@ -261,7 +261,7 @@ Partial Friend Module TxuUtea9BLpdpTeUSA
                   Exit For
                End If
 
-               position += iQUnoNgQWlunYNG96eu(token)
+               position += token.Length
             Next
 
             If isDone Then

@@ -1,4 +1,4 @@
-Namespace lm6VAo75jWSBnce05b
+Namespace DataAccess
 
     ''' <summary>
     ''' Base of the nodes of a script tree.

@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 
-Namespace lm6VAo75jWSBnce05b
-Partial Module TxuUtea9BLpdpTeUSA
+Namespace DataAccess
+Partial Module SqlScripts
 
     ''' <summary>The name of the primary-key column of tableName ("" when it has none).</summary>
     Friend Function GetPrimaryKey(ByVal connection As SqlConnection, ByVal tableName As Object) As String

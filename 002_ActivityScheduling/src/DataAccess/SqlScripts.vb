@@ -1,8 +1,8 @@
 Imports System.Data.SqlClient
 Imports System.Text
 
-Namespace lm6VAo75jWSBnce05b
-Partial Module TxuUtea9BLpdpTeUSA
+Namespace DataAccess
+Partial Module SqlScripts
 
     ''' <summary>
     ''' 获取表
