@@ -5,8 +5,12 @@ Imports Microsoft.Win32
 Namespace PRIRALIN
     Partial Public Module General
 
+        ''' <summary>
+        ''' Nothing and DBNull give ""; anything else its text.
+        ''' </summary>
         Friend Function NVL(ByVal o As Object) As String
-            Return YiLxOZnLxs(o)
+            If o Is Nothing OrElse TypeOf o Is DBNull Then Return ""
+            Return CStr(o)
         End Function
 
         ''' <summary>

@@ -380,9 +380,8 @@ Namespace Scheduling
             ds.Tables.Remove(Me.m_SettingsTable)
 
             If encode Then
-                ' The encoded form is Base64 over the bytes returned by PRIRALIN.General.xbYGTMeTPd.
-                ' LoadFromXml reverses it with k7cGePKGKe, so the two must stay paired.
-                result = Convert.ToBase64String(PRIRALIN.General.xbYGTMeTPd(xml))
+                ' The encoded form is Base64 over the text's UTF-8 bytes; LoadFromXml reverses it.
+                result = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(xml))
             Else
                 result = xml
             End If
@@ -400,7 +399,7 @@ Namespace Scheduling
             If encoded Then
                 ' Text that is not valid Base64 throws a FormatException here, before any field
                 ' changes.
-                xml = PRIRALIN.General.k7cGePKGKe(Convert.FromBase64String(xml))
+                xml = Text.Encoding.UTF8.GetString(Convert.FromBase64String(xml))
             End If
             reader = New StringReader(xml)
             settings = New XmlReaderSettings()
@@ -433,7 +432,7 @@ Namespace Scheduling
             If Me.m_SettingsTable IsNot Nothing Then
                 For i = 0 To Me.m_SettingsTable.Rows.Count - 1
                     ' Unknown keys fall through the Select Case and are ignored.
-                    key = PRIRALIN.General.YiLxOZnLxs(Me.m_SettingsTable.Rows(i)(CryptoHelper.DecryptString(4698)))
+                    key = PRIRALIN.General.NVL(Me.m_SettingsTable.Rows(i)(CryptoHelper.DecryptString(4698)))
                     Select Case key
                         Case CryptoHelper.DecryptString(45378)
                             Me.m_Type = Me.ParseScheduleKind(CStr(Me.m_SettingsTable.Rows(i)(CryptoHelper.DecryptString(45364))))
