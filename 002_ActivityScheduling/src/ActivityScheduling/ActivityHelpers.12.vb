@@ -5,13 +5,13 @@ Namespace ActivityScheduling
             ' Any type name matched by no case below stays String.
             Dim i As DataKind = DataKind.String
 
-            Select Case CStr(fTwbUEptSlArSOFtR5P(q1KH7SGpLGZBFRsPJt3(o)))
-                Case uJaZTU98mZZ3w0tj9N(20466), uJaZTU98mZZ3w0tj9N(19656) : i = DataKind.Boolean
-                Case uJaZTU98mZZ3w0tj9N(20146), uJaZTU98mZZ3w0tj9N(20116) : i = DataKind.String
-                Case uJaZTU98mZZ3w0tj9N(20162), uJaZTU98mZZ3w0tj9N(19596), uJaZTU98mZZ3w0tj9N(20240), uJaZTU98mZZ3w0tj9N(20268), uJaZTU98mZZ3w0tj9N(20282), uJaZTU98mZZ3w0tj9N(20212), uJaZTU98mZZ3w0tj9N(20296), uJaZTU98mZZ3w0tj9N(20194) : i = DataKind.Int32
-                Case uJaZTU98mZZ3w0tj9N(20356), uJaZTU98mZZ3w0tj9N(19624), uJaZTU98mZZ3w0tj9N(20340), uJaZTU98mZZ3w0tj9N(20310) : i = DataKind.Decimal
-                Case uJaZTU98mZZ3w0tj9N(20374), uJaZTU98mZZ3w0tj9N(20400) : i = DataKind.DateTime
-                Case uJaZTU98mZZ3w0tj9N(20412), uJaZTU98mZZ3w0tj9N(20446) : i = DataKind.NullableBoolean
+            Select Case LCase(Trim(o.FullName))
+                Case GetText(20466), GetText(19656) : i = DataKind.Boolean
+                Case GetText(20146), GetText(20116) : i = DataKind.String
+                Case GetText(20162), GetText(19596), GetText(20240), GetText(20268), GetText(20282), GetText(20212), GetText(20296), GetText(20194) : i = DataKind.Int32
+                Case GetText(20356), GetText(19624), GetText(20340), GetText(20310) : i = DataKind.Decimal
+                Case GetText(20374), GetText(20400) : i = DataKind.DateTime
+                Case GetText(20412), GetText(20446) : i = DataKind.NullableBoolean
             End Select
 
             Return i

@@ -137,20 +137,7 @@ Partial Module ActivityHelpers
         context.LastName = lastName
     End Sub
 
-    Public Function q1KH7SGpLGZBFRsPJt3(ByVal type As Type) As String
-        Return type.FullName
-    End Function
-
-    Public Function fTwbUEptSlArSOFtR5P(ByVal name As String) As String
-        Return LCase(Trim(name))
-    End Function
-
     Public Function GetText(ByVal id As Integer) As String
-        Return "#" & id
-
-    End Function
-
-    Public Function uJaZTU98mZZ3w0tj9N(ByVal id As Integer) As String
         Return "#" & id
 
     End Function
