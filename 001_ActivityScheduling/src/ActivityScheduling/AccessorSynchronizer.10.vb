@@ -38,7 +38,7 @@ Partial Module AccessorSynchronizer
         ' trims them. A string shorter than six makes Mid start below 1 and throw; the empty Catch
         ' swallows that, so the string passes through unchanged.
         Try
-            If Mid(e, Len(e) - 5, 6) = hT5sRsb2NGpcR8oO9HV(13760) Then
+            If Mid(e, Len(e) - 5, 6) = GetString(13760) Then
                 e = Trim(Mid(e, 1, Len(e) - 5))
             End If
         Catch ex As Exception
@@ -46,7 +46,7 @@ Partial Module AccessorSynchronizer
         ' This check runs on the already trimmed value. A string shorter than ten throws here and
         ' is treated as no match.
         Try
-            If Mid(e, Len(e) - 9, 10) = hT5sRsb2NGpcR8oO9HV(13776) Then
+            If Mid(e, Len(e) - 9, 10) = GetString(13776) Then
                 Return ""
             End If
         Catch ex As Exception
@@ -111,7 +111,7 @@ Partial Module AccessorSynchronizer
                         For TableNumber As Integer = 1 To 999
                             TableExists = False
                             For TableIndex = 0 To ExistingTables.Length - 1
-                                If String.Equals(ExistingTables(TableIndex), hT5sRsb2NGpcR8oO9HV(13800) & CStr(TableNumber)) Then
+                                If String.Equals(ExistingTables(TableIndex), GetString(13800) & CStr(TableNumber)) Then
                                     TableExists = True
                                     Exit For
                                 End If
@@ -120,13 +120,13 @@ Partial Module AccessorSynchronizer
                                 ' The created name adds a separator and the current time to the
                                 ' prefix and number. The existence check above compares a name
                                 ' without the time part.
-                                TableName = hT5sRsb2NGpcR8oO9HV(13830) & CStr(TableNumber) & hT5sRsb2NGpcR8oO9HV(13870) & DateTime.Now.ToString(hT5sRsb2NGpcR8oO9HV(13876))
-                                SourceTableName = hT5sRsb2NGpcR8oO9HV(11806)
+                                TableName = GetString(13830) & CStr(TableNumber) & GetString(13870) & DateTime.Now.ToString(GetString(13876))
+                                SourceTableName = GetString(11806)
                                 ' This per-source type code is logged at stage 3: 0 contacts, 1
                                 ' companies, 2 groups, 4 opportunities.
                                 TableType = CStr(0)
-                                TableRecordIDName = hT5sRsb2NGpcR8oO9HV(13892) & CStr(TableNumber)
-                                TableRelationFieldName = hT5sRsb2NGpcR8oO9HV(154)
+                                TableRecordIDName = GetString(13892) & CStr(TableNumber)
+                                TableRelationFieldName = GetString(154)
                                 Exit Select
                             End If
                         Next
@@ -138,17 +138,17 @@ Partial Module AccessorSynchronizer
                         For TableNumber As Integer = 1 To 999
                             TableExists = False
                             For TableIndex = 0 To ExistingTables.Length - 1
-                                If String.Equals(ExistingTables(TableIndex), hT5sRsb2NGpcR8oO9HV(13926) & CStr(TableNumber)) Then
+                                If String.Equals(ExistingTables(TableIndex), GetString(13926) & CStr(TableNumber)) Then
                                     TableExists = True
                                     Exit For
                                 End If
                             Next
                             If Not TableExists Then
-                                TableName = hT5sRsb2NGpcR8oO9HV(13958) & CStr(TableNumber) & hT5sRsb2NGpcR8oO9HV(13870) & DateTime.Now.ToString(hT5sRsb2NGpcR8oO9HV(13876))
-                                SourceTableName = hT5sRsb2NGpcR8oO9HV(14000)
+                                TableName = GetString(13958) & CStr(TableNumber) & GetString(13870) & DateTime.Now.ToString(GetString(13876))
+                                SourceTableName = GetString(14000)
                                 TableType = CStr(1)
-                                TableRecordIDName = hT5sRsb2NGpcR8oO9HV(14022) & CStr(TableNumber)
-                                TableRelationFieldName = hT5sRsb2NGpcR8oO9HV(172)
+                                TableRecordIDName = GetString(14022) & CStr(TableNumber)
+                                TableRelationFieldName = GetString(172)
                                 Exit Select
                             End If
                         Next
@@ -160,17 +160,17 @@ Partial Module AccessorSynchronizer
                         For TableNumber As Integer = 1 To 999
                             TableExists = False
                             For TableIndex = 0 To ExistingTables.Length - 1
-                                If String.Equals(ExistingTables(TableIndex), hT5sRsb2NGpcR8oO9HV(14058) & CStr(TableNumber)) Then
+                                If String.Equals(ExistingTables(TableIndex), GetString(14058) & CStr(TableNumber)) Then
                                     TableExists = True
                                     Exit For
                                 End If
                             Next
                             If Not TableExists Then
-                                TableName = hT5sRsb2NGpcR8oO9HV(14084) & CStr(TableNumber) & hT5sRsb2NGpcR8oO9HV(13870) & DateTime.Now.ToString(hT5sRsb2NGpcR8oO9HV(13876))
-                                SourceTableName = hT5sRsb2NGpcR8oO9HV(14120)
+                                TableName = GetString(14084) & CStr(TableNumber) & GetString(13870) & DateTime.Now.ToString(GetString(13876))
+                                SourceTableName = GetString(14120)
                                 TableType = CStr(2)
-                                TableRecordIDName = hT5sRsb2NGpcR8oO9HV(14138) & CStr(TableNumber)
-                                TableRelationFieldName = hT5sRsb2NGpcR8oO9HV(190)
+                                TableRecordIDName = GetString(14138) & CStr(TableNumber)
+                                TableRelationFieldName = GetString(190)
                                 Exit Select
                             End If
                         Next
@@ -182,17 +182,17 @@ Partial Module AccessorSynchronizer
                         For TableNumber As Integer = 1 To 999
                             TableExists = False
                             For TableIndex = 0 To ExistingTables.Length - 1
-                                If String.Equals(ExistingTables(TableIndex), hT5sRsb2NGpcR8oO9HV(14168) & CStr(TableNumber)) Then
+                                If String.Equals(ExistingTables(TableIndex), GetString(14168) & CStr(TableNumber)) Then
                                     TableExists = True
                                     Exit For
                                 End If
                             Next
                             If Not TableExists Then
-                                TableName = hT5sRsb2NGpcR8oO9HV(14208) & CStr(TableNumber) & hT5sRsb2NGpcR8oO9HV(13870) & DateTime.Now.ToString(hT5sRsb2NGpcR8oO9HV(13876))
-                                SourceTableName = hT5sRsb2NGpcR8oO9HV(14258)
+                                TableName = GetString(14208) & CStr(TableNumber) & GetString(13870) & DateTime.Now.ToString(GetString(13876))
+                                SourceTableName = GetString(14258)
                                 TableType = CStr(4)
-                                TableRecordIDName = hT5sRsb2NGpcR8oO9HV(14288) & CStr(TableNumber)
-                                TableRelationFieldName = hT5sRsb2NGpcR8oO9HV(12670)
+                                TableRecordIDName = GetString(14288) & CStr(TableNumber)
+                                TableRelationFieldName = GetString(12670)
                                 Exit Select
                             End If
                         Next
@@ -203,7 +203,7 @@ Partial Module AccessorSynchronizer
             Stage = 2
             ' Table and source names are concatenated into the SQL because identifiers cannot be
             ' passed as SqlParameter values.
-            TableCheckQuery = hT5sRsb2NGpcR8oO9HV(14332) & TableName & hT5sRsb2NGpcR8oO9HV(13230) & TableName & hT5sRsb2NGpcR8oO9HV(14362) & SourceTableName & hT5sRsb2NGpcR8oO9HV(14458)
+            TableCheckQuery = GetString(14332) & TableName & GetString(13230) & TableName & GetString(14362) & SourceTableName & GetString(14458)
             r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
             r.ExecuteNonQuery()
             r.Dispose()
@@ -211,39 +211,39 @@ Partial Module AccessorSynchronizer
             TableCheckQuery = ""
 
             Stage = 3
-            TableCheckQuery = hT5sRsb2NGpcR8oO9HV(14516)
+            TableCheckQuery = GetString(14516)
             r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
             ' The same TableRecordID ties this log row to the stage 4 and stage 8 statements and
             ' to the id inlined into the script built below.
-            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15120), TableRecordID))
-            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15140), TableType))
-            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15172), TableName))
-            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15196), TableRecordIDName))
-            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15224), CurrentFramework.CurrentUser.UserLogin))
-            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15254), DateTime.Now))
-            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15280), CObj(1)))
+            r.Parameters.Add(New SqlClient.SqlParameter(GetString(15120), TableRecordID))
+            r.Parameters.Add(New SqlClient.SqlParameter(GetString(15140), TableType))
+            r.Parameters.Add(New SqlClient.SqlParameter(GetString(15172), TableName))
+            r.Parameters.Add(New SqlClient.SqlParameter(GetString(15196), TableRecordIDName))
+            r.Parameters.Add(New SqlClient.SqlParameter(GetString(15224), CurrentFramework.CurrentUser.UserLogin))
+            r.Parameters.Add(New SqlClient.SqlParameter(GetString(15254), DateTime.Now))
+            r.Parameters.Add(New SqlClient.SqlParameter(GetString(15280), CObj(1)))
             r.ExecuteNonQuery()
             r.Dispose()
             TableCheckQuery = ""
 
             Stage = 4
-            TableCheckQuery = hT5sRsb2NGpcR8oO9HV(15300)
+            TableCheckQuery = GetString(15300)
             r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
-            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15120), TableRecordID))
-            r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15610), TableRelationFieldName))
+            r.Parameters.Add(New SqlClient.SqlParameter(GetString(15120), TableRecordID))
+            r.Parameters.Add(New SqlClient.SqlParameter(GetString(15610), TableRelationFieldName))
             r.ExecuteNonQuery()
             r.Dispose()
             TableCheckQuery = ""
 
             Stage = 5
-            TableCheckQuery = hT5sRsb2NGpcR8oO9HV(15636) & TableName & hT5sRsb2NGpcR8oO9HV(15678) & TableName & hT5sRsb2NGpcR8oO9HV(13870) & SourceTableName & hT5sRsb2NGpcR8oO9HV(15718) & SourceTableName & hT5sRsb2NGpcR8oO9HV(13242)
+            TableCheckQuery = GetString(15636) & TableName & GetString(15678) & TableName & GetString(13870) & SourceTableName & GetString(15718) & SourceTableName & GetString(13242)
             r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
             r.ExecuteNonQuery()
             r.Dispose()
             TableCheckQuery = ""
 
             Stage = 6
-            TableCheckQuery = hT5sRsb2NGpcR8oO9HV(15780) & TableName & hT5sRsb2NGpcR8oO9HV(15862)
+            TableCheckQuery = GetString(15780) & TableName & GetString(15862)
             r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
             r.ExecuteNonQuery()
             r.Dispose()
@@ -253,7 +253,7 @@ Partial Module AccessorSynchronizer
             ' cannot convert, is swallowed and the run continues at stage 9.
             Try
                 Stage = 7
-                TableCheckQuery = hT5sRsb2NGpcR8oO9HV(15874)
+                TableCheckQuery = GetString(15874)
                 r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
                 Dim TableNeedsUpdate As Integer = CInt(r.ExecuteScalar())
                 r.Dispose()
@@ -262,9 +262,9 @@ Partial Module AccessorSynchronizer
                 Stage = 8
                 If TableNeedsUpdate > 0 Then
                     Stage = 8
-                    TableCheckQuery = hT5sRsb2NGpcR8oO9HV(15960)
+                    TableCheckQuery = GetString(15960)
                     r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
-                    r.Parameters.Add(New SqlClient.SqlParameter(hT5sRsb2NGpcR8oO9HV(15120), TableRecordID))
+                    r.Parameters.Add(New SqlClient.SqlParameter(GetString(15120), TableRecordID))
                     r.ExecuteNonQuery()
                     r.Dispose()
                     TableCheckQuery = ""
@@ -274,7 +274,7 @@ Partial Module AccessorSynchronizer
             End Try
 
             Stage = 9
-            TableCheckQuery = hT5sRsb2NGpcR8oO9HV(16068)
+            TableCheckQuery = GetString(16068)
             r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
             r.ExecuteNonQuery()
             r.Dispose()
@@ -282,44 +282,44 @@ Partial Module AccessorSynchronizer
 
             ' This runs only while the script below is assembled. Its scalar result is pasted into
             ' the text, so a null result throws at ToString.
-            r = New SqlClient.SqlCommand(hT5sRsb2NGpcR8oO9HV(16118) & SourceTableName & hT5sRsb2NGpcR8oO9HV(16232) & TableRecordID.ToString() & hT5sRsb2NGpcR8oO9HV(5546), Connection)
+            r = New SqlClient.SqlCommand(GetString(16118) & SourceTableName & GetString(16232) & TableRecordID.ToString() & GetString(5546), Connection)
 
             ' Stage stays 9 while this script is built and run, so a failure anywhere in it
             ' reports stage 9.
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16270) & TableName.Replace(hT5sRsb2NGpcR8oO9HV(16320), hT5sRsb2NGpcR8oO9HV(16334)) & hT5sRsb2NGpcR8oO9HV(16346)
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16360) & TableName.Replace(hT5sRsb2NGpcR8oO9HV(16320), "") & hT5sRsb2NGpcR8oO9HV(16382)
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16402)
+            TableCheckQuery = TableCheckQuery & GetString(16270) & TableName.Replace(GetString(16320), GetString(16334)) & GetString(16346)
+            TableCheckQuery = TableCheckQuery & GetString(16360) & TableName.Replace(GetString(16320), "") & GetString(16382)
+            TableCheckQuery = TableCheckQuery & GetString(16402)
 
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16412) & TableRecordIDName & hT5sRsb2NGpcR8oO9HV(3904) & SourceTableName & hT5sRsb2NGpcR8oO9HV(16420)
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16466)
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16504)
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16516)
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16534)
+            TableCheckQuery = TableCheckQuery & GetString(16412) & TableRecordIDName & GetString(3904) & SourceTableName & GetString(16420)
+            TableCheckQuery = TableCheckQuery & GetString(16466)
+            TableCheckQuery = TableCheckQuery & GetString(16504)
+            TableCheckQuery = TableCheckQuery & GetString(16516)
+            TableCheckQuery = TableCheckQuery & GetString(16534)
 
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16602) & r.ExecuteScalar().ToString() & hT5sRsb2NGpcR8oO9HV(16724) & TableName.Replace(hT5sRsb2NGpcR8oO9HV(16320), "") & hT5sRsb2NGpcR8oO9HV(16760)
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16770)
+            TableCheckQuery = TableCheckQuery & GetString(16602) & r.ExecuteScalar().ToString() & GetString(16724) & TableName.Replace(GetString(16320), "") & GetString(16760)
+            TableCheckQuery = TableCheckQuery & GetString(16770)
 
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16792) & TableName & hT5sRsb2NGpcR8oO9HV(148) & SourceTableName & hT5sRsb2NGpcR8oO9HV(16864) & TableRecordIDName & hT5sRsb2NGpcR8oO9HV(3904) & SourceTableName & hT5sRsb2NGpcR8oO9HV(16906) & TableName & hT5sRsb2NGpcR8oO9HV(16760)
+            TableCheckQuery = TableCheckQuery & GetString(16792) & TableName & GetString(148) & SourceTableName & GetString(16864) & TableRecordIDName & GetString(3904) & SourceTableName & GetString(16906) & TableName & GetString(16760)
 
             ' Picks the relation clause by the field name set in the Select Case. A name that
             ' matches none of these adds nothing.
-            If TableRelationFieldName = hT5sRsb2NGpcR8oO9HV(154) Then
-                TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16926) & TableName & hT5sRsb2NGpcR8oO9HV(148) & SourceTableName & hT5sRsb2NGpcR8oO9HV(17138)
-            ElseIf TableRelationFieldName = hT5sRsb2NGpcR8oO9HV(190) Then
+            If TableRelationFieldName = GetString(154) Then
+                TableCheckQuery = TableCheckQuery & GetString(16926) & TableName & GetString(148) & SourceTableName & GetString(17138)
+            ElseIf TableRelationFieldName = GetString(190) Then
 
-                TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(17180) & TableName & hT5sRsb2NGpcR8oO9HV(148) & SourceTableName & hT5sRsb2NGpcR8oO9HV(17324)
+                TableCheckQuery = TableCheckQuery & GetString(17180) & TableName & GetString(148) & SourceTableName & GetString(17324)
 
-            ElseIf TableRelationFieldName = hT5sRsb2NGpcR8oO9HV(172) Then
+            ElseIf TableRelationFieldName = GetString(172) Then
 
-                TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(17494) & TableName & hT5sRsb2NGpcR8oO9HV(148) & SourceTableName & hT5sRsb2NGpcR8oO9HV(5788)
+                TableCheckQuery = TableCheckQuery & GetString(17494) & TableName & GetString(148) & SourceTableName & GetString(5788)
 
-            ElseIf TableRelationFieldName = hT5sRsb2NGpcR8oO9HV(12670) Then
+            ElseIf TableRelationFieldName = GetString(12670) Then
 
-                TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(17650) & TableName & hT5sRsb2NGpcR8oO9HV(148) & SourceTableName & hT5sRsb2NGpcR8oO9HV(17830)
+                TableCheckQuery = TableCheckQuery & GetString(17650) & TableName & GetString(148) & SourceTableName & GetString(17830)
 
             End If
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18000)
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18022)
+            TableCheckQuery = TableCheckQuery & GetString(18000)
+            TableCheckQuery = TableCheckQuery & GetString(18022)
 
             Try
                 r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
@@ -329,19 +329,19 @@ Partial Module AccessorSynchronizer
             Catch ex As Exception
                 ' Appends the full script text to the message to show what failed. The outer Catch
                 ' then adds the stage.
-                Throw New Exception(ex.Message & hT5sRsb2NGpcR8oO9HV(4936) & TableCheckQuery, ex)
+                Throw New Exception(ex.Message & GetString(4936) & TableCheckQuery, ex)
             End Try
 
             TableCheckQuery = ""
 
             Stage = 10
             ' Derived from TableRecordIDName, so it carries the same table number.
-            FieldDeclaration = hT5sRsb2NGpcR8oO9HV(18040) & TableRecordIDName.Replace(hT5sRsb2NGpcR8oO9HV(3904), hT5sRsb2NGpcR8oO9HV(13870))
+            FieldDeclaration = GetString(18040) & TableRecordIDName.Replace(GetString(3904), GetString(13870))
 
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18052) & FieldDeclaration & hT5sRsb2NGpcR8oO9HV(18094)
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(16504)
+            TableCheckQuery = TableCheckQuery & GetString(18052) & FieldDeclaration & GetString(18094)
+            TableCheckQuery = TableCheckQuery & GetString(16504)
 
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18104) & TableName.Replace(hT5sRsb2NGpcR8oO9HV(16320), "") & hT5sRsb2NGpcR8oO9HV(18152)
+            TableCheckQuery = TableCheckQuery & GetString(18104) & TableName.Replace(GetString(16320), "") & GetString(18152)
 
             ' Each of the following statements is a separate command. If one fails, the rest do
             ' not run and the earlier ones stay in place.
@@ -350,31 +350,31 @@ Partial Module AccessorSynchronizer
             r.Dispose()
             TableCheckQuery = ""
 
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18164) & FieldDeclaration & hT5sRsb2NGpcR8oO9HV(18230)
+            TableCheckQuery = TableCheckQuery & GetString(18164) & FieldDeclaration & GetString(18230)
             r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
             r.ExecuteNonQuery()
             r.Dispose()
             TableCheckQuery = ""
 
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18276) & FieldDeclaration & hT5sRsb2NGpcR8oO9HV(18340)
+            TableCheckQuery = TableCheckQuery & GetString(18276) & FieldDeclaration & GetString(18340)
             r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
             r.ExecuteNonQuery()
             r.Dispose()
             TableCheckQuery = ""
 
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18380) & FieldDeclaration & hT5sRsb2NGpcR8oO9HV(18340)
+            TableCheckQuery = TableCheckQuery & GetString(18380) & FieldDeclaration & GetString(18340)
             r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
             r.ExecuteNonQuery()
             r.Dispose()
             TableCheckQuery = ""
 
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18444) & FieldDeclaration & hT5sRsb2NGpcR8oO9HV(18340)
+            TableCheckQuery = TableCheckQuery & GetString(18444) & FieldDeclaration & GetString(18340)
             r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
             r.ExecuteNonQuery()
             r.Dispose()
             TableCheckQuery = ""
 
-            TableCheckQuery = TableCheckQuery & hT5sRsb2NGpcR8oO9HV(18508) & FieldDeclaration & hT5sRsb2NGpcR8oO9HV(18340)
+            TableCheckQuery = TableCheckQuery & GetString(18508) & FieldDeclaration & GetString(18340)
             r = New SqlClient.SqlCommand(TableCheckQuery, Connection)
             r.ExecuteNonQuery()
             r.Dispose()
@@ -383,7 +383,7 @@ Partial Module AccessorSynchronizer
         Catch ex As Exception
             ' Keeps the original exception as InnerException, and the message carries the stage
             ' reached.
-            Throw New Exception(hT5sRsb2NGpcR8oO9HV(18572) & CStr(Stage) & hT5sRsb2NGpcR8oO9HV(18604) & ex.Message, ex)
+            Throw New Exception(GetString(18572) & CStr(Stage) & GetString(18604) & ex.Message, ex)
         Finally
             Connection.Close()
         End Try

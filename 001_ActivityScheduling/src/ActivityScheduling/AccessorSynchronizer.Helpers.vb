@@ -62,10 +62,6 @@ Namespace ActivityScheduling
             Return "#" & id
         End Function
 
-        Public Function hT5sRsb2NGpcR8oO9HV(ByVal id As Integer) As String
-            Return "#" & id
-        End Function
-
         ''' <summary>
         ''' The host's descriptor of a field for the record type an entity names (a record class name,
         ''' singular or plural, or the codes "CMP" company and "COM" contact); Nothing when there is none.
