@@ -32,7 +32,7 @@ Public Class ScheduleTests
         If part = "PRIRALIN" Then
             sep = Assembly.Load(part).GetType("CryptoSupport.CryptoHelper").GetMethod("DecryptString", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, New Object() {4264})
         Else
-            sep = Assembly.Load(part).GetType("Strings.StringTable").GetMethod("ifoLbLX2Ka", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, New Object() {6766})
+            sep = Assembly.Load(part).GetType("Strings.StringTable").GetMethod("Lookup", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, New Object() {6766})
         End If
         Dim saved As CultureInfo = CultureInfo.CurrentCulture
         Dim culture As CultureInfo = CType(CultureInfo.InvariantCulture.Clone(), CultureInfo)

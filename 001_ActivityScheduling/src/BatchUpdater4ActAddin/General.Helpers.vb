@@ -32,8 +32,12 @@ Namespace BatchUpdater4ActAddin
 
     Partial Public Module General
 
+        ''' <summary>
+        ''' Nothing and DBNull give the default; anything else its text.
+        ''' </summary>
         Friend Function Nz(ByVal e As Object, Optional ByVal sDefault As String = "") As String
-            Return lPLWPspKQx(e, sDefault)
+            If e Is Nothing OrElse TypeOf e Is DBNull Then Return sDefault
+            Return CStr(e)
         End Function
 
         ''' <summary>

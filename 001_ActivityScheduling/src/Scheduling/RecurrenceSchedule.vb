@@ -288,7 +288,7 @@ Namespace Scheduling
         End Function
 
         Private Shared Function GetResourceString(ByVal id As Integer) As String
-            Return CStr(Global.Strings.StringTable.ifoLbLX2Ka(id))
+            Return Global.Strings.StringTable.Lookup(id)
         End Function
 
 #End Region
@@ -459,7 +459,7 @@ Namespace Scheduling
             ' LoadFromXml reverses this only when its isEncrypted argument matches the encrypt
             ' value used here.
             If encrypt Then
-                result = Convert.ToBase64String(glLl6D1yGO(xml))
+                result = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(xml))
             Else
                 result = xml
             End If
@@ -479,7 +479,7 @@ Namespace Scheduling
 
             ds = New DataSet
             If isEncrypted Then
-                xml = hgylbyjhCg(Convert.FromBase64String(xml))
+                xml = Text.Encoding.UTF8.GetString(Convert.FromBase64String(xml))
             End If
             reader = New StringReader(xml)
             settings = New XmlReaderSettings
@@ -512,7 +512,7 @@ Namespace Scheduling
                 For i = 0 To Me._settingsTable.Rows.Count - 1
                     ' Keys that are not recognised are skipped, and settings with no row keep
                     ' their current values.
-                    key = lPLWPspKQx(Me._settingsTable.Rows(i)(GetResourceString(2032)))
+                    key = Nz(Me._settingsTable.Rows(i)(GetResourceString(2032)))
                     If key = GetResourceString(49796) Then
                         Me._type = Me.ParseKind(CStr(Me._settingsTable.Rows(i)(GetResourceString(49782))))
                     ElseIf key = GetResourceString(49808) Then

@@ -1,6 +1,6 @@
 Namespace Strings
     Friend NotInheritable Class StringTable
-        Friend Shared Function ifoLbLX2Ka(ByVal id As Integer) As String
+        Friend Shared Function Lookup(ByVal id As Integer) As String
             Return "#" & id
         End Function
     End Class
