@@ -175,7 +175,7 @@ Namespace BatchUpdater4ActAddin
 #End Region
 
 #Region " ProcessOpen "
-        Friend Function d2AWoiogDX() As Boolean
+        Friend Function HasMatchingProcessIgnoringCase() As Boolean
             Dim processes As Process()
             Dim found As Boolean
             Dim lastIndex As Integer
