@@ -9,35 +9,6 @@ Imports Act.Framework.Users
 Namespace ActivityScheduling
 Partial Module ActivityHelpers
 
-    ' Other names the histories, activities and field definitions use for the host framework.
-    Public ReadOnly Property GetAct As Act.Framework.ActFramework
-        Get
-            Return CurrentFramework
-        End Get
-    End Property
-
-    Public ReadOnly Property ActApp As Act.Framework.ActFramework
-        Get
-            Return CurrentFramework
-        End Get
-    End Property
-
-    Public ReadOnly Property connexion As Act.Framework.ActFramework
-        Get
-            Return CurrentFramework
-        End Get
-    End Property
-
-    Public ReadOnly Property m_Svc As Act.Framework.ActFramework
-        Get
-            Return CurrentFramework
-        End Get
-    End Property
-
-    Public Function GetFramework() As Act.Framework.ActFramework
-        Return CurrentFramework
-    End Function
-
     Public Function LookupText(ByVal id As Integer) As String
         Return "#" & id
     End Function
@@ -100,7 +71,7 @@ Partial Module ActivityHelpers
 
     ''' <summary>The user whose display name or contact name this is; Nothing when there is none.</summary>
     Public Function FindUserByName(ByVal name As String) As User
-        For Each candidate As User In GetAct.Users.GetUsers()
+        For Each candidate As User In CurrentFramework.Users.GetUsers()
             If ToBase(candidate.DisplayName) = ToBase(name) Or ToBase(candidate.ContactName) = ToBase(name) Then Return candidate
         Next
         Return Nothing

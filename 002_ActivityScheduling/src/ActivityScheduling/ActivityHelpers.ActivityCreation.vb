@@ -33,7 +33,7 @@ Partial Module ActivityHelpers
             ActionColor = ActRendezVousColor
          End If
          Dim UtilisateurAuquelAttacherLaTacheCible As Act.Framework.Users.User
-         UtilisateurAuquelAttacherLaTacheCible = CType(connexion.LocalUser, Act.Framework.Users.User)
+         UtilisateurAuquelAttacherLaTacheCible = CType(CurrentFramework.LocalUser, Act.Framework.Users.User)
 
          'by setting WhichOwner = admin people reference, this sets it to
          'NOT the currently logged on user BUT the admin person reference field
@@ -45,9 +45,9 @@ Partial Module ActivityHelpers
 
             ' The first user whose trimmed Reference matches wins. With no match, the local user
             ' stays the owner.
-            For i = 0 To connexion.Users.GetUsers().Length - 1
-               If Trim(connexion.Users.GetUsers()(i).Reference) = Trim(AdministrateurReference) Then
-                  UtilisateurAuquelAttacherLaTacheCible = connexion.Users.GetUsers()(i)
+            For i = 0 To CurrentFramework.Users.GetUsers().Length - 1
+               If Trim(CurrentFramework.Users.GetUsers()(i).Reference) = Trim(AdministrateurReference) Then
+                  UtilisateurAuquelAttacherLaTacheCible = CurrentFramework.Users.GetUsers()(i)
                   Exit For
                End If
             Next
@@ -56,7 +56,7 @@ Partial Module ActivityHelpers
 
 
          Dim act As Act.Framework.Activities.ActivityTemplate
-         act = connexion.LocalCompany.CreateAct(Objet, DateDeLaTache, DateDAchevement, MapGetWhichOwner(UtilisateurAuquelAttacherLaTacheCible))
+         act = CurrentFramework.LocalCompany.CreateAct(Objet, DateDeLaTache, DateDAchevement, MapGetWhichOwner(UtilisateurAuquelAttacherLaTacheCible))
 
          ' Each item must be a Contact. A Nothing list or another item type throws, and the method
          ' returns False.
@@ -70,7 +70,7 @@ Partial Module ActivityHelpers
          act.Subject = Objet
          act.Done = Effectuee
          act.Reminder = Rappel
-         act.PlannedFor = connexion.LocalCompany.GetPlannedFor(Priorite)
+         act.PlannedFor = CurrentFramework.LocalCompany.GetPlannedFor(Priorite)
          act.Reference = Opportunite
          ' AuBout is used only when ALaDated is True. Otherwise it is ignored.
          If (ALaDated) Then
@@ -97,7 +97,7 @@ Partial Module ActivityHelpers
             System.IO.File.WriteAllBytes(tempStrage, filedata)
 
             Dim att As Act.Framework.SupplementalFiles.Attachment
-            att = connexion.SupplementalFiles.CreateAttachmentFromFile(Global.Act.Framework.SupplementalFiles.AttachmentMate.Action, tempStrage, filedescription, False)
+            att = CurrentFramework.SupplementalFiles.CreateAttachmentFromFile(Global.Act.Framework.SupplementalFiles.AttachmentMate.Action, tempStrage, filedescription, False)
             act.Attachment = att
          End If
 
@@ -138,7 +138,7 @@ Partial Module ActivityHelpers
    Public Function CreateActivityForRecipients(ByVal contacts As Object, ByVal actCompanies As Object, ByVal actGroups As Object, ByVal actOpportunities As Object, ByVal DateDeLaTache As Date, ByVal DateDAchevement As Date, ByVal Objet As Object, ByVal SiteProprietaire As Object, Optional ByVal Effectuee As Boolean = False, Optional ByVal ALaDated As Boolean = False, Optional ByVal AuBout As Integer = 0, Optional ByVal Detail As String = "", Optional ByVal Rappel As Boolean = False, Optional ByVal Priorite As String = "Low", Optional ByVal Opportunite As String = "", Optional ByVal AdministrateurReference As String = "", Optional ByVal ActionColor As Integer = -16777216) As Boolean
       Try
          Dim UtilisateurAuquelAttacherLaTacheCible As Act.Framework.Users.User
-         UtilisateurAuquelAttacherLaTacheCible = CType(connexion.LocalUser, Act.Framework.Users.User)
+         UtilisateurAuquelAttacherLaTacheCible = CType(CurrentFramework.LocalUser, Act.Framework.Users.User)
 
          'by setting WhichOwner = admin people reference, this sets it to
          'NOT the currently logged on user BUT the admin person reference field
@@ -147,16 +147,16 @@ Partial Module ActivityHelpers
 
          'find by reference admin user selected
          If AdministrateurReference <> "" Then
-            For i = 0 To connexion.Users.GetUsers().Length - 1
-               If Trim(connexion.Users.GetUsers()(i).Reference) = Trim(AdministrateurReference) Then
-                  UtilisateurAuquelAttacherLaTacheCible = connexion.Users.GetUsers()(i)
+            For i = 0 To CurrentFramework.Users.GetUsers().Length - 1
+               If Trim(CurrentFramework.Users.GetUsers()(i).Reference) = Trim(AdministrateurReference) Then
+                  UtilisateurAuquelAttacherLaTacheCible = CurrentFramework.Users.GetUsers()(i)
                   Exit For
                End If
             Next
          End If
 
          Dim act As Act.Framework.Activities.ActivityTemplate
-         act = connexion.LocalCompany.CreateAct(Objet, DateDeLaTache, DateDAchevement, MapGetWhichOwner(UtilisateurAuquelAttacherLaTacheCible))
+         act = CurrentFramework.LocalCompany.CreateAct(Objet, DateDeLaTache, DateDAchevement, MapGetWhichOwner(UtilisateurAuquelAttacherLaTacheCible))
          If contacts IsNot Nothing Then
             For Each Contact As Act.Framework.Contacts.Contact In contacts
                act.Links.Add(Contact)
@@ -166,7 +166,7 @@ Partial Module ActivityHelpers
          ' without a contact. If that lookup fails, the activity is saved with no links.
          If act.Links.Count = 0 Then
             Try
-               act.Links.Add(connexion.LocalCompanyWide.SelectMates(Nothing, New Guid() {connexion.LocalUser.ContactID})(0))
+               act.Links.Add(CurrentFramework.LocalCompanyWide.SelectMates(Nothing, New Guid() {CurrentFramework.LocalUser.ContactID})(0))
             Catch ex As Exception
             End Try
          End If
@@ -177,7 +177,7 @@ Partial Module ActivityHelpers
          act.Subject = Objet
          act.Done = Effectuee
          act.Reminder = Rappel
-         act.PlannedFor = connexion.LocalCompany.GetPlannedFor(Priorite)
+         act.PlannedFor = CurrentFramework.LocalCompany.GetPlannedFor(Priorite)
          act.Reference = Opportunite
          If (ALaDated) Then
             act.Notify = True

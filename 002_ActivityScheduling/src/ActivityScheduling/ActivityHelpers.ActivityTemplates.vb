@@ -42,7 +42,7 @@ Partial Module ActivityHelpers
 
         ' The template is created outside the Try, so a failure here reaches the caller instead of
         ' the message box.
-        Dim icActivity As ActivityTemplate = GetAct.Activities.CreateActivityTemplate()
+        Dim icActivity As ActivityTemplate = CurrentFramework.Activities.CreateActivityTemplate()
 
         Try
             '//////////////////////////////////////////////////////
@@ -55,7 +55,7 @@ Partial Module ActivityHelpers
             ' its own file name.
             If Len(attachmentPath) > 0 Then
                 If File.Exists(attachmentPath) Then
-                    ic_msgBody = GetAct.SupplementalFileManager.CreateAttachment(AttachmentMate.Activity, attachmentPath, Path.GetFileName(attachmentPath), False)
+                    ic_msgBody = CurrentFramework.SupplementalFileManager.CreateAttachment(AttachmentMate.Activity, attachmentPath, Path.GetFileName(attachmentPath), False)
                 Else
                     Dim paramsList As Object = Nothing
                     my_str = Path.GetTempPath() & "<" & Replace(Path.GetFileName(attachmentPath), Path.GetExtension(attachmentPath), "")
@@ -68,7 +68,7 @@ Partial Module ActivityHelpers
                     CallByName(paramsList, "", CallType.Let, CallByName(_lateBindingTarget, "", CallType.Get, Path.GetFileNameWithoutExtension(attachmentPath)))
                     CallByName(paramsList, "", CallType.Let, 4)
                     CallByName(paramsList, "", CallType.Method)
-                    ic_msgBody = GetAct.SupplementalFileManager.CreateAttachment(AttachmentMate.Activity, my_str, Path.GetFileName(my_str), False)
+                    ic_msgBody = CurrentFramework.SupplementalFileManager.CreateAttachment(AttachmentMate.Activity, my_str, Path.GetFileName(my_str), False)
                 End If
                 If ic_msgBody IsNot Nothing Then
                     icActivity.Attachment = ic_msgBody
@@ -83,7 +83,7 @@ Partial Module ActivityHelpers
 
             ' A missing activity type defaults to a meeting.
             If icActivity.ActivityType Is Nothing Then
-                icActivity.ActivityType = GetAct.Activities.GetActivityType(StandardActivityType.Meeting)
+                icActivity.ActivityType = CurrentFramework.Activities.GetActivityType(StandardActivityType.Meeting)
             End If
 
             icActivity.IsPrivate = isPrivate
@@ -105,7 +105,7 @@ Partial Module ActivityHelpers
             ' unresolved.
             If ownerUser Is Nothing Then
                 Try
-                    icUserOwnerID = GetAct.Users.GetUser(ownerName).UserName
+                    icUserOwnerID = CurrentFramework.Users.GetUser(ownerName).UserName
                 Catch ex As Exception
                 End Try
                 Dim sSplit As String() = Nothing
@@ -124,16 +124,16 @@ Partial Module ActivityHelpers
                         End If
                     End If
                     Try
-                        icUserOwnerID = GetAct.Users.GetUser(icUserOwnerID).UserName
+                        icUserOwnerID = CurrentFramework.Users.GetUser(icUserOwnerID).UserName
                     Catch ex As Exception
                         Try
                             icUserOwnerID = FindUserByName(icUserOwnerID).UserName
                         Catch ex2 As Exception
                             Try
-                                icUserOwnerID = GetAct.Users.GetUser(ownerName).UserName
+                                icUserOwnerID = CurrentFramework.Users.GetUser(ownerName).UserName
                             Catch ex3 As Exception
-                                Dim act_local As User = GetAct.CurrentUser
-                                icUserOwnerID = GetAct.CurrentUser.UserName
+                                Dim act_local As User = CurrentFramework.CurrentUser
+                                icUserOwnerID = CurrentFramework.CurrentUser.UserName
                             End Try
                         End Try
                     End Try
@@ -148,10 +148,10 @@ Partial Module ActivityHelpers
                         Dim contact_found As Boolean = False
                         ' An entry matches a user by display name, user ID or the user's contact
                         ' full name, trimmed and case-insensitive. The first matching user wins.
-                        For j As Integer = 0 To GetAct.Users.GetUsers().Length - 1
-                            Dim contact As Contact = GetAct.Contacts.GetContactsByID(Nothing, New Guid() {GetAct.Users.GetUsers()(j).ContactID})(0)
+                        For j As Integer = 0 To CurrentFramework.Users.GetUsers().Length - 1
+                            Dim contact As Contact = CurrentFramework.Contacts.GetContactsByID(Nothing, New Guid() {CurrentFramework.Users.GetUsers()(j).ContactID})(0)
 
-                            If Trim(LCase(GetAct.Users.GetUsers()(j).DisplayName)) = Trim(LCase(sSplit(i))) Or Trim(GetAct.Users.GetUsers()(j).ID.ToString()) = Trim(LCase(sSplit(i))) Or Trim(LCase(contact.FullName)) = Trim(LCase(sSplit(i))) Then
+                            If Trim(LCase(CurrentFramework.Users.GetUsers()(j).DisplayName)) = Trim(LCase(sSplit(i))) Or Trim(CurrentFramework.Users.GetUsers()(j).ID.ToString()) = Trim(LCase(sSplit(i))) Or Trim(LCase(contact.FullName)) = Trim(LCase(sSplit(i))) Then
                                 new_contacts.Add(contact)
                                 contact_found = True
                                 Exit For
@@ -163,7 +163,7 @@ Partial Module ActivityHelpers
                             Dim contact As Contact = FindContactByField("[User_NEW_EMAIL_ADDRESS]", LCase(Trim(sSplit(i))), OperatorEnum.Equal)
                             If contact Is Nothing Then
                                 Try
-                                    contact = GetAct.Contacts.GetContactsByID(Nothing, New Guid() {New Guid(sSplit(i))})(0)
+                                    contact = CurrentFramework.Contacts.GetContactsByID(Nothing, New Guid() {New Guid(sSplit(i))})(0)
                                 Catch ex As Exception
                                     contact = Nothing
                                 End Try
@@ -188,7 +188,7 @@ Partial Module ActivityHelpers
                     For i As Integer = 0 To new_contacts.Count - 1
                         contacts_arr.Add(new_contacts(i).ID)
                     Next
-                    contacts = GetAct.Contacts.GetContactsByID(Nothing, contacts_arr.ToArray())
+                    contacts = CurrentFramework.Contacts.GetContactsByID(Nothing, contacts_arr.ToArray())
                 End If
             Else
                 ' When ownerUser is given, ownerName and any list in it are ignored, so no
@@ -203,19 +203,19 @@ Partial Module ActivityHelpers
 
             ' The priority is looked up by its name. If the lookup gives Nothing, the template's
             ' own priority is kept.
-            Dim icPriority As ActivityPriority = GetAct.Activities.GetActivityPriority(priority)
+            Dim icPriority As ActivityPriority = CurrentFramework.Activities.GetActivityPriority(priority)
             Dim icCalendarOwnerID As Guid = Nothing
             ' The user list is loaded once and reused by later calls while this module stays
             ' loaded.
             If _cachedDelegates Is Nothing Then
-                _cachedDelegates = GetAct.Users.GetUsers()
+                _cachedDelegates = CurrentFramework.Users.GetUsers()
             End If
             ' The calendar owner is matched by user name or display name, and the first match
             ' wins. The owner's grantor is looked up separately in the second loop.
             If calendarOwner Is Nothing Then
                 For i As Integer = 0 To CType(_cachedDelegates, Array).Length - 1
                     If Trim(LCase(DirectCast(_cachedDelegates, User())(i).UserName)) = Trim(LCase(calendarOwnerName)) Or Trim(LCase(DirectCast(_cachedDelegates, User())(i).DisplayName)) = Trim(LCase(calendarOwnerName)) Then
-                        icCalendarDelegateGrantorViaSourceActivity = GetAct.CalendarDelegates.GetCalendarDelegateGrantor(DirectCast(_cachedDelegates, User())(i).ID)
+                        icCalendarDelegateGrantorViaSourceActivity = CurrentFramework.CalendarDelegates.GetCalendarDelegateGrantor(DirectCast(_cachedDelegates, User())(i).ID)
                         icCalendarOwnerID = DirectCast(_cachedDelegates, User())(i).ID
                         Exit For
                     End If
@@ -223,14 +223,14 @@ Partial Module ActivityHelpers
 
                 For i As Integer = 0 To CType(_cachedDelegates, Array).Length - 1
                     If Trim(LCase(DirectCast(_cachedDelegates, User())(i).UserName)) = Trim(LCase(icUserOwnerID)) Or Trim(LCase(DirectCast(_cachedDelegates, User())(i).DisplayName)) = Trim(LCase(icUserOwnerID)) Then
-                        icCalendarDelegateGrantor = GetAct.CalendarDelegates.GetCalendarDelegateGrantor(DirectCast(_cachedDelegates, User())(i).ID)
+                        icCalendarDelegateGrantor = CurrentFramework.CalendarDelegates.GetCalendarDelegateGrantor(DirectCast(_cachedDelegates, User())(i).ID)
                         Exit For
                     End If
                 Next
 
             Else
                 icCalendarOwnerID = calendarOwner.ID
-                icCalendarDelegateGrantor = GetAct.CalendarDelegates.GetCalendarDelegateGrantor(calendarOwner.ID)
+                icCalendarDelegateGrantor = CurrentFramework.CalendarDelegates.GetCalendarDelegateGrantor(calendarOwner.ID)
 
             End If
 
@@ -284,9 +284,9 @@ Partial Module ActivityHelpers
 
             If icActivity.Contacts.Count = 0 Then 'Use the calendar delegate grantor as the contact, else the current user.
                 If icCalendarDelegateGrantor IsNot Nothing Then
-                    icActivity.Contacts.Add(GetAct.Contacts.GetContactsByID(Nothing, New Guid() {icCalendarDelegateGrantor.ContactID})(0))
+                    icActivity.Contacts.Add(CurrentFramework.Contacts.GetContactsByID(Nothing, New Guid() {icCalendarDelegateGrantor.ContactID})(0))
                 Else
-                    icActivity.Contacts.Add(GetAct.Contacts.GetContactsByID(Nothing, New Guid() {GetAct.CurrentUser.ContactID})(0))
+                    icActivity.Contacts.Add(CurrentFramework.Contacts.GetContactsByID(Nothing, New Guid() {CurrentFramework.CurrentUser.ContactID})(0))
                 End If
             End If
 

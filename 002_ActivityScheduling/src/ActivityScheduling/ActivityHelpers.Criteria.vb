@@ -45,7 +45,7 @@ Partial Module ActivityHelpers
 
 				If Not CStr(fieldNames(n)).Contains(StringTable.Lookup(9402)) And Mid(CStr(fieldNames(n)), 1, 4) <> StringTable.Lookup(9426) Then
 					Dim descriptor As ContactFieldDescriptor = CType(GetFieldDescriptor(CStr(fieldNames(n)), StringTable.Lookup(2868), False, True), ContactFieldDescriptor)
-					If Not descriptor Is Nothing Then column = ReadCriteria(ConnectionDetail, descriptor)
+					If Not descriptor Is Nothing Then column = ReadCriteria(CurrentFramework, descriptor)
 
 
 					If column Is Nothing Then
@@ -54,7 +54,7 @@ Partial Module ActivityHelpers
 
 						strFieldName = StringTable.Lookup(7578) & tablePart & StringTable.Lookup(7622) & fieldPart
 
-						column = New SmartFieldCriteriaColumn(ConnectionDetail, tablePart, fieldPart, True)
+						column = New SmartFieldCriteriaColumn(CurrentFramework, tablePart, fieldPart, True)
 					End If
 
 					strFieldName = StringTable.Lookup(7636) & CStr(n) & StringTable.Lookup(3668)
@@ -166,7 +166,7 @@ Partial Module ActivityHelpers
 
 		Dim entityConfig As Entity = CType(EntityConfigurations.GetByNameSingular(StringTable.Lookup(1376)), Entity)
 
-		resultFields = CType(GetEntityFieldDescriptors(ConnectionDetail, entityConfig), CriteriaColumn())
+		resultFields = CType(GetEntityFieldDescriptors(CurrentFramework, entityConfig), CriteriaColumn())
 
 		Dim resultFieldsList As New List(Of CriteriaColumn)
 
@@ -207,7 +207,7 @@ Partial Module ActivityHelpers
 
 			strFieldName = StringTable.Lookup(7578) & tablePart & StringTable.Lookup(7622) & fieldPart
 
-			column = New SmartFieldCriteriaColumn(ConnectionDetail, tablePart, fieldPart, True)
+			column = New SmartFieldCriteriaColumn(CurrentFramework, tablePart, fieldPart, True)
 
 			strFieldName = StringTable.Lookup(7636) & CStr(z) & StringTable.Lookup(3668)
 
@@ -240,7 +240,7 @@ Partial Module ActivityHelpers
 			End If
 		Next
 
-		lookup = New GroupLookup(ConnectionDetail, criteriaList)
+		lookup = New GroupLookup(CurrentFramework, criteriaList)
 
 		If sortCriteria Is Nothing Then
 			BuildGroupList = lookup.GetGroups(Nothing)

@@ -11,7 +11,7 @@ Partial Friend Module ActivityHelpers
 
         RecType = GetRecordType(s)
         ' o is used as the key into the fields of the record type picked from the process context.
-        fd = ActApp.Fields.GetFields(RecType)(o)
+        fd = CurrentFramework.Fields.GetFields(RecType)(o)
         result = ""
 
         Try
@@ -22,7 +22,7 @@ Partial Friend Module ActivityHelpers
                 If fd.Attributes(i).GetType.ToString = "Act.Framework.Database.PickListAttribute" Then
                     Try
                         pla = CType(fd.Attributes(i), Act.Framework.Database.PickListAttribute)
-                        result = ActApp.PickLists.GetPickList(pla.PickList).Name
+                        result = CurrentFramework.PickLists.GetPickList(pla.PickList).Name
                     Catch ex As Exception
                         result = ""
                     End Try
@@ -44,7 +44,7 @@ Partial Friend Module ActivityHelpers
         Dim plic As Act.Framework.PickLists.PickListItemCollection
 
         RecType = GetRecordType(s)
-        fd = ActApp.Fields.GetFields(RecType)(o)
+        fd = CurrentFramework.Fields.GetFields(RecType)(o)
         result = Nothing
         plic = Nothing
 
@@ -54,7 +54,7 @@ Partial Friend Module ActivityHelpers
                 If fd.Attributes(i).GetType.ToString = "Act.Framework.Database.PickListAttribute" Then
                     Try
                         pla = CType(fd.Attributes(i), Act.Framework.Database.PickListAttribute)
-                        plic = ActApp.PickLists.GetPickList(pla.PickList).Items
+                        plic = CurrentFramework.PickLists.GetPickList(pla.PickList).Items
                     Catch ex As Exception
                         plic = Nothing
                     End Try
@@ -87,7 +87,7 @@ Partial Friend Module ActivityHelpers
         Dim la As Act.Framework.Database.LengthAttribute
 
         RecType = GetRecordType(s)
-        fd = ActApp.Fields.GetFields(RecType)(o)
+        fd = CurrentFramework.Fields.GetFields(RecType)(o)
         la = New Act.Framework.Database.LengthAttribute(v)
 
         ' Only an existing LengthAttribute is replaced. If the field has none, nothing is added,
@@ -101,11 +101,11 @@ Partial Friend Module ActivityHelpers
 
         ' The changed attributes reach the database only through UpdateField, which runs between
         ' the lock and the unlock.
-        ActApp.Database.LockDatabase(CType(6, Act.Framework.DatabaseLockReason))
+        CurrentFramework.Database.LockDatabase(CType(6, Act.Framework.DatabaseLockReason))
         Try
-            ActApp.Fields.UpdateField(fd)
+            CurrentFramework.Fields.UpdateField(fd)
         Finally
-            ActApp.Database.UnlockDatabase()
+            CurrentFramework.Database.UnlockDatabase()
         End Try
 
         ' Returns the requested length v, not a value read back from the database.
@@ -119,7 +119,7 @@ Partial Friend Module ActivityHelpers
         Dim ma As Act.Framework.Database.MaskAttribute
 
         RecType = GetRecordType(s)
-        fd = ActApp.Fields.GetFields(RecType)(o)
+        fd = CurrentFramework.Fields.GetFields(RecType)(o)
 
         For i = 0 To fd.Attributes.Count - 1
             If fd.Attributes(i).GetType.ToString = "Act.Framework.Database.MaskAttribute" Then
@@ -130,11 +130,11 @@ Partial Friend Module ActivityHelpers
             End If
         Next
 
-        ActApp.Database.LockDatabase(CType(6, Act.Framework.DatabaseLockReason))
+        CurrentFramework.Database.LockDatabase(CType(6, Act.Framework.DatabaseLockReason))
         Try
-            ActApp.Fields.UpdateField(fd)
+            CurrentFramework.Fields.UpdateField(fd)
         Finally
-            ActApp.Database.UnlockDatabase()
+            CurrentFramework.Database.UnlockDatabase()
         End Try
 
         Return DirectCast(v, String)
@@ -147,7 +147,7 @@ Partial Friend Module ActivityHelpers
         Dim result As String
 
         RecType = GetRecordType(s)
-        fd = ActApp.Fields.GetFields(RecType)(o)
+        fd = CurrentFramework.Fields.GetFields(RecType)(o)
         result = ""
 
         For i = 0 To fd.Attributes.Count - 1
@@ -167,7 +167,7 @@ Partial Friend Module ActivityHelpers
         Dim WasLocked As Boolean
 
         RecType = GetRecordType(s)
-        fd = ActApp.Fields.GetFields(RecType)(o)
+        fd = CurrentFramework.Fields.GetFields(RecType)(o)
 
         For i = 0 To fd.Attributes.Count - 1
             If fd.Attributes(i).GetType.ToString = "Act.Framework.Database.DecimalPrecisionAttribute" Then
@@ -183,17 +183,17 @@ Partial Friend Module ActivityHelpers
         WasLocked = False
 
         Try
-            ActApp.Database.LockDatabase(CType(6, Act.Framework.DatabaseLockReason))
+            CurrentFramework.Database.LockDatabase(CType(6, Act.Framework.DatabaseLockReason))
             WasLocked = True
         Catch ex As Exception
         End Try
 
         Try
-            ActApp.Fields.UpdateField(fd)
+            CurrentFramework.Fields.UpdateField(fd)
         Finally
             Try
                 If WasLocked Then
-                    ActApp.Database.UnlockDatabase()
+                    CurrentFramework.Database.UnlockDatabase()
                 End If
             Catch ex As Exception
             End Try
@@ -210,7 +210,7 @@ Partial Friend Module ActivityHelpers
         Dim Count As Integer
 
         RecType = GetRecordType(s)
-        fd = ActApp.Fields.GetFields(RecType)(o)
+        fd = CurrentFramework.Fields.GetFields(RecType)(o)
         Count = 0
 
         For i = 0 To fd.Attributes.Count - 1
@@ -231,7 +231,7 @@ Partial Friend Module ActivityHelpers
         Dim Count As Integer
 
         RecType = GetRecordType(s)
-        fd = ActApp.Fields.GetFields(RecType)(o)
+        fd = CurrentFramework.Fields.GetFields(RecType)(o)
         Count = 0
 
         For i = 0 To fd.Attributes.Count - 1
@@ -252,7 +252,7 @@ Partial Friend Module ActivityHelpers
         Dim da As Act.Framework.Database.DefaultValueAttribute
 
         RecType = GetRecordType(s)
-        fd = ActApp.Fields.GetFields(RecType)(o)
+        fd = CurrentFramework.Fields.GetFields(RecType)(o)
 
         For i = 0 To fd.Attributes.Count - 1
             If TypeOf fd.Attributes(i) Is Act.Framework.Database.DefaultValueAttribute Then
@@ -261,11 +261,11 @@ Partial Friend Module ActivityHelpers
             End If
         Next
 
-        ActApp.Database.LockDatabase(CType(6, Act.Framework.DatabaseLockReason))
+        CurrentFramework.Database.LockDatabase(CType(6, Act.Framework.DatabaseLockReason))
         Try
-            ActApp.Fields.UpdateField(fd)
+            CurrentFramework.Fields.UpdateField(fd)
         Finally
-            ActApp.Database.UnlockDatabase()
+            CurrentFramework.Database.UnlockDatabase()
         End Try
 
         Return DirectCast(v, String)

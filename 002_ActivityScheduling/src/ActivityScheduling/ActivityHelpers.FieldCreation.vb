@@ -14,7 +14,7 @@ Partial Module ActivityHelpers
 
         index = 0
         entityType = GetRecordType(context)
-        Dim descriptors As Object = GetFieldDescriptors(GetFields(GetFramework()), entityType)
+        Dim descriptors As Object = GetFieldDescriptors(GetFields(CurrentFramework), entityType)
         descriptor = Nothing
         descriptor = GetDescriptor(descriptors, fieldName)
         result = ""
@@ -91,24 +91,24 @@ Partial Module ActivityHelpers
         End Select
 
         If Not isSimple Then
-            LockDatabase(GetDatabase(GetFramework()), CType(4, DatabaseLockReason))
+            LockDatabase(GetDatabase(CurrentFramework), CType(4, DatabaseLockReason))
             templateKind = kind
             Try
                 If templateKind = DataKind.PhoneGroup Then
                     phoneTemplate = New PhoneTemplate(CStr(fieldName), entityType)
-                    AddTemplate(GetTemplates(GetFramework()), phoneTemplate)
+                    AddTemplate(GetTemplates(CurrentFramework), phoneTemplate)
                 ElseIf templateKind = DataKind.AddressGroup Then
                     addressTemplate = New AddressTemplate(CStr(fieldName), entityType)
-                    AddTemplate(GetTemplates(GetFramework()), addressTemplate)
+                    AddTemplate(GetTemplates(CurrentFramework), addressTemplate)
                 End If
             Finally
-                UnlockDatabase(GetDatabase(GetFramework()))
+                UnlockDatabase(GetDatabase(CurrentFramework))
             End Try
         Else
             columnName = fieldName
             columnName = ReplaceText(ReplaceText(ReplaceText(ReplaceText(ReplaceText(ReplaceText(ReplaceText(ReplaceText(fieldName, GetText(2420), ""), GetText(1646), ""), GetText(7622), ""), GetText(10844), ""), GetText(10850), ""), GetText(3668), ""), GetText(10856), ""), GetText(10862), "")
             descriptor = New FieldDescriptor(columnName, entityType, dataType)
-            LockDatabase(GetDatabase(GetFramework()), CType(4, DatabaseLockReason))
+            LockDatabase(GetDatabase(CurrentFramework), CType(4, DatabaseLockReason))
 
             Try
                 Try
@@ -121,15 +121,15 @@ Partial Module ActivityHelpers
                 Catch lengthError As Exception
                 End Try
 
-                SaveDescriptor(GetFields(GetFramework()), descriptor)
+                SaveDescriptor(GetFields(CurrentFramework), descriptor)
 
             Catch saveError As Exception
                 If TextMatches(saveError.Message, GetText(10868)) Then
-                    UnlockDatabase(GetDatabase(GetFramework()))
+                    UnlockDatabase(GetDatabase(CurrentFramework))
                     ReleaseContext(context)
                     Throw New Exception(GetText(10938))
                 End If
-                UnlockDatabase(GetDatabase(GetFramework()))
+                UnlockDatabase(GetDatabase(CurrentFramework))
                 Throw New Exception(saveError.Message, saveError)
             End Try
 
@@ -137,12 +137,12 @@ Partial Module ActivityHelpers
                 If columnName <> CStr(fieldName) Then
                     connection = New SqlConnection(GetConnectionString())
                     OpenConnection(connection)
-                    ChangeDatabase(connection, GetDatabaseName(GetFramework()))
+                    ChangeDatabase(connection, GetDatabaseName(CurrentFramework))
                     ExecuteCommand(New SqlCommand(GetText(10966) & ReplaceText(fieldName, GetText(2994), GetText(11050)) & GetText(11058) & ReplaceText(columnName, GetText(2994), GetText(11050)) & GetText(11108) & CStr(ToEnumValue(GetType(ProcessContext), context)) & GetText(11370), connection))
                 End If
             Finally
                 If connection IsNot Nothing Then CloseConnection(connection)
-                UnlockDatabase(GetDatabase(GetFramework()))
+                UnlockDatabase(GetDatabase(CurrentFramework))
             End Try
 
             Try
@@ -206,12 +206,12 @@ Partial Module ActivityHelpers
             Dim entityType As RecordType = GetRecordType(context)
             Dim descriptor As FieldDescriptor = Nothing
             Try
-                descriptor = GetDescriptor(GetFieldDescriptors(GetFields(GetFramework()), entityType), fieldName)
+                descriptor = GetDescriptor(GetFieldDescriptors(GetFields(CurrentFramework), entityType), fieldName)
             Catch lookupError As Exception
             End Try
             Try
                 If descriptor Is Nothing Then
-                    Dim descriptors As FieldDescriptorCollection = GetFieldDescriptors(GetFields(GetFramework()), entityType)
+                    Dim descriptors As FieldDescriptorCollection = GetFieldDescriptors(GetFields(CurrentFramework), entityType)
                     lastIndex = GetCount(descriptors) - 1
                     For index = 0 To lastIndex
                         If CStr(GetColumnName(GetItem(descriptors, index))) = CStr(fieldName) Or CStr(GetDisplayName(GetItem(descriptors, index))) = CStr(fieldName) Then
@@ -223,16 +223,16 @@ Partial Module ActivityHelpers
             Catch searchError As Exception
             End Try
             If descriptor IsNot Nothing Then
-                LockDatabase(GetDatabase(GetFramework()), CType(6, DatabaseLockReason))
+                LockDatabase(GetDatabase(CurrentFramework), CType(6, DatabaseLockReason))
                 SetFieldName(descriptor, newValue)
-                SaveDescriptor(GetFields(GetFramework()), descriptor)
+                SaveDescriptor(GetFields(CurrentFramework), descriptor)
                 result = newValue
             End If
         Catch ex As Exception
             result = ex.Message
         End Try
         Try
-            UnlockDatabase(GetDatabase(GetFramework()))
+            UnlockDatabase(GetDatabase(CurrentFramework))
         Catch ex As Exception
         End Try
         Return result
@@ -244,11 +244,11 @@ Partial Module ActivityHelpers
 
         entityType = GetRecordType(context)
         template = New AddressTemplate(CStr(fieldName), entityType)
-        LockDatabase(GetDatabase(GetFramework()), CType(6, DatabaseLockReason))
+        LockDatabase(GetDatabase(CurrentFramework), CType(6, DatabaseLockReason))
         Try
-            AddTemplate(GetTemplates(GetFramework()), template)
+            AddTemplate(GetTemplates(CurrentFramework), template)
         Finally
-            UnlockDatabase(GetDatabase(GetFramework()))
+            UnlockDatabase(GetDatabase(CurrentFramework))
         End Try
         Return fieldName
     End Function

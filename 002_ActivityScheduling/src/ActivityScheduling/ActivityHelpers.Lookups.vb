@@ -4,19 +4,6 @@ Imports Act.Framework.MetaData
 Namespace ActivityScheduling
 Partial Module ActivityHelpers
 
-    ' Other names the lookups use for the host framework.
-    Public ReadOnly Property ActFramework As Act.Framework.ActFramework
-        Get
-            Return CurrentFramework
-        End Get
-    End Property
-
-    Public ReadOnly Property ConnectionDetail As Act.Framework.ActFramework
-        Get
-            Return CurrentFramework
-        End Get
-    End Property
-
     ''' <summary>
     ''' The table of a field given as "table.column", else the table of the entity's field of that
     ''' name ("" when there is none).

@@ -50,7 +50,7 @@ Partial Module ActivityHelpers
 			'Limit Date Range
 			'Add 2 days to either side to compensate for 
 			'time zone differences
-			Dim activities As ActivityList = CType(ActFramework.Activities.GetActivities(sortCriteria, criteria, startDate.AddDays(-2), endDate.AddDays(2)), ActivityList)
+			Dim activities As ActivityList = CType(CurrentFramework.Activities.GetActivities(sortCriteria, criteria, startDate.AddDays(-2), endDate.AddDays(2)), ActivityList)
 
 			Dim found As Activity()
 			' Sized to the fetched count. Unused trailing slots stay Nothing and are skipped
@@ -133,7 +133,7 @@ Partial Module ActivityHelpers
 		'Prepare an ArrayList
 		Dim matches As ArrayList = New ArrayList
 		' Loads every opportunity and filters in memory.
-		Dim opportunities As OpportunityList = CType(ActFramework.Opportunities.GetOpportunities(Nothing), OpportunityList)
+		Dim opportunities As OpportunityList = CType(CurrentFramework.Opportunities.GetOpportunities(Nothing), OpportunityList)
 
 		Dim isMatch As Boolean = True
 		Dim index As Integer

@@ -79,7 +79,7 @@ Partial Module ActivityHelpers
 					strLookupMethod = "Lookup Method: Table " & strTableName & ", Column " & strColumnName & ", Field " & CStr(DirectCast(Columns, Object())(i)) & " )"
 					' A failure in either name lookup is ignored so that the field-descriptor
 					' lookup below can be tried.
-					cColumn = ActFramework.Lookups.GetCriteriaColumn(strTableName, strColumnName, True)
+					cColumn = CurrentFramework.Lookups.GetCriteriaColumn(strTableName, strColumnName, True)
 
 				Catch ex As Exception
 					' do nothing
@@ -88,7 +88,7 @@ Partial Module ActivityHelpers
 				If cColumn Is Nothing Then
 					' If this fallback also throws, the outer handler reports the error, and
 					' strLookupMethod names the field that failed.
-					cColumn = ActFramework.Lookups.GetCriteriaColumn(CType(GetFieldDescriptor(DirectCast(Columns, Object())(i), "Company", False, True), Act.Framework.Companies.CompanyFieldDescriptor))
+					cColumn = CurrentFramework.Lookups.GetCriteriaColumn(CType(GetFieldDescriptor(DirectCast(Columns, Object())(i), "Company", False, True), Act.Framework.Companies.CompanyFieldDescriptor))
 				End If
 
 				strLookupMethod = "Lookup Method: Criteria ( " & CStr(i) & " )"
@@ -140,7 +140,7 @@ Partial Module ActivityHelpers
 			strLookupMethod = "Setting Criteria and lookup list."
 
 			'Set our lookup criteria, and get the list.
-			objCompanyLookup = ActFramework.Lookups.LookupCompaniesReplace(ColumnCriteria)
+			objCompanyLookup = CurrentFramework.Lookups.LookupCompaniesReplace(ColumnCriteria)
 
 #Region "SortCriteria"
 
@@ -218,10 +218,10 @@ Partial Module ActivityHelpers
 
 			' The column is looked up by name in TBL_CONTACT first, then through its field
 			' descriptor.
-			Dim CriteriaColumn1 As Act.Framework.Lookups.CriteriaColumn = ActFramework.Lookups.GetCriteriaColumn("TBL_CONTACT", CStr(Columns), False)
+			Dim CriteriaColumn1 As Act.Framework.Lookups.CriteriaColumn = CurrentFramework.Lookups.GetCriteriaColumn("TBL_CONTACT", CStr(Columns), False)
 
 			If CriteriaColumn1 Is Nothing Then
-				CriteriaColumn1 = ActFramework.Lookups.GetCriteriaColumn(GetFieldDescriptor(Columns, "Contact", False, False))
+				CriteriaColumn1 = CurrentFramework.Lookups.GetCriteriaColumn(GetFieldDescriptor(Columns, "Contact", False, False))
 			End If
 
 			' Operators 100 and 101 ignore Values entirely.
@@ -255,7 +255,7 @@ Partial Module ActivityHelpers
 
 			' Any exception is swallowed and the function returns Nothing without a message,
 			' unlike FindCompanies and FindContacts.
-			Return ActFramework.Lookups.LookupContactsReplace(ColumnCriteria, True, True).GetContacts(Nothing)
+			Return CurrentFramework.Lookups.LookupContactsReplace(ColumnCriteria, True, True).GetContacts(Nothing)
 
 		Catch ex As Exception
 
@@ -326,7 +326,7 @@ Partial Module ActivityHelpers
 				Catch ex As Exception
 				End Try
 				If (bConvertOK = True) Then
-					objContactList = ActFramework.Contacts.GetContactsByID(Nothing, New System.Guid() {objGuid})
+					objContactList = CurrentFramework.Contacts.GetContactsByID(Nothing, New System.Guid() {objGuid})
 				End If
 			Else
 
@@ -360,7 +360,7 @@ Partial Module ActivityHelpers
 						Dim fdc As Act.Framework.Contacts.ContactFieldDescriptor = CType(GetFieldDescriptor(CStr(DirectCast(Columns, Object())(z)), "Contact", False, True), Act.Framework.Contacts.ContactFieldDescriptor)
 
 						If fdc IsNot Nothing Then
-							CriteriaColumn1 = ActFramework.Lookups.GetCriteriaColumn(fdc)
+							CriteriaColumn1 = CurrentFramework.Lookups.GetCriteriaColumn(fdc)
 						End If
 
 						'Create a criteria Column (base table and field) for this column
@@ -368,7 +368,7 @@ Partial Module ActivityHelpers
 							strColumnName = CStr(GetColumnName(DirectCast(Columns, Object())(z), "Contact", True, False, False))
 							strTableName = CStr(GetTableName(DirectCast(Columns, Object())(z), "Contact", True, False, False))
 							strLookupMethod = "Lookup Method: Table " & strTableName & ", Column " & strColumnName
-							CriteriaColumn1 = ActFramework.Lookups.GetCriteriaColumn(strTableName, strColumnName, True)
+							CriteriaColumn1 = CurrentFramework.Lookups.GetCriteriaColumn(strTableName, strColumnName, True)
 						End If
 
 						strLookupMethod = "Lookup Method: Criteria ( " & CStr(z) & " )"
@@ -456,7 +456,7 @@ Partial Module ActivityHelpers
 				strLookupMethod = "Setting Criteria and lookup list."
 
 				' get the lookup object
-				objContactLookup = ActFramework.Lookups.LookupContactsReplace(ColumnCriteria, True, True)
+				objContactLookup = CurrentFramework.Lookups.LookupContactsReplace(ColumnCriteria, True, True)
 
 				strLookupMethod = "Sort criteria."
 

@@ -81,10 +81,10 @@ Namespace ActivityScheduling
             Dim category As String
             Dim stepNumber As Integer
 
-            conn = ConnectionHelper.DbPoolAccess.GetTemporaryNonPooledConnection(m_Svc.ConnectionString, 30)
-            ' Every statement below runs against m_Svc.DatabaseName, not against the database the
+            conn = ConnectionHelper.DbPoolAccess.GetTemporaryNonPooledConnection(CurrentFramework.ConnectionString, 30)
+            ' Every statement below runs against CurrentFramework.DatabaseName, not against the database the
             ' connection string opens by default.
-            conn.ChangeDatabase(m_Svc.DatabaseName)
+            conn.ChangeDatabase(CurrentFramework.DatabaseName)
             Dim command As SqlCommand = Nothing
             includeName = ""
             fieldName = ""
@@ -259,7 +259,7 @@ Namespace ActivityScheduling
                 command.Parameters.Add(New SqlParameter("@UnqualifiedName", kindCode))
                 command.Parameters.Add(New SqlParameter("@DisplayType", includeName))
                 command.Parameters.Add(New SqlParameter("@ForceDisplay", comboListName))
-                command.Parameters.Add(New SqlParameter("@FrameworkAction", m_Svc.CurrentUser.UserName))
+                command.Parameters.Add(New SqlParameter("@FrameworkAction", CurrentFramework.CurrentUser.UserName))
                 command.Parameters.Add(New SqlParameter("@DBEventsTrapped", Now.Ticks))
                 command.Parameters.Add(New SqlParameter("@DBActionMask", 1))
                 command.ExecuteNonQuery()

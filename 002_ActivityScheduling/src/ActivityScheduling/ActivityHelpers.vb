@@ -26,7 +26,7 @@ Partial Module ActivityHelpers
         ' showing how far the work got.
         Dim ReturnString As String = LookupText(2046) & filePath & LookupText(2064)
         Try
-            Dim historyKind As HistoryType = ActFramework.Histories.GetHistoryType(historyTypeName)
+            Dim historyKind As HistoryType = CurrentFramework.Histories.GetHistoryType(historyTypeName)
 
             If historyKind IsNot Nothing Then
                 ReturnString = ReturnString & LookupText(2116) & historyKind.Name & LookupText(2064)
@@ -37,16 +37,16 @@ Partial Module ActivityHelpers
             fileName = F_GetTexOnlyFileName(filePath)
             ReturnString = ReturnString & LookupText(2140) & CStrSafe(fileName) & LookupText(2064)
 
-            newAttachment = ActFramework.SupplementalFileManager.CreateAttachment(AttachmentMate.History, filePath, fileName, False)
+            newAttachment = CurrentFramework.SupplementalFileManager.CreateAttachment(AttachmentMate.History, filePath, fileName, False)
             ' New FileInfo needs filePath to be a String; any other type throws and ends up in the
             ' report.
             ReturnString = ReturnString & CStrSafe(LookupText(2172) & Path.GetFileName(newAttachment.FileName) & LookupText(2206) & FormatFileSize(New FileInfo(DirectCast(filePath, String)).Length)) & LookupText(2064)
 
             ' Without contacts the history goes to the current user's own record
             If contacts Is Nothing Then
-                contacts = ActFramework.Contacts.GetContactsByID(Nothing, New Guid() {ActFramework.CurrentUser.ContactID})
+                contacts = CurrentFramework.Contacts.GetContactsByID(Nothing, New Guid() {CurrentFramework.CurrentUser.ContactID})
             ElseIf GetCount(contacts) = 0 Then
-                contacts = ActFramework.Contacts.GetContactsByID(Nothing, New Guid() {ActFramework.CurrentUser.ContactID})
+                contacts = CurrentFramework.Contacts.GetContactsByID(Nothing, New Guid() {CurrentFramework.CurrentUser.ContactID})
             End If
             ReturnString = ReturnString & LookupText(2262) & CStrSafe(GetCount(contacts)) & LookupText(2064)
 
@@ -58,7 +58,7 @@ Partial Module ActivityHelpers
 
             ' The end time is the start plus durationSeconds, so 90 gives an end 1.5 minutes later
             ' and 0 gives a zero-length entry.
-            newHistory = ActFramework.Histories.CreateHistory(contacts, Nothing, historyKind, False, startTime, startTime.AddSeconds(durationSeconds), regarding, details, newAttachment)
+            newHistory = CurrentFramework.Histories.CreateHistory(contacts, Nothing, historyKind, False, startTime, startTime.AddSeconds(durationSeconds), regarding, details, newAttachment)
 
             ' Links are added before the single Update so they are saved together with the
             ' history.
@@ -107,7 +107,7 @@ Partial Module ActivityHelpers
 
             grantor = Nothing
             If _cachedDelegates Is Nothing Then
-                _cachedDelegates = ActFramework.Users.GetAllUsers()
+                _cachedDelegates = CurrentFramework.Users.GetAllUsers()
             End If
             allUsers = DirectCast(_cachedDelegates, User())
 
@@ -117,7 +117,7 @@ Partial Module ActivityHelpers
                 ' Matches the login name or the contact name, ignoring case. The first match wins
                 ' because the loop exits there.
                 If UCase(candidate.Name) = UCase(scheduleForUser) Or UCase(candidate.ContactName) = UCase(scheduleForUser) Then
-                    grantor = ActFramework.CalendarDelegates.GetCalendarDelegateGrantor(candidate.ID)
+                    grantor = CurrentFramework.CalendarDelegates.GetCalendarDelegateGrantor(candidate.ID)
                     Exit While
                 End If
                 Index += 1
@@ -126,10 +126,10 @@ Partial Module ActivityHelpers
             ' The grantor stays Nothing when no user matches or the matched user grants no
             ' calendar access; the template is then created without an owner.
             If grantor Is Nothing Then
-                template = ActFramework.Activities.CreateActivityTemplate()
+                template = CurrentFramework.Activities.CreateActivityTemplate()
             Else
                 ' candidate is still the matched user here because the loop exited on the match.
-                template = ActFramework.Activities.CreateActivityTemplate(activityType, startTime, endTime, candidate.ID)
+                template = CurrentFramework.Activities.CreateActivityTemplate(activityType, startTime, endTime, candidate.ID)
             End If
 
             AddToContactList(template.Contacts, contacts)
@@ -152,11 +152,11 @@ Partial Module ActivityHelpers
             ' template's own priority unchanged.
             priorityKey = UCase(priorityText)
             If priorityKey = LookupText(2328) Then
-                template.ActivityPriority = ActFramework.Activities.GetActivityPriority(StandardActivityPriority.High)
+                template.ActivityPriority = CurrentFramework.Activities.GetActivityPriority(StandardActivityPriority.High)
             ElseIf priorityKey = LookupText(2338) Then
-                template.ActivityPriority = ActFramework.Activities.GetActivityPriority(StandardActivityPriority.Medium)
+                template.ActivityPriority = CurrentFramework.Activities.GetActivityPriority(StandardActivityPriority.Medium)
             ElseIf priorityKey = LookupText(2354) Then
-                template.ActivityPriority = ActFramework.Activities.GetActivityPriority(StandardActivityPriority.Low)
+                template.ActivityPriority = CurrentFramework.Activities.GetActivityPriority(StandardActivityPriority.Low)
             End If
 
             ' The default colorArgb &HFF000000 has alpha FF and zero red, green and blue, which is
@@ -197,7 +197,7 @@ Partial Module ActivityHelpers
 
             grantor = Nothing
             If _cachedDelegates Is Nothing Then
-                _cachedDelegates = ActFramework.Users.GetAllUsers()
+                _cachedDelegates = CurrentFramework.Users.GetAllUsers()
             End If
             allUsers = DirectCast(_cachedDelegates, User())
 
@@ -205,16 +205,16 @@ Partial Module ActivityHelpers
             While Index < allUsers.Length
                 candidate = allUsers(Index)
                 If UCase(candidate.Name) = UCase(scheduleForUser) Or UCase(candidate.ContactName) = UCase(scheduleForUser) Then
-                    grantor = ActFramework.CalendarDelegates.GetCalendarDelegateGrantor(candidate.ID)
+                    grantor = CurrentFramework.CalendarDelegates.GetCalendarDelegateGrantor(candidate.ID)
                     Exit While
                 End If
                 Index += 1
             End While
 
             If grantor Is Nothing Then
-                template = ActFramework.Activities.CreateActivityTemplate()
+                template = CurrentFramework.Activities.CreateActivityTemplate()
             Else
-                template = ActFramework.Activities.CreateActivityTemplate(activityType, startTime, endTime, candidate.ID)
+                template = CurrentFramework.Activities.CreateActivityTemplate(activityType, startTime, endTime, candidate.ID)
             End If
 
             AddToContactList(template.Contacts, contacts)
