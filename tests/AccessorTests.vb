@@ -230,16 +230,16 @@ Public Class AccessorTests
     Public Sub ReadsAndChangesFieldDefinitions()
         LogOn(Settings)
         Dim contact As AccessorSynchronizer.RecordSource = AccessorSynchronizer.RecordSource.Contact
-        Assert.Equal("Regions", AccessorSynchronizer.GetPickListLabel("Region", contact))
-        Assert.Equal(New String() {"North", "South"}, AccessorSynchronizer.GetPickListLabels("Region", contact))
-        Assert.Equal(30, AccessorSynchronizer.GetFieldLength("Region", contact, 30))
+        Assert.Equal("Regions", AccessorSynchronizer.GetPickListName("Region", contact))
+        Assert.Equal(New String() {"North", "South"}, AccessorSynchronizer.GetPickListValues("Region", contact))
+        Assert.Equal(30, AccessorSynchronizer.SetFieldLength("Region", contact, 30))
         Assert.Equal("BB", AccessorSynchronizer.ApplyFieldMask("Region", contact, "BB"))
         Assert.Equal(8, AccessorSynchronizer.SetDecimalPrecision("Region", contact, 8, 3))
         Assert.Equal("BB", AccessorSynchronizer.GetFieldMask("Region", contact))
         Assert.Equal(8, AccessorSynchronizer.GetDecimalPrecision("Region", contact))
         Assert.Equal(3, AccessorSynchronizer.GetDecimalScale("Region", contact))
         Assert.Equal(30, Descriptor(RecordType.Contact, "Region").Length)
-        Assert.Equal("Town", AccessorSynchronizer.UpdateFieldValue("City", "Town", contact))
+        Assert.Equal("Town", AccessorSynchronizer.RenameField("City", "Town", contact))
         Assert.Equal("Town", Descriptor(RecordType.Contact, "City").DisplayName)
     End Sub
 
@@ -253,10 +253,10 @@ Public Class AccessorTests
         Assert.Equal(12, field.Length)
         Assert.True(field.IsUnique And Not field.IsIndexed And Not field.AllowEmpty)
         Assert.Equal("In EU sizes", field.Comment)
-        Assert.Equal("Regions", AccessorSynchronizer.GetPickListLabel("Shoe Size", contact))
+        Assert.Equal("Regions", AccessorSynchronizer.GetPickListName("Shoe Size", contact))
         Assert.Equal(4, AccessorSynchronizer.GetDecimalPrecision("Shoe Size", contact))
         Assert.True(AccessorSynchronizer.CreateField("Mobile", contact, CType(17, AccessorSynchronizer.TypeCategory), False, False, False, False, Nothing, 0, "", "", 0, 0))
-        Assert.Equal("Home", AccessorSynchronizer.ProcessAddress("Home", AccessorSynchronizer.RecordSource.Company))
+        Assert.Equal("Home", AccessorSynchronizer.AddAddressTemplate("Home", AccessorSynchronizer.RecordSource.Company))
         Assert.Equal(New String() {"Mobile", "Home"}, framework.Templates.Select(Function(t) t.Name).ToArray())
         ' The field changes left the database unlocked.
         framework.Database.LockDatabase(DatabaseLockReason.UpdateField)
@@ -266,9 +266,9 @@ Public Class AccessorTests
     Public Sub ATakenTemplateNameFailsAndLeavesTheDatabaseUnlocked()
         Dim framework As ActFramework = LogOn()
         Dim contact As AccessorSynchronizer.RecordSource = AccessorSynchronizer.RecordSource.Contact
-        AccessorSynchronizer.ProcessAddress("Home", contact)
+        AccessorSynchronizer.AddAddressTemplate("Home", contact)
         Assert.Throws(Of ArgumentException)(Function() AccessorSynchronizer.CreateField("Home", contact, CType(18, AccessorSynchronizer.TypeCategory), False, False, False, False, Nothing, 0, "", "", 0, 0))
-        Assert.Throws(Of ArgumentException)(Function() AccessorSynchronizer.ProcessAddress("Home", contact))
+        Assert.Throws(Of ArgumentException)(Function() AccessorSynchronizer.AddAddressTemplate("Home", contact))
         framework.Database.LockDatabase(DatabaseLockReason.UpdateField)
     End Sub
 
@@ -369,9 +369,9 @@ Public Class AccessorTests
         AccessorSynchronizer.ApplyFieldMask("Region", AccessorSynchronizer.RecordSource.Contact, "DD")
         Assert.Equal(count, field.Attributes.Count)
         Assert.Equal("DD", AccessorSynchronizer.GetFieldMask("Region", AccessorSynchronizer.RecordSource.Contact))
-        Assert.Equal("", AccessorSynchronizer.GetPickListLabel("City", AccessorSynchronizer.RecordSource.Contact))
-        Assert.Null(AccessorSynchronizer.GetPickListLabels("City", AccessorSynchronizer.RecordSource.Contact))
-        Assert.Equal("", AccessorSynchronizer.UpdateFieldValue("Nope", "X", AccessorSynchronizer.RecordSource.Contact))
+        Assert.Equal("", AccessorSynchronizer.GetPickListName("City", AccessorSynchronizer.RecordSource.Contact))
+        Assert.Null(AccessorSynchronizer.GetPickListValues("City", AccessorSynchronizer.RecordSource.Contact))
+        Assert.Equal("", AccessorSynchronizer.RenameField("Nope", "X", AccessorSynchronizer.RecordSource.Contact))
     End Sub
 
     <Fact>

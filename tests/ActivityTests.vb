@@ -169,11 +169,11 @@ Public Class ActivityTests
         Dim framework As ActFramework = LogOn()
         Dim contact As AH.ProcessContext = AH.ProcessContext.Contact
         Dim deal As AH.ProcessContext = AH.ProcessContext.Opportunity
-        Assert.Equal("Regions", AH.GetPickListValue("Region", contact))
+        Assert.Equal("Regions", AH.GetPickListName("Region", contact))
         Assert.Equal({"North", "South"}, AH.GetPickListValues("Region", contact))
         Assert.Equal(">LL", AH.GetMaskValue("Region", contact))
         Assert.Equal({10, 2}, {AH.GetDecimalPrecision("Margin", deal), AH.GetDecimalScale("Margin", deal)})
-        Assert.Equal(40, AH.GetFieldLength("Region", contact, 40))
+        Assert.Equal(40, AH.SetFieldLength("Region", contact, 40))
         Assert.Equal("LLL", AH.ApplyMask("Region", contact, "LLL"))
         Assert.Equal(12, AH.ApplyDecimalPrecision("Margin", deal, 12, 4))
         Assert.Equal("South", AH.ApplyDefaultValue("Region", contact, "South"))
@@ -189,12 +189,12 @@ Public Class ActivityTests
         Assert.True(AH.ApplyFieldSettings("Nickname", contact, AH.DataKind.Character, True, True, True, True, "Regions", 24, "Nick", ">L", 0, 0))
         Dim nickname As FieldDescriptor = Field(RecordType.Contact, "Nickname")
         Assert.IsType(Of Contacts.ContactFieldDescriptor)(nickname)
-        Assert.Equal({"Character", "24", "Regions", ">L", "True"}, {nickname.FieldDataType.ToString(), CStr(nickname.Length), AH.GetPickListValue("Nickname", contact), AH.GetMaskValue("Nickname", contact), CStr(nickname.IsPrimary And nickname.KeepsHistory)})
-        Assert.Equal("Town", AH.ResolveFieldValue("City", "Town", contact))
-        Assert.Equal("Ville", AH.ResolveFieldValue("Town", "Ville", contact))
+        Assert.Equal({"Character", "24", "Regions", ">L", "True"}, {nickname.FieldDataType.ToString(), CStr(nickname.Length), AH.GetPickListName("Nickname", contact), AH.GetMaskValue("Nickname", contact), CStr(nickname.IsPrimary And nickname.KeepsHistory)})
+        Assert.Equal("Town", AH.RenameField("City", "Town", contact))
+        Assert.Equal("Ville", AH.RenameField("Town", "Ville", contact))
         Assert.Equal("Ville", Field(RecordType.Contact, "City").DisplayName)
-        Assert.Equal("Home", AH.BuildAddress("Home", contact))
-        Assert.Equal("Mobile", AH.ParseTemplateText("Mobile", contact))
+        Assert.Equal("Home", AH.AddAddressTemplate("Home", contact))
+        Assert.Equal("Mobile", AH.AddPhoneTemplate("Mobile", contact))
         Assert.True(AH.ApplyFieldSettings("Work", AH.ProcessContext.Company, AH.DataKind.AddressGroup, True, False, False, False, "", 0, "", "", 0, 0))
         Assert.Equal({"Address Contact Home", "Phone Contact Mobile", "Address Company Work"}, framework.Templates.Select(Function(t) t.GetType().Name.Replace("Template", " ") & t.RecordType.ToString() & " " & t.Name))
     End Sub
@@ -270,10 +270,10 @@ Public Class ActivityTests
         ' A field of that name exists: the save fails, and the code unlocks before it throws.
         Assert.Throws(Of Exception)(Function() AH.ApplyFieldSettings("City", contact, AH.DataKind.Character, True, False, False, False, "", 10, "", "", 0, 0))
         framework.Database.LockDatabase(DatabaseLockReason.UpdateField)
-        Assert.Throws(Of InvalidOperationException)(Function() AH.GetFieldLength("Region", contact, 20))
-        Assert.Throws(Of InvalidOperationException)(Function() AH.BuildAddress("Home", contact))
-        Assert.Equal("The database is already locked.", AH.ResolveFieldValue("City", "Town", contact))
-        ' ResolveFieldValue unlocks even when its own lock failed; the precision goes on without
+        Assert.Throws(Of InvalidOperationException)(Function() AH.SetFieldLength("Region", contact, 20))
+        Assert.Throws(Of InvalidOperationException)(Function() AH.AddAddressTemplate("Home", contact))
+        Assert.Equal("The database is already locked.", AH.RenameField("City", "Town", contact))
+        ' RenameField unlocks even when its own lock failed; the precision goes on without
         ' a lock and leaves the other holder's lock in place.
         framework.Database.LockDatabase(DatabaseLockReason.UpdateField)
         Assert.Equal(6, AH.ApplyDecimalPrecision("Margin", AH.ProcessContext.Opportunity, 6, 1))
@@ -284,9 +284,9 @@ Public Class ActivityTests
     Public Sub ATakenAddressNameFailsAndLeavesTheDatabaseUnlocked()
         Dim framework As ActFramework = LogOn()
         Dim contact As AH.ProcessContext = AH.ProcessContext.Contact
-        AH.BuildAddress("Home", contact)
+        AH.AddAddressTemplate("Home", contact)
         Assert.Throws(Of ArgumentException)(Function() AH.ApplyFieldSettings("Home", contact, AH.DataKind.AddressGroup, True, False, False, False, "", 0, "", "", 0, 0))
-        Assert.Throws(Of ArgumentException)(Function() AH.BuildAddress("Home", contact))
+        Assert.Throws(Of ArgumentException)(Function() AH.AddAddressTemplate("Home", contact))
         framework.Database.LockDatabase(DatabaseLockReason.UpdateField)
     End Sub
 
@@ -294,10 +294,10 @@ Public Class ActivityTests
     Public Sub ATakenPhoneTemplateNameIsSkippedAndAMarkerIsCut()
         Dim framework As ActFramework = LogOn()
         Dim contact As AH.ProcessContext = AH.ProcessContext.Contact
-        Assert.Equal("Mobile", AH.ParseTemplateText("Mobile", contact))
-        Assert.Equal("Mobile", AH.ParseTemplateText("Mobile", contact))
-        Assert.Equal("Fax", AH.ParseTemplateText("Fax 11380", contact))
-        Assert.Equal("", AH.ParseTemplateText("Fax 1111111380", contact))
+        Assert.Equal("Mobile", AH.AddPhoneTemplate("Mobile", contact))
+        Assert.Equal("Mobile", AH.AddPhoneTemplate("Mobile", contact))
+        Assert.Equal("Fax", AH.AddPhoneTemplate("Fax 11380", contact))
+        Assert.Equal("", AH.AddPhoneTemplate("Fax 1111111380", contact))
         Assert.Equal({"Mobile", "Fax"}, framework.Templates.Select(Function(t) t.Name))
     End Sub
 

@@ -12,7 +12,7 @@ Partial Friend Module AccessorSynchronizer
     ''' attribute or the lookup throws. If several pick-list attributes exist, the last one wins
     ''' because the loop never exits early.
     ''' </summary>
-    Public Function GetPickListLabel(ByVal e As Object, ByVal o As RecordSource) As String
+    Public Function GetPickListName(ByVal e As Object, ByVal o As RecordSource) As String
         Dim callType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim stringval As String
@@ -53,7 +53,7 @@ Partial Friend Module AccessorSynchronizer
     ''' Returns Nothing when no pick list is found. An empty pick list gives a zero-length array,
     ''' since ReDim to -1 allocates no elements.
     ''' </summary>
-    Public Function GetPickListLabels(ByVal e As Object, ByVal o As RecordSource) As String()
+    Public Function GetPickListValues(ByVal e As Object, ByVal o As RecordSource) As String()
         Dim i As Integer
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim pil As Act.Framework.PickLists.PickListItemCollection = Nothing
@@ -64,7 +64,7 @@ Partial Friend Module AccessorSynchronizer
         fd = Nothing
         fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
         ' Stays Nothing unless a pick-list item collection is found below.
-        GetPickListLabels = Nothing
+        GetPickListValues = Nothing
         pil = Nothing
 
         Try
@@ -91,7 +91,7 @@ Partial Friend Module AccessorSynchronizer
             For i = 0 To ub
                 labels(i) = CType(pil.Item(i).Value, String)
             Next
-            GetPickListLabels = labels
+            GetPickListValues = labels
         End If
     End Function
 
@@ -107,7 +107,7 @@ Partial Friend Module AccessorSynchronizer
     ''' Returns the length of the attribute built from usersize, whether or not the field already
     ''' had a length attribute.
     ''' </summary>
-    Public Function GetFieldLength(ByVal e As Object, ByVal o As RecordSource, ByVal usersize As Integer) As Integer
+    Public Function SetFieldLength(ByVal e As Object, ByVal o As RecordSource, ByVal usersize As Integer) As Integer
         Dim callType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim la As Act.Framework.Database.LengthAttribute

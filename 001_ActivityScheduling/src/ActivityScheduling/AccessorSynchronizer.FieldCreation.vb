@@ -69,7 +69,7 @@ Namespace ActivityScheduling
 
             fieldRecordType = ToRecordType(recordSource)
             If category = 17 Then
-                ProcessPhone(fieldName, recordSource)
+                AddPhoneTemplate(fieldName, recordSource)
                 result = True
                 Return result
             End If
@@ -181,7 +181,7 @@ Namespace ActivityScheduling
                         If length = 0 Then
                             length = 1
                         End If
-                        GetFieldLength(fieldName, recordSource, length)
+                        SetFieldLength(fieldName, recordSource, length)
                     End If
                 Catch ex As Exception
                 End Try
@@ -219,7 +219,7 @@ Namespace ActivityScheduling
             Return result
         End Function
 
-        Public Function UpdateFieldValue(ByVal fieldName As Object, ByVal value As Object, ByVal recordSource As RecordSource) As String
+        Public Function RenameField(ByVal fieldName As Object, ByVal value As Object, ByVal recordSource As RecordSource) As String
             Dim lastIndex As Integer
             Dim index As Integer
             Dim result As String = ""

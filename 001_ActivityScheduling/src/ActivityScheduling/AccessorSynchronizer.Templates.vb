@@ -11,7 +11,7 @@ Partial Module AccessorSynchronizer
     ''' Registers the text as an address template for the record type of o and returns it unchanged.
     ''' The database is locked only around the Templates.Add call.
     ''' </summary>
-    Public Function ProcessAddress(ByVal e As Object, ByVal o As RecordSource) As String
+    Public Function AddAddressTemplate(ByVal e As Object, ByVal o As RecordSource) As String
 
         Dim TargetType As RecordType = ToRecordType(o)
 
@@ -30,7 +30,7 @@ Partial Module AccessorSynchronizer
     ''' Registers a phone template after a suffix check and trim. Returns "" without registering
     ''' when the second suffix matches; otherwise returns the possibly trimmed text.
     ''' </summary>
-    Public Function ProcessPhone(ByVal e As Object, ByVal o As RecordSource) As String
+    Public Function AddPhoneTemplate(ByVal e As Object, ByVal o As RecordSource) As String
 
         Dim TargetType As RecordType = ToRecordType(o)
 

@@ -3,7 +3,7 @@ Imports Act.Framework
 Namespace ActivityScheduling
 Partial Friend Module ActivityHelpers
 
-    Public Function GetPickListValue(ByVal o As Object, ByVal s As ProcessContext) As String
+    Public Function GetPickListName(ByVal o As Object, ByVal s As ProcessContext) As String
         Dim i As Integer = 0
         Dim RecType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
@@ -80,7 +80,7 @@ Partial Friend Module ActivityHelpers
         Return result
     End Function
 
-    Public Function GetFieldLength(ByVal o As Object, ByVal s As ProcessContext, ByVal v As Integer) As Integer
+    Public Function SetFieldLength(ByVal o As Object, ByVal s As ProcessContext, ByVal v As Integer) As Integer
         Dim i As Integer = 0
         Dim RecType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor

@@ -198,7 +198,7 @@ Partial Module ActivityHelpers
         Return result
     End Function
 
-    Public Function ResolveFieldValue(ByVal fieldName As Object, ByVal newValue As Object, ByVal context As ProcessContext) As String
+    Public Function RenameField(ByVal fieldName As Object, ByVal newValue As Object, ByVal context As ProcessContext) As String
         Dim lastIndex As Integer
         Dim index As Integer
         Dim result As String = ""
@@ -238,7 +238,7 @@ Partial Module ActivityHelpers
         Return result
     End Function
 
-    Public Function BuildAddress(ByVal fieldName As Object, ByVal context As ProcessContext) As String
+    Public Function AddAddressTemplate(ByVal fieldName As Object, ByVal context As ProcessContext) As String
         Dim entityType As RecordType
         Dim template As AddressTemplate
 

@@ -123,7 +123,7 @@ Partial Module ActivityHelpers
 
     ' The settings of a new field, by the setters that change them.
     Public Function ApplyPhoneField(ByVal fieldName As Object, ByVal context As ProcessContext) As String
-        Return ParseTemplateText(fieldName, context)
+        Return AddPhoneTemplate(fieldName, context)
     End Function
 
     Public Function SetDefault(ByVal fieldName As Object, ByVal context As ProcessContext, ByVal value As Object) As String
@@ -131,7 +131,7 @@ Partial Module ActivityHelpers
     End Function
 
     Public Function SetLength(ByVal fieldName As Object, ByVal context As ProcessContext, ByVal length As Integer) As Integer
-        Return GetFieldLength(fieldName, context, length)
+        Return SetFieldLength(fieldName, context, length)
     End Function
 
     Public Function SetFormat(ByVal fieldName As Object, ByVal context As ProcessContext, ByVal mask As Object) As String

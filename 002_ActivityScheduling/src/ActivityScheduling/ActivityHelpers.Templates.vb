@@ -11,7 +11,7 @@ Namespace ActivityScheduling
         ''' marker, which then registers no template. Otherwise it registers the text as a phone
         ''' template for the record kind of s.
         ''' </summary>
-        Public Function ParseTemplateText(ByVal o As Object, ByVal s As ProcessContext) As String
+        Public Function AddPhoneTemplate(ByVal o As Object, ByVal s As ProcessContext) As String
 
             Dim recType As RecordType
             Dim t As PhoneTemplate
