@@ -38,7 +38,7 @@ Public Class FieldTests
     End Function
 
     Private Shared Function Read(ByVal record As Object, ByVal field As String) As Object
-        Return ActivityHelpers.InvokeMember(record, field, True, False, True)
+        Return ActivityHelpers.GetFieldValue(record, field, True, False, True)
     End Function
 
     Private Shared Function Names(ByVal records As IEnumerable, Optional ByVal field As String = Nothing) As String

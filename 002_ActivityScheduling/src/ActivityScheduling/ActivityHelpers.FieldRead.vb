@@ -4,83 +4,83 @@ Imports Act.Framework
 Namespace ActivityScheduling
 Partial Module ActivityHelpers
 
-    Public Function InvokeMember(ByVal o As Object, ByVal s As Object, Optional ByVal v As Boolean = False, Optional ByVal an As Boolean = False, Optional ByVal ao As Boolean = True) As Object
+    Public Function GetFieldValue(ByVal record As Object, ByVal fieldName As Object, Optional ByVal silent As Boolean = False, Optional ByVal skipBasicCheck As Boolean = False, Optional ByVal formatValue As Boolean = True) As Object
         Dim result As Object
         Dim lastLine As String
         Try
             lastLine = "Line 20680: Check not SQL Function"
             lastLine = "Line 20736: Dim fl As DynamicProperty = o.GetType.GetProperty(s)"
-            Dim dataType As String = CStr(o.GetType.Name.ToString)
+            Dim dataType As String = CStr(record.GetType.Name.ToString)
             lastLine = "Line 20842: Dim cf As New CatalogEntry(s, TypeName(o))"
-            Dim entry As New EntryCatalog.CatalogEntry(CStr(s), o)
-            If Not an Then
+            Dim entry As New EntryCatalog.CatalogEntry(CStr(fieldName), record)
+            If Not skipBasicCheck Then
                 lastLine = "Line 20888: If s.ToUpper = CustomData & UCase(fl.Name) _"
-                If CStr(s) = "CustomData" Or CStr(s) = dataType & "CustomData" Then
+                If CStr(fieldName) = "CustomData" Or CStr(fieldName) = dataType & "CustomData" Then
                     Select Case dataType
                         Case "IMAGEPINYIN"
-                            result = o.CustomData.ToString
+                            result = record.CustomData.ToString
                             Return result
                         Case "IMAGELELPINYIN"
-                            result = o.CustomData.ToString
+                            result = record.CustomData.ToString
                             Return result
                         Case "NVARCHAR"
-                            result = o.CustomData.ToString
+                            result = record.CustomData.ToString
                             Return result
                         Case "NTEXT"
-                            result = o.CustomDate.ToString
+                            result = record.CustomDate.ToString
                             Return result
                         Case "VARCHAR"
-                            result = o.CustomData.ToString
+                            result = record.CustomData.ToString
                             Return result
                         Case "DATETIME"
-                            result = o.CustomData.ToString
+                            result = record.CustomData.ToString
                             Return result
                         Case "BIT"
-                            result = o.CustomData.ToString
+                            result = record.CustomData.ToString
                             Return result
                         Case "DECIMAL", "NUMERIC"
-                            result = o.CustomData.ToString
+                            result = record.CustomData.ToString
                             Return result
                         Case Else
-                            result = o.CustomData.ToString
+                            result = record.CustomData.ToString
                             Return result
                     End Select
                 End If
             End If
-            If CStr(s) = "CustomDate" Then
+            If CStr(fieldName) = "CustomDate" Then
                 Select Case dataType
                     Case "IMAGEPINYIN"
-                        result = o.CustomDate.ToString
+                        result = record.CustomDate.ToString
                         Return result
                     Case "IMAGELELPINYIN"
-                        result = o.CustomDate.ToString
+                        result = record.CustomDate.ToString
                         Return result
                     Case "NVARCHAR"
-                        result = o.CustomDate.ToString
+                        result = record.CustomDate.ToString
                         Return result
                     Case "NTEXT"
-                        result = o.CustomDate.ToString
+                        result = record.CustomDate.ToString
                         Return result
                     Case "VARCHAR"
-                        result = o.CustomData.ToString
+                        result = record.CustomData.ToString
                         Return result
                     Case "DATETIME"
-                        result = o.CustomData.ToString
+                        result = record.CustomData.ToString
                         Return result
                     Case "BIT"
-                        result = o.CustomDate.ToString
+                        result = record.CustomDate.ToString
                         Return result
                     Case "DECIMAL", "NUMERIC"
-                        result = o.CustomDate.ToString
+                        result = record.CustomDate.ToString
                         Return result
                     Case Else
                         Try
-                            result = o.CustomDate.ToString
+                            result = record.CustomDate.ToString
                             Return result
                         Catch ex As Exception
                         End Try
                         Try
-                            result = o.CustomData.ToString
+                            result = record.CustomData.ToString
                             Return result
                         Catch ex As Exception
                         End Try
@@ -91,31 +91,31 @@ Partial Module ActivityHelpers
             Select Case dataType
                 Case "IMAGEPINYIN"
                     fieldType = "pinyin"
-                    fieldValue = o.CustomData.ToString
+                    fieldValue = record.CustomData.ToString
                 Case "IMAGELELPINYIN"
                     fieldType = "leldesc"
-                    fieldValue = o.CustomData.ToString
+                    fieldValue = record.CustomData.ToString
                 Case "NVARCHAR"
                     fieldType = "nvarchar"
-                    fieldValue = o.CustomData.ToString
+                    fieldValue = record.CustomData.ToString
                 Case "NTEXT"
                     fieldType = "ntext"
-                    fieldValue = o.CustomDate.ToString
+                    fieldValue = record.CustomDate.ToString
                 Case "VARCHAR"
                     fieldType = "varchar"
-                    fieldValue = o.CustomData.ToString
+                    fieldValue = record.CustomData.ToString
                 Case "DATETIME"
                     fieldType = "datetime"
-                    fieldValue = o.CustomData.ToString
+                    fieldValue = record.CustomData.ToString
                 Case "BIT"
                     fieldType = "Boolean"
-                    fieldValue = o.CustomData.ToString
+                    fieldValue = record.CustomData.ToString
                 Case "DECIMAL", "NUMERIC"
                     fieldType = "numeric"
-                    fieldValue = o.CustomData.ToString
+                    fieldValue = record.CustomData.ToString
                 Case Else
                     fieldType = dataType & "CustomData"
-                    fieldValue = o.CustomData.ToString
+                    fieldValue = record.CustomData.ToString
             End Select
 
             lastLine = "Line 20996: If Not (cf Is Nothing) Then"
@@ -192,25 +192,25 @@ Partial Module ActivityHelpers
                     conn.Dispose()
                     found = Nothing
                     Try
-                        found = propInfo.GetValue(o)
+                        found = propInfo.GetValue(record)
                     Catch ex1 As Exception
                     End Try
                 End Try
                 If found Is Nothing And propInfo IsNot Nothing Then
                     Try
-                        found = propInfo.GetValue(o)
+                        found = propInfo.GetValue(record)
                     Catch ex As Exception
                     End Try
                 End If
                 value = found
                 lastLine = "Line 21362: If Not dd Is Nothing Then"
                 If Not value Is Nothing Then
-                    If InStr(CStr(s), "CustomDate") > 0 And StrToStr(value) = "" Then
+                    If InStr(CStr(fieldName), "CustomDate") > 0 And StrToStr(value) = "" Then
                         value = FormatText("'")
                     End If
                 End If
                 lastLine = "Line 21532: If bolFormat = True Then"
-                If ao = True Then
+                If formatValue = True Then
                     If Not value Is Nothing Then
                         Dim fieldKind As Act.Framework.Database.FieldDataType = CType(entry.oField.DataType, Act.Framework.Database.FieldDataType)
                         Select Case fieldKind
@@ -234,8 +234,8 @@ Partial Module ActivityHelpers
             End If
             Return result
         Catch ex As Exception
-            If Not v Then
-                MsgBox("Error Message: " & Err.Description & vbCr & "Variable Value: " & CStr(s) & ", " & o.GetType.ToString & vbCr & "Last line process: " & lastLine, MsgBoxStyle.OkOnly)
+            If Not silent Then
+                MsgBox("Error Message: " & Err.Description & vbCr & "Variable Value: " & CStr(fieldName) & ", " & record.GetType.ToString & vbCr & "Last line process: " & lastLine, MsgBoxStyle.OkOnly)
             Else
                 Return Nothing
             End If

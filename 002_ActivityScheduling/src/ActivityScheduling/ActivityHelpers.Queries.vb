@@ -144,7 +144,7 @@ Partial Module ActivityHelpers
 			' If either argument is Nothing, every opportunity matches.
 			If fieldNames IsNot Nothing And fieldValues IsNot Nothing Then
 				For index = 0 To CType(fieldNames, Array).Length - 1
-					If Not (InvokeMember(entry, CType(fieldNames, Object())(index), False, False, True) = CType(fieldValues, Object())(index)) Then
+					If Not (GetFieldValue(entry, CType(fieldNames, Object())(index), False, False, True) = CType(fieldValues, Object())(index)) Then
 						isMatch = False
 					End If
 				Next

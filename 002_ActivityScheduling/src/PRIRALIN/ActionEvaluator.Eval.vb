@@ -51,9 +51,9 @@ Namespace PRIRALIN
                             ' InsertData gives "xyzabc". A Nothing field value just yields the new
                             ' text, because & treats Nothing as an empty string.
                             Case PRIRALIN.Action.AppendData 'append
-                                NewValue = CStr(ActivityHelpers.InvokeMember(Entity, TargetField, False, False, True) & NewValue)
+                                NewValue = CStr(ActivityHelpers.GetFieldValue(Entity, TargetField, False, False, True) & NewValue)
                             Case PRIRALIN.Action.InsertData 'prepend
-                                NewValue = CStr(NewValue & ActivityHelpers.InvokeMember(Entity, TargetField, False, False, True))
+                                NewValue = CStr(NewValue & ActivityHelpers.GetFieldValue(Entity, TargetField, False, False, True))
                             Case PRIRALIN.Action.RemoveData  'remove
                                 ' When the comparison operator has either of these two values, the
                                 ' field is cleared regardless of the expression. Otherwise every
@@ -66,7 +66,7 @@ Namespace PRIRALIN
                                     ' expression "foo" becomes "--bar". An empty expression leaves
                                     ' the field text unchanged, because Replace returns a copy
                                     ' when the search text is empty.
-                                    NewValue = Replace(CStr(ActivityHelpers.InvokeMember(Entity, TargetField, False, False, True)), NewValue, "", 1, -1, CompareMethod.Text)
+                                    NewValue = Replace(CStr(ActivityHelpers.GetFieldValue(Entity, TargetField, False, False, True)), NewValue, "", 1, -1, CompareMethod.Text)
                                 End If
 
                             Case PRIRALIN.Action.ReplaceData  'replace -- the search value in the target field is replaced with the expression
@@ -74,7 +74,7 @@ Namespace PRIRALIN
                                 ' Every case-insensitive occurrence of _searchValue is replaced by
                                 ' the expanded expression, so searching "ab" in "Ab-ab" with "z"
                                 ' gives "z-z".
-                                NewValue = Replace(CStr(ActivityHelpers.InvokeMember(Entity, TargetField, False, False, True)), _searchValue, NewValue, 1, -1, CompareMethod.Text)
+                                NewValue = Replace(CStr(ActivityHelpers.GetFieldValue(Entity, TargetField, False, False, True)), _searchValue, NewValue, 1, -1, CompareMethod.Text)
 
                         End Select
 
@@ -1241,7 +1241,7 @@ Namespace PRIRALIN
                                                     ' the current manager. With no matches AList(0)
                                                     ' throws, the error is swallowed, and the manager
                                                     ' stays as it was.
-                                                    If Not General.CompareCharSequences(SelString, ActivityHelpers.InvokeMember(entContact, "Record Manager", False, False, True)) Then
+                                                    If Not General.CompareCharSequences(SelString, ActivityHelpers.GetFieldValue(entContact, "Record Manager", False, False, True)) Then
                                                         ActivityHelpers.WriteFieldValue(entContact, "Record Manager", AList(0), False, False, False)
                                                     End If
                                                 End If
@@ -1265,7 +1265,7 @@ Namespace PRIRALIN
 
                                             Try
                                                 If Include Then
-                                                    If Not General.CompareCharSequences(SelString, ActivityHelpers.InvokeMember(entCompany, "Record Manager", False, False, True)) Then
+                                                    If Not General.CompareCharSequences(SelString, ActivityHelpers.GetFieldValue(entCompany, "Record Manager", False, False, True)) Then
                                                         ActivityHelpers.WriteFieldValue(entCompany, "Record Manager", AList(0), False, False, False)
                                                     End If
                                                 End If
@@ -1291,7 +1291,7 @@ Namespace PRIRALIN
 
                                             Try
                                                 If Include Then
-                                                    If Not General.CompareCharSequences(SelString, ActivityHelpers.InvokeMember(entGroup, "Record Manager", False, False, True)) Then
+                                                    If Not General.CompareCharSequences(SelString, ActivityHelpers.GetFieldValue(entGroup, "Record Manager", False, False, True)) Then
                                                         ActivityHelpers.WriteFieldValue(entGroup, "Record Manager", AList(0), False, False, False)
                                                     End If
                                                 End If
@@ -1315,7 +1315,7 @@ Namespace PRIRALIN
 
                                             Try
                                                 If Include Then
-                                                    If Not General.CompareCharSequences(SelString, ActivityHelpers.InvokeMember(entOpportunity, "Record Manager", False, False, True)) Then
+                                                    If Not General.CompareCharSequences(SelString, ActivityHelpers.GetFieldValue(entOpportunity, "Record Manager", False, False, True)) Then
                                                         ActivityHelpers.WriteFieldValue(entOpportunity, "Record Manager", AList(0), False, False, False)
                                                     End If
                                                 End If
@@ -1364,7 +1364,7 @@ Namespace PRIRALIN
                         ' the outermost handler ends the action without writing the field.
                         Dim RegexText As Regex = New Regex(PatternText)
 
-                        Dim TargetStringToProcess As String = CStr(ActivityHelpers.InvokeMember(Entity, TargetField, False, False, True))
+                        Dim TargetStringToProcess As String = CStr(ActivityHelpers.GetFieldValue(Entity, TargetField, False, False, True))
 
                         Dim TargetStringClone As String = TargetStringToProcess
 
@@ -1603,19 +1603,19 @@ Namespace PRIRALIN
                                 ' actions are case-insensitive and act on every occurrence.
                                 Select Case FieldActionEnum
                                     Case PRIRALIN.Action.AppendData 'append
-                                        NewValue = CStr(ActivityHelpers.InvokeMember(Entity, TargetField, False, False, True) & NewValue)
+                                        NewValue = CStr(ActivityHelpers.GetFieldValue(Entity, TargetField, False, False, True) & NewValue)
                                     Case PRIRALIN.Action.InsertData 'prepend
-                                        NewValue = CStr(NewValue & ActivityHelpers.InvokeMember(Entity, TargetField, False, False, True))
+                                        NewValue = CStr(NewValue & ActivityHelpers.GetFieldValue(Entity, TargetField, False, False, True))
                                     Case PRIRALIN.Action.RemoveData  'remove
                                         If _comparisonOperator = CType(100, OperatorEnum) Or _comparisonOperator = CType(101, OperatorEnum) Then
                                             NewValue = ""
                                         Else
-                                            NewValue = Replace(CStr(ActivityHelpers.InvokeMember(Entity, TargetField, False, False, True)), NewValue, "", 1, -1, CompareMethod.Text)
+                                            NewValue = Replace(CStr(ActivityHelpers.GetFieldValue(Entity, TargetField, False, False, True)), NewValue, "", 1, -1, CompareMethod.Text)
                                         End If
 
                                     Case PRIRALIN.Action.ReplaceData  'replace -- the search value in the target field is replaced with the expression
 
-                                        NewValue = Replace(CStr(ActivityHelpers.InvokeMember(Entity, TargetField, False, False, True)), _searchValue, NewValue, 1, -1, CompareMethod.Text)
+                                        NewValue = Replace(CStr(ActivityHelpers.GetFieldValue(Entity, TargetField, False, False, True)), _searchValue, NewValue, 1, -1, CompareMethod.Text)
 
 
                                 End Select

@@ -147,7 +147,7 @@ Partial Public Class ActionEvaluator
                     value = ""
                 Else
                     progress = ""
-                    value = ActivityScheduling.ActivityHelpers.InvokeMember(source, token, False, False, True)
+                    value = ActivityScheduling.ActivityHelpers.GetFieldValue(source, token, False, False, True)
                 End If
 
                 progress = ""
