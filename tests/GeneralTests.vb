@@ -74,12 +74,12 @@ Public Class GeneralTests
     Public Sub ConvertsLooseValues()
         Assert.True(B4A.ConvertToBoolean(New With {.Text = "Yes"}))
         Assert.Equal(New Date(2024, 1, 15, 10, 30, 0), B4A.ParseDate("2024-01-15 10:30"))
-        Assert.True(B4A.IsDateValue(""))
+        Assert.True(B4A.IsBlankValue(""))
         Assert.True(B4A.AreEquivalentText("listen", "silent"))
         Assert.True(PG.ConvertToBool(1))
         Dim dtf As Globalization.DateTimeFormatInfo = Globalization.CultureInfo.CurrentCulture.DateTimeFormat
         Assert.Equal(New Date(2024, 1, 15, 10, 30, 0), PG.ConvertToDateTime("2024" & dtf.DateSeparator & "01" & dtf.DateSeparator & "15 10" & dtf.TimeSeparator & "30"))
-        Assert.True(PG.IsPlainValue(0))
+        Assert.True(PG.IsBlankValue(0))
         Assert.True(PG.CompareCharSequences("listen", "silent"))
     End Sub
 
@@ -218,13 +218,13 @@ Public Class GeneralTests
 
     <Fact>
     Public Sub BlankAndAnagramRules()
-        Assert.True(B4A.IsDateValue(New Date(1900, 1, 1)))
-        Assert.True(B4A.IsDateValue(0D))
-        Assert.False(B4A.IsDateValue(0.0F))
-        Assert.False(B4A.IsDateValue("0"))
-        Assert.True(PG.IsPlainValue(New Date(1970, 1, 1)))
-        Assert.False(PG.IsPlainValue(New Date(1900, 1, 1)))
-        Assert.True(PG.IsPlainValue(Nothing))
+        Assert.True(B4A.IsBlankValue(New Date(1900, 1, 1)))
+        Assert.True(B4A.IsBlankValue(0D))
+        Assert.False(B4A.IsBlankValue(0.0F))
+        Assert.False(B4A.IsBlankValue("0"))
+        Assert.True(PG.IsBlankValue(New Date(1970, 1, 1)))
+        Assert.False(PG.IsBlankValue(New Date(1900, 1, 1)))
+        Assert.True(PG.IsBlankValue(Nothing))
         Assert.False(B4A.AreEquivalentText("aab", "abb"))
         Assert.False(B4A.AreEquivalentText("abc", "abcd"))
         Assert.False(PG.CompareCharSequences("abc", "CAB"))

@@ -321,39 +321,39 @@ Partial Public Module General
     ''' 1900, or a numeric zero. A non-empty string returns False even if it holds a date. Types not
     ''' tested below, such as Single or Boolean, also return False.
     ''' </summary>
-    Friend Function IsDateValue(ByVal e As Object) As Boolean
-        Dim bolIsDate As Boolean
+    Friend Function IsBlankValue(ByVal e As Object) As Boolean
+        Dim isBlank As Boolean
         If e Is Nothing Then
-            bolIsDate = True
+            isBlank = True
         ElseIf e.GetType() Is GetType(String) Then
             ' empty strings count
             If Len(CStr(Nz(e))) = 0 Then
-                bolIsDate = True
+                isBlank = True
             Else
-                bolIsDate = False
+                isBlank = False
             End If
         ElseIf (e.GetType() Is GetType(Date)) Or (e.GetType() Is GetType(DateTime)) Then
             ' Oh its a date
             If CDate(e) = DateTime.MinValue Then
-                bolIsDate = True
+                isBlank = True
             ElseIf (CDate(e).Ticks = CDate("1/1/1900").Ticks) Or (CDate(e).Ticks = CDate("1/1/1900").ToUniversalTime.Ticks) Then
-                bolIsDate = True
+                isBlank = True
             Else
-                bolIsDate = False
+                isBlank = False
             End If
         ElseIf (e.GetType() Is GetType(Integer)) Or (e.GetType() Is GetType(Double)) Or (e.GetType() Is GetType(Decimal)) Or (e.GetType() Is GetType(Long)) Then
             ' Only Integer, Double, Decimal and Long reach this test, and zero in any of them
             ' counts as empty.
             If Val(e) = 0 Then
-                bolIsDate = True
+                isBlank = True
             Else
-                bolIsDate = False
+                isBlank = False
             End If
         Else
             ' anything else will fall through
-            bolIsDate = False
+            isBlank = False
         End If
-        Return bolIsDate
+        Return isBlank
 
     End Function
 

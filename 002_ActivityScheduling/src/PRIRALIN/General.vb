@@ -69,7 +69,7 @@ Partial Public Module General
         End Try
     End Function
 
-    Friend Function IsPlainValue(ByVal o) As Boolean
+    Friend Function IsBlankValue(ByVal o) As Boolean
         Dim r As Boolean
 
         ' The first true case wins. The Nothing test must stay first, because calling GetType on
