@@ -14,7 +14,7 @@ Public Class ScheduleTests
     End Function
 
     Private Shared Function Week(part As String, name As String) As Object
-        Return [Enum].Parse(SType(part, If(part = "PRIRALIN", "WeekPosition", "WeekDay")), name)
+        Return [Enum].Parse(SType(part, "WeekPosition"), name)
     End Function
 
     Private Shared Function NewSchedule(part As String, ParamArray args() As Object) As Object
@@ -89,7 +89,6 @@ Public Class ScheduleTests
     <MemberData(NameOf(Parts))>
     Public Sub XmlRoundTripKeepsTheSchedule(part As String)
         Dim saveName As String = If(part = "PRIRALIN", "SerializeToXml", "ToDataSetXml")
-        Dim weeksName As String = If(part = "PRIRALIN", "GetWeekPositions", "GetExceptions")
         Dim time As New DateTime(2024, 5, 6, 7, 30, 0)
         Dim source As Object = NewSchedule(part, 0, time, New ArrayList From {DayOfWeek.Friday, DayOfWeek.Sunday}, New ArrayList From {Week(part, "Second"), Week(part, "Last")})
         source.EveryXDays = 4
@@ -103,7 +102,7 @@ Public Class ScheduleTests
         Assert.Equal(4, CInt(loaded.EveryXDays))
         Assert.Equal(#3/1/2024#, CDate(loaded.AnchorDate))
         Assert.Equal(New Object() {DayOfWeek.Friday, DayOfWeek.Sunday}, CType(loaded.GetWeekDays(), ArrayList).ToArray())
-        Assert.Equal(New Object() {Week(part, "Second"), Week(part, "Last")}, CType(CallByName(loaded, weeksName, CallType.Method), ArrayList).ToArray())
+        Assert.Equal(New Object() {Week(part, "Second"), Week(part, "Last")}, CType(loaded.GetWeekPositions(), ArrayList).ToArray())
 
         ' Plain XML loads the same way when it is not marked as encoded.
         Dim plain As Object = NewSchedule(part, 0, Now, 1, Today)

@@ -5,7 +5,7 @@ Imports System.Xml
 Namespace Scheduling
     ''' <summary>
     ''' A value type: assigning or passing it copies the fields, but copies still share the same
-    ''' ArrayList instances for days and exceptions.
+    ''' ArrayList instances for days and week positions.
     ''' </summary>
     Friend Structure RecurrenceSchedule
 
@@ -14,7 +14,7 @@ Namespace Scheduling
         Private _type As ScheduleKind
         Private _time As DateTime
         Private _daysOfWeek As ArrayList
-        Private _exceptions As ArrayList
+        Private _weekPositions As ArrayList
         Private _everyXDays As Integer
         Private _anchorDate As DateTime
         Private _isInitialized As Boolean
@@ -28,7 +28,7 @@ Namespace Scheduling
 #Region " Constructors "
 
         ''' <summary>
-        ''' Starts with all seven days allowed and every occurrence in the exceptions list except
+        ''' Starts with all seven days allowed and every week position allowed except
         ''' Fifth. The interval and anchor are used only by the Daily check.
         ''' </summary>
         Public Sub New(ByVal kind As ScheduleKind, ByVal scheduleTime As DateTime, ByVal interval As Integer, ByVal anchor As DateTime)
@@ -36,14 +36,14 @@ Namespace Scheduling
             Me._time = scheduleTime
             Me._everyXDays = interval
             Me._anchorDate = anchor
-            Me._exceptions = New ArrayList()
-            Me._exceptions.Add(WeekDay.First)
-            Me._exceptions.Add(WeekDay.Second)
-            Me._exceptions.Add(WeekDay.Third)
-            Me._exceptions.Add(WeekDay.Fourth)
-            Me._exceptions.Add(WeekDay.FourthAndLast)
-            Me._exceptions.Add(WeekDay.FifthAndLast)
-            Me._exceptions.Add(WeekDay.Last)
+            Me._weekPositions = New ArrayList()
+            Me._weekPositions.Add(WeekPosition.First)
+            Me._weekPositions.Add(WeekPosition.Second)
+            Me._weekPositions.Add(WeekPosition.Third)
+            Me._weekPositions.Add(WeekPosition.Fourth)
+            Me._weekPositions.Add(WeekPosition.FourthAndLast)
+            Me._weekPositions.Add(WeekPosition.FifthAndLast)
+            Me._weekPositions.Add(WeekPosition.Last)
             Me._daysOfWeek = New ArrayList()
             Me._daysOfWeek.Add(DayOfWeek.Sunday)
             Me._daysOfWeek.Add(DayOfWeek.Monday)
@@ -64,14 +64,14 @@ Namespace Scheduling
             Me._type = kind
             Me._time = scheduleTime
             Me._daysOfWeek = days
-            Me._exceptions = New ArrayList()
-            Me._exceptions.Add(WeekDay.First)
-            Me._exceptions.Add(WeekDay.Second)
-            Me._exceptions.Add(WeekDay.Third)
-            Me._exceptions.Add(WeekDay.Fourth)
-            Me._exceptions.Add(WeekDay.FourthAndLast)
-            Me._exceptions.Add(WeekDay.FifthAndLast)
-            Me._exceptions.Add(WeekDay.Last)
+            Me._weekPositions = New ArrayList()
+            Me._weekPositions.Add(WeekPosition.First)
+            Me._weekPositions.Add(WeekPosition.Second)
+            Me._weekPositions.Add(WeekPosition.Third)
+            Me._weekPositions.Add(WeekPosition.Fourth)
+            Me._weekPositions.Add(WeekPosition.FourthAndLast)
+            Me._weekPositions.Add(WeekPosition.FifthAndLast)
+            Me._weekPositions.Add(WeekPosition.Last)
             Me._isInitialized = True
             Me._isNextDayOverflow = False
         End Sub
@@ -79,11 +79,11 @@ Namespace Scheduling
         ''' <summary>
         ''' Both lists are kept by reference, so later changes by the caller change this schedule.
         ''' </summary>
-        Public Sub New(ByVal kind As ScheduleKind, ByVal scheduleTime As DateTime, ByVal days As ArrayList, ByVal exceptions As ArrayList)
+        Public Sub New(ByVal kind As ScheduleKind, ByVal scheduleTime As DateTime, ByVal days As ArrayList, ByVal weekPositions As ArrayList)
             Me._type = kind
             Me._time = scheduleTime
             Me._daysOfWeek = days
-            Me._exceptions = exceptions
+            Me._weekPositions = weekPositions
             Me._isInitialized = True
             Me._isNextDayOverflow = False
         End Sub
@@ -131,12 +131,12 @@ Namespace Scheduling
             _daysOfWeek = value
         End Sub
 
-        Public Function GetExceptions() As ArrayList
-            Return _exceptions
+        Public Function GetWeekPositions() As ArrayList
+            Return _weekPositions
         End Function
 
-        Public Sub SetExceptions(ByVal value As ArrayList)
-            _exceptions = value
+        Public Sub SetWeekPositions(ByVal value As ArrayList)
+            _weekPositions = value
         End Sub
 
         Public Property EveryXDays() As Integer
@@ -191,7 +191,7 @@ Namespace Scheduling
         ''' Returns which occurrence of today's weekday this is in the month, counted from zero. For
         ''' example, a Tuesday on the 15th with Tuesdays on the 1st, 8th and 15th gives 2.
         ''' </summary>
-        Private Function GetWeekDayOccurrence() As WeekDay
+        Private Function GetWeekPosition() As WeekPosition
             Dim today As DayOfWeek
             Dim day As Integer
             Dim occurrence As Integer
@@ -209,9 +209,9 @@ Namespace Scheduling
                     occurrence += 1
                 End If
             Next
-            ' A fifth occurrence, counted as 4, is returned as 6 rather than 4.
-            If occurrence = 4 Then
-                occurrence = 6
+            ' A fifth occurrence is returned as FifthAndLast rather than Fifth.
+            If occurrence = WeekPosition.Fifth Then
+                occurrence = WeekPosition.FifthAndLast
             End If
             For day = Now.Day + 1 To DateTime.DaysInMonth(Now.Year, Now.Month)
                 current = CDate(Now.Year & GetResourceString(6766) & Now.Month & GetResourceString(6766) & day)
@@ -219,10 +219,10 @@ Namespace Scheduling
                     hasLaterOccurrence = True
                 End If
             Next
-            If Not hasLaterOccurrence And occurrence = 3 Then
-                occurrence = 5
+            If Not hasLaterOccurrence And occurrence = WeekPosition.Fourth Then
+                occurrence = WeekPosition.FourthAndLast
             End If
-            Return CType(occurrence, WeekDay)
+            Return CType(occurrence, WeekPosition)
         End Function
 
         ''' <summary>
@@ -263,27 +263,27 @@ Namespace Scheduling
             End If
         End Function
 
-        Private Function ParseWeekDay(ByVal week As String) As WeekDay
+        Private Function ParseWeekPosition(ByVal week As String) As WeekPosition
             ' The match ignores case. Names not listed here become First.
             Dim weekAsString As String = week.ToUpper()
-            If weekAsString = WeekDay.First.ToString().ToUpper() Then
-                Return WeekDay.First
-            ElseIf weekAsString = WeekDay.Second.ToString().ToUpper() Then
-                Return WeekDay.Second
-            ElseIf weekAsString = WeekDay.Third.ToString().ToUpper() Then
-                Return WeekDay.Third
-            ElseIf weekAsString = WeekDay.Fourth.ToString().ToUpper() Then
-                Return WeekDay.Fourth
-            ElseIf weekAsString = WeekDay.Fifth.ToString().ToUpper() Then
-                Return WeekDay.Fifth
-            ElseIf weekAsString = WeekDay.FourthAndLast.ToString().ToUpper() Then
-                Return WeekDay.FourthAndLast
-            ElseIf weekAsString = WeekDay.FifthAndLast.ToString().ToUpper() Then
-                Return WeekDay.FifthAndLast
-            ElseIf weekAsString = WeekDay.Last.ToString().ToUpper() Then
-                Return WeekDay.Last
+            If weekAsString = WeekPosition.First.ToString().ToUpper() Then
+                Return WeekPosition.First
+            ElseIf weekAsString = WeekPosition.Second.ToString().ToUpper() Then
+                Return WeekPosition.Second
+            ElseIf weekAsString = WeekPosition.Third.ToString().ToUpper() Then
+                Return WeekPosition.Third
+            ElseIf weekAsString = WeekPosition.Fourth.ToString().ToUpper() Then
+                Return WeekPosition.Fourth
+            ElseIf weekAsString = WeekPosition.Fifth.ToString().ToUpper() Then
+                Return WeekPosition.Fifth
+            ElseIf weekAsString = WeekPosition.FourthAndLast.ToString().ToUpper() Then
+                Return WeekPosition.FourthAndLast
+            ElseIf weekAsString = WeekPosition.FifthAndLast.ToString().ToUpper() Then
+                Return WeekPosition.FifthAndLast
+            ElseIf weekAsString = WeekPosition.Last.ToString().ToUpper() Then
+                Return WeekPosition.Last
             Else
-                Return WeekDay.First
+                Return WeekPosition.First
             End If
         End Function
 
@@ -301,18 +301,18 @@ Namespace Scheduling
         ''' </summary>
         Public Function IsDueToday() As Boolean
             Dim result As Boolean
-            Dim occurrence As WeekDay
+            Dim occurrence As WeekPosition
 
             If Me.IsAnchorDay() Then
                 ' Both sides are compared as text in the same format, so only the fields that
                 ' format includes decide the match. This must be called while now still formats
                 ' the same as the stored time.
                 If Me._time.ToString(GetResourceString(49668)) = Now.ToString(GetResourceString(49668)) Then
-                    occurrence = Me.GetWeekDayOccurrence()
+                    occurrence = Me.GetWeekPosition()
                     ' A fourth or fifth occurrence that ends the month is allowed only through
-                    ' Last in the exceptions, not through its own value.
-                    If occurrence = WeekDay.FourthAndLast Then
-                        If Me._exceptions.IndexOf(WeekDay.Last) > -1 Then
+                    ' Last in the week positions, not through its own value.
+                    If occurrence = WeekPosition.FourthAndLast Then
+                        If Me._weekPositions.IndexOf(WeekPosition.Last) > -1 Then
                             ' IndexOf uses Equals on the boxed value, so the list must hold
                             ' DayOfWeek values; integers or strings never match.
                             If Me._daysOfWeek.IndexOf(Now.DayOfWeek) > -1 Then
@@ -323,8 +323,8 @@ Namespace Scheduling
                         Else
                             result = False
                         End If
-                    ElseIf occurrence = WeekDay.FifthAndLast Then
-                        If Me._exceptions.IndexOf(WeekDay.Last) > -1 Then
+                    ElseIf occurrence = WeekPosition.FifthAndLast Then
+                        If Me._weekPositions.IndexOf(WeekPosition.Last) > -1 Then
                             If Me._daysOfWeek.IndexOf(Now.DayOfWeek) > -1 Then
                                 result = True
                             Else
@@ -333,7 +333,7 @@ Namespace Scheduling
                         Else
                             result = False
                         End If
-                    ElseIf Me._exceptions.IndexOf(Me.GetWeekDayOccurrence()) > -1 Then
+                    ElseIf Me._weekPositions.IndexOf(Me.GetWeekPosition()) > -1 Then
                         If Me._daysOfWeek.IndexOf(Now.DayOfWeek) > -1 Then
                             result = True
                         Else
@@ -355,7 +355,7 @@ Namespace Scheduling
         ''' Writes three tables (days, occurrences, and key/value settings) into one DataSet's XML,
         ''' and optionally encodes the result as Base64.
         ''' </summary>
-        Public Function ToDataSetXml(ByVal encrypt As Boolean) As String
+        Public Function ToDataSetXml(ByVal encode As Boolean) As String
             Dim result As String
             Dim ds As DataSet
             Dim column As DataColumn
@@ -402,10 +402,10 @@ Namespace Scheduling
                 Next
             End If
 
-            If Me._exceptions IsNot Nothing Then
-                For i = 0 To Me._exceptions.Count - 1
+            If Me._weekPositions IsNot Nothing Then
+                For i = 0 To Me._weekPositions.Count - 1
                     row = Me._weeksTable.NewRow
-                    row(0) = Me._exceptions(i)
+                    row(0) = Me._weekPositions(i)
                     Me._weeksTable.Rows.Add(row)
                 Next
             End If
@@ -456,9 +456,9 @@ Namespace Scheduling
             ds.Tables.Remove(Me._weeksTable)
             ds.Tables.Remove(Me._settingsTable)
 
-            ' LoadFromXml reverses this only when its isEncrypted argument matches the encrypt
-            ' value used here.
-            If encrypt Then
+            ' LoadFromXml reverses this only when its encoded argument matches the encode value
+            ' used here.
+            If encode Then
                 result = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(xml))
             Else
                 result = xml
@@ -470,7 +470,7 @@ Namespace Scheduling
         ''' Changes this value in place, so calling it on a copy, such as one read from a property
         ''' or a collection, leaves the original unchanged.
         ''' </summary>
-        Public Sub LoadFromXml(ByVal xml As String, ByVal isEncrypted As Boolean)
+        Public Sub LoadFromXml(ByVal xml As String, ByVal encoded As Boolean)
             Dim ds As DataSet
             Dim i As Integer
             Dim reader As StringReader
@@ -478,7 +478,7 @@ Namespace Scheduling
             Dim key As String
 
             ds = New DataSet
-            If isEncrypted Then
+            If encoded Then
                 xml = Text.Encoding.UTF8.GetString(Convert.FromBase64String(xml))
             End If
             reader = New StringReader(xml)
@@ -502,9 +502,9 @@ Namespace Scheduling
             End If
 
             If Me._weeksTable IsNot Nothing Then
-                Me._exceptions = New ArrayList
+                Me._weekPositions = New ArrayList
                 For i = 0 To Me._weeksTable.Rows.Count - 1
-                    Me._exceptions.Add(Me.ParseWeekDay(CStr(Me._weeksTable.Rows(i)(0))))
+                    Me._weekPositions.Add(Me.ParseWeekPosition(CStr(Me._weeksTable.Rows(i)(0))))
                 Next
             End If
 

@@ -9,7 +9,7 @@ Namespace Scheduling
     ''' Which occurrence of a weekday in its month. RecurrenceSchedule casts its count straight to
     ''' this type, so the values are fixed.
     ''' </summary>
-    Friend Enum WeekDay
+    Friend Enum WeekPosition
         First = 0
         Second = 1
         Third = 2

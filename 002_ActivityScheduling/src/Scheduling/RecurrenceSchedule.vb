@@ -256,9 +256,9 @@ Namespace Scheduling
                     position += 1
                 End If
             Next
-            ' The fifth occurrence of a weekday is remapped from 4 to 6.
-            If position = 4 Then
-                position = 6
+            ' The fifth occurrence of a weekday is remapped from Fifth to FifthAndLast.
+            If position = WeekPosition.Fifth Then
+                position = WeekPosition.FifthAndLast
             End If
             For i = Now.Day + 1 To Date.DaysInMonth(Now.Year, Now.Month)
                 current = CDate(Now.Year & CryptoHelper.DecryptString(4264) & Now.Month & CryptoHelper.DecryptString(4264) & i)
@@ -266,8 +266,8 @@ Namespace Scheduling
                     hasLaterDay = True
                 End If
             Next
-            If Not hasLaterDay And position = 3 Then
-                position = 5
+            If Not hasLaterDay And position = WeekPosition.Fourth Then
+                position = WeekPosition.FourthAndLast
             End If
             ' The raw count is cast straight to WeekPosition, so the enum's underlying values must
             ' line up with these numbers.
