@@ -8,9 +8,9 @@ Partial Public Class frmMain
 
     'Runs the batch update with the current settings
     Private Sub ExecuteBatch()
-        Dim cmsType As PRIRALIN.EntityType
+        Dim entityType As PRIRALIN.EntityType
         Dim enmAction As PRIRALIN.Action
-        Dim objEntityEditing As Object
+        Dim currentLookup As Object
         Dim oOperator As [Operator]
 
         Try
@@ -20,40 +20,40 @@ Partial Public Class frmMain
             MsgBox("" & ex.Message, MsgBoxStyle.OkOnly)
         End Try
 
-        objEntityEditing = Nothing
+        currentLookup = Nothing
 
         Try
             ' UCase makes the record type match ignore case.
             Select Case UCase(EntityName)
                 Case ""
-                    cmsType = PRIRALIN.EntityType.Contact
+                    entityType = PRIRALIN.EntityType.Contact
                     ' When the current lookup is chosen, only the records now looked up for this
                     ' type are passed on; otherwise Nothing is passed.
                     If Me.radLookup.Checked Then
-                        objEntityEditing = CurrentApplication.ApplicationState.CurrentContactLookup
+                        currentLookup = CurrentApplication.ApplicationState.CurrentContactLookup
                     Else
-                        objEntityEditing = Nothing
+                        currentLookup = Nothing
                     End If
                 Case ""
-                    cmsType = PRIRALIN.EntityType.Company
+                    entityType = PRIRALIN.EntityType.Company
                     If Me.radLookup.Checked Then
-                        objEntityEditing = CurrentApplication.ApplicationState.CurrentCompanyLookup
+                        currentLookup = CurrentApplication.ApplicationState.CurrentCompanyLookup
                     Else
-                        objEntityEditing = Nothing
+                        currentLookup = Nothing
                     End If
                 Case ""
-                    cmsType = PRIRALIN.EntityType.Group
+                    entityType = PRIRALIN.EntityType.Group
                     If Me.radLookup.Checked Then
-                        objEntityEditing = CurrentApplication.ApplicationState.CurrentGroupLookup
+                        currentLookup = CurrentApplication.ApplicationState.CurrentGroupLookup
                     Else
-                        objEntityEditing = Nothing
+                        currentLookup = Nothing
                     End If
                 Case ""
-                    cmsType = PRIRALIN.EntityType.Opportunity
+                    entityType = PRIRALIN.EntityType.Opportunity
                     If Me.radLookup.Checked Then
-                        objEntityEditing = CurrentApplication.ApplicationState.CurrentOpportunityLookup
+                        currentLookup = CurrentApplication.ApplicationState.CurrentOpportunityLookup
                     Else
-                        objEntityEditing = Nothing
+                        currentLookup = Nothing
                     End If
             End Select
         Catch ex As Exception
@@ -73,7 +73,7 @@ Partial Public Class frmMain
             For Each oOperator In CurrentFramework.Lookups.GetOperators(Enums.GetDomainEnumFromOperatorKindEnum(oCriteriaColumn.Column.OperatorKind))
                 ' If no name matches, the loop ends with oOperator Nothing, so the later tables
                 ' are searched.
-                If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For Else oOperator = Nothing
+                If UCase(oOperator.Name.ToString) = UCase(OperatorName) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(OperatorName))) Then Exit For Else oOperator = Nothing
             Next
         Catch ex As Exception
         End Try
@@ -84,7 +84,7 @@ Partial Public Class frmMain
                 ' Fallback tables are searched in the fixed order 3, 4, 2, 1, 6, 7, and the first
                 ' match stops the search.
                 For Each oOperator In CurrentFramework.Lookups.GetOperators(CType(3, DomainEnum))
-                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For Else oOperator = Nothing
+                    If UCase(oOperator.Name.ToString) = UCase(OperatorName) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(OperatorName))) Then Exit For Else oOperator = Nothing
                 Next
             Catch ex As Exception
             End Try
@@ -93,7 +93,7 @@ Partial Public Class frmMain
         If oOperator Is Nothing Then
             Try
                 For Each oOperator In CurrentFramework.Lookups.GetOperators(CType(4, DomainEnum))
-                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For Else oOperator = Nothing
+                    If UCase(oOperator.Name.ToString) = UCase(OperatorName) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(OperatorName))) Then Exit For Else oOperator = Nothing
                 Next
             Catch ex As Exception
             End Try
@@ -102,7 +102,7 @@ Partial Public Class frmMain
         If oOperator Is Nothing Then
             Try
                 For Each oOperator In CurrentFramework.Lookups.GetOperators(CType(2, DomainEnum))
-                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For Else oOperator = Nothing
+                    If UCase(oOperator.Name.ToString) = UCase(OperatorName) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(OperatorName))) Then Exit For Else oOperator = Nothing
                 Next
             Catch ex As Exception
             End Try
@@ -111,7 +111,7 @@ Partial Public Class frmMain
         If oOperator Is Nothing Then
             Try
                 For Each oOperator In CurrentFramework.Lookups.GetOperators(CType(1, DomainEnum))
-                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For Else oOperator = Nothing
+                    If UCase(oOperator.Name.ToString) = UCase(OperatorName) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(OperatorName))) Then Exit For Else oOperator = Nothing
                 Next
             Catch ex As Exception
             End Try
@@ -120,7 +120,7 @@ Partial Public Class frmMain
         If oOperator Is Nothing Then
             Try
                 For Each oOperator In CurrentFramework.Lookups.GetOperators(CType(6, DomainEnum))
-                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For Else oOperator = Nothing
+                    If UCase(oOperator.Name.ToString) = UCase(OperatorName) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(OperatorName))) Then Exit For Else oOperator = Nothing
                 Next
             Catch ex As Exception
             End Try
@@ -129,7 +129,7 @@ Partial Public Class frmMain
         If oOperator Is Nothing Then
             Try
                 For Each oOperator In CurrentFramework.Lookups.GetOperators(CType(7, DomainEnum))
-                    If UCase(oOperator.Name.ToString) = UCase(CompareValue) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(CompareValue))) Then Exit For Else oOperator = Nothing
+                    If UCase(oOperator.Name.ToString) = UCase(OperatorName) OrElse Trim(UCase(oOperator.Name.ToString)).Equals(Trim(UCase(OperatorName))) Then Exit For Else oOperator = Nothing
                 Next
             Catch ex As Exception
             End Try
@@ -152,23 +152,23 @@ Partial Public Class frmMain
                 enmAction = PRIRALIN.Action.UpdateWorkspace
         End Select
 
-        ConnectionName = Me.txtSearch.Text
+        SearchValue = Me.txtSearch.Text
 
-        If FilterText = "" Then
-            FilterText = ""
+        If ReplaceValue = "" Then
+            ReplaceValue = ""
         End If
 
         ' Settings are saved and the controls disabled before the run starts.
-        SaveSettings(SelectedIndex)
+        SaveSettings(SettingsIndex)
         DisableControls()
 
         ' IsRunning is shared by every instance of this form, so the summary shows whenever any
         ' instance has set it.
         If IsRunning Then
-            MsgBox("" & CStr(cmsType) & "" & BatchName & "" & CStr(oOperator.OperatorEnum) & "" & ConnectionName & "" & CStr(enmAction) & "" & FilterText, MsgBoxStyle.OkOnly)
+            MsgBox("" & CStr(entityType) & "" & FieldName & "" & CStr(oOperator.OperatorEnum) & "" & SearchValue & "" & CStr(enmAction) & "" & ReplaceValue, MsgBoxStyle.OkOnly)
         End If
 
-        Updater.Execute(cmsType, BatchName, oOperator.OperatorEnum, ConnectionName, enmAction, FilterText, objEntityEditing, False)
+        Updater.Execute(entityType, FieldName, oOperator.OperatorEnum, SearchValue, enmAction, ReplaceValue, currentLookup, False)
 
     End Sub
 

@@ -8,12 +8,12 @@ Partial Public Class frmMain
     Private _currentMode As String
     Private WithEvents Updater As PRIRALIN.ActionEvaluator
     Private _formWidth As Integer = 296
-    Private SelectedIndex As Integer = 360
+    Private SettingsIndex As Integer = 360
     Private EntityName As String = ""
-    Private BatchName As String = ""
-    Private CompareValue As String = ""
-    Private ConnectionName As String = ""
-    Private FilterText As String = ""
+    Private FieldName As String = ""
+    Private OperatorName As String = ""
+    Private SearchValue As String = ""
+    Private ReplaceValue As String = ""
     Private ActionName As String = ""
     ''' <summary>
     ''' Shared, so one flag serves every frmMain instance rather than each window, and Friend lets
@@ -74,7 +74,7 @@ Partial Public Class frmMain
             Next
         Next
         For Each control As System.Windows.Forms.Control In InputControls
-            Dim saved As Object = GetRegistryValue(Microsoft.Win32.RegistryHive.CurrentUser, SettingsKey(SelectedIndex), control.Name)
+            Dim saved As Object = GetRegistryValue(Microsoft.Win32.RegistryHive.CurrentUser, SettingsKey(SettingsIndex), control.Name)
             If saved IsNot Nothing Then control.Text = CStr(saved)
         Next
     End Sub
@@ -115,10 +115,10 @@ Partial Public Class frmMain
     'OK runs the batch update with the window's choices, and the progress follows it
     Private Sub cmdOk_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdOk.Click
         EntityName = Me.cboEntity.Text
-        BatchName = Me.cboField.Text
-        CompareValue = Me.cboSearchType.Text
-        ConnectionName = Me.txtSearch.Text
-        FilterText = Me.txtReplace.Text
+        FieldName = Me.cboField.Text
+        OperatorName = Me.cboSearchType.Text
+        SearchValue = Me.txtSearch.Text
+        ReplaceValue = Me.txtReplace.Text
         ActionName = Me.cboReplaceType.Text
         'The progress controls lie below the choices; the window grows to show them
         Me.ClientSize = New System.Drawing.Size(Me.ClientSize.Width, Me.lblCount.Bottom + 8)
