@@ -341,12 +341,12 @@ Namespace PRIRALIN
                 End While
 
                 'running numbers
-                If Not _isReady And InStr(LCase(sText), DecryptString(51526), CompareMethod.Text) > 0 Then
+                If Not _runningNumberSeeded And InStr(LCase(sText), DecryptString(51526), CompareMethod.Text) > 0 Then
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51526), CompareMethod.Text), Len(sText)))
                     If LCase(sMacro) <> DecryptString(51550) Then
                         ' Val gives 0 for non-numeric text.
-                        _pendingCount = CInt(Val(SplitAndSelect(sMacro, 1, False)))
-                        _isReady = True
+                        _runningNumber = CInt(Val(SplitAndSelect(sMacro, 1, False)))
+                        _runningNumberSeeded = True
                     End If
                 End If
                 While InStr(LCase(sText), DecryptString(51526), CompareMethod.Text) > 0
@@ -354,15 +354,15 @@ Namespace PRIRALIN
                     If sMacro Is Nothing Then Exit While
                     ' Identical tokens all get the same number, so the counter advances once per
                     ' distinct token text. With seed 5, two different tokens give 5 and 6.
-                    sText = Replace(sText, sMacro, CStr(_pendingCount), 1, -1, CompareMethod.Text)
-                    _pendingCount += 1
+                    sText = Replace(sText, sMacro, CStr(_runningNumber), 1, -1, CompareMethod.Text)
+                    _runningNumber += 1
                 End While
 
                 'stored running numbers
-                If Not LQuery And InStr(LCase(sText), DecryptString(51576), CompareMethod.Text) > 0 Then
+                If Not _storedNumberLoaded And InStr(LCase(sText), DecryptString(51576), CompareMethod.Text) > 0 Then
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51576), CompareMethod.Text), Len(sText)))
                     If LCase(sMacro) <> DecryptString(51606) Then
-                        _retryCount = CInt(Val(SplitAndSelect(sMacro, 1, False)))
+                        _storedNumber = CInt(Val(SplitAndSelect(sMacro, 1, False)))
                         ' The base folder is read from the machine-wide registry. If it is empty,
                         ' the parent of the application folder is used and stored for later runs.
                         Dim sStored As String = CStr(GetRegistryValue(RegistryHive.LocalMachine, DecryptString(51638), My.Application.Info.ProductName & DecryptString(51678)))
@@ -373,33 +373,33 @@ Namespace PRIRALIN
                             sFolder = Directory.GetParent(My.Application.Info.DirectoryPath).FullName
                             General.SetRegistryValue(RegistryHive.LocalMachine, DecryptString(51638), My.Application.Info.ProductName & DecryptString(51678), Directory.GetParent(My.Application.Info.DirectoryPath).FullName, False)
                         End If
-                        ' _lastError holds the counter file path here. A trailing separator is
-                        ' added before the file name is appended.
-                        _lastError = sFolder
-                        If Mid(_lastError, Len(_lastError), 1) <> DecryptString(1646) Then
-                            _lastError = _lastError & DecryptString(1646)
+                        ' A trailing separator is added to the folder before the file name is
+                        ' appended.
+                        _counterFilePath = sFolder
+                        If Mid(_counterFilePath, Len(_counterFilePath), 1) <> DecryptString(1646) Then
+                            _counterFilePath = _counterFilePath & DecryptString(1646)
                         End If
-                        _lastError = _lastError & My.Application.Info.ProductName & DecryptString(51714)
-                        If File.Exists(_lastError) Then
-                            Dim fs As FileStream = New FileStream(_lastError, FileMode.Open, FileAccess.Read)
+                        _counterFilePath = _counterFilePath & My.Application.Info.ProductName & DecryptString(51714)
+                        If File.Exists(_counterFilePath) Then
+                            Dim fs As FileStream = New FileStream(_counterFilePath, FileMode.Open, FileAccess.Read)
                             ' An empty file gives a zero-length array, and Val of empty text is 0.
                             Dim bytes(CInt(fs.Length - 1)) As Byte
                             fs.Read(bytes, 0, CInt(fs.Length))
                             fs.Close()
                             ' A stored value replaces the seed only when it is larger, so the
                             ' counter never starts below the seed. The file is only read here.
-                            If Val(Encoding.Default.GetString(bytes)) > _retryCount Then
-                                _retryCount = CInt(Val(Encoding.Default.GetString(bytes)))
+                            If Val(Encoding.Default.GetString(bytes)) > _storedNumber Then
+                                _storedNumber = CInt(Val(Encoding.Default.GetString(bytes)))
                             End If
                         End If
-                        LQuery = True
+                        _storedNumberLoaded = True
                     End If
                 End If
                 While InStr(LCase(sText), DecryptString(51576), CompareMethod.Text) > 0
                     Dim sMacro As String = ExtractTokenAt(Mid(sText, InStr(LCase(sText), DecryptString(51576), CompareMethod.Text), Len(sText)))
                     If sMacro Is Nothing Then Exit While
                     Dim sMask As String = SplitAndSelect(sMacro, 1, True)
-                    Dim sNumber As String = CStr(_retryCount)
+                    Dim sNumber As String = CStr(_storedNumber)
                     ' The number is padded on the left with the constant character up to the mask
                     ' length, and longer numbers are not cut. For example, a mask of five
                     ' characters and 42 give three pad characters followed by "42".
@@ -407,7 +407,7 @@ Namespace PRIRALIN
                         sNumber = DecryptString(34226) & sNumber
                     Loop
                     sText = Replace(sText, sMacro, sNumber, 1, -1, CompareMethod.Text)
-                    _retryCount += 1
+                    _storedNumber += 1
                 End While
 
                 'field values

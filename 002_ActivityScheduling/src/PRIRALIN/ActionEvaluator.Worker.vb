@@ -27,13 +27,13 @@ Partial Public Class ActionEvaluator
                 ProgressVal = i + 1
                 CurrentEntityText = CStr(CurrentObject.ToString())
 
-                Dim value As String = Eval(CurrentObject, _entityType, _onComplete, _fieldName, _expression)
+                Dim value As String = Eval(CurrentObject, _entityType, _action, _fieldName, _expression)
                 ' Eval only computes the new value of the data actions; Nothing means it failed.
-                Select Case _onComplete
+                Select Case _action
                     Case Action.RemoveData, Action.InsertData, Action.AppendData, Action.SetData, Action.ReplaceData, Action.FieldActions
                         If value IsNot Nothing Then ActivityHelpers.WriteFieldValue(CurrentObject, _fieldName, value, False, _hideErrors, False)
                 End Select
-                If _onComplete <> Action.DeleteEntity Then CurrentObject.Update()
+                If _action <> Action.DeleteEntity Then CurrentObject.Update()
             Next
         Catch ex As Exception
             If Not _hideErrors Then MsgBox(GetErrorMessage(ex), MsgBoxStyle.OkOnly)

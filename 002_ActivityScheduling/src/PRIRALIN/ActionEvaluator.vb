@@ -4,11 +4,11 @@ Partial Public Class ActionEvaluator
 #Region "Components"
 
     Dim WithEvents MyEval As Evaluator = New Evaluator
-    Private _pendingCount As Integer
-    Private _isReady As Boolean = False
-    Private _retryCount As Integer = 0
-    Private LQuery As Boolean = False
-    Private _lastError As String
+    Private _runningNumber As Integer
+    Private _runningNumberSeeded As Boolean = False
+    Private _storedNumber As Integer = 0
+    Private _storedNumberLoaded As Boolean = False
+    Private _counterFilePath As String
     Public CurrentObject As Object
     Private BUForm As System.Windows.Forms.Form
 
@@ -35,7 +35,7 @@ Partial Public Class ActionEvaluator
     Private _searchValue As String
     Private _comparisonOperator As Act.Framework.Lookups.OperatorEnum
     Private _expression As String
-    Private _onComplete As Action
+    Private _action As Action
     Private _hasLookup As Boolean
     Private _lookupValue As Object = Nothing
     Private Worker As System.Threading.Thread
@@ -132,7 +132,7 @@ Partial Public Class ActionEvaluator
                 _fieldName = MyField
                 _comparisonOperator = MyOperator
                 _searchValue = MyNeedle
-                _onComplete = MyAction
+                _action = MyAction
 
                 If CurrentLookup IsNot Nothing Then
                     _hasLookup = True
