@@ -272,7 +272,7 @@ Namespace PRIRALIN
                         Catch ex As Exception
                         End Try
                         Try
-                            sText = ExpandAlphaRange(sText)
+                            sText = RestoreDoubledCapitals(sText)
                         Catch ex As Exception
                         End Try
                     Else

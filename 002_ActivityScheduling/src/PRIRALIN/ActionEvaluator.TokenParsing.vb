@@ -9,22 +9,22 @@ Namespace PRIRALIN
         ''' Rewrites each letter, its lowercase form and a digit as the uppercase letter twice plus
         ''' the digit, so "Aa3" becomes "AA3". Returns Nothing if an error is caught.
         ''' </summary>
-        Private Function ExpandAlphaRange(ByVal o As String) As String
+        Private Function RestoreDoubledCapitals(ByVal text As String) As String
             Try
-                Dim b As Integer
-                Dim inc As Integer
-                Dim ascA As String
-                Dim asc As String
+                Dim letterCode As Integer
+                Dim digit As Integer
+                Dim mixedPair As String
+                Dim upperPair As String
 
-                For b = 65 To 91
-                    For inc = 0 To 9
-                        ascA = ChrW(b) & LCase(ChrW(b)) & CStr(inc)
-                        asc = ChrW(b) & ChrW(b) & CStr(inc)
-                        o = Replace(o, ascA, asc)
+                For letterCode = 65 To 91
+                    For digit = 0 To 9
+                        mixedPair = ChrW(letterCode) & LCase(ChrW(letterCode)) & CStr(digit)
+                        upperPair = ChrW(letterCode) & ChrW(letterCode) & CStr(digit)
+                        text = Replace(text, mixedPair, upperPair)
                     Next
                 Next
 
-                Return o
+                Return text
             Catch ex As Exception
                 If Not _hideErrors Then MsgBox("#000000000: Generic: Desprotegiendo datos ofuscados." & vbCrLf & ex.ToString())
             End Try
@@ -92,7 +92,7 @@ Namespace PRIRALIN
                     If c = "" Then
                         ' A part is split off only at the outer nesting level and outside quotes,
                         ' so separators in nested or quoted text stay inside their part.
-                        If level = 1 And IsValidCode(quotes) Then
+                        If level = 1 And IsEven(quotes) Then
                             parts.Add(Mid(o, start, pos - start))
                             start = pos + 1
                         End If
@@ -138,7 +138,7 @@ Namespace PRIRALIN
         ''' Returns True only for an even count, e.g. 4 gives True and 5 gives False. Zero counts as
         ''' even, and a negative count gives False.
         ''' </summary>
-        Private Function IsValidCode(ByVal count As Integer) As Boolean
+        Private Function IsEven(ByVal count As Integer) As Boolean
             Try
                 Dim rest As Integer = count
 
