@@ -42,7 +42,7 @@ Namespace PRIRALIN
                         NewValue = ExpandTemplate(NewValue)
                         ' The order matters. Merge tokens are expanded first, so text pulled from
                         ' the record is itself subject to template expansion and then to
-                        ' Parser.Parse. Swapping the steps changes how record values containing
+                        ' MyEval.Parse. Swapping the steps changes how record values containing
                         ' template or parser syntax are treated.
                         NewValue = MyEval.Parse(NewValue)
 
@@ -203,17 +203,17 @@ Namespace PRIRALIN
 
                             Try
                                 Dim hourString As String = ReplaceWithEvaluator(CStr(drValues("")), Entity)
-                                Dim DateString As Date = CDate(hourString.Replace("", Now.ToShortDateString()).Replace("", Now.ToShortDateString()).Replace("", Now.ToShortDateString()).Replace("", Now.ToShortDateString()))
+                                Dim baseDate As Date = CDate(hourString.Replace("", Now.ToShortDateString()).Replace("", Now.ToShortDateString()).Replace("", Now.ToShortDateString()).Replace("", Now.ToShortDateString()))
                                 ' Re-parsing the short-date form strips any time of day, leaving
                                 ' the date at midnight.
-                                DateString = CDate(DateString.ToShortDateString())
+                                baseDate = CDate(baseDate.ToShortDateString())
                                 Dim TimeVar As Date = CDate(Format(ItemDate, ""))
 
                                 ' The start is the date plus TimeVar.Ticks. This equals that date
                                 ' at TimeVar's time of day only when TimeVar carries VB's base
                                 ' date, as a time parsed without a date does. For example, a date
                                 ' at midnight plus the ticks of 09:15 gives that date at 09:15.
-                                History_StartDate = DateString.AddTicks(TimeVar.Ticks)
+                                History_StartDate = baseDate.AddTicks(TimeVar.Ticks)
 
                             Catch ex As Exception
                                 ' A failure here is reported but does not stop processing. The
@@ -597,10 +597,10 @@ Namespace PRIRALIN
                             End Try
 
                             Try
-                                Dim DateString As Date = CDate(ReplaceWithEvaluator(CStr(drValues("").Replace("", Now.ToShortDateString()).Replace("", Now.ToShortDateString()).Replace("", Now.ToShortDateString()).Replace("", Now.ToShortDateString())), Entity))
-                                DateString = CDate(DateString.ToShortDateString())
+                                Dim baseDate As Date = CDate(ReplaceWithEvaluator(CStr(drValues("").Replace("", Now.ToShortDateString()).Replace("", Now.ToShortDateString()).Replace("", Now.ToShortDateString()).Replace("", Now.ToShortDateString())), Entity))
+                                baseDate = CDate(baseDate.ToShortDateString())
                                 Dim TimeVar As Date = CDate(Format(ItemDate, ""))
-                                Note_Date = DateString.AddTicks(TimeVar.Ticks)
+                                Note_Date = baseDate.AddTicks(TimeVar.Ticks)
                             Catch ex As Exception
                                 ' A failure here is reported but not fatal. Note_Date keeps its
                                 ' previous value, which on the first row is the default Date.
@@ -914,11 +914,11 @@ Namespace PRIRALIN
                             Dim LimitedAccess_AccessNamesArray() As String = New String() {""}
                             Dim LimitedAccess_NewAccessorArray() As Accessor = Nothing
                             Dim LimitedAccess_AccessorArray() As Accessor = Nothing
-                            Dim LimitedAccess_File As Integer
+                            Dim LimitedAccess_MatchCount As Integer
                             Dim counter As Integer
                             Dim counter2 As Integer
 
-                            Dim Include As Boolean
+                            Dim ReplaceMode As Boolean
 
 
                             Try
@@ -948,15 +948,15 @@ Namespace PRIRALIN
 
                             End Try
 
-                            ' Include is True only in replace mode. It also controls whether the
-                            ' change check below can skip the write, and whether the record
-                            ' manager is rewritten.
-                            Include = Expression.Contains("Remove Users")
+                            ' "Remove Users" in the expression asks for replace mode. ReplaceMode
+                            ' also controls whether the change check below can skip the write,
+                            ' and whether the record manager is rewritten.
+                            ReplaceMode = Expression.Contains("Remove Users")
 
                             Try
                                 Expression = Expression.Replace("Remove Users", "")
 
-                                If Include = False Then
+                                If ReplaceMode = False Then
 
                                     Select Case EntityType
 
@@ -1058,15 +1058,15 @@ Namespace PRIRALIN
                                             ' never match.
                                             If LCase(LimitedAccess_CurrentAccessorArray1(counter).Name) = LCase(LimitedAccess_AccessNamesArray(counter2)) And Len(Trim(LimitedAccess_CurrentAccessorArray1(counter).Name)) > 0 And Len(Trim(LimitedAccess_AccessNamesArray(counter2))) > 0 Then
 
-                                                ' LimitedAccess_File starts at 0, the Integer
+                                                ' LimitedAccess_MatchCount starts at 0, the Integer
                                                 ' default, and counts matches. A name given twice,
                                                 ' or two accessors sharing a name, can push it past
                                                 ' the end of the array. That
                                                 ' IndexOutOfRangeException is swallowed and the
                                                 ' extra match is dropped. Slots that never receive a
                                                 ' match stay Nothing and are removed further down.
-                                                LimitedAccess_NewAccessorArray(LimitedAccess_File) = LimitedAccess_CurrentAccessorArray1(counter)
-                                                LimitedAccess_File += 1
+                                                LimitedAccess_NewAccessorArray(LimitedAccess_MatchCount) = LimitedAccess_CurrentAccessorArray1(counter)
+                                                LimitedAccess_MatchCount += 1
 
                                             End If
                                         Catch ex As Exception
@@ -1176,10 +1176,10 @@ Namespace PRIRALIN
                                     Next
                                 End If
 
-                                ' The write is skipped only when Include is False and
+                                ' The write is skipped only when ReplaceMode is False and
                                 ' HasMatchingTokens reports the two strings as matching. In
                                 ' replace mode the accessors are always written.
-                                If HasMatchingTokens(SelString, DelString) And Not Include Then
+                                If HasMatchingTokens(SelString, DelString) And Not ReplaceMode Then
                                     ProcessChanges = False
                                 End If
 
@@ -1234,10 +1234,10 @@ Namespace PRIRALIN
                                             End Try
 
                                             Try
-                                                If Include Then
+                                                If ReplaceMode Then
                                                     ' In replace mode the record manager becomes
                                                     ' AList(0), the first distinct matched name, unless
-                                                    ' General.Matches already matches SelString against
+                                                    ' General.CompareCharSequences already matches SelString against
                                                     ' the current manager. With no matches AList(0)
                                                     ' throws, the error is swallowed, and the manager
                                                     ' stays as it was.
@@ -1264,7 +1264,7 @@ Namespace PRIRALIN
                                             End Try
 
                                             Try
-                                                If Include Then
+                                                If ReplaceMode Then
                                                     If Not General.CompareCharSequences(SelString, ActivityHelpers.GetFieldValue(entCompany, "Record Manager", False, False, True)) Then
                                                         ActivityHelpers.WriteFieldValue(entCompany, "Record Manager", AList(0), False, False, False)
                                                     End If
@@ -1290,7 +1290,7 @@ Namespace PRIRALIN
                                             End Try
 
                                             Try
-                                                If Include Then
+                                                If ReplaceMode Then
                                                     If Not General.CompareCharSequences(SelString, ActivityHelpers.GetFieldValue(entGroup, "Record Manager", False, False, True)) Then
                                                         ActivityHelpers.WriteFieldValue(entGroup, "Record Manager", AList(0), False, False, False)
                                                     End If
@@ -1314,7 +1314,7 @@ Namespace PRIRALIN
                                             End Try
 
                                             Try
-                                                If Include Then
+                                                If ReplaceMode Then
                                                     If Not General.CompareCharSequences(SelString, ActivityHelpers.GetFieldValue(entOpportunity, "Record Manager", False, False, True)) Then
                                                         ActivityHelpers.WriteFieldValue(entOpportunity, "Record Manager", AList(0), False, False, False)
                                                     End If
@@ -1362,14 +1362,14 @@ Namespace PRIRALIN
                         ' RegexOptions are passed, so matching is case-sensitive, unlike the
                         ' Replace-based data actions. A pattern that fails to compile throws, and
                         ' the outermost handler ends the action without writing the field.
-                        Dim RegexText As Regex = New Regex(PatternText)
+                        Dim PatternRegex As Regex = New Regex(PatternText)
 
                         Dim TargetStringToProcess As String = CStr(ActivityHelpers.GetFieldValue(Entity, TargetField, False, False, True))
 
                         Dim TargetStringClone As String = TargetStringToProcess
 
 
-                        Dim ListOfMatches As MatchCollection = RegexText.Matches(TargetStringToProcess)
+                        Dim ListOfMatches As MatchCollection = PatternRegex.Matches(TargetStringToProcess)
 
 
                         ' Matches are taken once, before any edit, so every Index refers to the
