@@ -44,7 +44,7 @@ Namespace ActivityScheduling
 Partial Module AccessorSynchronizer
 
 #Region "Set fields"
-    Public Sub ApplyFieldUpdate(ByVal e As Object, ByVal o As Object, ByVal s As Object, Optional ByVal dayFirstMonthSecond As Boolean = False, Optional ByVal skipIfBlank As Boolean = False, Optional ByVal addText As Boolean = False)
+    Public Sub ApplyFieldUpdate(ByVal e As Object, ByVal o As Object, ByVal s As Object, Optional ByVal dayFirstMonthSecond As Boolean = False, Optional ByVal suppressErrors As Boolean = False, Optional ByVal throwOnError As Boolean = False)
 
         Dim source As String = ""
 
@@ -439,7 +439,7 @@ Partial Module AccessorSynchronizer
                         If con Is Nothing Then
                             con = CType(GetBuaField(fieldname, fieldtype, True, True), Act.Framework.Contacts.ContactFieldDescriptor)
                         End If
-                        UpdateRecordField(e, con, s, addText)
+                        UpdateRecordField(e, con, s, throwOnError)
 
                     Case GetString(172)
                         'company
@@ -448,7 +448,7 @@ Partial Module AccessorSynchronizer
                         If cf Is Nothing Then
                             cf = CType(GetBuaField(fieldname, fieldtype, True, True), Act.Framework.Companies.CompanyFieldDescriptor)
                         End If
-                        UpdateRecordField(e, cf, s, addText)
+                        UpdateRecordField(e, cf, s, throwOnError)
 
                     Case GetString(190)
                         'Group 
@@ -457,7 +457,7 @@ Partial Module AccessorSynchronizer
                         If gf Is Nothing Then
                             gf = CType(GetBuaField(fieldname, fieldtype, True, True), Act.Framework.Groups.GroupFieldDescriptor)
                         End If
-                        UpdateRecordField(e, gf, s, addText)
+                        UpdateRecordField(e, gf, s, throwOnError)
 
                     Case GetString(18652)
                         'Note
@@ -466,7 +466,7 @@ Partial Module AccessorSynchronizer
                         If note Is Nothing Then
                             note = CType(GetBuaField(fieldname, fieldtype, True, True), Act.Framework.Notes.NoteFieldDescriptor)
                         End If
-                        UpdateRecordField(e, note, s, addText)
+                        UpdateRecordField(e, note, s, throwOnError)
 
                     Case GetString(18634)
                         'History
@@ -474,7 +474,7 @@ Partial Module AccessorSynchronizer
                         If history Is Nothing Then
                             history = CType(GetBuaField(fieldname, fieldtype, True, True), Act.Framework.Histories.HistoryFieldDescriptor)
                         End If
-                        UpdateRecordField(e, history, s, addText)
+                        UpdateRecordField(e, history, s, throwOnError)
 
                     Case GetString(12670)
                         'All entities
@@ -482,7 +482,7 @@ Partial Module AccessorSynchronizer
                         If note Is Nothing Then
                             note = CType(GetBuaField(fieldname, fieldtype, True, True), Act.Framework.MutableEntities.MutableEntityFieldDescriptor)
                         End If
-                        UpdateRecordField(e, note, s, addText)
+                        UpdateRecordField(e, note, s, throwOnError)
 
                     Case GetString(18664), GetString(18682)
 
@@ -515,24 +515,24 @@ Partial Module AccessorSynchronizer
                         Catch ex As Exception
                         End Try
 
-                        UpdateRecordField(e, fd2, s, addText)
+                        UpdateRecordField(e, fd2, s, throwOnError)
 
                     Case GetString(21030)
                         Dim afd As Act.Framework.Contacts.ContactFieldDescriptor = CType(fd, Act.Framework.Contacts.ContactFieldDescriptor)
                         If afd Is Nothing Then
                             afd = CType(GetBuaField(o, fieldname, True, True), Act.Framework.Contacts.ContactFieldDescriptor)
                         End If
-                        UpdateRecordField(e, afd, s, addText)
+                        UpdateRecordField(e, afd, s, throwOnError)
 
                     Case Else
-                        UpdateRecordField(e, fd, s, addText)
+                        UpdateRecordField(e, fd, s, throwOnError)
 
                 End Select
 
             End If
 
         Catch ex As Exception
-            If Not skipIfBlank Then
+            If Not suppressErrors Then
                 Throw New Exception(GetString(21066) & source & GetString(4634) & ex.Message & GetString(4936) & ex.StackTrace)
             End If
         End Try

@@ -15,7 +15,7 @@ Partial Module ActivityHelpers
 
 
 #Region "WriteFieldValue"
-    Public Sub WriteFieldValue(ByVal o As Object, ByVal s As Object, ByVal v As Object, Optional ByVal IgnoreNullFieldDescriptor As Boolean = False, Optional ByVal SuppressErrors As Boolean = False, Optional ByVal IsCustomField As Boolean = False)
+    Public Sub WriteFieldValue(ByVal o As Object, ByVal s As Object, ByVal v As Object, Optional ByVal IgnoreNullFieldDescriptor As Boolean = False, Optional ByVal SuppressErrors As Boolean = False, Optional ByVal ThrowOnError As Boolean = False)
         Dim sAux As String = ""
         Try
             sAux = "Verifico Serialization por referencia"
@@ -409,42 +409,42 @@ Partial Module ActivityHelpers
                     Dim contactFd As Act.Framework.Contacts.ContactFieldDescriptor = CType(fd, Act.Framework.Contacts.ContactFieldDescriptor)
                     If contactFd Is Nothing Then contactFd = CType(GetFieldDescriptor(strO, strCN, True, True), Act.Framework.Contacts.ContactFieldDescriptor)
 
-                    UpdateFieldValue(o, contactFd, v, IsCustomField)
+                    UpdateFieldValue(o, contactFd, v, ThrowOnError)
 
                 Case "e-linked-group"
 
                     Dim companyFd As Act.Framework.Companies.CompanyFieldDescriptor = CType(fd, Act.Framework.Companies.CompanyFieldDescriptor)
                     If companyFd Is Nothing Then companyFd = CType(GetFieldDescriptor(strO, strCN, True, True), Act.Framework.Companies.CompanyFieldDescriptor)
 
-                    UpdateFieldValue(o, companyFd, v, IsCustomField)
+                    UpdateFieldValue(o, companyFd, v, ThrowOnError)
 
                 Case "l-linked-group"
 
                     Dim groupFd As Act.Framework.Groups.GroupFieldDescriptor = CType(fd, Act.Framework.Groups.GroupFieldDescriptor)
                     If groupFd Is Nothing Then groupFd = CType(GetFieldDescriptor(strO, strCN, True, True), Act.Framework.Groups.GroupFieldDescriptor)
 
-                    UpdateFieldValue(o, groupFd, v, IsCustomField)
+                    UpdateFieldValue(o, groupFd, v, ThrowOnError)
 
                 Case "n-note"
 
                     Dim noteFd As Act.Framework.Notes.NoteFieldDescriptor = CType(fd, Act.Framework.Notes.NoteFieldDescriptor)
                     If noteFd Is Nothing Then noteFd = CType(GetFieldDescriptor(strO, strCN, True, True), Act.Framework.Notes.NoteFieldDescriptor)
 
-                    UpdateFieldValue(o, noteFd, v, IsCustomField)
+                    UpdateFieldValue(o, noteFd, v, ThrowOnError)
 
                 Case "h-history"
 
                     Dim historyFd As Act.Framework.Histories.HistoryFieldDescriptor = CType(fd, Act.Framework.Histories.HistoryFieldDescriptor)
                     If historyFd Is Nothing Then historyFd = CType(GetFieldDescriptor(strO, strCN, True, True), Act.Framework.Histories.HistoryFieldDescriptor)
 
-                    UpdateFieldValue(o, historyFd, v, IsCustomField)
+                    UpdateFieldValue(o, historyFd, v, ThrowOnError)
 
                 Case "e-created-with"
 
                     Dim entityFd As Act.Framework.MutableEntities.MutableEntityFieldDescriptor = CType(fd, Act.Framework.MutableEntities.MutableEntityFieldDescriptor)
                     If entityFd Is Nothing Then entityFd = CType(GetFieldDescriptor(strO, strCN, True, True), Act.Framework.MutableEntities.MutableEntityFieldDescriptor)
 
-                    UpdateFieldValue(o, entityFd, v, IsCustomField)
+                    UpdateFieldValue(o, entityFd, v, ThrowOnError)
 
                 Case "e-phone number", ""
 
@@ -470,18 +470,18 @@ Partial Module ActivityHelpers
                     Catch ex As Exception
                     End Try
 
-                    UpdateFieldValue(o, t, v, IsCustomField)
+                    UpdateFieldValue(o, t, v, ThrowOnError)
 
                 Case ""
 
                     Dim contactFd As Act.Framework.Contacts.ContactFieldDescriptor = CType(fd, Act.Framework.Contacts.ContactFieldDescriptor)
                     If contactFd Is Nothing Then contactFd = CType(GetFieldDescriptor(s, strO, True, True), Act.Framework.Contacts.ContactFieldDescriptor)
 
-                    UpdateFieldValue(o, contactFd, v, IsCustomField)
+                    UpdateFieldValue(o, contactFd, v, ThrowOnError)
 
                 Case Else
 
-                    UpdateFieldValue(o, fd, v, IsCustomField)
+                    UpdateFieldValue(o, fd, v, ThrowOnError)
 
             End Select
 
