@@ -8,20 +8,20 @@ Partial Friend Module AccessorSynchronizer
 #Region " GetDatabasePickListValue "
 
     ''' <summary>
-    ''' Returns the named pick list's value as a string, or "" when the field has no pick-list
+    ''' Returns the name of the field's pick list, or "" when the field has no pick-list
     ''' attribute or the lookup throws. If several pick-list attributes exist, the last one wins
     ''' because the loop never exits early.
     ''' </summary>
-    Public Function GetPickListName(ByVal e As Object, ByVal o As RecordSource) As String
-        Dim callType As RecordType
+    Public Function GetPickListName(ByVal fieldName As Object, ByVal source As RecordSource) As String
+        Dim recType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim stringval As String
         Dim i As Integer = 0
 
-        callType = CType(o, RecordType)
-        Dim fields As Object = CurrentFramework.Fields.GetFields(callType)
+        recType = CType(source, RecordType)
+        Dim fields As Object = CurrentFramework.Fields.GetFields(recType)
         fd = Nothing
-        fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
+        fd = CType(fields(fieldName), Act.Framework.Database.FieldDescriptor)
         stringval = ""
 
         Try
@@ -53,16 +53,16 @@ Partial Friend Module AccessorSynchronizer
     ''' Returns Nothing when no pick list is found. An empty pick list gives a zero-length array,
     ''' since ReDim to -1 allocates no elements.
     ''' </summary>
-    Public Function GetPickListValues(ByVal e As Object, ByVal o As RecordSource) As String()
+    Public Function GetPickListValues(ByVal fieldName As Object, ByVal source As RecordSource) As String()
         Dim i As Integer
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim pil As Act.Framework.PickLists.PickListItemCollection = Nothing
 
         i = 0
-        Dim ct As RecordType = CType(o, RecordType)
-        Dim fields As Object = CurrentFramework.Fields.GetFields(ct)
+        Dim recType As RecordType = CType(source, RecordType)
+        Dim fields As Object = CurrentFramework.Fields.GetFields(recType)
         fd = Nothing
-        fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
+        fd = CType(fields(fieldName), Act.Framework.Database.FieldDescriptor)
         ' Stays Nothing unless a pick-list item collection is found below.
         GetPickListValues = Nothing
         pil = Nothing
@@ -107,18 +107,18 @@ Partial Friend Module AccessorSynchronizer
     ''' Returns the length of the attribute built from usersize, whether or not the field already
     ''' had a length attribute.
     ''' </summary>
-    Public Function SetFieldLength(ByVal e As Object, ByVal o As RecordSource, ByVal usersize As Integer) As Integer
-        Dim callType As RecordType
+    Public Function SetFieldLength(ByVal fieldName As Object, ByVal source As RecordSource, ByVal usersize As Integer) As Integer
+        Dim recType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim la As Act.Framework.Database.LengthAttribute
         Dim i As Integer
         Dim ub As Integer
 
         i = 0
-        callType = CType(o, RecordType)
-        Dim fields As Object = CurrentFramework.Fields.GetFields(callType)
+        recType = CType(source, RecordType)
+        Dim fields As Object = CurrentFramework.Fields.GetFields(recType)
         fd = Nothing
-        fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
+        fd = CType(fields(fieldName), Act.Framework.Database.FieldDescriptor)
 
         la = New Act.Framework.Database.LengthAttribute(usersize)
 
@@ -147,26 +147,26 @@ Partial Friend Module AccessorSynchronizer
 #Region " SetNumberMask "
 
     ''' <summary>
-    ''' DirectCast needs s to be a String or Nothing; any other type throws InvalidCastException
-    ''' before anything is saved.
+    ''' DirectCast needs maskText to be a String or Nothing; any other type throws
+    ''' InvalidCastException before anything is saved.
     ''' </summary>
-    Public Function ApplyFieldMask(ByVal e As Object, ByVal o As RecordSource, ByVal s As Object) As String
-        Dim callType As RecordType
+    Public Function ApplyFieldMask(ByVal fieldName As Object, ByVal source As RecordSource, ByVal maskText As Object) As String
+        Dim recType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim mask As Act.Framework.Database.MaskAttribute
         Dim i As Integer
         Dim ub As Integer
 
         i = 0
-        callType = CType(o, RecordType)
-        Dim fields As Object = CurrentFramework.Fields.GetFields(callType)
+        recType = CType(source, RecordType)
+        Dim fields As Object = CurrentFramework.Fields.GetFields(recType)
         fd = Nothing
-        fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
+        fd = CType(fields(fieldName), Act.Framework.Database.FieldDescriptor)
         ub = fd.Attributes.Count - 1
         i = 0
         Do Until i > ub
             If fd.Attributes(i).GetType.ToString = GetType(Act.Framework.Database.MaskAttribute).ToString() Then
-                mask = New Act.Framework.Database.MaskAttribute(DirectCast(s, String))
+                mask = New Act.Framework.Database.MaskAttribute(DirectCast(maskText, String))
                 fd.Attributes(i) = mask
             End If
             i = i + 1
@@ -177,7 +177,7 @@ Partial Friend Module AccessorSynchronizer
         Finally
             CurrentFramework.Database.UnlockDatabase()
         End Try
-        Return DirectCast(s, String)
+        Return DirectCast(maskText, String)
     End Function
 
 #End Region
@@ -189,18 +189,18 @@ Partial Friend Module AccessorSynchronizer
     ''' <summary>
     ''' Returns "" when the field has no mask attribute; with several, the last one wins.
     ''' </summary>
-    Public Function GetFieldMask(ByVal e As Object, ByVal o As RecordSource) As String
+    Public Function GetFieldMask(ByVal fieldName As Object, ByVal source As RecordSource) As String
         Dim j As Integer
-        Dim callType As RecordType
+        Dim recType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim past As String
         Dim ub As Integer
 
         j = 0
-        callType = CType(o, RecordType)
-        Dim fields As Object = CurrentFramework.Fields.GetFields(callType)
+        recType = CType(source, RecordType)
+        Dim fields As Object = CurrentFramework.Fields.GetFields(recType)
         fd = Nothing
-        fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
+        fd = CType(fields(fieldName), Act.Framework.Database.FieldDescriptor)
         past = ""
 
         ub = fd.Attributes.Count - 1
@@ -222,19 +222,19 @@ Partial Friend Module AccessorSynchronizer
     ''' <summary>
     ''' Returns the requested size, not a value read back from the saved field.
     ''' </summary>
-    Public Function SetDecimalPrecision(ByVal e As Object, ByVal o As RecordSource, ByVal size As Integer, ByVal rightDigits As Integer) As Integer
+    Public Function SetDecimalPrecision(ByVal fieldName As Object, ByVal source As RecordSource, ByVal size As Integer, ByVal rightDigits As Integer) As Integer
         Dim locked As Boolean
-        Dim callType As RecordType
+        Dim recType As RecordType
         Dim i As Integer
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim da As Act.Framework.Database.DecimalPrecisionAttribute
         Dim ub As Integer
 
         i = 0
-        callType = CType(o, RecordType)
-        Dim fields As Object = CurrentFramework.Fields.GetFields(callType)
+        recType = CType(source, RecordType)
+        Dim fields As Object = CurrentFramework.Fields.GetFields(recType)
         fd = Nothing
-        fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
+        fd = CType(fields(fieldName), Act.Framework.Database.FieldDescriptor)
         ub = fd.Attributes.Count - 1
         i = 0
         Do Until i > ub
@@ -274,18 +274,18 @@ Partial Friend Module AccessorSynchronizer
     ''' Returns the attribute's Length (total digits), or 0 when the field has no decimal-precision
     ''' attribute.
     ''' </summary>
-    Public Function GetDecimalPrecision(ByVal e As Object, ByVal o As RecordSource) As Integer
+    Public Function GetDecimalPrecision(ByVal fieldName As Object, ByVal source As RecordSource) As Integer
         Dim i As Integer
-        Dim callType As RecordType
+        Dim recType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim ub As Integer
         Dim x As Integer
 
         i = 0
-        callType = CType(o, RecordType)
-        Dim fields As Object = CurrentFramework.Fields.GetFields(callType)
+        recType = CType(source, RecordType)
+        Dim fields As Object = CurrentFramework.Fields.GetFields(recType)
         fd = Nothing
-        fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
+        fd = CType(fields(fieldName), Act.Framework.Database.FieldDescriptor)
         x = 0
         ub = fd.Attributes.Count - 1
         For i = 0 To ub
@@ -304,18 +304,18 @@ Partial Friend Module AccessorSynchronizer
     ''' Returns the attribute's Precision (digits after the point), or 0 when it is absent.
     ''' SetDecimalPrecision passes this as rightDigits.
     ''' </summary>
-    Public Function GetDecimalScale(ByVal e As Object, ByVal o As RecordSource) As Integer
-        Dim callType As RecordType
+    Public Function GetDecimalScale(ByVal fieldName As Object, ByVal source As RecordSource) As Integer
+        Dim recType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim i As Integer
         Dim ub As Integer
         Dim precision As Integer
 
         i = 0
-        callType = CType(o, RecordType)
-        Dim fields As Object = CurrentFramework.Fields.GetFields(callType)
+        recType = CType(source, RecordType)
+        Dim fields As Object = CurrentFramework.Fields.GetFields(recType)
         fd = Nothing
-        fd = CType(fields(e), Act.Framework.Database.FieldDescriptor)
+        fd = CType(fields(fieldName), Act.Framework.Database.FieldDescriptor)
         precision = 0
         ub = fd.Attributes.Count - 1
         For i = 0 To ub

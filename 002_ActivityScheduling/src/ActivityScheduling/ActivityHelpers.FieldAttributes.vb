@@ -3,15 +3,15 @@ Imports Act.Framework
 Namespace ActivityScheduling
 Partial Friend Module ActivityHelpers
 
-    Public Function GetPickListName(ByVal o As Object, ByVal s As ProcessContext) As String
+    Public Function GetPickListName(ByVal fieldName As Object, ByVal context As ProcessContext) As String
         Dim i As Integer = 0
         Dim RecType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim result As String
 
-        RecType = GetRecordType(s)
-        ' o is used as the key into the fields of the record type picked from the process context.
-        fd = CurrentFramework.Fields.GetFields(RecType)(o)
+        RecType = GetRecordType(context)
+        ' fieldName is the key into the fields of the record type picked from the process context.
+        fd = CurrentFramework.Fields.GetFields(RecType)(fieldName)
         result = ""
 
         Try
@@ -36,15 +36,15 @@ Partial Friend Module ActivityHelpers
         Return result
     End Function
 
-    Public Function GetPickListValues(ByVal o As Object, ByVal s As ProcessContext) As String()
+    Public Function GetPickListValues(ByVal fieldName As Object, ByVal context As ProcessContext) As String()
         Dim i As Integer = 0
         Dim RecType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim result As String()
         Dim plic As Act.Framework.PickLists.PickListItemCollection
 
-        RecType = GetRecordType(s)
-        fd = CurrentFramework.Fields.GetFields(RecType)(o)
+        RecType = GetRecordType(context)
+        fd = CurrentFramework.Fields.GetFields(RecType)(fieldName)
         result = Nothing
         plic = Nothing
 
@@ -80,15 +80,15 @@ Partial Friend Module ActivityHelpers
         Return result
     End Function
 
-    Public Function SetFieldLength(ByVal o As Object, ByVal s As ProcessContext, ByVal v As Integer) As Integer
+    Public Function SetFieldLength(ByVal fieldName As Object, ByVal context As ProcessContext, ByVal length As Integer) As Integer
         Dim i As Integer = 0
         Dim RecType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim la As Act.Framework.Database.LengthAttribute
 
-        RecType = GetRecordType(s)
-        fd = CurrentFramework.Fields.GetFields(RecType)(o)
-        la = New Act.Framework.Database.LengthAttribute(v)
+        RecType = GetRecordType(context)
+        fd = CurrentFramework.Fields.GetFields(RecType)(fieldName)
+        la = New Act.Framework.Database.LengthAttribute(length)
 
         ' Only an existing LengthAttribute is replaced. If the field has none, nothing is added,
         ' but UpdateField still runs. TypeOf also matches subclasses, unlike the name checks
@@ -108,24 +108,24 @@ Partial Friend Module ActivityHelpers
             CurrentFramework.Database.UnlockDatabase()
         End Try
 
-        ' Returns the requested length v, not a value read back from the database.
+        ' Returns the requested length, not a value read back from the database.
         Return la.Length
     End Function
 
-    Public Function ApplyMask(ByVal o As Object, ByVal s As ProcessContext, ByVal v As Object) As String
+    Public Function ApplyMask(ByVal fieldName As Object, ByVal context As ProcessContext, ByVal mask As Object) As String
         Dim i As Integer = 0
         Dim RecType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim ma As Act.Framework.Database.MaskAttribute
 
-        RecType = GetRecordType(s)
-        fd = CurrentFramework.Fields.GetFields(RecType)(o)
+        RecType = GetRecordType(context)
+        fd = CurrentFramework.Fields.GetFields(RecType)(fieldName)
 
         For i = 0 To fd.Attributes.Count - 1
             If fd.Attributes(i).GetType.ToString = "Act.Framework.Database.MaskAttribute" Then
-                ' DirectCast needs v to be a String or Nothing. Any other type throws
+                ' DirectCast needs mask to be a String or Nothing. Any other type throws
                 ' InvalidCastException.
-                ma = New Act.Framework.Database.MaskAttribute(DirectCast(v, String))
+                ma = New Act.Framework.Database.MaskAttribute(DirectCast(mask, String))
                 fd.Attributes(i) = ma
             End If
         Next
@@ -137,17 +137,17 @@ Partial Friend Module ActivityHelpers
             CurrentFramework.Database.UnlockDatabase()
         End Try
 
-        Return DirectCast(v, String)
+        Return DirectCast(mask, String)
     End Function
 
-    Public Function GetMaskValue(ByVal o As Object, ByVal s As ProcessContext) As String
+    Public Function GetMaskValue(ByVal fieldName As Object, ByVal context As ProcessContext) As String
         Dim i As Integer = 0
         Dim RecType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim result As String
 
-        RecType = GetRecordType(s)
-        fd = CurrentFramework.Fields.GetFields(RecType)(o)
+        RecType = GetRecordType(context)
+        fd = CurrentFramework.Fields.GetFields(RecType)(fieldName)
         result = ""
 
         For i = 0 To fd.Attributes.Count - 1
@@ -159,21 +159,21 @@ Partial Friend Module ActivityHelpers
         Return result
     End Function
 
-    Public Function ApplyDecimalPrecision(ByVal o As Object, ByVal s As ProcessContext, ByVal v As Integer, ByVal n As Integer) As Integer
+    Public Function ApplyDecimalPrecision(ByVal fieldName As Object, ByVal context As ProcessContext, ByVal places As Integer, ByVal scale As Integer) As Integer
         Dim i As Integer = 0
         Dim RecType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim da As Act.Framework.Database.DecimalPrecisionAttribute
         Dim WasLocked As Boolean
 
-        RecType = GetRecordType(s)
-        fd = CurrentFramework.Fields.GetFields(RecType)(o)
+        RecType = GetRecordType(context)
+        fd = CurrentFramework.Fields.GetFields(RecType)(fieldName)
 
         For i = 0 To fd.Attributes.Count - 1
             If fd.Attributes(i).GetType.ToString = "Act.Framework.Database.DecimalPrecisionAttribute" Then
-                ' v and n are passed to the constructor in that order. A field without this
+                ' places and scale are passed to the constructor in that order. A field without this
                 ' attribute gets no new one.
-                da = New Act.Framework.Database.DecimalPrecisionAttribute(v, n)
+                da = New Act.Framework.Database.DecimalPrecisionAttribute(places, scale)
                 fd.Attributes(i) = da
             End If
         Next
@@ -199,18 +199,18 @@ Partial Friend Module ActivityHelpers
             End Try
         End Try
 
-        ' Only v is returned. The scale n is not echoed back.
-        Return v
+        ' Only places is returned. The scale is not echoed back.
+        Return places
     End Function
 
-    Public Function GetDecimalPrecision(ByVal o As Object, ByVal s As ProcessContext) As Integer
+    Public Function GetDecimalPrecision(ByVal fieldName As Object, ByVal context As ProcessContext) As Integer
         Dim i As Integer = 0
         Dim RecType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim Count As Integer
 
-        RecType = GetRecordType(s)
-        fd = CurrentFramework.Fields.GetFields(RecType)(o)
+        RecType = GetRecordType(context)
+        fd = CurrentFramework.Fields.GetFields(RecType)(fieldName)
         Count = 0
 
         For i = 0 To fd.Attributes.Count - 1
@@ -224,14 +224,14 @@ Partial Friend Module ActivityHelpers
         Return Count
     End Function
 
-    Public Function GetDecimalScale(ByVal o As Object, ByVal s As ProcessContext) As Integer
+    Public Function GetDecimalScale(ByVal fieldName As Object, ByVal context As ProcessContext) As Integer
         Dim i As Integer = 0
         Dim RecType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim Count As Integer
 
-        RecType = GetRecordType(s)
-        fd = CurrentFramework.Fields.GetFields(RecType)(o)
+        RecType = GetRecordType(context)
+        fd = CurrentFramework.Fields.GetFields(RecType)(fieldName)
         Count = 0
 
         For i = 0 To fd.Attributes.Count - 1
@@ -245,18 +245,18 @@ Partial Friend Module ActivityHelpers
         Return Count
     End Function
 
-    Public Function ApplyDefaultValue(ByVal o As Object, ByVal s As ProcessContext, ByVal v As Object) As String
+    Public Function ApplyDefaultValue(ByVal fieldName As Object, ByVal context As ProcessContext, ByVal value As Object) As String
         Dim i As Integer = 0
         Dim RecType As RecordType
         Dim fd As Act.Framework.Database.FieldDescriptor
         Dim da As Act.Framework.Database.DefaultValueAttribute
 
-        RecType = GetRecordType(s)
-        fd = CurrentFramework.Fields.GetFields(RecType)(o)
+        RecType = GetRecordType(context)
+        fd = CurrentFramework.Fields.GetFields(RecType)(fieldName)
 
         For i = 0 To fd.Attributes.Count - 1
             If TypeOf fd.Attributes(i) Is Act.Framework.Database.DefaultValueAttribute Then
-                da = New Act.Framework.Database.DefaultValueAttribute(DirectCast(v, String))
+                da = New Act.Framework.Database.DefaultValueAttribute(DirectCast(value, String))
                 fd.Attributes(i) = da
             End If
         Next
@@ -268,7 +268,7 @@ Partial Friend Module ActivityHelpers
             CurrentFramework.Database.UnlockDatabase()
         End Try
 
-        Return DirectCast(v, String)
+        Return DirectCast(value, String)
     End Function
 
 End Module
