@@ -7,21 +7,21 @@ Partial Module SqlScripts
     ''' <summary>
     ''' 获取表
     ''' </summary>
-    Friend Function GetTables(ByVal o As Object, ByVal s As Boolean) As String()
+    Friend Function GetTables(ByVal connection As Object, ByVal byXType As Boolean) As String()
         Try
             Dim dataAdapter As SqlClient.SqlDataAdapter
-            If s Then
-                dataAdapter = New SqlClient.SqlDataAdapter("SELECT name FROM SysObjects Where XType='U' ORDER BY Name", DirectCast(o, SqlClient.SqlConnection))
+            If byXType Then
+                dataAdapter = New SqlClient.SqlDataAdapter("SELECT name FROM SysObjects Where XType='U' ORDER BY Name", DirectCast(connection, SqlClient.SqlConnection))
             Else
-                dataAdapter = New SqlClient.SqlDataAdapter("select name from dbo.sysobjects WHERE  (OBJECTPROPERTY(id, N'IsTable') = 1 AND OBJECTPROPERTY(id, N'IsMSShipped') = 0) ORDER BY NAME", DirectCast(o, SqlClient.SqlConnection))
+                dataAdapter = New SqlClient.SqlDataAdapter("select name from dbo.sysobjects WHERE  (OBJECTPROPERTY(id, N'IsTable') = 1 AND OBJECTPROPERTY(id, N'IsMSShipped') = 0) ORDER BY NAME", DirectCast(connection, SqlClient.SqlConnection))
             End If
-            Dim table As New DataSet()
-            dataAdapter.Fill(table, "ds")
-            Dim val(table.Tables("ds").Rows.Count - 1) As String
-            For i As Integer = 0 To table.Tables("ds").Rows.Count - 1
-                val(i) = CStr(table.Tables("ds").Rows(i)(0).ToString)
+            Dim dataSet As New DataSet()
+            dataAdapter.Fill(dataSet, "ds")
+            Dim names(dataSet.Tables("ds").Rows.Count - 1) As String
+            For i As Integer = 0 To dataSet.Tables("ds").Rows.Count - 1
+                names(i) = dataSet.Tables("ds").Rows(i)(0).ToString
             Next
-            Return val
+            Return names
         Catch e As SqlClient.SqlException
             MsgBox(e.Message)
             GetTables = Nothing
@@ -32,22 +32,22 @@ Partial Module SqlScripts
     ''' <summary>
     ''' 得到表信息
     ''' </summary>
-    ''' <param name="s">是否得到视图</param>
-    Friend Function FetchFirstColumnWithOptions(ByVal o As Object, Optional s As Boolean = False) As String()
+    ''' <param name="views">是否得到视图</param>
+    Friend Function FetchFirstColumnWithOptions(ByVal connection As Object, Optional views As Boolean = False) As String()
         Try
             Dim dataAdapter As SqlClient.SqlDataAdapter
-            If s Then
-                dataAdapter = New SqlClient.SqlDataAdapter("SELECT name FROM SysObjects Where XType='v' ORDER BY Name", DirectCast(o, SqlClient.SqlConnection))
+            If views Then
+                dataAdapter = New SqlClient.SqlDataAdapter("SELECT name FROM SysObjects Where XType='v' ORDER BY Name", DirectCast(connection, SqlClient.SqlConnection))
             Else
-                dataAdapter = New SqlClient.SqlDataAdapter("SELECT name FROM SysObjects Where XType='U' ORDER BY Name", DirectCast(o, SqlClient.SqlConnection))
+                dataAdapter = New SqlClient.SqlDataAdapter("SELECT name FROM SysObjects Where XType='U' ORDER BY Name", DirectCast(connection, SqlClient.SqlConnection))
             End If
-            Dim table As New DataSet()
-            dataAdapter.Fill(table)
-            Dim val(table.Tables(0).Rows.Count - 1) As String
-            For i As Integer = 0 To table.Tables(0).Rows.Count - 1
-                val(i) = CStr(table.Tables(0).Rows(i)(0).ToString)
+            Dim dataSet As New DataSet()
+            dataAdapter.Fill(dataSet)
+            Dim names(dataSet.Tables(0).Rows.Count - 1) As String
+            For i As Integer = 0 To dataSet.Tables(0).Rows.Count - 1
+                names(i) = dataSet.Tables(0).Rows(i)(0).ToString
             Next
-            Return val
+            Return names
         Catch e As SqlClient.SqlException
             Throw e
         End Try
@@ -56,17 +56,17 @@ Partial Module SqlScripts
     ''' <summary>
     ''' 得到视图数组
     ''' </summary>
-    Friend Function GetViews(ByVal o As Object) As String()
+    Friend Function GetViews(ByVal connection As Object) As String()
         Try
             Dim dataAdapter As SqlClient.SqlDataAdapter
-            dataAdapter = New SqlClient.SqlDataAdapter("SELECT name FROM SysObjects Where XType='v' ORDER BY Name", DirectCast(o, SqlClient.SqlConnection))
-            Dim table As New DataSet()
-            dataAdapter.Fill(table)
-            Dim val(table.Tables(0).Rows.Count - 1) As String
-            For i As Integer = 0 To table.Tables(0).Rows.Count - 1
-                val(i) = CStr(table.Tables(0).Rows(i)(0).ToString)
+            dataAdapter = New SqlClient.SqlDataAdapter("SELECT name FROM SysObjects Where XType='v' ORDER BY Name", DirectCast(connection, SqlClient.SqlConnection))
+            Dim dataSet As New DataSet()
+            dataAdapter.Fill(dataSet)
+            Dim names(dataSet.Tables(0).Rows.Count - 1) As String
+            For i As Integer = 0 To dataSet.Tables(0).Rows.Count - 1
+                names(i) = dataSet.Tables(0).Rows(i)(0).ToString
             Next
-            Return val
+            Return names
         Catch e As SqlClient.SqlException
             Throw e
         End Try
@@ -78,13 +78,13 @@ Partial Module SqlScripts
     ''' <param name="tableName">表</param>
     ''' <param name="originalRow">修改原始数据</param>
     ''' <param name="newRow">修改数据</param>
-    ''' <param name="link">链接</param>
-    ''' <param name="ps">不修改的字段</param>
-    Friend Function BuildSqlUpdateScript(ByVal tableName As Object, ByVal originalRow As Object, ByVal newRow As Object, ByVal link As Object, ByVal server As Object, ByVal uid As Object, ByVal pwd As Object, Optional ps As String = "") As String
+    ''' <param name="database">链接</param>
+    ''' <param name="excludedColumns">不修改的字段</param>
+    Friend Function BuildSqlUpdateScript(ByVal tableName As Object, ByVal originalRow As Object, ByVal newRow As Object, ByVal database As Object, ByVal server As Object, ByVal uid As Object, ByVal pwd As Object, Optional excludedColumns As String = "") As String
         Dim readConnection As SqlClient.SqlConnection = Nothing
-        Dim vals As String = ""
+        Dim script As String = ""
         Try
-            readConnection = DataAccess.Utilities.GetSqlConnection(server, "PRIRALIN", link, uid, pwd, 90, 500, "")
+            readConnection = DataAccess.Utilities.GetSqlConnection(server, "PRIRALIN", database, uid, pwd, 90, 500, "")
             If readConnection.State <> ConnectionState.Open Then readConnection.Open()
             Dim keyName As String = GetPrimaryKey(readConnection, tableName)
             If originalRow Is Nothing Then
@@ -95,9 +95,9 @@ Partial Module SqlScripts
                 Dim columnBuilder As New StringBuilder()
                 Dim valueList As New List(Of String)
                 Dim valueBuilder As New StringBuilder()
-                vals = "" & tableName & ""
+                script = "" & tableName & ""
                 For i As Integer = 0 To newRow.Table.Columns.Count - 1
-                    If Not newRow.Table.Columns(i).AutoIncrement And Not ps.Contains(newRow.Table.Columns(i).ColumnName) Then
+                    If Not newRow.Table.Columns(i).AutoIncrement And Not excludedColumns.Contains(newRow.Table.Columns(i).ColumnName) Then
                         If columnList.Count > 0 Then
                             columnBuilder.Append(",")
                             valueBuilder.Append(",")
@@ -112,15 +112,15 @@ Partial Module SqlScripts
                         End If
                     End If
                 Next
-                vals = vals & columnBuilder.ToString()
-                vals = vals & ""
-                vals = vals & valueBuilder.ToString()
-                vals = vals & ""
+                script = script & columnBuilder.ToString()
+                script = script & ""
+                script = script & valueBuilder.ToString()
+                script = script & ""
             Else
                 Dim changedColumns As New List(Of String)
                 Dim changedValues As New List(Of String)
                 Dim stringBuilder As New StringBuilder()
-                vals = "update " & tableName & " set "
+                script = "update " & tableName & " set "
                 For i As Integer = 0 To newRow.Table.Columns.Count - 1
                     Dim newValue As Object = newRow(newRow.Table.Columns(i).ColumnName)
                     Dim oldValue As Object = originalRow(newRow.Table.Columns(i).ColumnName)
@@ -147,7 +147,7 @@ Partial Module SqlScripts
                     If newValue.ToString() = oldValue.ToString() Then
                         changed = False
                     End If
-                    If changed And Not ps.Contains(newRow.Table.Columns(i).ColumnName) Then
+                    If changed And Not excludedColumns.Contains(newRow.Table.Columns(i).ColumnName) Then
                         If changedColumns.Count > 0 Then
                             stringBuilder.Append(",")
                         End If
@@ -160,21 +160,21 @@ Partial Module SqlScripts
                         End If
                     End If
                 Next
-                vals = vals & stringBuilder.ToString()
-                vals = vals & " where " & keyName & "='" & originalRow(keyName).ToString().Replace("'", "") & "'"
+                script = script & stringBuilder.ToString()
+                script = script & " where " & keyName & "='" & originalRow(keyName).ToString().Replace("'", "") & "'"
                 If changedColumns.Count = 0 Then
-                    vals = "" & tableName & ""
+                    script = "" & tableName & ""
                 End If
             End If
         Catch ex As Exception
-            vals = ""
+            script = ""
         End Try
         If Not readConnection Is Nothing Then
             If readConnection.State = ConnectionState.Open Then
                 readConnection.Close()
             End If
         End If
-        Return vals
+        Return script
     End Function
 
 End Module

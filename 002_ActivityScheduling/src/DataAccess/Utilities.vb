@@ -39,12 +39,12 @@ Partial Module Utilities
     ''' also when it rethrows. Errors are sorted by exact message text, so any other wording falls
     ''' through to the rethrow.
     ''' </summary>
-    Friend Function ExecuteNonQueryWithReconnect(ByVal commandText As Object, ByVal source As Object, ByVal param1 As Object, ByVal param2 As Object, ByVal param3 As Object) As Integer
+    Friend Function ExecuteNonQueryWithReconnect(ByVal commandText As Object, ByVal server As Object, ByVal database As Object, ByVal user As Object, ByVal password As Object) As Integer
         Dim connection As SqlConnection
         Dim result As Integer
         Dim done As Boolean
         Dim attempts As Integer
-        connection = GetSqlConnection(source, "connstr", CStr(param1), CStr(param2), CStr(param3), 90, 500, "")
+        connection = GetSqlConnection(server, "connstr", CStr(database), CStr(user), CStr(password), 90, 500, "")
         If connection.State <> ConnectionState.Open Then
             connection.Open()
         End If
@@ -69,7 +69,7 @@ Partial Module Utilities
                     End Try
                     connection.Dispose()
                     connection = Nothing
-                    connection = GetSqlConnection(source, "connstr", CStr(param1), CStr(param2), CStr(param3), 90, 500, "")
+                    connection = GetSqlConnection(server, "connstr", CStr(database), CStr(user), CStr(password), 90, 500, "")
                     If connection.State <> ConnectionState.Open Then
                         connection.Open()
                     End If
@@ -207,14 +207,14 @@ Partial Module Utilities
     ''' Follows the same retry and reconnect rules as ExecuteNonQueryWithReconnect but returns the
     ''' rows. Its connection is closed before returning.
     ''' </summary>
-    Friend Function FillTableWithReconnect(ByVal commandText As Object, ByVal source As Object, ByVal param1 As Object, ByVal param2 As Object, ByVal param3 As Object) As DataTable
+    Friend Function FillTableWithReconnect(ByVal commandText As Object, ByVal server As Object, ByVal database As Object, ByVal user As Object, ByVal password As Object) As DataTable
         Dim connection As SqlConnection
         Dim result As DataTable
         Dim table As DataTable
         Dim selectCommand As SqlCommand
         Dim adapter As SqlDataAdapter
 
-        connection = GetSqlConnection(source, "connstr", CStr(param1), CStr(param2), CStr(param3), 90, 500, "")
+        connection = GetSqlConnection(server, "connstr", CStr(database), CStr(user), CStr(password), 90, 500, "")
         If connection.State <> ConnectionState.Open Then
             connection.Open()
         End If
@@ -248,7 +248,7 @@ Partial Module Utilities
                         End Try
                         connection.Dispose()
                         connection = Nothing
-                        connection = GetSqlConnection(source, "connstr", CStr(param1), CStr(param2), CStr(param3), 90, 500, "")
+                        connection = GetSqlConnection(server, "connstr", CStr(database), CStr(user), CStr(password), 90, 500, "")
                         If connection.State <> ConnectionState.Open Then
                             connection.Open()
                         End If
