@@ -26,8 +26,8 @@ Namespace DataAccess
     Friend MustInherit Class ReporterBase
         Public Writer As IO.TextWriter
 
-        Public Overridable Function TryBuildReport(ByVal o As ReportedObject) As Boolean
-            Return WriteReport(o.GetSummary()) IsNot Nothing
+        Public Overridable Function TryBuildReport(ByVal target As ReportedObject) As Boolean
+            Return WriteReport(target.GetSummary()) IsNot Nothing
         End Function
 
         ''' <summary>
