@@ -11,12 +11,12 @@ Partial Module DiagnosticReport
         Dim success As Boolean = False
         Dim Result As Integer = 0
         Dim tries As Integer = 0
-        Dim err As Exception = Nothing
+        Dim lastError As Exception = Nothing
         Do Until success = True
 
             If tries = 10 Then
-                ' err is always set here, because tries only grows inside the Catch.
-                WriteToEventLogA("Error in SQL Function." & vbCrLf & vbCrLf & "Query String:" & cmd & vbCrLf & vbCrLf & getError(err) & vbCrLf & vbCrLf & err.Message, EventLogEntryType.Error)
+                ' lastError is always set here, because tries only grows inside the Catch.
+                WriteToEventLogA("Error in SQL Function." & vbCrLf & vbCrLf & "Query String:" & cmd & vbCrLf & vbCrLf & getError(lastError) & vbCrLf & vbCrLf & lastError.Message, EventLogEntryType.Error)
                 Exit Do
             End If
 
@@ -25,7 +25,7 @@ Partial Module DiagnosticReport
                 Result = dbcmd.ExecuteNonQuery()
                 success = True
             Catch ex As Exception
-                err = ex
+                lastError = ex
                 tries = tries + 1
                 ' Random jitter of 0–499 ms, so that callers that collide on the same rows do not
                 ' retry in lockstep.
@@ -364,16 +364,16 @@ Partial Module DiagnosticReport
     ''' Returns column 0 of each row as strings. An empty result gives an empty array.
     ''' </summary>
     Friend Function GetFirstColumnValues(ByRef connection As SqlClient.SqlConnection, ByVal cmd As Object) As String()
-        Dim command As SqlClient.SqlDataAdapter
-        Dim tDataTable As DataTable
+        Dim adapter As SqlClient.SqlDataAdapter
+        Dim table As DataTable
 
-        command = New SqlClient.SqlDataAdapter(cmd, connection)
-        tDataTable = New DataTable
+        adapter = New SqlClient.SqlDataAdapter(cmd, connection)
+        table = New DataTable
 
-        Dim commands2 As New List(Of String)
+        Dim values As New List(Of String)
 
         Try
-            command.Fill(tDataTable)
+            adapter.Fill(table)
 
         Catch ex As SqlClient.SqlException
             ' A SQL error is only shown to the user. It does not propagate, and the rows filled so
@@ -381,17 +381,17 @@ Partial Module DiagnosticReport
             MsgBox(getError(ex), MsgBoxStyle.OkOnly, Nothing)
         End Try
 
-        Dim listInt As Integer
+        Dim i As Integer
 
-        Dim cAS2 As Integer = tDataTable.Rows.Count - 1
+        Dim lastIndex As Integer = table.Rows.Count - 1
 
-        For listInt = 0 To cAS2
+        For i = 0 To lastIndex
 
-            commands2.Add(tDataTable.Rows(listInt).Item(0) & "")
+            values.Add(table.Rows(i).Item(0) & "")
 
         Next
 
-        Return commands2.ToArray
+        Return values.ToArray
 
     End Function
 
