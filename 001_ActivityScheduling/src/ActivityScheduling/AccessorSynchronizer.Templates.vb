@@ -8,21 +8,21 @@ Partial Module AccessorSynchronizer
 #Region "FormatAddress"
 
     ''' <summary>
-    ''' Registers the text as an address template for the record type of o and returns it unchanged.
-    ''' The database is locked only around the Templates.Add call.
+    ''' Registers the name as an address template for the record type of source and returns it
+    ''' unchanged. The database is locked only around the Templates.Add call.
     ''' </summary>
-    Public Function AddAddressTemplate(ByVal e As Object, ByVal o As RecordSource) As String
+    Public Function AddAddressTemplate(ByVal templateName As Object, ByVal source As RecordSource) As String
 
-        Dim TargetType As RecordType = ToRecordType(o)
+        Dim TargetType As RecordType = ToRecordType(source)
 
-        Dim AddressFormat As New AddressTemplate(CStr(e), TargetType)
+        Dim AddressFormat As New AddressTemplate(CStr(templateName), TargetType)
         CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
         Try
             CurrentFramework.Templates.Add(AddressFormat)
         Finally
             CurrentFramework.Database.UnlockDatabase()
         End Try
-        Return CStr(e)
+        Return CStr(templateName)
 
     End Function
 
@@ -30,29 +30,29 @@ Partial Module AccessorSynchronizer
     ''' Registers a phone template after a suffix check and trim. Returns "" without registering
     ''' when the second suffix matches; otherwise returns the possibly trimmed text.
     ''' </summary>
-    Public Function AddPhoneTemplate(ByVal e As Object, ByVal o As RecordSource) As String
+    Public Function AddPhoneTemplate(ByVal templateName As Object, ByVal source As RecordSource) As String
 
-        Dim TargetType As RecordType = ToRecordType(o)
+        Dim TargetType As RecordType = ToRecordType(source)
 
         ' Compares the last six characters and, on a match, keeps the first Len-5 characters and
         ' trims them. A string shorter than six makes Mid start below 1 and throw; the empty Catch
         ' swallows that, so the string passes through unchanged.
         Try
-            If Mid(e, Len(e) - 5, 6) = GetString(13760) Then
-                e = Trim(Mid(e, 1, Len(e) - 5))
+            If Mid(templateName, Len(templateName) - 5, 6) = GetString(13760) Then
+                templateName = Trim(Mid(templateName, 1, Len(templateName) - 5))
             End If
         Catch ex As Exception
         End Try
         ' This check runs on the already trimmed value. A string shorter than ten throws here and
         ' is treated as no match.
         Try
-            If Mid(e, Len(e) - 9, 10) = GetString(13776) Then
+            If Mid(templateName, Len(templateName) - 9, 10) = GetString(13776) Then
                 Return ""
             End If
         Catch ex As Exception
         End Try
 
-        Dim PhoneFormat As New PhoneTemplate(CStr(e), TargetType)
+        Dim PhoneFormat As New PhoneTemplate(CStr(templateName), TargetType)
         CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
         ' A failed Add is swallowed, so UnlockDatabase still runs and the number is still
         ' returned.
@@ -62,7 +62,7 @@ Partial Module AccessorSynchronizer
         End Try
         CurrentFramework.Database.UnlockDatabase()
 
-        Return CStr(e)
+        Return CStr(templateName)
     End Function
 
 #End Region
@@ -75,7 +75,7 @@ Partial Module AccessorSynchronizer
     ''' statements. They run one by one without a transaction, so a failure leaves earlier stages
     ''' applied. The caller sees the stage number in the message.
     ''' </summary>
-    Private Sub ImportRecords(ByVal e As RecordSource)
+    Private Sub ImportRecords(ByVal source As RecordSource)
 
         Dim Connection As SqlConnection = DataAccess.ConnectionFactory.OpenConnection(CurrentFramework.ConnectionString, 30)
 
@@ -100,7 +100,7 @@ Partial Module AccessorSynchronizer
             Stage = 1
             Dim FieldDeclaration As String
 
-            Select Case e
+            Select Case source
 
                 Case RecordSource.Contact
                     Stage = 1

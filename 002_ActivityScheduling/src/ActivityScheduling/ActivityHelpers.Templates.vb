@@ -9,23 +9,23 @@ Namespace ActivityScheduling
         ''' <summary>
         ''' Returns the text with one trailing marker removed, or an empty string for the other
         ''' marker, which then registers no template. Otherwise it registers the text as a phone
-        ''' template for the record kind of s.
+        ''' template for the record kind of context.
         ''' </summary>
-        Public Function AddPhoneTemplate(ByVal o As Object, ByVal s As ProcessContext) As String
+        Public Function AddPhoneTemplate(ByVal templateName As Object, ByVal context As ProcessContext) As String
 
             Dim recType As RecordType
-            Dim t As PhoneTemplate
+            Dim template As PhoneTemplate
 
-            recType = GetRecordType(s)
+            recType = GetRecordType(context)
 
             Try
 
                 ' Mid throws when the text is shorter than six characters. The empty Catch turns
                 ' that into "no marker", so short text passes through unchanged.
-                If (Mid(o, Len(o) - 5, 6) = " 11380") Then
+                If (Mid(templateName, Len(templateName) - 5, 6) = " 11380") Then
                     ' The marker is stripped before the check below, so that check sees the
                     ' shortened text.
-                    o = Trim(Mid(o, 1, Len(o) - 5))
+                    templateName = Trim(Mid(templateName, 1, Len(templateName) - 5))
                 End If
 
             Catch ex As Exception
@@ -36,7 +36,7 @@ Namespace ActivityScheduling
 
                 ' Same pattern with an eleven-character marker. Text shorter than eleven
                 ' characters raises inside Mid and falls through to registration.
-                If (Mid(o, Len(o) - 10, 11) = " 1111111380") Then
+                If (Mid(templateName, Len(templateName) - 10, 11) = " 1111111380") Then
                     Return ""
                 End If
 
@@ -44,7 +44,7 @@ Namespace ActivityScheduling
 
             End Try
 
-            t = New PhoneTemplate(CStr(o), recType)
+            template = New PhoneTemplate(CStr(templateName), recType)
 
             ' The lock is taken before the Try. If Lock throws, Unlock is never reached, and
             ' neither is AddTemplate.
@@ -53,14 +53,14 @@ Namespace ActivityScheduling
             ' A failed AddTemplate is swallowed so that Unlock below always runs once the lock is
             ' held. The caller still gets the text back as if it had been registered.
             Try
-                CurrentFramework.Templates.Add(t)
+                CurrentFramework.Templates.Add(template)
             Catch ex As Exception
 
             End Try
 
             CurrentFramework.Database.UnlockDatabase()
 
-            Return CStr(o)
+            Return CStr(templateName)
         End Function
 
         ''' <summary>
@@ -68,7 +68,7 @@ Namespace ActivityScheduling
         ''' record kind, then runs steps 2 to 10 against that name. stepNumber tracks progress so
         ''' the final Catch can report which step failed.
         ''' </summary>
-        Private Sub WriteTemplateRecords(ByVal o As ProcessContext)
+        Private Sub WriteTemplateRecords(ByVal context As ProcessContext)
 
             Dim conn As SqlConnection
             Dim includeName As String
@@ -106,7 +106,7 @@ Namespace ActivityScheduling
                 Dim include_Index As Integer
                 Dim listKey As String
 
-                Select Case o
+                Select Case context
 
                     Case ProcessContext.Contact
                         stepNumber = 1
