@@ -232,48 +232,48 @@ Partial Module AccessorSynchronizer
     End Function
     ''' <summary>
     ''' Only runtime type names that match a Case exactly are handled. Any other entity is left
-    ''' unchanged. DirectCast throws if o is not a User.
+    ''' unchanged. DirectCast throws if user is not a User.
     ''' </summary>
-    Public Sub AssignUserToEntity(ByRef e, ByVal o)
+    Public Sub AssignUserToEntity(ByRef entity, ByVal user)
 
 
-        Dim typeName As String = e.GetType.Name
-        Dim cmp = DirectCast(o, Act.Framework.Users.User)
+        Dim typeName As String = entity.GetType.Name
+        Dim assignee = DirectCast(user, Act.Framework.Users.User)
 
         Select Case typeName
 
 
             Case "Contact"
 
-                Dim user = DirectCast(e, Act.Framework.Contacts.Contact)
+                Dim record = DirectCast(entity, Act.Framework.Contacts.Contact)
                 ' Contacts, companies and groups take the user as GroupEntity. Notes and histories
                 ' store only its Guid.
-                user.GroupEntity = cmp
+                record.GroupEntity = assignee
                 Return
 
             Case "Company"
-                Dim user = DirectCast(e, Act.Framework.Companies.Company)
-                user.GroupEntity = cmp
+                Dim record = DirectCast(entity, Act.Framework.Companies.Company)
+                record.GroupEntity = assignee
 
                 Return
 
             Case "Group"
 
-                Dim user1 = DirectCast(e, Act.Framework.Groups.Group)
-                user1.GroupEntity = cmp
+                Dim record = DirectCast(entity, Act.Framework.Groups.Group)
+                record.GroupEntity = assignee
                 Return
 
 
             Case "Note"
 
-                Dim user = DirectCast(e, Act.Framework.Notes.Note)
-                user.AssignedFromGuid = cmp.Guid
+                Dim record = DirectCast(entity, Act.Framework.Notes.Note)
+                record.AssignedFromGuid = assignee.Guid
                 Return
 
             Case "History"
 
-                Dim user = DirectCast(e, Act.Framework.Histories.History)
-                user.AssignedFromGuid = cmp.Guid
+                Dim record = DirectCast(entity, Act.Framework.Histories.History)
+                record.AssignedFromGuid = assignee.Guid
                 Return
 
             Case "Opportunity"
@@ -281,13 +281,13 @@ Partial Module AccessorSynchronizer
                 ' Declared As Object so the call below is late-bound. If it fails, the method
                 ' named by GetString(22968) is tried with the user alone. A second failure is
                 ' swallowed, and the opportunity stays as it was.
-                Dim opporutniy As Object = DirectCast(e, Act.Framework.Opportunities.Opportunity)
+                Dim opportunity As Object = DirectCast(entity, Act.Framework.Opportunities.Opportunity)
 
                 Try
-                    opporutniy.UpdateContactGuid(cmp, GetAssignmentValue())
+                    opportunity.UpdateContactGuid(assignee, GetAssignmentValue())
                 Catch ex As Exception
                     Try
-                        CallByName(opporutniy, GetString(22968), CallType.Method, cmp)
+                        CallByName(opportunity, GetString(22968), CallType.Method, assignee)
                     Catch ex2 As Exception
 
                     End Try

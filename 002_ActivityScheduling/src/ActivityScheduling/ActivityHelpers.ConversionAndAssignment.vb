@@ -245,39 +245,39 @@ Namespace ActivityScheduling
         End Function
 
         ''' <summary>
-        ''' The target type is chosen by the lowercased, trimmed class name of o. A type that
+        ''' The target type is chosen by the lowercased, trimmed class name of entity. A type that
         ''' matches no case is left unchanged.
         ''' </summary>
-        Sub ApplyRecordManager(ByRef o As Object, ByVal s As Object)
+        Sub ApplyRecordManager(ByRef entity As Object, ByVal user As Object)
 
-            Dim typeName As String = Trim(LCase(o.GetType.Name))
-            ' Throws before any change is made if s is not a User.
-            Dim u As Act.Framework.Users.User = CType(s, Act.Framework.Users.User)
+            Dim typeName As String = Trim(LCase(entity.GetType.Name))
+            ' Throws before any change is made if user is not a User.
+            Dim u As Act.Framework.Users.User = CType(user, Act.Framework.Users.User)
 
             Select Case typeName
 
                 Case GetText(1376)
-                    SetRecordManager(CType(o, Act.Framework.Contacts.Contact), u)
+                    SetRecordManager(CType(entity, Act.Framework.Contacts.Contact), u)
 
                 Case GetText(9798)
-                    SetRecordManager(CType(o, Act.Framework.Companies.Company), u)
+                    SetRecordManager(CType(entity, Act.Framework.Companies.Company), u)
 
                 Case GetText(9816)
-                    SetRecordManager(CType(o, Act.Framework.Groups.Group), u)
+                    SetRecordManager(CType(entity, Act.Framework.Groups.Group), u)
 
                 Case GetText(16272) 'note
                     ' Notes and histories take the key from GetManagerKey rather than the User
                     ' itself.
-                    SetNoteManager(CType(o, Act.Framework.Notes.Note), GetManagerKey(u))
+                    SetNoteManager(CType(entity, Act.Framework.Notes.Note), GetManagerKey(u))
 
                 Case GetText(16254)
-                    SetHistoryManager(CType(o, Act.Framework.Histories.History), GetManagerKey(u))
+                    SetHistoryManager(CType(entity, Act.Framework.Histories.History), GetManagerKey(u))
 
                 Case GetText(10290)
-                    Dim opportunity As Act.Framework.Opportunities.Opportunity = CType(o, Act.Framework.Opportunities.Opportunity)
+                    Dim opportunity As Act.Framework.Opportunities.Opportunity = CType(entity, Act.Framework.Opportunities.Opportunity)
 
                     Try
-                        ' This first tries the method that takes the user and today's date at
+                        ' This first tries the method that takes the user and today'user date at
                         ' midnight. If that call throws, it falls back to the one-argument method.
                         ' A second failure is ignored, and the manager stays as it was.
                         CallByName(opportunity, GetText(6170), CallType.Method, u, Now.Date)
