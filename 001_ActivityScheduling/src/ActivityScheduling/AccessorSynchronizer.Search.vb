@@ -22,16 +22,17 @@ Partial Module AccessorSynchronizer
 
     ''' <summary>
     ''' Searches companies from parallel arrays indexed by FieldName, and Value, LogOp, Operators,
-    ''' Like1 and Like2 need at least as many entries. It returns Nothing, without a message, if any
-    ''' field name is blank, and after showing the failed criteria if the search throws.
+    ''' ValueExpressions and ColumnExpressions need at least as many entries. It returns Nothing,
+    ''' without a message, if any field name is blank, and after showing the failed criteria if
+    ''' the search throws.
     ''' </summary>
     Public Function FindCompanies( _
             ByVal FieldName As Object, _
             ByVal Value As Object, _
             ByVal LogOp As Object, _
             ByVal Operators As Object, _
-            ByVal Like1 As Object, _
-            ByVal Like2 As Object, _
+            ByVal ValueExpressions As Object, _
+            ByVal ColumnExpressions As Object, _
             Optional ByVal Sorting() As Act.Shared.Collections.SortCriteria = Nothing) As CompanyList
 
         Dim rVal As CompanyList
@@ -90,9 +91,9 @@ Partial Module AccessorSynchronizer
                 ' The value is cut to the field's length, so with dl = 5 the value "ABCDEFGH" is
                 ' sent as "ABCDE". The empty-value marker is sent as it is.
                 If dl > 0 And Not TypeOf os Is Act.Framework.Lookups.ValueEnum Then
-                    CrArray(i) = New Criteria(CType(LogOp(i), LogicalOperator), CByte(Like1(i)), CByte(Like2(i)), cr, CType(Operators(i), OperatorEnum), Mid(os.ToString, 1, dl))
+                    CrArray(i) = New Criteria(CType(LogOp(i), LogicalOperator), CByte(ValueExpressions(i)), CByte(ColumnExpressions(i)), cr, CType(Operators(i), OperatorEnum), Mid(os.ToString, 1, dl))
                 Else
-                    CrArray(i) = New Criteria(CType(LogOp(i), LogicalOperator), CByte(Like1(i)), CByte(Like2(i)), cr, CType(Operators(i), OperatorEnum), os)
+                    CrArray(i) = New Criteria(CType(LogOp(i), LogicalOperator), CByte(ValueExpressions(i)), CByte(ColumnExpressions(i)), cr, CType(Operators(i), OperatorEnum), os)
                 End If
             Next
 
@@ -119,7 +120,7 @@ Partial Module AccessorSynchronizer
                 Else
                     valDis = CStr(Value(i))
                 End If
-                AndOr = AndOr & " AND NOT -> " & i & " " & LogOp(i).ToString & " " & Like1(i) & " " & Like2(i) & " " & FieldName(i) & " " & Operators(i).ToString & " " & valDis & "')"
+                AndOr = AndOr & " AND NOT -> " & i & " " & LogOp(i).ToString & " " & ValueExpressions(i) & " " & ColumnExpressions(i) & " " & FieldName(i) & " " & Operators(i).ToString & " " & valDis & "')"
             Next
             MsgBox("More Info:" & Err.Description & "could not find records with the Criteria " & critStr & ChrW(13) & ChrW(10) & AndOr & " the entity has " & CrArray.Length, MsgBoxStyle.OkOnly)
             rVal = Nothing
@@ -139,7 +140,7 @@ Partial Module AccessorSynchronizer
     ''' returns Nothing without a message.
     ''' </summary>
     Public Function FindContactsByField(ByVal FieldName As Object, ByVal Value As Object, _
-               Optional ByVal SearchRegard As OperatorEnum = CType(3, OperatorEnum)) As Act.Framework.Contacts.ContactList
+               Optional ByVal SearchOperator As OperatorEnum = CType(3, OperatorEnum)) As Act.Framework.Contacts.ContactList
 
         Dim CrArray() As Act.Framework.Lookups.Criteria
         Dim vstring As Object
@@ -155,7 +156,7 @@ Partial Module AccessorSynchronizer
             End If
 
             ' Operators 100 and 101 ignore Value and always send ValueEnum 100.
-            If SearchRegard = CType(100, OperatorEnum) Or SearchRegard = CType(101, OperatorEnum) Then
+            If SearchOperator = CType(100, OperatorEnum) Or SearchOperator = CType(101, OperatorEnum) Then
                 vstring = CType(100, ValueEnum)
             ElseIf CType(GetFieldDescriptor(FieldName, "COM", False, False), ContactFieldDescriptor).ACTFieldType = CType(0, FieldDataType) Then
                 If CBool(Value) Then
@@ -178,7 +179,7 @@ Partial Module AccessorSynchronizer
               CType(0, LogicalOperator), _
              0, 0, _
              myCR, _
-             SearchRegard, _
+             SearchOperator, _
              vstring)}
 
             FindContactsByField = CurrentFramework.Lookups.LookupContactsReplace(CrArray, True, True).GetContacts(Nothing)
@@ -199,8 +200,8 @@ Partial Module AccessorSynchronizer
           ByVal Value As Object, _
           ByVal LogOp As Object, _
           ByVal Operators As Object, _
-          ByVal Like1 As Object, _
-          ByVal Like2 As Object, _
+          ByVal ValueExpressions As Object, _
+          ByVal ColumnExpressions As Object, _
           Optional ByVal Sorting() As Act.Shared.Collections.SortCriteria = Nothing) As Act.Framework.Contacts.ContactList
 
         Dim rVal As Act.Framework.Contacts.ContactList
@@ -328,8 +329,8 @@ Partial Module AccessorSynchronizer
                     If cr IsNot Nothing AndAlso oS.ToString <> "" Then
                         CrArray(i) = New Act.Framework.Lookups.Criteria( _
                           CType(LogOp(i), LogicalOperator), _
-                         CByte(Like1(i)), _
-                          CByte(Like2(i)), _
+                         CByte(ValueExpressions(i)), _
+                          CByte(ColumnExpressions(i)), _
                           cr, _
                           CType(Operators(i), OperatorEnum), _
                           oS)
@@ -353,13 +354,13 @@ Partial Module AccessorSynchronizer
                     rVal = acc.GetContacts(Nothing)
                 End If
                 For i As Integer = 0 To CrArray.Length - 1
-                    crastr3 = CStr(crastr3 & " AND NOT -> " & i & " " & LogOp(i).ToString & " " & Like1(i) & " " & Like2(i) & " " & FieldName(i) & " " & Operators(i).ToString & " " & Value(i) & " " & ChrW(13) & ChrW(10))
+                    crastr3 = CStr(crastr3 & " AND NOT -> " & i & " " & LogOp(i).ToString & " " & ValueExpressions(i) & " " & ColumnExpressions(i) & " " & FieldName(i) & " " & Operators(i).ToString & " " & Value(i) & " " & ChrW(13) & ChrW(10))
                 Next
             End If
         Catch ex As Exception
 
             For i As Integer = 0 To CrArray.Length - 1
-                crastr3 = CStr(crastr3 & " AND NOT -> " & i & " " & LogOp(i).ToString & " " & Like1(i) & " " & Like2(i) & " " & FieldName(i) & " " & Operators(i).ToString & " " & Value(i) & " " & ChrW(13) & ChrW(10))
+                crastr3 = CStr(crastr3 & " AND NOT -> " & i & " " & LogOp(i).ToString & " " & ValueExpressions(i) & " " & ColumnExpressions(i) & " " & FieldName(i) & " " & Operators(i).ToString & " " & Value(i) & " " & ChrW(13) & ChrW(10))
             Next
             ' If the message box itself fails, the original exception is thrown to the caller
             ' instead of returning Nothing.

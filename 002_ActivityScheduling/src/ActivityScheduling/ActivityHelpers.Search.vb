@@ -23,7 +23,7 @@ Partial Module ActivityHelpers
 	''' <param name="ColumnExpressions">Required. The column expression you want to use to treat 
 	'''                                 the column. This is a parallel array to the Columns parameter.
 	''' </param>
-	''' <param name="OperatorEnum">Required. The operator for the lookup function. This is a
+	''' <param name="Operators">Required. The operator for the lookup function. This is a
 	'''                             parallel array to the Columns parameter.
 	''' </param>
 	''' <param name="SortCriteria">Optional. Sorts the returned companies by specified field in
@@ -31,7 +31,7 @@ Partial Module ActivityHelpers
 	'''
 	''' <returns>A company list that satisfies the criteria you entered.</returns>
 	''' ----------------------------------------------------------------------------------------- 
-	Public Function FindCompanies(ByVal Columns As Object, ByVal Values As Object, ByVal LogicalOperators As Object, ByVal ValueExpressions As Object, ByVal ColumnExpressions As Object, ByVal OperatorEnum As Object, Optional ByVal SortCriteria() As Act.Shared.Collections.SortCriteria = Nothing) As Act.Framework.Companies.CompanyList
+	Public Function FindCompanies(ByVal Columns As Object, ByVal Values As Object, ByVal LogicalOperators As Object, ByVal ValueExpressions As Object, ByVal ColumnExpressions As Object, ByVal Operators As Object, Optional ByVal SortCriteria() As Act.Shared.Collections.SortCriteria = Nothing) As Act.Framework.Companies.CompanyList
 
 		Dim strLookupMethod As String
 		Dim ColumnCriteria() As Act.Framework.Lookups.Criteria
@@ -41,7 +41,7 @@ Partial Module ActivityHelpers
 		' strLookupMethod is updated before each step so the error message says which step failed.
 		strLookupMethod = "Initializing company lookup."
 		' Columns must be an array. Values, LogicalOperators, ValueExpressions, ColumnExpressions
-		' and OperatorEnum are indexed in parallel and must be at least as long. Every array
+		' and Operators are indexed in parallel and must be at least as long. Every array
 		' except Columns and Values is read as Byte(), and DirectCast fails on any other element
 		' type. An empty Columns gives an empty criteria array.
 		ReDim ColumnCriteria(DirectCast(Columns, Array).Length - 1)
@@ -94,18 +94,18 @@ Partial Module ActivityHelpers
 				strLookupMethod = "Lookup Method: Criteria ( " & CStr(i) & " )"
 
 				'We need to change the operator used to something appropriate if the value passed is empty string
-				If DirectCast(OperatorEnum, Byte())(i) = 100 _
-				 Or DirectCast(OperatorEnum, Byte())(i) = 101 Or
+				If DirectCast(Operators, Byte())(i) = 100 _
+				 Or DirectCast(Operators, Byte())(i) = 101 Or
 				CStr(DirectCast(Values, Object())(i)) = "" Then
 					' An empty value, or operator code 100 or 101, replaces the value with
 					' ValueEnum 100. A non-empty value under those operators is ignored.
 					objValue = CType(100, Act.Framework.Lookups.ValueEnum)
-					If DirectCast(OperatorEnum, Byte())(i) <> 100 _
-					 And DirectCast(OperatorEnum, Byte())(i) <> 101 Then
-						' This writes 101 into the caller's OperatorEnum array. Because arrays are
+					If DirectCast(Operators, Byte())(i) <> 100 _
+					 And DirectCast(Operators, Byte())(i) <> 101 Then
+						' This writes 101 into the caller's Operators array. Because arrays are
 						' passed by reference, the caller's copy changes too. Operator codes 100
 						' and 101 are left as they are.
-						DirectCast(OperatorEnum, Byte())(i) = 101
+						DirectCast(Operators, Byte())(i) = 101
 					End If
 				Else
 					objValue = DirectCast(Values, Object())(i)
@@ -128,11 +128,11 @@ Partial Module ActivityHelpers
 					' Supplies" becomes "Northern S". The empty-value marker is sent as it is.
 					ColumnCriteria(i) = New Act.Framework.Lookups.Criteria(
 					  CType(DirectCast(LogicalOperators, Byte())(i), LogicalOperator), DirectCast(ValueExpressions, Byte())(i), DirectCast(ColumnExpressions, Byte())(i), cColumn,
-					  CType(DirectCast(OperatorEnum, Byte())(i), Act.Framework.Lookups.OperatorEnum), Mid(CStr(objValue), 1, iLength))
+					  CType(DirectCast(Operators, Byte())(i), Act.Framework.Lookups.OperatorEnum), Mid(CStr(objValue), 1, iLength))
 				Else
 					ColumnCriteria(i) = New Act.Framework.Lookups.Criteria(
 					  CType(DirectCast(LogicalOperators, Byte())(i), LogicalOperator), DirectCast(ValueExpressions, Byte())(i), DirectCast(ColumnExpressions, Byte())(i), cColumn,
-					  CType(DirectCast(OperatorEnum, Byte())(i), Act.Framework.Lookups.OperatorEnum), objValue)
+					  CType(DirectCast(Operators, Byte())(i), Act.Framework.Lookups.OperatorEnum), objValue)
 				End If
 
 			Next
@@ -177,7 +177,7 @@ Partial Module ActivityHelpers
 				strCriteriaSentence = strCriteriaSentence & vbCrLf & "Criteria " & CStr(y) & ": " & DirectCast(LogicalOperators, LogicalOperator())(y).ToString() &
 									  " , VE: " & CStr(DirectCast(ValueExpressions, Byte())(y)) & " , CE: " &
 									  CStr(DirectCast(ColumnExpressions, Byte())(y)) & " , Column: " & CStr(DirectCast(Columns, Object())(y)) &
-									  " , " & DirectCast(OperatorEnum, Act.Framework.Lookups.OperatorEnum())(y).ToString() &
+									  " , " & DirectCast(Operators, Act.Framework.Lookups.OperatorEnum())(y).ToString() &
 									  " , " & strValue & ")"
 			Next
 
@@ -283,7 +283,7 @@ Partial Module ActivityHelpers
 	''' <param name="ColumnExpressions">Required. The column expression you want to use to treat 
 	'''                                 the column. This is a parallel array to the Columns parameter.
 	''' </param>
-	''' <param name="OperatorEnum">Required. The operator for the lookup function. This is a
+	''' <param name="Operators">Required. The operator for the lookup function. This is a
 	'''                             parallel array to the Columns parameter.
 	''' </param>
 	''' <param name="SortCriteria">Optional. Sorts the returned contacts by specified field in
@@ -291,7 +291,7 @@ Partial Module ActivityHelpers
 	'''
 	''' <returns>A contact list that satisfies the criteria you entered.</returns>
 	''' -----------------------------------------------------------------------------------------
-	Public Function FindContacts(ByVal Columns As Object, ByVal Values As Object, ByVal LogicalOperators As Object, ByVal ValueExpressions As Object, ByVal ColumnExpressions As Object, ByVal OperatorEnum As Object, Optional ByVal SortCriteria() As Act.Shared.Collections.SortCriteria = Nothing) As Act.Framework.Contacts.ContactList
+	Public Function FindContacts(ByVal Columns As Object, ByVal Values As Object, ByVal LogicalOperators As Object, ByVal ValueExpressions As Object, ByVal ColumnExpressions As Object, ByVal Operators As Object, Optional ByVal SortCriteria() As Act.Shared.Collections.SortCriteria = Nothing) As Act.Framework.Contacts.ContactList
 
 		Dim strLookupMethod As String
 		Dim objContactList As Act.Framework.Contacts.ContactList
@@ -373,14 +373,14 @@ Partial Module ActivityHelpers
 
 						strLookupMethod = "Lookup Method: Criteria ( " & CStr(z) & " )"
 
-						If DirectCast(OperatorEnum, Byte())(z) = 100 Or DirectCast(OperatorEnum, Byte())(z) = 101 Then
+						If DirectCast(Operators, Byte())(z) = 100 Or DirectCast(Operators, Byte())(z) = 101 Then
 							objValue = CType(100, Act.Framework.Lookups.ValueEnum)
 						ElseIf Len(Trim(CStr(DirectCast(Values, Object())(z)))) = 0 Then
 							objValue = CType(100, Act.Framework.Lookups.ValueEnum)
 							' Code 101 already took the branch above, so only code 100 is left
 							' unchanged.
-							If DirectCast(OperatorEnum, Byte())(z) <> 100 Then
-								DirectCast(OperatorEnum, Byte())(z) = 101
+							If DirectCast(Operators, Byte())(z) <> 100 Then
+								DirectCast(Operators, Byte())(z) = 101
 							End If
 						ElseIf fdc IsNot Nothing Then
 							If fdc.ACTFieldType = CType(0, Act.Framework.Database.FieldDataType) Then
@@ -440,7 +440,7 @@ Partial Module ActivityHelpers
 					If CriteriaColumn1 IsNot Nothing AndAlso CStr(objValue) <> "~NoField~" Then
 						ColumnCriteria(z) = New Act.Framework.Lookups.Criteria(
 						  CType(DirectCast(LogicalOperators, Byte())(z), LogicalOperator), DirectCast(ValueExpressions, Byte())(z), DirectCast(ColumnExpressions, Byte())(z), CriteriaColumn1,
-						  CType(DirectCast(OperatorEnum, Byte())(z), Act.Framework.Lookups.OperatorEnum), objValue)
+						  CType(DirectCast(Operators, Byte())(z), Act.Framework.Lookups.OperatorEnum), objValue)
 					End If
 
 				Next
@@ -472,7 +472,7 @@ Partial Module ActivityHelpers
 					strCriteria = strCriteria & vbCrLf & "Criteria " & CStr(f) & ": " & DirectCast(LogicalOperators, LogicalOperator())(f).ToString() &
 								  " , VE: " & CStr(DirectCast(ValueExpressions, Byte())(f)) & " , CE: " &
 								  CStr(DirectCast(ColumnExpressions, Byte())(f)) & " , Column: " & CStr(DirectCast(Columns, Object())(f)) &
-								  " , " & DirectCast(OperatorEnum, Act.Framework.Lookups.OperatorEnum())(f).ToString() &
+								  " , " & DirectCast(Operators, Act.Framework.Lookups.OperatorEnum())(f).ToString() &
 								  " , " & DirectCast(Values, Object())(f) & " )" & vbCrLf
 				Next
 			End If
@@ -485,7 +485,7 @@ Partial Module ActivityHelpers
 				strCriteria = strCriteria & vbCrLf & "Criteria " & CStr(r) & ": " & DirectCast(LogicalOperators, LogicalOperator())(r).ToString() &
 							  " , VE: " & CStr(DirectCast(ValueExpressions, Byte())(r)) & " , CE: " &
 							  CStr(DirectCast(ColumnExpressions, Byte())(r)) & " , Column: " & CStr(DirectCast(Columns, Object())(r)) &
-							  " , " & DirectCast(OperatorEnum, Act.Framework.Lookups.OperatorEnum())(r).ToString() &
+							  " , " & DirectCast(Operators, Act.Framework.Lookups.OperatorEnum())(r).ToString() &
 							  " , " & DirectCast(Values, Object())(r) & " )" & vbCrLf
 			Next
 
