@@ -110,9 +110,9 @@ Partial Public Module General
     ''' Comparison is case-sensitive, so "abc" and "CAB" differ, while "aab" and "abb" differ by
     ''' count.
     ''' </summary>
-    Friend Function CompareCharSequences(ByVal o, ByVal s) As Boolean
-        Dim v As Boolean
-        Dim x, s1 As List(Of Char)
+    Friend Function CompareCharSequences(ByVal first, ByVal second) As Boolean
+        Dim result As Boolean
+        Dim firstChars, secondChars As List(Of Char)
         Dim i As Integer
         Dim j As Integer
         ' Runs once; Exit Do jumps straight to the return.
@@ -120,32 +120,32 @@ Partial Public Module General
 
             ' Checking length first guarantees both lists match in size, so indexing s1 by j stays
             ' in range.
-            If Len(CStr(o)) <> Len(CStr(s)) Then
-                v = False
+            If Len(CStr(first)) <> Len(CStr(second)) Then
+                result = False
                 Exit Do
 
             End If
-            x = New List(Of Char)
-            s1 = New List(Of Char)
+            firstChars = New List(Of Char)
+            secondChars = New List(Of Char)
 
-            x.AddRange(o.ToString.ToCharArray)
-            s1.AddRange(s.ToString.ToCharArray)
-            x.Sort()
-            s1.Sort()
-            i = x.Count - 1
+            firstChars.AddRange(first.ToString.ToCharArray)
+            secondChars.AddRange(second.ToString.ToCharArray)
+            firstChars.Sort()
+            secondChars.Sort()
+            i = firstChars.Count - 1
             j = 0
             While j <= i
-                If x.Item(j) <> s1.Item(j) Then
-                    v = False
+                If firstChars.Item(j) <> secondChars.Item(j) Then
+                    result = False
                     Exit Do
 
                 End If
                 j += 1
             End While
-            v = True
+            result = True
 
         Loop While False
-        Return v
+        Return result
 
 
     End Function
@@ -155,41 +155,41 @@ Partial Public Module General
     ''' interface is kept. Returns Nothing when no interface is up or no address passes the check.
     ''' </summary>
     Friend Function GetLocalIpAddress() As System.Net.IPAddress
-        Dim A As NetworkInterface()
+        Dim interfaces As NetworkInterface()
         Dim i, J As Integer
-        Dim I1 As NetworkInterface
-        Dim R As System.Net.IPAddress
+        Dim busiest As NetworkInterface
+        Dim address As System.Net.IPAddress
         Do
-            A = NetworkInterface.GetAllNetworkInterfaces
-            I1 = Nothing
+            interfaces = NetworkInterface.GetAllNetworkInterfaces
+            busiest = Nothing
 
-            For i = 0 To A.Length - 1
-                If A(i).OperationalStatus <> OperationalStatus.Up Then
+            For i = 0 To interfaces.Length - 1
+                If interfaces(i).OperationalStatus <> OperationalStatus.Up Then
                     Continue For
 
                 End If
 
-                If I1 Is Nothing Then
-                    I1 = A(i)
-                ElseIf I1.GetIPv4Statistics.BytesSent + I1.GetIPv4Statistics.BytesReceived < A(i).GetIPv4Statistics.BytesSent + A(i).GetIPv4Statistics.BytesReceived Then
-                    I1 = A(i)
+                If busiest Is Nothing Then
+                    busiest = interfaces(i)
+                ElseIf busiest.GetIPv4Statistics.BytesSent + busiest.GetIPv4Statistics.BytesReceived < interfaces(i).GetIPv4Statistics.BytesSent + interfaces(i).GetIPv4Statistics.BytesReceived Then
+                    busiest = interfaces(i)
                 End If
             Next
 
-            R = Nothing
-            If I1 Is Nothing Then
+            address = Nothing
+            If busiest Is Nothing Then
                 Exit Do
             End If
 
             ' Later matching addresses overwrite earlier ones, so the last match is returned.
-            For J = 0 To I1.GetIPProperties.UnicastAddresses.Count - 1
-                If InStr(I1.GetIPProperties.UnicastAddresses(J).Address.ToString, "", CompareMethod.Binary) = 0 Then
-                    R = I1.GetIPProperties.UnicastAddresses(J).Address
+            For J = 0 To busiest.GetIPProperties.UnicastAddresses.Count - 1
+                If InStr(busiest.GetIPProperties.UnicastAddresses(J).Address.ToString, "", CompareMethod.Binary) = 0 Then
+                    address = busiest.GetIPProperties.UnicastAddresses(J).Address
                 End If
             Next
 
         Loop While False
-        Return R
+        Return address
 
 
     End Function
