@@ -60,8 +60,8 @@ Partial Module AccessorSynchronizer
                     If searchcrit Is Nothing Then
                         Dim entityname, descname As String
 
-                        entityname = CStr(ParseFirstToken(DirectCast(pdesc, Object())(i), "", True, False, False))
-                        descname = CStr(ParseSecondToken(DirectCast(pdesc, Object())(i), "", True, False, False))
+                        entityname = ParseFirstToken(DirectCast(pdesc, Object())(i), "", True, False, False)
+                        descname = ParseSecondToken(DirectCast(pdesc, Object())(i), "", True, False, False)
 
                         strok = "{fld:" & descname & "," & entityname
                         ' strok records the field being built so a failure here is named in the
@@ -219,7 +219,7 @@ Partial Module AccessorSynchronizer
         tblcolheads1 = CType(EntityConfigurations.GetByNameSingular("Contact"), Framework.MetaData.Entity)
         'Load the info held in the selected table columns to the array
 
-        usercods = CType(GetEntityFieldDescriptors(CurrentFramework, tblcolheads1), Framework.Lookups.CriteriaColumn())
+        usercods = GetEntityFieldDescriptors(CurrentFramework, tblcolheads1)
 
         myentityinfo = New List(Of Framework.Lookups.CriteriaColumn)
 

@@ -15,7 +15,7 @@ Namespace ActivityScheduling
             fieldRecordType = ToRecordType(recordSource)
             Dim fields As Object = GetFields(GetFieldManager(CurrentFramework), fieldRecordType)
             field = Nothing
-            field = CType(GetField(fields, fieldName), FieldDescriptor)
+            field = GetField(fields, fieldName)
             lastIndex = GetCount(GetAttributes(field)) - 1
             For index = 0 To lastIndex
                 If GetItem(GetAttributes(field), index).GetType().ToString() = GetString(13132) Then
@@ -42,12 +42,12 @@ Namespace ActivityScheduling
             fieldRecordType = ToRecordType(recordSource)
             Dim fields As Object = GetFields(GetFieldManager(CurrentFramework), fieldRecordType)
             field = Nothing
-            field = CType(GetField(fields, fieldName), FieldDescriptor)
+            field = GetField(fields, fieldName)
             value = ""
             lastIndex = GetCount(GetAttributes(field)) - 1
             For index = 0 To lastIndex
                 If GetItem(GetAttributes(field), index).GetType().ToString() = GetString(13132) Then
-                    value = CStr(GetAttributeValue(CType(GetItem(GetAttributes(field), index), DefaultValueAttribute)))
+                    value = GetAttributeValue(CType(GetItem(GetAttributes(field), index), DefaultValueAttribute))
                 End If
             Next
             Return value
@@ -227,16 +227,16 @@ Namespace ActivityScheduling
                 Dim fieldRecordType As RecordType = ToRecordType(recordSource)
                 Dim field As FieldDescriptor = Nothing
                 Try
-                    field = CType(GetField(GetFields(GetFieldManager(CurrentFramework), fieldRecordType), fieldName), FieldDescriptor)
+                    field = GetField(GetFields(GetFieldManager(CurrentFramework), fieldRecordType), fieldName)
                 Catch ex As Exception
                 End Try
                 Try
                     If field Is Nothing Then
-                        Dim fields As FieldDescriptorCollection = CType(GetFields(GetFieldManager(CurrentFramework), fieldRecordType), FieldDescriptorCollection)
+                        Dim fields As FieldDescriptorCollection = GetFields(GetFieldManager(CurrentFramework), fieldRecordType)
                         lastIndex = GetFieldCount(fields) - 1
                         For index = 0 To lastIndex
                             If ToText(GetName(GetFieldAt(fields, index))) = CStr(fieldName) Or ToText(GetDisplayName(GetFieldAt(fields, index))) = CStr(fieldName) Then
-                                field = CType(GetFieldAt(fields, index), FieldDescriptor)
+                                field = GetFieldAt(fields, index)
                                 Exit For
                             End If
                         Next

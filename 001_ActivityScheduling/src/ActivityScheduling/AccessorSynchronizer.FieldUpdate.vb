@@ -52,7 +52,7 @@ Partial Module AccessorSynchronizer
 
             source = GetString(18968)
             Dim fieldname As String = DirectCast(o, String)
-            Dim fieldtype As String = LCase(e.GetType.Name.ToString)
+            Dim fieldtype As String = LCase(e.GetType.Name)
 
             Dim fd As Object = GetBuaField(fieldname, fieldtype, False, False)
 
@@ -74,7 +74,7 @@ Partial Module AccessorSynchronizer
             End If
 
 
-            If Trim(o).ToString = "" Then
+            If Trim(o) = "" Then
                 Exit Sub
             End If
 
@@ -94,22 +94,22 @@ Partial Module AccessorSynchronizer
                 conn.ChangeDatabase(GetDatabaseName(CurrentFramework))
 
                 Dim tab As String = e.GetType.ToString
-                If CStr(tab) = GetType(Act.Framework.Contacts.Contact).ToString Then
+                If tab = GetType(Act.Framework.Contacts.Contact).ToString Then
                     Dim command As New SqlClient.SqlCommand(GetString(19254) & CDate(s).ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture) & GetString(3904) & CDate(s).ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & GetString(19332) & CallByName(e, GetString(19378), CallType.Get).ToString & GetString(5546), conn)
                     command.ExecuteNonQuery()
                     command.Dispose()
 
-                ElseIf CStr(tab) = GetType(Act.Framework.Groups.Group).ToString Then
+                ElseIf tab = GetType(Act.Framework.Groups.Group).ToString Then
                     Dim command As New SqlClient.SqlCommand(GetString(19386) & CDate(s).ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture) & GetString(3904) & CDate(s).ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & GetString(19460) & CallByName(e, GetString(19378), CallType.Get).ToString & GetString(5546), conn)
                     command.ExecuteNonQuery()
                     command.Dispose()
 
-                ElseIf CStr(tab) = GetType(Act.Framework.Companies.Company).ToString Then
+                ElseIf tab = GetType(Act.Framework.Companies.Company).ToString Then
                     Dim command As New SqlClient.SqlCommand(GetString(19502) & CDate(s).ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture) & GetString(3904) & CDate(s).ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & GetString(19580) & CallByName(e, GetString(19378), CallType.Get).ToString & GetString(5546), conn)
                     command.ExecuteNonQuery()
                     command.Dispose()
 
-                ElseIf CStr(tab) = GetType(Act.Framework.Opportunities.Opportunity).ToString Then
+                ElseIf tab = GetType(Act.Framework.Opportunities.Opportunity).ToString Then
                     Dim command As New SqlClient.SqlCommand(GetString(19626) & CDate(s).ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture) & GetString(3904) & CDate(s).ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & GetString(19712) & CallByName(e, GetString(19378), CallType.Get).ToString & GetString(5546), conn)
                     command.ExecuteNonQuery()
                     command.Dispose()
@@ -130,22 +130,22 @@ Partial Module AccessorSynchronizer
 
                 If dt.Rows.Count > 0 Then
                     Dim tab As String = e.GetType.ToString
-                    If CStr(tab) = GetType(Act.Framework.Contacts.Contact).ToString Then
+                    If tab = GetType(Act.Framework.Contacts.Contact).ToString Then
                         Dim command As New SqlClient.SqlCommand(GetString(19900) & UCase(dt.Rows(0)(GetString(19982)).ToString) & GetString(19332) & CallByName(e, GetString(19378), CallType.Get).ToString & GetString(5546), conn)
                         command.ExecuteNonQuery()
                         command.Dispose()
 
-                    ElseIf CStr(tab) = GetType(Act.Framework.Groups.Group).ToString Then
+                    ElseIf tab = GetType(Act.Framework.Groups.Group).ToString Then
                         Dim command As New SqlClient.SqlCommand(GetString(20006) & UCase(dt.Rows(0)(GetString(19982)).ToString) & GetString(19460) & CallByName(e, GetString(19378), CallType.Get).ToString & GetString(5546), conn)
                         command.ExecuteNonQuery()
                         command.Dispose()
 
-                    ElseIf CStr(tab) = GetType(Act.Framework.Companies.Company).ToString Then
+                    ElseIf tab = GetType(Act.Framework.Companies.Company).ToString Then
                         Dim command As New SqlClient.SqlCommand(GetString(20084) & UCase(dt.Rows(0)(GetString(19982)).ToString) & GetString(19580) & CallByName(e, GetString(19378), CallType.Get).ToString & GetString(5546), conn)
                         command.ExecuteNonQuery()
                         command.Dispose()
 
-                    ElseIf CStr(tab) = GetType(Act.Framework.Opportunities.Opportunity).ToString Then
+                    ElseIf tab = GetType(Act.Framework.Opportunities.Opportunity).ToString Then
                         Dim command As New SqlClient.SqlCommand(GetString(20166) & UCase(dt.Rows(0)(GetString(19982)).ToString) & GetString(19712) & CallByName(e, GetString(19378), CallType.Get).ToString & GetString(5546), conn)
                         command.ExecuteNonQuery()
                         command.Dispose()
@@ -359,15 +359,15 @@ Partial Module AccessorSynchronizer
 
                 Dim Ws As Act.Framework.Opportunities.Stage = Nothing
 
-                For n As Integer = 0 To CType(GetProcesses(GetOpportunityManager(CurrentFramework)), Array).Length - 1
-                    If UCase(GetProcessName(CType(GetProcesses(GetOpportunityManager(CurrentFramework)), Object())(n))) = UCase(Convert.ToString(s)) Then
+                For n As Integer = 0 To GetProcesses(GetOpportunityManager(CurrentFramework)).Length - 1
+                    If UCase(GetProcessName(GetProcesses(GetOpportunityManager(CurrentFramework))(n))) = UCase(Convert.ToString(s)) Then
 
-                        Ws = CType(CType(GetProcessStages(CType(GetProcesses(GetOpportunityManager(CurrentFramework)), Object())(n)), Object())(0), Act.Framework.Opportunities.Stage)
+                        Ws = CType(GetProcessStages(GetProcesses(GetOpportunityManager(CurrentFramework))(n))(0), Act.Framework.Opportunities.Stage)
                         Exit For
                     End If
                 Next
 
-                If New System.Version(GetFrameworkVersion(CurrentFramework).ToString).Major >= 12 Then
+                If New System.Version(GetFrameworkVersion(CurrentFramework)).Major >= 12 Then
                     CallByName(e, GetString(8872), CallType.Method, Ws)
                 Else
                     CallByName(e, GetString(20522), CallType.Method, Ws, GetCurrentUser(CurrentFramework))
@@ -388,14 +388,14 @@ Partial Module AccessorSynchronizer
                     End Try
                 End If
 
-                For n As Integer = 0 To CType(GetProcesses(GetOpportunityManager(CurrentFramework)), Array).Length - 1
-                    If UCase(GetProcessName(CType(GetProcesses(GetOpportunityManager(CurrentFramework)), Object())(n))) = UCase(Convert.ToString(str)) Then
+                For n As Integer = 0 To GetProcesses(GetOpportunityManager(CurrentFramework)).Length - 1
+                    If UCase(GetProcessName(GetProcesses(GetOpportunityManager(CurrentFramework))(n))) = UCase(str) Then
 
-                        For n1 As Integer = 0 To CType(GetProcessStages(CType(GetProcesses(GetOpportunityManager(CurrentFramework)), Object())(n)), Array).Length - 1
+                        For n1 As Integer = 0 To GetProcessStages(GetProcesses(GetOpportunityManager(CurrentFramework))(n)).Length - 1
 
-                            If UCase(GetStageName(CType(GetProcessStages(CType(GetProcesses(GetOpportunityManager(CurrentFramework)), Object())(n)), Object())(n1))) = UCase(Convert.ToString(s)) Then
+                            If UCase(GetStageName(GetProcessStages(GetProcesses(GetOpportunityManager(CurrentFramework))(n))(n1))) = UCase(Convert.ToString(s)) Then
 
-                                Ws = CType(CType(GetProcessStages(CType(GetProcesses(GetOpportunityManager(CurrentFramework)), Object())(n)), Object())(n1), Act.Framework.Opportunities.Stage)
+                                Ws = CType(GetProcessStages(GetProcesses(GetOpportunityManager(CurrentFramework))(n))(n1), Act.Framework.Opportunities.Stage)
                                 Exit For
                             End If
                         Next
@@ -403,7 +403,7 @@ Partial Module AccessorSynchronizer
                     End If
                 Next
 
-                If New System.Version(GetFrameworkVersion(CurrentFramework).ToString).Major >= 12 Then
+                If New System.Version(GetFrameworkVersion(CurrentFramework)).Major >= 12 Then
                     CallByName(e, GetString(8872), CallType.Method, Ws)
                 Else
                     CallByName(e, GetString(20522), CallType.Method, Ws, GetCurrentUser(CurrentFramework))

@@ -18,7 +18,7 @@ Partial Module AccessorSynchronizer
 
 		' The process and stage indexes are not range-checked, and this line is outside any Try,
 		' so an out-of-range index throws to the caller before anything is created.
-		selectedStage = CType(CType(GetProcessStages(CType(GetProcesses(GetOpportunityManager(CurrentFramework)), Object())(processIndex)), Object())(stageIndex), Stage)
+		selectedStage = CType(GetProcessStages(GetProcesses(GetOpportunityManager(CurrentFramework))(processIndex))(stageIndex), Stage)
 
 		Dim currentProduct As Product
 
@@ -77,7 +77,7 @@ Partial Module AccessorSynchronizer
 			' product and attaches them all in one call.
 			Try
 				Dim items As New List(Of Object)()
-				Dim itemSource As Object = NewLateBinding.LateGet(CallByName(CurrentFramework, ResourceString(8362), CallType.Get), Nothing, CStr(ResourceString(8394)), New Object() {ResourceString(8436)}, Nothing, New Type() {GetType(OpportunityProduct)}, Nothing)
+				Dim itemSource As Object = NewLateBinding.LateGet(CallByName(CurrentFramework, ResourceString(8362), CallType.Get), Nothing, ResourceString(8394), New Object() {ResourceString(8436)}, Nothing, New Type() {GetType(OpportunityProduct)}, Nothing)
 				lastIndex = products.Length - 1
 				For index = 0 To lastIndex
 					item = CallByName(itemSource, ResourceString(8476), CallType.Get)
@@ -96,7 +96,7 @@ Partial Module AccessorSynchronizer
 		Try
 			' If the user lookup throws, the assignment is skipped; an empty userName is still
 			' passed to FindUser.
-			Dim assignedUser As User = CType(FindUser(GetUserManager(CurrentFramework), userName), User)
+			Dim assignedUser As User = FindUser(GetUserManager(CurrentFramework), userName)
 			Try
 				CallByName(newOpportunity, ResourceString(8620), CallType.Method, assignedUser, GetCurrentUser(CurrentFramework))
 			Catch ex As Exception
@@ -124,7 +124,7 @@ Partial Module AccessorSynchronizer
 
 		' An empty overwrite setting gets a default here, before the CBool calls below read it.
 		If values.OverwriteSetting = "" Then
-			values.OverwriteSetting = CStr(ResourceString(8886))
+			values.OverwriteSetting = ResourceString(8886)
 		End If
 
 		' The name is written whenever it is non-blank and differs, whatever the overwrite
@@ -204,9 +204,9 @@ Partial Module AccessorSynchronizer
 			descriptor = CType(GetFieldDescriptor(record, ResourceString(1656), False, True), CompanyFieldDescriptor)
 		End If
 
-		column = CType(GetCriteriaColumn(GetCompanyManager(CurrentFramework), descriptor), CriteriaColumn)
+		column = GetCriteriaColumn(GetCompanyManager(CurrentFramework), descriptor)
 		conditions = New Criteria() {New Criteria(CType(0, LogicalOperator), CByte(0), CByte(0), column, CType(3, OperatorEnum), value)}
-		companies = CType(GetCompanies(CreateLookup(GetCompanyManager(CurrentFramework), conditions), Nothing), CompanyList)
+		companies = GetCompanies(CreateLookup(GetCompanyManager(CurrentFramework), conditions), Nothing)
 
 		' Only the first match is returned, and Nothing when there is no match.
 		If companies IsNot Nothing AndAlso companies.Count > 0 Then

@@ -56,8 +56,8 @@ Namespace ActivityScheduling
 
                 ' The query window is widened by two days on each side; the exact overlap test
                 ' below trims it back to the requested range.
-                foundActivities = CType(GetActivities(GetActivityManager(CurrentFramework), sortCriteria, filters, _
-                                        startDate.AddDays(-2), endDate.AddDays(2)), ActivityList)
+                foundActivities = GetActivities(GetActivityManager(CurrentFramework), sortCriteria, filters, _
+                                        startDate.AddDays(-2), endDate.AddDays(2))
 
                 ' Sized for every fetched activity; slots left unfilled stay Nothing and are
                 ' skipped when collecting.
@@ -66,11 +66,11 @@ Namespace ActivityScheduling
                     ' Activities whose start-time text matches this resource string use one
                     ' substitute time text for both start and end, not their own time texts.
                     If CompareText(ToText(GetStartTimeText(GetListItem(foundActivities, index))), GetString(11968), False) <> 0 Then
-                        startText = CStr(GetStartTimeText(GetListItem(foundActivities, index)))
-                        endText = CStr(GetEndTimeText(GetListItem(foundActivities, index)))
+                        startText = GetStartTimeText(GetListItem(foundActivities, index))
+                        endText = GetEndTimeText(GetListItem(foundActivities, index))
                     Else
-                        startText = CStr(GetString(11980))
-                        endText = CStr(GetString(11980))
+                        startText = GetString(11980)
+                        endText = GetString(11980)
                     End If
 
                     ' Each bound is rebuilt by formatting the date part, adding a separator and
@@ -129,7 +129,7 @@ Namespace ActivityScheduling
             Dim result() As Opportunity
 
             matchingList = New System.Collections.ArrayList()
-            opportunities = CType(GetOpportunities(GetOpportunityManager(CurrentFramework), Nothing), OpportunityList)
+            opportunities = GetOpportunities(GetOpportunityManager(CurrentFramework), Nothing)
             isMatch = True
 
             For Each currentOpportunity In opportunities

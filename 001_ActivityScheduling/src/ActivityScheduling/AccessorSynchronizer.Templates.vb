@@ -124,7 +124,7 @@ Partial Module AccessorSynchronizer
                                 SourceTableName = GetString(11806)
                                 ' This per-source type code is logged at stage 3: 0 contacts, 1
                                 ' companies, 2 groups, 4 opportunities.
-                                TableType = CStr(0)
+                                TableType = "0"
                                 TableRecordIDName = GetString(13892) & CStr(TableNumber)
                                 TableRelationFieldName = GetString(154)
                                 Exit Select
@@ -146,7 +146,7 @@ Partial Module AccessorSynchronizer
                             If Not TableExists Then
                                 TableName = GetString(13958) & CStr(TableNumber) & GetString(13870) & DateTime.Now.ToString(GetString(13876))
                                 SourceTableName = GetString(14000)
-                                TableType = CStr(1)
+                                TableType = "1"
                                 TableRecordIDName = GetString(14022) & CStr(TableNumber)
                                 TableRelationFieldName = GetString(172)
                                 Exit Select
@@ -168,7 +168,7 @@ Partial Module AccessorSynchronizer
                             If Not TableExists Then
                                 TableName = GetString(14084) & CStr(TableNumber) & GetString(13870) & DateTime.Now.ToString(GetString(13876))
                                 SourceTableName = GetString(14120)
-                                TableType = CStr(2)
+                                TableType = "2"
                                 TableRecordIDName = GetString(14138) & CStr(TableNumber)
                                 TableRelationFieldName = GetString(190)
                                 Exit Select
@@ -190,7 +190,7 @@ Partial Module AccessorSynchronizer
                             If Not TableExists Then
                                 TableName = GetString(14208) & CStr(TableNumber) & GetString(13870) & DateTime.Now.ToString(GetString(13876))
                                 SourceTableName = GetString(14258)
-                                TableType = CStr(4)
+                                TableType = "4"
                                 TableRecordIDName = GetString(14288) & CStr(TableNumber)
                                 TableRelationFieldName = GetString(12670)
                                 Exit Select

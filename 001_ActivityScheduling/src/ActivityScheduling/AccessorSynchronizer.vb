@@ -35,11 +35,11 @@ Namespace ActivityScheduling
 
 				' set the template file as an attachment of the history
 				displayName = GetFileName(templateFilePath)
-				report = report & GetText(4710) & ToText(displayName) & GetText(4634)
+				report = report & GetText(4710) & displayName & GetText(4634)
 				templateAttachment = CreateAttachment(GetSupplementalFileManager(CurrentFramework), CType(2, AttachmentMate), templateFilePath, displayName, False)
 				' DirectCast requires templateFilePath to be a String; anything else throws here
 				' and ends up in the returned log.
-				report = report & ToText(GetText(4742) & FormatText(GetAttachmentName(templateAttachment)) & GetText(4776) & LengthToText(GetFileLength(New System.IO.FileInfo(DirectCast(templateFilePath, String))))) & GetText(4634)
+				report = report & GetText(4742) & FormatText(GetAttachmentName(templateAttachment)) & GetText(4776) & LengthToText(GetFileLength(New System.IO.FileInfo(DirectCast(templateFilePath, String)))) & GetText(4634)
 
 				' Null or empty contacts fall back to the current user's own contact, so the
 				' history is always attached to someone.
@@ -96,7 +96,7 @@ Namespace ActivityScheduling
 				End While
 				returnString = report
 			End Try
-			Return (returnString)
+			Return returnString
 
 		End Function
 
