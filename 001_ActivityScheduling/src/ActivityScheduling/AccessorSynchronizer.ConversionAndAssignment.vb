@@ -197,8 +197,7 @@ Partial Module AccessorSynchronizer
                             ' reaches the final Return Nothing.
                             Exit Select
                         Else
-                            Dim d = ToNumber(o)
-                            Return d
+                            Return ToNumber(o)
 
 
                         End If

@@ -76,7 +76,7 @@ Namespace ActivityScheduling
                 ' database queried, and any failure there is swallowed, so 0 is returned.
                 If size = 0 Then
                     Try
-                        connection = New SqlConnection(CStr(GetConnectionString()))
+                        connection = New SqlConnection(GetConnectionString())
                         connection.Open()
                         tableName = [Enum].GetName(GetType(RecordSource), source)
                         size = CInt(New SqlCommand("" & Replace(tableName, "", "") & "" & Replace(CStr(fieldName), "", "") & "", connection).ExecuteScalar())

@@ -19,7 +19,7 @@ Namespace ActivityScheduling
                 stage = "Establishing variables."
                 EstablishVariables()
                 stage = "Parsing dataset"
-                Dim typeName As String = Convert.ToString(UCase(record.GetType().Name))
+                Dim typeName As String = UCase(record.GetType().Name)
                 stage = "Parsing dataset"
                 Dim fieldEntry As New ContactFieldTypes.ContactFieldEntry(DirectCast(fieldName, String), record)
 
@@ -134,7 +134,7 @@ Namespace ActivityScheduling
                         connection.Open()
                         tableName = CStr(New SqlCommand("" & fieldEntry.FieldName.Replace("", "") & "" & typeName & "", connection).ExecuteScalar())
                         columnName = CStr(New SqlCommand("" & fieldEntry.FieldName.Replace("", "") & "" & typeName & "", connection).ExecuteScalar())
-                        If Len(Trim(CStr(tableName))) = 0 And Len(Trim(CStr(columnName))) = 0 And Len(Trim(CStr(fieldEntry.TableName))) > 0 And Len(Trim(CStr(fieldEntry.ColumnName))) > 0 Then
+                        If Len(Trim(tableName)) = 0 And Len(Trim(columnName)) = 0 And Len(Trim(fieldEntry.TableName)) > 0 And Len(Trim(fieldEntry.ColumnName)) > 0 Then
                             tableName = fieldEntry.TableName.Replace("", "").Replace("", "").Replace("", "")
                             columnName = fieldEntry.ColumnName.Replace("", "").Replace("", "")
                         End If

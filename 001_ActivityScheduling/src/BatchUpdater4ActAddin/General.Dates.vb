@@ -62,22 +62,19 @@ Namespace BatchUpdater4ActAddin
                                 ' Years must fall in 1901 to 2099 and days in 1 to 31. Month
                                 ' length is left to CDate.
                                 If yyyy > 1900 And yyyy < 2100 And mm > 0 And mm < 13 And dd > 0 And dd < 32 Then
-                                    Dim found As Date = CDate(yyyy & "/" & mm & "/" & dd)
-                                    Return found
+                                    Return CDate(yyyy & "/" & mm & "/" & dd)
                                 End If
                                 yyyy = CInt(Mid(s, 5, 4))
                                 mm = CInt(Mid(s, 1, 2))
                                 dd = CInt(Mid(s, 3, 2))
                                 If yyyy > 1900 And yyyy < 2100 And mm > 0 And mm < 13 And dd > 0 And dd < 32 Then
-                                    Dim found As Date = CDate(yyyy & "/" & mm & "/" & dd)
-                                    Return found
+                                    Return CDate(yyyy & "/" & mm & "/" & dd)
                                 End If
                                 yyyy = CInt(Mid(s, 5, 4))
                                 mm = CInt(Mid(s, 3, 2))
                                 dd = CInt(Mid(s, 1, 2))
                                 If yyyy > 1900 And yyyy < 2100 And mm > 0 And mm < 13 And dd > 0 And dd < 32 Then
-                                    Dim found As Date = CDate(yyyy & "/" & mm & "/" & dd)
-                                    Return found
+                                    Return CDate(yyyy & "/" & mm & "/" & dd)
                                 End If
                             ElseIf Len(s) = 12 Then
                                 Dim yyyy As Integer = CInt(Mid(s, 1, 4))

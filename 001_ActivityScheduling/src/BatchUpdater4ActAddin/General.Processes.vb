@@ -19,8 +19,7 @@ Namespace BatchUpdater4ActAddin
             location = Path.GetFullPath(installPath & DecryptString(38244))
             If Directory.Exists(location) Then Return location
             ' An empty string means none of the known subfolders exists under the base path.
-            location = ""
-            Return location
+            Return ""
         End Function
 
 #Region " ProcessOpen "

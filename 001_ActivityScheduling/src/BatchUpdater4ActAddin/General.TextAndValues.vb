@@ -327,7 +327,7 @@ Partial Public Module General
             isBlank = True
         ElseIf e.GetType() Is GetType(String) Then
             ' empty strings count
-            If Len(CStr(Nz(e))) = 0 Then
+            If Len(Nz(e)) = 0 Then
                 isBlank = True
             Else
                 isBlank = False

@@ -91,7 +91,7 @@ Namespace Reporting
                     sqlConnection.Open()
                 End If
                 'Get the table's key column
-                Dim keyColumn As String = CStr(GetPrimaryKeyColumn(sqlConnection, tableName))
+                Dim keyColumn As String = GetPrimaryKeyColumn(sqlConnection, tableName)
                 If originalRow Is Nothing Then
                     originalRow = DirectCast(currentRow, DataRow).Table.NewRow
                 End If

@@ -18,7 +18,7 @@ Namespace Reporting
                 Dim sb As StringBuilder
 
                 label = GetText(54570)
-                title = CStr(Me.Report.Title)
+                title = Me.Report.Title
                 details = String.Empty
                 ' Computed once. The second kind block subtracts each entry's fixed and variable
                 ' lengths from this to size its dash line.
