@@ -49,8 +49,8 @@ Partial Module ActivityHelpers
 
 
 					If column Is Nothing Then
-						Dim fieldPart As String = CStr(GetColumnName(fieldNames(n), StringTable.Lookup(2868), True, False, False))
-						Dim tablePart As String = CStr(GetTableName(fieldNames(n), StringTable.Lookup(2868), True, False, False))
+						Dim fieldPart As String = GetColumnName(fieldNames(n), StringTable.Lookup(2868), True, False, False)
+						Dim tablePart As String = GetTableName(fieldNames(n), StringTable.Lookup(2868), True, False, False)
 
 						strFieldName = StringTable.Lookup(7578) & tablePart & StringTable.Lookup(7622) & fieldPart
 
@@ -166,7 +166,7 @@ Partial Module ActivityHelpers
 
 		Dim entityConfig As Entity = CType(EntityConfigurations.GetByNameSingular(StringTable.Lookup(1376)), Entity)
 
-		resultFields = CType(GetEntityFieldDescriptors(CurrentFramework, entityConfig), CriteriaColumn())
+		resultFields = GetEntityFieldDescriptors(CurrentFramework, entityConfig)
 
 		Dim resultFieldsList As New List(Of CriteriaColumn)
 

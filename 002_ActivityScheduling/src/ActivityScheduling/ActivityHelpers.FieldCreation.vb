@@ -214,7 +214,7 @@ Partial Module ActivityHelpers
                     Dim descriptors As FieldDescriptorCollection = GetFieldDescriptors(GetFields(CurrentFramework), entityType)
                     lastIndex = GetCount(descriptors) - 1
                     For index = 0 To lastIndex
-                        If CStr(GetColumnName(GetItem(descriptors, index))) = CStr(fieldName) Or CStr(GetDisplayName(GetItem(descriptors, index))) = CStr(fieldName) Then
+                        If GetColumnName(GetItem(descriptors, index)) = CStr(fieldName) Or GetDisplayName(GetItem(descriptors, index)) = CStr(fieldName) Then
                             descriptor = GetItem(descriptors, index)
                             Exit For
                         End If

@@ -10,7 +10,7 @@ Partial Module ActivityHelpers
         Try
             lastLine = "Line 20680: Check not SQL Function"
             lastLine = "Line 20736: Dim fl As DynamicProperty = o.GetType.GetProperty(s)"
-            Dim dataType As String = CStr(record.GetType.Name.ToString)
+            Dim dataType As String = record.GetType.Name
             lastLine = "Line 20842: Dim cf As New CatalogEntry(s, TypeName(o))"
             Dim entry As New EntryCatalog.CatalogEntry(CStr(fieldName), record)
             If Not skipBasicCheck Then
@@ -133,7 +133,7 @@ Partial Module ActivityHelpers
                 Dim lookupFilter As String = ""
                 Dim lookupKey As String = ""
 
-                Dim conn As New SqlClient.SqlConnection(CStr(GetConnectionString()))
+                Dim conn As New SqlClient.SqlConnection(GetConnectionString())
 
                 Dim found As Object = Nothing
                 Dim lookupValue As String = ""
@@ -215,10 +215,10 @@ Partial Module ActivityHelpers
                         Dim fieldKind As Act.Framework.Database.FieldDataType = CType(entry.oField.DataType, Act.Framework.Database.FieldDataType)
                         Select Case fieldKind
                             Case 10 To 13
-                                If CStr(value.ToString) = "&nbsp;" Then
+                                If value.ToString = "&nbsp;" Then
                                     result = ""
                                 Else
-                                    result = CStr(value.ToString)
+                                    result = value.ToString
                                 End If
                             Case Else
                                 result = value.ToString

@@ -343,7 +343,7 @@ Partial Module ActivityHelpers
                     End If
                 Next
 
-                If New System.Version(CStr(GetFrameworkVersion(CurrentFramework))).Major >= 12 Then o.Stage = Stage : Exit Sub
+                If New System.Version(GetFrameworkVersion(CurrentFramework)).Major >= 12 Then o.Stage = Stage : Exit Sub
 
                 o.Stage(Stage, Act.Framework.Sessions.GetCurrentSession())
                 Exit Sub
@@ -377,7 +377,7 @@ Partial Module ActivityHelpers
                     End If
                 Next
 
-                If New System.Version(CStr(GetFrameworkVersion(CurrentFramework))).Major >= 12 Then o.Stage = Stage : Exit Sub
+                If New System.Version(GetFrameworkVersion(CurrentFramework)).Major >= 12 Then o.Stage = Stage : Exit Sub
 
                 o.Stage(Stage, Act.Framework.Sessions.GetCurrentSession())
                 Exit Sub

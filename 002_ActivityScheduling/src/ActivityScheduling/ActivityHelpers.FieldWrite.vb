@@ -159,7 +159,7 @@ Partial Module ActivityHelpers
                         If Not ex4.Message.Equals("FIELD_CONTEXT_REQUIRED") Then
                             Try
                                 '針對convert发生錯誤嘗試採用substring
-                                Dim entry As New CatalogEntry(fieldDescriptor.Name.ToString, CStr(Trim(targetRecord.GetType.Name)))
+                                Dim entry As New CatalogEntry(fieldDescriptor.Name.ToString, Trim(targetRecord.GetType.Name))
                                 If NeedsResolve(entry) Then entry = ResolveEntry(entry)
                                 ' Mid is 1-based, so "ABCDEFG" with entry.Length 5 is written as
                                 ' "ABCDE".
@@ -204,7 +204,7 @@ Partial Module ActivityHelpers
                             End Try
                         Else
                             Try
-                                Dim entityName As String = CStr(UCase(CStr(Trim(targetRecord.GetType.Name))))
+                                Dim entityName As String = UCase(Trim(targetRecord.GetType.Name))
                                 ' For an unlisted record type, context keeps the enum's default
                                 ' value before it is registered.
                                 Select Case entityName

@@ -365,8 +365,8 @@ Partial Module ActivityHelpers
 
 						'Create a criteria Column (base table and field) for this column
 						If CriteriaColumn1 Is Nothing Then
-							strColumnName = CStr(GetColumnName(DirectCast(Columns, Object())(z), "Contact", True, False, False))
-							strTableName = CStr(GetTableName(DirectCast(Columns, Object())(z), "Contact", True, False, False))
+							strColumnName = GetColumnName(DirectCast(Columns, Object())(z), "Contact", True, False, False)
+							strTableName = GetTableName(DirectCast(Columns, Object())(z), "Contact", True, False, False)
 							strLookupMethod = "Lookup Method: Table " & strTableName & ", Column " & strColumnName
 							CriteriaColumn1 = CurrentFramework.Lookups.GetCriteriaColumn(strTableName, strColumnName, True)
 						End If

@@ -35,12 +35,12 @@ Partial Module ActivityHelpers
             End If
 
             fileName = F_GetTexOnlyFileName(filePath)
-            ReturnString = ReturnString & LookupText(2140) & CStrSafe(fileName) & LookupText(2064)
+            ReturnString = ReturnString & LookupText(2140) & fileName & LookupText(2064)
 
             newAttachment = CurrentFramework.SupplementalFileManager.CreateAttachment(AttachmentMate.History, filePath, fileName, False)
             ' New FileInfo needs filePath to be a String; any other type throws and ends up in the
             ' report.
-            ReturnString = ReturnString & CStrSafe(LookupText(2172) & Path.GetFileName(newAttachment.FileName) & LookupText(2206) & FormatFileSize(New FileInfo(DirectCast(filePath, String)).Length)) & LookupText(2064)
+            ReturnString = ReturnString & LookupText(2172) & Path.GetFileName(newAttachment.FileName) & LookupText(2206) & FormatFileSize(New FileInfo(DirectCast(filePath, String)).Length) & LookupText(2064)
 
             ' Without contacts the history goes to the current user's own record
             If contacts Is Nothing Then
@@ -77,9 +77,8 @@ Partial Module ActivityHelpers
             ' tell an ID apart from a failure report.
             Return newHistory.ID.ToString()
         Catch Ex As Exception
-            Dim Ex2 As Exception = Ex
-            ReturnString = ReturnString & Ex2.Message & LookupText(2064) & Ex2.StackTrace
-            Dim Inner As Exception = Ex2
+            ReturnString = ReturnString & Ex.Message & LookupText(2064) & Ex.StackTrace
+            Dim Inner As Exception = Ex
             ' Walks the whole inner-exception chain, adding each message and stack trace to the
             ' report.
             While Inner.InnerException IsNot Nothing
@@ -232,7 +231,7 @@ Partial Module ActivityHelpers
 
             ' Unlike ScheduleActivityForUsers, a blank or whitespace-only regarding leaves the
             ' template's value untouched.
-            If Len(Trim(CStrSafe(regarding))) > 0 Then
+            If Len(Trim(regarding)) > 0 Then
                 template.Regarding = regarding
             End If
 

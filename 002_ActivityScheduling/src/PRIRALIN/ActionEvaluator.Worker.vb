@@ -25,7 +25,7 @@ Partial Public Class ActionEvaluator
                 CurrentObject = records(i)
                 CurrentEntity = i + 1
                 ProgressVal = i + 1
-                CurrentEntityText = CStr(CurrentObject.ToString())
+                CurrentEntityText = CurrentObject.ToString()
 
                 Dim value As String = Eval(CurrentObject, _entityType, _action, _fieldName, _expression)
                 ' Eval only computes the new value of the data actions; Nothing means it failed.

@@ -8,7 +8,7 @@ Namespace PRIRALIN
         ''' close, then force-stops it. Only the first match is acted on.
         ''' </summary>
         Friend Sub KillMatchingProcessesA()
-            Dim processes As Process() = CType(Process.GetProcesses(), Process())
+            Dim processes As Process() = Process.GetProcesses()
             Dim target As Process = Nothing
 
             Dim lastIndex, i As Integer
@@ -18,7 +18,7 @@ Namespace PRIRALIN
             lastIndex = processes.Length - 1
 
             For i = 0 To lastIndex
-                name = CStr(GetString(33752))
+                name = GetString(33752)
 
                 ' Reading a window title can throw for processes this account cannot inspect.
                 ' Swallowing it lets the scan move on to the next process.
@@ -42,7 +42,7 @@ Namespace PRIRALIN
                 ' example, in 2010 it tries 12, 11, 10, 9, 8 and 7.
                 version = Now.Year - 1998
                 While version >= 7
-                    name = CStr(GetString(33794) & CStr(version))
+                    name = GetString(33794) & CStr(version)
 
                     Try
                         If processes(i).MainWindowTitle.Trim = name & GetString(33770) Then
@@ -104,7 +104,7 @@ Namespace PRIRALIN
         ''' with no version variants.
         ''' </summary>
         Friend Sub WaitAndKillMatchingProcesses()
-            Dim processes As Process() = CType(Process.GetProcesses(), Process())
+            Dim processes As Process() = Process.GetProcesses()
             Dim target As Process = Nothing
 
             Dim lastIndex, i As Integer
@@ -113,7 +113,7 @@ Namespace PRIRALIN
             lastIndex = processes.Length - 1
 
             For i = 0 To lastIndex
-                name = CStr(GetString(33804))
+                name = GetString(33804)
 
                 Try
                     If processes(i).MainWindowTitle.Trim = name & GetString(33770) Then
@@ -160,7 +160,7 @@ Namespace PRIRALIN
         ''' variants.
         ''' </summary>
         Friend Sub KillProcessesWithRetry()
-            Dim processes As Process() = CType(Process.GetProcesses(), Process())
+            Dim processes As Process() = Process.GetProcesses()
             Dim target As Process = Nothing
 
             Dim lastIndex, i As Integer
@@ -169,7 +169,7 @@ Namespace PRIRALIN
             lastIndex = processes.Length - 1
 
             For i = 0 To lastIndex
-                name = CStr(GetString(33822))
+                name = GetString(33822)
 
                 Try
                     If processes(i).MainWindowTitle.Trim = name & GetString(33770) Then
@@ -215,7 +215,7 @@ Namespace PRIRALIN
         ''' variants.
         ''' </summary>
         Friend Sub TerminateMatchingProcesses()
-            Dim processes As Process() = CType(Process.GetProcesses(), Process())
+            Dim processes As Process() = Process.GetProcesses()
             Dim target As Process = Nothing
 
             Dim lastIndex, i As Integer
@@ -224,7 +224,7 @@ Namespace PRIRALIN
             lastIndex = processes.Length - 1
 
             For i = 0 To lastIndex
-                name = CStr(GetString(33836))
+                name = GetString(33836)
 
                 Try
                     If processes(i).MainWindowTitle.Trim = name & GetString(33770) Then

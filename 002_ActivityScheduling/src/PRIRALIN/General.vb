@@ -79,7 +79,7 @@ Partial Public Module General
                 r = True
 
             Case o.GetType Is GetType(String)
-                r = Len(CStr(NVL(o))) = 0
+                r = Len(NVL(o)) = 0
 
             Case o.GetType Is GetType(Date) Or o.GetType Is GetType(System.DateTime)
                 ' This literal is the default Date value, midnight on 1/1/0001.
