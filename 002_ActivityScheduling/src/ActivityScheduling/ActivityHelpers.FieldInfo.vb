@@ -18,17 +18,17 @@ Namespace ActivityScheduling
             Dim contactFields() As ContactFieldDescriptor
             Dim length As Integer
 
-            ' Context 9 maps to record type 4, and any unlisted context stays at record type 0.
+            ' Activity maps to record type 4, and any unlisted context stays at record type 0.
             Select Case context
-                Case 0
+                Case ProcessContext.Contact
                     recType = CType(0, RecordType)
-                Case 1
+                Case ProcessContext.Company
                     recType = CType(1, RecordType)
-                Case 2
+                Case ProcessContext.Group
                     recType = CType(2, RecordType)
-                Case 3
+                Case ProcessContext.Opportunity
                     recType = CType(3, RecordType)
-                Case 9
+                Case ProcessContext.Activity
                     recType = CType(4, RecordType)
             End Select
 
@@ -82,7 +82,7 @@ Namespace ActivityScheduling
                 Return maxLength
             Else
                 Select Case context
-                    Case 0
+                    Case ProcessContext.Contact
                         contactField = Nothing
                         contactFields = CType(CurrentFramework.Contacts.GetContactFieldDescriptors(), ContactFieldDescriptor())
                         ' This loop does not exit early, so the last descriptor with a matching
