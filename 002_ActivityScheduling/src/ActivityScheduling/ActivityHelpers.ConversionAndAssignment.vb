@@ -277,7 +277,7 @@ Namespace ActivityScheduling
                     Dim opportunity As Act.Framework.Opportunities.Opportunity = CType(entity, Act.Framework.Opportunities.Opportunity)
 
                     Try
-                        ' This first tries the method that takes the user and today'user date at
+                        ' This first tries the method that takes the user and today's date at
                         ' midnight. If that call throws, it falls back to the one-argument method.
                         ' A second failure is ignored, and the manager stays as it was.
                         CallByName(opportunity, GetText(6170), CallType.Method, u, Now.Date)
